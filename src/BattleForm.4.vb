@@ -1,0 +1,1220 @@
+Imports System.Drawing.Drawing2D
+Imports System.Drawing.Imaging
+Imports System.IO
+Imports System.Security.Cryptography
+Imports System.Text
+Imports System.Threading
+
+Partial Public Class BattleForm
+    Inherits System.Windows.Forms.Form
+
+#Region "フィールド"
+
+    '前画面フォーム
+
+    'ステージファイル名
+
+    'フレームを制御するタイマー
+
+    'ゲームループ中（現在のフレームの処理が終わっていない）かどうか
+
+#End Region
+
+#Region "画面初期化"
+
+    Private Sub OnFormLoad(ByVal first As Object, ByVal mea As EventArgs) Handles Me.Load
+
+        Location = GlobalData.ActiveSession.WindowPosition
+        Canvas.Visible = False
+
+    End Sub
+
+    ''' <summary>
+    ''' If the constructor already forced a close, the battle is not started here.
+    ''' </summary>
+    Private Sub OnFormShown(ByVal first As Object, ByVal mea As EventArgs) Handles Me.Shown
+
+        Call GlobalData.ActiveBattle.ApplyLayout(Me, MainPanel)
+        If _isForcedClose Then
+            Call SaveAndClose()
+            Exit Sub
+        End If
+
+        AddHandler Canvas.Paint, AddressOf OnCanvasPaint
+
+        AddHandler Canvas.MouseUp, AddressOf OnBoardMouseUp
+        AddHandler Canvas.MouseMove, AddressOf OnCanvasMouseMove
+        AddHandler Me.KeyUp, AddressOf OnCanvasKeyUp
+        AddHandler Canvas.KeyUp, AddressOf OnCanvasKeyUp
+
+        ' Blocks the UI thread for 600 ms while the world map is still shown.
+        Thread.Sleep(600)
+
+        _parentMenu.Hide()
+
+        Call StartBattle()
+
+        ' One logic step per slot; the high score starts at 0 for this run.
+        _coins = 1
+        _highScore = 0
+
+        ' Timers start only after StartBattle, so their first ticks see the new battle.
+        SpsTimer.Enabled = True
+        RedrawTimer.Enabled = True
+
+        If GlobalData.ActiveSession.ShowSps Then
+            SpsCheckTimer.Enabled = True
+        Else
+            SpsCheckTimer.Enabled = False
+        End If
+
+        'ウインドウ関連のフラグを初期化
+        _isInputBlocked = False
+        _isPaused = True
+        _isRedrawing = False
+    End Sub
+
+#End Region
+
+#Region "画面終了"
+
+    ''' <summary>
+    ''' Writes the ranking back and returns to the world map. A forced close skips the write, since
+    ''' the constructor may exit before _commandArgs is set.
+    ''' </summary>
+    Private Sub SaveAndClose()
+
+        _hasRecord = False
+
+        TopMost = True
+
+        If Not _isForcedClose Then
+            Dim changed As Boolean = False
+            Dim joined As String = ""
+            ' Joins from index 1 because index 0 is the empty entry created by the leading comma.
+            ' For example, {"", "a", "b"} gives "a,b".
+            For i As Integer = 1 To _commandArgs.Length - 1
+                If i > 1 Then
+                    joined &= ","
+                End If
+                joined &= _commandArgs(i)
+            Next
+            If joined.Length > 0 Then
+                ' The entry key is the stage number padded to two digits, for example 3 gives
+                ' "03", under the _dataSlot section. The file is saved only when the joined text
+                ' differs from the stored one.
+                If joined.CompareTo(RecordCache.GetValue(_dataSlot.ToString, _stageNo.ToString.PadLeft(2, "0"c), "", GameSettings.RankingFilePath)) <> 0 Then
+                    Call RecordCache.SetValue(_dataSlot.ToString, _stageNo.ToString.PadLeft(2, "0"c), joined, GameSettings.RankingFilePath, False)
+                    changed = True
+                End If
+            End If
+            If changed Then
+                Call RecordCache.SaveEncryptedIni(GameSettings.RankingFilePath)
+            End If
+        End If
+        If Not GlobalData.ActiveSession.KeepWindowPosition Then
+            GlobalData.ActiveSession.WindowPosition = Me.Location
+        End If
+        _parentMenu.LoadStageEntries()
+        _parentMenu.RefreshDisplay()
+
+        ' The world map is shown and raised above this form before it closes, so the switch does
+        ' not expose other windows. The sleeps block the UI thread for 300 ms each.
+        _parentMenu.Visible = True
+        _parentMenu.Update()
+        Thread.Sleep(300)
+        TopMost = False
+        _parentMenu.TopMost = True
+
+        Thread.Sleep(300)
+        Me.Close()
+        _parentMenu.TopMost = False
+        Me.Dispose()
+
+    End Sub
+
+    Public Sub ForceClose()
+        _isForcedClose = True
+        Call SaveAndClose()
+    End Sub
+
+    ''' <summary>
+    ''' Fading in raises _fadeLevel toward 255 and shows the hidden canvas first. When leaving, the
+    ''' jingle plays and the form closes after the fade.
+    ''' </summary>
+    Public Sub BeginFadeIn()
+
+        If Canvas.Visible = False Then Canvas.Visible = True
+
+        'フェードイン
+        _isFadingOut = False
+        _isFadingIn = True
+        Call RefreshPanel()
+
+        If _hasRecord Then
+            AudioPlayer.PlayJingle(-3)
+        End If
+    End Sub
+
+#End Region
+
+#Region "コンストラクタ"
+
+    'コンストラクタ
+    Public Sub New(ByRef ptApp As WorldMapForm, ByVal ptStageNumber As Integer, ByVal ptUnitNumber As Integer)
+
+        ' フレームの発生を厳密制御するためのタイマー
+        _frameClock = New System.Diagnostics.Stopwatch
+        _fpsStopwatch = New System.Diagnostics.Stopwatch
+        _fpsClock = New System.Diagnostics.Stopwatch
+
+        Me._isForcedClose = False
+        Me._fadeHoldCount = 0
+        Me._fadeLevel = 255
+        Me._cursorX = 0
+
+        Me._idleCounterA = 0
+        Me._idleCounterB = 0
+
+        Me._scrollOffset = 0
+        Me._scrollStep = 1
+        Me._bobPhase = 0
+        Me._bobCounter = 0
+        Me._bobDirection = True
+
+        Me.SetStyle(ControlStyles.UserPaint, True)
+        Me.SetStyle(ControlStyles.AllPaintingInWmPaint, True)
+        Me.SetStyle(ControlStyles.OptimizedDoubleBuffer, True)
+        Me.SetStyle(ControlStyles.CacheText, True)
+
+        Call InitializeComponent()
+
+        Me._parentMenu = ptApp
+
+        '描画領域
+        Me._panelWindow = New RectHolder()
+        Me._gameWindow = New RectHolder()
+
+        Me._panelSlot1 = New RectHolder()
+        Me._panelSlot2 = New RectHolder()
+        Me._panelSlot3 = New RectHolder()
+        Me._host = New RectHolder()
+        Me._panelMessage = New RectHolder()
+
+        'エリア情報を更新
+        Call Me._panelWindow.SetBounds(0, 0, 800, 600)
+        Call Me._gameWindow.SetBounds(12, 12, 576, 576)
+        Call Me._panelSlot1.SetBounds(594, 12, 200, 132)
+        Call Me._panelSlot2.SetBounds(594, 148, 200, 132)
+        Call Me._panelSlot3.SetBounds(594, 284, 200, 132)
+        Call Me._host.SetBounds(594, 420, 200, 20)
+        Call Me._panelMessage.SetBounds(594, 444, 200, 144)
+
+        'ステージ情報
+        Me._chapterNo = 1
+
+        Me._dataSlot = ptStageNumber
+        Me._stageNo = ptUnitNumber
+
+        ' Stage number followed by the two-digit unit number. For example, 1 and 5 give "105",
+        ' which selects Stage105.sgf.
+        Me._lastMessage = ptStageNumber.ToString & ptUnitNumber.ToString.PadLeft(2, "0"c)
+
+        'ステージ情報ファイル
+        Me._stageFilePath = Path.Combine(GameSettings.DataFolder, "Stage" & Me._lastMessage & ".sgf")
+
+        Dim rankingList As System.Collections.ArrayList
+        Dim savedRanking As String
+
+        Dim err As String = ""
+
+        'ファイルが存在しない場合
+        If System.IO.File.Exists(Me._stageFilePath) = False Then
+            err &= "ステージファイル　" & Me._stageFilePath & vbCrLf
+        End If
+
+        If System.IO.File.Exists(GameSettings.CommanderFilePath) = False Then
+            err &= "コマンダーファイル　" & GameSettings.CommanderFilePath & vbCrLf
+        End If
+
+        If System.IO.File.Exists(GameSettings.UnitFilePath) = False Then
+            err &= "ユニットファイル" & GameSettings.UnitFilePath & vbCrLf
+        End If
+
+        ' All missing files are reported in one message. The form then closes, and the constructor
+        ' stops before the ranking and frame settings are set.
+        If err.Length > 0 Then
+            MessageBox.Show("ゲームを構成するファイルが見つかりません" & vbCrLf & vbCrLf & err, "エラー：ファイルが存在しません", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
+            Call ForceClose()
+            Exit Sub
+        End If
+
+        ' A leading comma is added so that, after Split, index i holds rank i. An empty record
+        ' gives a single empty entry and no ranks.
+        savedRanking = RecordCache.GetValue(Me._dataSlot.ToString, Me._stageNo.ToString.PadLeft(2, "0"c), "", GameSettings.RankingFilePath)
+        If savedRanking.Length = 0 Then
+            savedRanking = ""
+        Else
+            savedRanking = "," & savedRanking
+        End If
+
+        Me._commandArgs = Split(savedRanking, ",")
+
+        rankingList = New System.Collections.ArrayList
+        For i As Integer = 1 To _commandArgs.Length - 1
+            Dim fields As String() = Split(_commandArgs(i), "/")
+
+            Dim score As Integer = 0
+            ' Entries with a missing, non-numeric or non-positive score are not shown. The rank
+            ' number still comes from the entry's position, so skipped entries leave gaps.
+            Integer.TryParse(fields(0), score)
+            If score > 0 Then
+                Try
+                    ' Rank and score are padded to 2 and 10 characters and made full-width. The
+                    ' second field is printed as digits grouped as 0000/00/00 00:00:00. Entries
+                    ' whose fields are too few or not numeric are dropped by the empty Catch.
+                    rankingList.Add(StrConv(i.ToString.PadLeft(2, " "c), VbStrConv.Wide) & "位　" & StrConv(score.ToString.PadLeft(10, " "c), VbStrConv.Wide) & "点" & fields(2) & "　" & Long.Parse(fields(1)).ToString("0000/00/00 00:00:00"))
+                Catch ex As Exception
+                End Try
+            End If
+
+        Next
+
+
+        ' _rankingLines stays Nothing when no entry is valid.
+        If rankingList.Count > 0 Then
+            Me._rankingLines = rankingList.ToArray(GetType(String))
+        Else
+            rankingList = Nothing
+        End If
+
+        ' Draw rates of 30 and above, and non-positive rates, become 30. The draw slot length is
+        ' 1000 / fps ms, for example 20 fps gives 50 ms.
+        If GlobalData.ActiveSession.DrawFps >= 30 OrElse GlobalData.ActiveSession.DrawFps <= 0 Then
+            'フレームレートが30以上の場合、常に30とする
+            GlobalData.ActiveSession.DrawFps = 30
+            GlobalData.ActiveSession.DrawFps = 30
+            Me._bonusRate = 33.333333333333336
+
+        Else
+            GlobalData.ActiveSession.DrawFps = GlobalData.ActiveSession.DrawFps
+            Me._bonusRate = 1000 / GlobalData.ActiveSession.DrawFps
+        End If
+
+    End Sub
+
+#End Region
+
+#Region "サブルーチン"
+
+    Private Function ComputeSaveHash() As String
+
+        Dim suffix As String = "00"
+        If Me._isDebugMode = True Then
+            suffix = "99"
+        End If
+
+        ' Integers passed to CStr become digit text. Chapter 1 adds "01" and 250 from GetAp adds
+        ' "0000000250"; debug mode only changes the last two digits.
+        Dim source As String = CStr(39) & CStr(39) & Me._chapterNo.ToString.PadLeft(2, "0"c) & Me._controller.GetAp().ToString.PadLeft(10, "0"c) & Me._lastMessage & CStr(46) & CStr(49) & suffix
+
+        Dim sha As SHA512Managed = New SHA512Managed()
+
+        Dim hashBytes() As Byte = sha.ComputeHash(System.Text.Encoding.UTF8.GetBytes(source))
+
+        Dim builder As StringBuilder = New StringBuilder()
+
+        For Each hashByte As Byte In hashBytes
+            ' Each byte becomes two lowercase hex digits, so the SHA-512 result is 128 characters
+            ' long.
+            builder.Append(hashByte.ToString("x2"))
+        Next
+
+        Return builder.ToString()
+    End Function
+
+    'キャンバスを初期化する
+    Private Sub RefreshPanel()
+        ' Refresh invalidates and paints immediately, so the caller waits for the paint to finish.
+        Canvas.Refresh()
+    End Sub
+
+#End Region
+
+#Region "イベント"
+
+    Private Sub OnGameTick(ByVal sender As Object, ByVal e As EventArgs) Handles SpsTimer.Tick
+
+        ' Ticks do nothing until the frame clock is running.
+        If Me._frameClock.IsRunning = False Then
+            Exit Sub
+        End If
+
+        If Me._frameClock.ElapsedMilliseconds >= 1000 Then
+
+            '初期化してやり直し
+            For i As Integer = 0 To GlobalData.ActiveSession.LogicFrameDone.Length - 1
+                GlobalData.ActiveSession.LogicFrameDone(i) = False
+            Next
+
+            Call Me._frameClock.Reset()
+            Call Me._frameClock.Start()
+
+            Me._framesThisSecond = 1
+
+        Else
+            '次に処理可能な時間がきていれば処理する
+            Dim frameIndex As Integer = CType(Me._frameClock.ElapsedMilliseconds / Me._msPerTick, Integer)
+            ' At most 30 logic slots run per second. Slots past 29 are ignored until the clock
+            ' passes 1000 ms and the flags are cleared.
+            If frameIndex < 30 AndAlso GlobalData.ActiveSession.LogicFrameDone(frameIndex) = False Then
+
+                Me._isPaused = True
+
+                If Not MainPanel.Visible Then MainPanel.Visible = True
+
+                '飛び越えた分のタイマーフレームの処理を追いつくまでする
+                Dim skippedFrames As Integer = 0
+                If frameIndex > 0 AndAlso GlobalData.ActiveSession.LogicFrameDone(frameIndex - 1) = False Then
+                    skippedFrames += 1
+                    GlobalData.ActiveSession.LogicFrameDone(frameIndex - 1) = True
+                    If frameIndex > 1 AndAlso GlobalData.ActiveSession.LogicFrameDone(frameIndex - 2) = False Then
+                        skippedFrames += 1
+                        GlobalData.ActiveSession.LogicFrameDone(frameIndex - 2) = True
+                        If frameIndex > 2 AndAlso GlobalData.ActiveSession.LogicFrameDone(frameIndex - 3) = False Then
+                            skippedFrames += 1
+                            GlobalData.ActiveSession.LogicFrameDone(frameIndex - 3) = True
+                            If frameIndex > 3 AndAlso GlobalData.ActiveSession.LogicFrameDone(frameIndex - 4) = False Then
+                                skippedFrames += 1
+                                GlobalData.ActiveSession.LogicFrameDone(frameIndex - 4) = True
+                            End If
+                        End If
+                    End If
+                End If
+
+
+                ' Runs skippedFrames + 1 passes, so missed slots are caught up here instead of
+                ' being dropped.
+                For catchUp As Integer = 0 To skippedFrames
+
+                    ' _coins sets how many logic steps one slot performs; it is 1 once the form is
+                    ' shown.
+                    For stepNo As Integer = 1 To Me._coins
+
+                        ' The battle itself only advances while input is not blocked and _isDirty
+                        ' is set, which first happens when the opening fade-out reaches zero.
+                        If Me._isInputBlocked = False AndAlso Me._isDirty Then
+
+                            ' Per-step counters are cleared before the event script runs, so
+                            ' DefeatCount and the played sounds cover this step only.
+                            Me._controller.PlayedSounds.Clear()
+                            Me._controller.DefeatCount = 0
+
+                            Call Me.ProcessEvent()
+
+                            Call Me._controller.CompactQueues()
+
+                            If Me._controller.GetGauge() > 0 Then
+                                Call Me.UpdateUnits()
+                                Call Me.ApplyPlacementEffects()
+
+                                Call Me.UpdateUnits(-1)
+                                Call Me.ApplyClassBonuses()
+                            End If
+
+                            If Me._gridWidth >= 0 Then
+                                If Me._controller.GetGauge() > 0 Then
+                                    Call Me.AdvanceWave()
+                                End If
+                                If Me._controller.DefeatCount > 0 Then
+
+                                    ' Volume grows by 2 per defeat, capped at 30. For example, 5
+                                    ' defeats give 12, and 14 or more give 30.
+                                    Dim soundLevel As Integer = 2 + Me._controller.DefeatCount * 2
+                                    If soundLevel > 30 Then
+                                        soundLevel = 30
+                                    End If
+                                    Me._controller.PlayHitSound(soundLevel)
+
+                                    Me._controller.AdvanceGauge(Me._controller.DefeatCount)
+                                    Me._controller.ShowHpDelta(-Me._controller.DefeatCount)
+                                End If
+
+                                ' At gauge zero the stage ends only when no script is running. If
+                                ' _isLoaded is set, the _primaryDelay script is loaded once
+                                ' instead and the flag is cleared, so the end waits for that
+                                ' script.
+                                If Me._controller.GetGauge() = 0 Then
+                                    If Not Me._isLoaded Then
+                                        If Me._animator._statements Is Nothing Then
+                                            Me._isInputBlocked = True
+                                            Call Me.SaveRecord()
+                                        End If
+                                    Else
+                                        Me._animator.LoadLine(Me._primaryDelay)
+                                        Me._isLoaded = False
+                                    End If
+                                End If
+                            Else
+                                If Me._controller.DefeatCount > 0 Then
+
+                                    Dim soundLevel As Integer = 2 + Me._controller.DefeatCount * 2
+                                    If soundLevel > 30 Then
+                                        soundLevel = 30
+                                    End If
+                                    Me._controller.PlayHitSound(soundLevel)
+                                    Me._controller.AdvanceGauge(Me._controller.DefeatCount)
+                                    Me._controller.ShowHpDelta(-Me._controller.DefeatCount)
+                                End If
+
+                                If Me._controller.GetGauge() = 0 Then
+                                    If Not Me._isLoaded Then
+                                        If Me._animator._statements Is Nothing Then
+                                            Me._isInputBlocked = True
+                                            Call Me.SaveRecord()
+                                        End If
+                                    Else
+                                        Me._animator.LoadLine(Me._primaryDelay)
+                                        Me._isLoaded = False
+                                    End If
+                                End If
+
+                                ' Scans for any alive unit that is ready. If none is ready,
+                                ' blocking units remain and no script runs, the stage ends, or in
+                                ' auto mode the queued wave script is loaded once.
+                                Dim hasReadyUnit As Boolean = False
+                                For i As Integer = 0 To Me._activeUnits.Length - 1
+                                    If Me._activeUnits(i).IsAlive() Then
+                                        If Me._activeUnits(i).IsReady Then
+                                            hasReadyUnit = True
+                                            Exit For
+                                        End If
+                                    End If
+
+                                Next
+                                If hasReadyUnit = False Then
+                                    If Me._animator._statements Is Nothing AndAlso Me._controller.HasBlockingUnits() Then
+                                        If Not Me._isAutoMode Then
+                                            If Me._animator._statements Is Nothing Then
+                                                Me._isInputBlocked = True
+                                                Call Me.SaveRecord()
+                                            End If
+                                        Else
+                                            Me._animator.LoadLine(Me._queuedWaves)
+                                            Me._isAutoMode = False
+                                        End If
+
+
+                                    End If
+                                End If
+                            End If
+
+                            Me._cursorX = Me._controller.GetAnimationValue()
+
+                            Call Me._controller.AdvanceFrame()
+
+                            If Me._controller.IsSoundPending() Then
+                                Me._controller.TickSoundLevel()
+
+                            End If
+
+                        End If
+
+                        ' Cross-fade between levels: _levelStep rises by 8 per step until it
+                        ' passes 255 (32 steps), then the level switches and the step falls back
+                        ' by 8 to 0.
+                        If Me._currentLevel <> Me._cellSize Then
+                            Me._levelStep += 8
+                            If Me._levelStep > 255 Then
+                                Me._levelStep = 255
+                                Me._currentLevel = Me._cellSize
+                            End If
+                        Else
+                            If Me._levelStep > 0 Then
+                                Me._levelStep -= 8
+                                If Me._levelStep < 0 Then
+                                    Me._levelStep = 0
+                                End If
+                            End If
+                        End If
+
+                        ' Fade-out lowers _fadeLevel by 8 per step. From 255 it lands exactly on
+                        ' 127 after 16 steps, where it holds before the battle starts until a
+                        ' click moves it on.
+                        If Me._isFadingOut Then
+                            If Me._isDirty = False AndAlso Me._fadeLevel = 127 Then
+                                If Me._scrollOffset >= 177 Then
+                                    Me._scrollOffset = 177
+                                End If
+
+                            Else
+                                Me._fadeLevel -= 8
+                            End If
+
+                            ' Below zero the fade-out ends, the battle starts running (_isDirty)
+                            ' and the level is clamped to 0.
+                            If Me._fadeLevel < 0 Then
+                                Me._isFadingOut = False
+                                Me._isDirty = True
+
+                                Me._fadeLevel = 0
+                                Call AudioPlayer.PlayJingle(-2)
+
+                            End If
+                        ElseIf Me._isFadingIn Then
+                            ' Fade-in raises _fadeLevel by 8 up to 255. When leaving (_hasRecord),
+                            ' it then waits at least 30 steps and until no audio plays before
+                            ' returning to the world map.
+                            Me._fadeLevel += 8
+                            If Me._fadeLevel > 255 Then
+                                Me._fadeLevel = 255
+
+                                If Me._hasRecord Then
+                                    Me._fadeHoldCount += 1
+                                    If Me._fadeHoldCount >= 30 AndAlso AudioPlayer.GetPlayingCount() = 0 Then
+                                        Call Me.SaveAndClose()
+
+                                    End If
+
+                                Else
+                                    Me._isFadingIn = False
+                                End If
+
+                            End If
+                        End If
+
+
+                        ' While the battle has not started, _bobPhase ping-pongs 0, 1, 2, 1, 0, …
+                        ' and changes every 8 steps.
+                        If Me._isDirty = False Then
+
+                            Me._bobCounter += 1
+                            If Me._bobCounter >= 8 Then
+                                Me._bobCounter = 0
+                                If Me._bobDirection Then
+                                    Me._bobPhase += 1
+                                    If Me._bobPhase > 2 Then
+                                        Me._bobDirection = False
+                                        Me._bobPhase = 1
+                                    End If
+                                Else
+                                    Me._bobPhase -= 1
+                                    If Me._bobPhase < 0 Then
+                                        Me._bobDirection = True
+                                        Me._bobPhase = 1
+                                    End If
+                                End If
+                            End If
+
+                            If Me._fadeLevel < 127 Then
+                                Me._scrollOffset += Me._scrollStep
+                            Else
+                                Me._scrollOffset += Me._scrollStep
+
+                            End If
+
+
+                            Call Me._controller.AdvanceFrame()
+                        End If
+
+
+                        If Me._isAnimating Then
+                            Me._controller.CompactQueues()
+                            Call Me._controller.AdvanceFrame()
+
+                            If Me._controller.IsSoundPending() Then
+                                Me._controller.TickSoundLevel()
+
+                            End If
+
+                        End If
+
+                        Me._framesThisSecond += 1
+                        Me._currentFrames += 1
+                    Next
+                    ' Marks the current slot done on every catch-up pass, so a later tick in the
+                    ' same slot does nothing.
+                    GlobalData.ActiveSession.LogicFrameDone(frameIndex) = True
+                Next
+            End If
+            ' Cleared on every tick that reaches here, including ticks whose slot was already
+            ' done.
+            Me._isPaused = False
+        End If
+
+    End Sub
+
+    Private Sub OnRedrawTick(ByVal sender As Object, ByVal e As EventArgs)
+        If Me._fpsClock.ElapsedMilliseconds >= 1000 Then
+            'フレームコンテンツを初期化
+
+            For i As Integer = 0 To GlobalData.ActiveSession.DrawFrameDone.Length - 1
+                GlobalData.ActiveSession.DrawFrameDone(i) = False
+            Next
+
+            Call Me._fpsClock.Reset()
+            Call Me._fpsClock.Start()
+
+        Else
+            '次に描画可能な時間がきていれば描画する
+            Dim frameIndex As Integer = CType(Me._fpsClock.ElapsedMilliseconds / Me._bonusRate, Integer)
+            If frameIndex < GlobalData.ActiveSession.DrawFps AndAlso GlobalData.ActiveSession.DrawFrameDone(frameIndex) = False Then
+
+                '描画中フラグ
+                Me._isRedrawing = True
+                Call Me.RefreshPanel()
+                Me._isRedrawing = False
+
+                Call AudioPlayer.UpdateBgm()
+                Me._pendingFrames += 1
+
+                GlobalData.ActiveSession.DrawFrameDone(frameIndex) = True
+            End If
+        End If
+
+
+    End Sub
+
+    Private Sub OnBoardMouseUp(ByVal first As Object, ByVal mea As System.Windows.Forms.MouseEventArgs)
+
+        'クリック位置を調べる
+        Dim cmdPoint As Point
+        Dim tag As Integer
+
+        If Me._gameWindow.Bounds.Contains(mea.Location) Then
+            cmdPoint = New Point(mea.X - Me._gameWindow.Bounds.X, mea.Y - Me._gameWindow.Bounds.Y)
+            tag = 2
+        ElseIf Me._panelSlot1.Bounds.Contains(mea.Location) Then
+            cmdPoint = New Point(mea.X - Me._panelSlot1.Bounds.X, mea.Y - Me._panelSlot1.Bounds.Y)
+            tag = 5
+        ElseIf Me._panelSlot2.Bounds.Contains(mea.Location) Then
+            cmdPoint = New Point(mea.X - Me._panelSlot2.Bounds.X, mea.Y - Me._panelSlot2.Bounds.Y)
+            tag = 6
+        ElseIf Me._panelSlot3.Bounds.Contains(mea.Location) Then
+            cmdPoint = New Point(mea.X - Me._panelSlot3.Bounds.X, mea.Y - Me._panelSlot3.Bounds.Y)
+            tag = 7
+        ElseIf Me._host.Bounds.Contains(mea.Location) Then
+            cmdPoint = New Point(mea.X - Me._host.Bounds.X, mea.Y - Me._host.Bounds.Y)
+            tag = 4
+        ElseIf Me._panelMessage.Bounds.Contains(mea.Location) Then
+            cmdPoint = New Point(mea.X - Me._panelMessage.Bounds.X, mea.Y - Me._panelMessage.Bounds.Y)
+            tag = 3
+        Else
+            ' Outside every area the point stays at (0, 0) and tag 1 matches no case below.
+            cmdPoint = New Point(cmdPoint.X, cmdPoint.Y)
+            tag = 1
+        End If
+
+        ' While a fade runs, only widgets 27 and 28 respond, and only before the battle starts.
+        ' Every other click is swallowed.
+        If Me._isFadingOut OrElse Me._isFadingIn Then
+
+            If Not Me._isDirty Then
+                If Me._controller.TestWidgetHit(27, cmdPoint) Then
+                    ' The first skip click jumps to the hold level. Later clicks lower the fade
+                    ' and size _scrollStep so the scroll reaches 576 as the fade reaches zero. For
+                    ' example, at level 119 and offset 177: 119 \ 8 = 14 steps, and (576 − 177) \
+                    ' 14 = 28 px per step.
+                    If Me._fadeLevel > 127 Then
+                        Me._fadeLevel = 127
+                        Me._scrollOffset = 177
+                    Else
+                        Me._fadeLevel -= 8
+                        If Me._fadeLevel < 8 Then
+                            Me._scrollStep = 576 - Me._scrollOffset
+
+                        Else
+                            Me._scrollStep = (576 - Me._scrollOffset) \ (Me._fadeLevel \ 8)
+
+                        End If
+                    End If
+                ElseIf Me._controller.TestWidgetHit(28, cmdPoint) Then
+                    ' Leaving: fade in and then close. Disabling the form stops further clicks
+                    ' during the fade.
+                    Call CloseRankingBrowser()
+
+                    Me._hasRecord = True
+                    Call BeginFadeIn()
+                    Me.Enabled = False
+                    Exit Sub
+                End If
+                Exit Sub
+            End If
+            Exit Sub
+        End If
+
+        ' A right click backs out one level at a time in the message panel for phase 2: first the
+        ' row choice, then the list or the waiting mode. Any other right click returns to phase 0.
+        If mea.Button = Windows.Forms.MouseButtons.Right Then
+            Select Case tag
+                Case 3
+                    Select Case _controller.GetPhase()
+                        Case 2
+                            If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).IsDeployed() Then
+                                If Me._controller.GetSubIndex() = -1 Then
+                                    Me._controller.SetPhase(0)
+                                Else
+                                    Me._controller.SetSubIndex(-1)
+                                End If
+                                Exit Sub
+                            Else
+                                If Me._controller.IsWaiting2() Then
+                                    If Me._controller.GetSubIndex() = -1 Then
+                                        Me._controller.SetWaiting(False)
+                                    Else
+                                        Me._controller.SetSubIndex(-1)
+                                    End If
+                                    Exit Sub
+                                End If
+                            End If
+                    End Select
+
+
+            End Select
+
+            Me._controller.SetPhase(0)
+            Exit Sub
+        End If
+
+        Select Case tag
+            Case 2
+                ' Input is blocked on the end screen, so game-window clicks only hit the
+                ' end-screen widgets.
+                If Me._isInputBlocked Then
+                    If Me._hasSubMenu = True Then
+                        If Me._isBoss = True Then
+
+                            If Me._canShowRanking AndAlso GlobalData.ActiveSession.RankingEnabled AndAlso Me._controller.TestWidgetHit(26, cmdPoint) Then
+
+                                If _browser Is Nothing Then
+                                    Call ShowRankingBrowser()
+                                Else
+                                    Call CloseRankingBrowser()
+                                End If
+
+
+                            ElseIf Me._controller.TestWidgetHit(24, cmdPoint) Then
+                                Call StartBattle()
+                                Me._isInputBlocked = False
+                                Exit Sub
+                            ElseIf Me._controller.TestWidgetHit(25, cmdPoint) Then
+                                Call CloseRankingBrowser()
+
+                                Me._hasRecord = True
+                                Me._fadeLevel = 180
+                                Call BeginFadeIn()
+                                Exit Sub
+                            End If
+                        Else
+                            If Me._controller.TestWidgetHit(26, cmdPoint) Then
+                                Me._isBoss = True
+                                If Me._canShowRanking Then
+                                    ' With ranking available, widget 24 moves 92 px left and 25
+                                    ' and 26 are placed 180 px apart from it with the same size.
+                                    ' For example, 24 at x 200 gives 108, 288 and 468.
+                                    Dim buttonRect As Rectangle = Me._controller.GetWidgetRect(24)
+                                    buttonRect.X -= 92
+                                    Call Me._controller.SetWidgetRect(24, buttonRect, 2)
+                                    buttonRect.X += 180
+                                    Call Me._controller.SetWidgetRect(25, buttonRect, 2)
+                                    buttonRect.X += 180
+                                    Call Me._controller.SetWidgetRect(26, buttonRect, 2)
+                                Else
+                                    Me._controller.RestoreWidget(24)
+                                    Me._controller.RestoreWidget(25)
+                                    Me._controller.RestoreWidget(26)
+                                End If
+
+
+                            End If
+                        End If
+                    Else
+                        If Me._controller.TestWidgetHit(24, cmdPoint) Then
+                            Me._controller.RestoreWidget(24)
+                            Me._controller.RestoreWidget(25)
+                            Me._controller.RestoreWidget(26)
+                            Call CloseRankingBrowser()
+                            Me._isInputBlocked = False
+                            Exit Sub
+                        ElseIf Me._controller.TestWidgetHit(25, cmdPoint) Then
+                            Call CloseRankingBrowser()
+
+                            Me._hasRecord = True
+                            Me._fadeLevel = 180
+                            Call BeginFadeIn()
+                            Me.Enabled = False
+                            Exit Sub
+                        ElseIf Me._controller.TestWidgetHit(26, cmdPoint) Then
+                            Call StartBattle()
+                            Me._isInputBlocked = False
+                            Exit Sub
+                        End If
+
+                    End If
+                Else
+                    ' Maps the click to a 32 px cell. For example, X 40 gives (40 − 16) / 32 =
+                    ' 0.75, which rounds to 1. Abs keeps the first column at 0, and the 576 px
+                    ' window holds 18 cells.
+                    Dim cellX As Integer = CType(Math.Abs((cmdPoint.X - 16) / 32), Integer)
+                    Dim cellY As Integer = CType(Math.Abs((cmdPoint.Y - 16) / 32), Integer)
+                    ' Only the upper bound is checked, since Abs already made both indices
+                    ' non-negative.
+                    If cellX < Me._cellGrid.GetLength(0) Then
+                        If cellY < Me._cellGrid.GetLength(1) Then
+                            If Me._controller.GetPhase() = 2 AndAlso Me._activeUnits2(Me._controller.GetSelectedIndex()).IsDeployed() Then
+                                If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).HasBuff(0) Then
+                                    If Me._controller.TryTargetCell(Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCooldown()), Me._cellGrid, cellX, cellY) Then
+                                        Me._controller.SetPhase(0)
+                                    End If
+                                Else
+                                    ' The buff timer is counted in 300-tick turns, rounded up. For
+                                    ' example, 750 gives 3 and is allowed, while 901 gives 4 and
+                                    ' is refused.
+                                    Dim remainingTurns As Integer = CType(Math.Ceiling(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetBuffTimer(0) / 300), Integer)
+                                    If remainingTurns <= 3 Then
+                                        If Me._controller.TryTargetCell(Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCooldown()), Me._cellGrid, cellX, cellY) Then
+                                            Me._activeUnits2(Me._controller.GetSelectedIndex()).TryApplyEnhancement(-1)
+                                            Me._controller.SetPhase(0)
+                                        End If
+                                    End If
+                                End If
+
+                                Exit Sub
+                            End If
+                            ' Priority for a cell click: a locked cell whose source unit is not
+                            ' finished selects that unit; then an occupied cell selects a random
+                            ' occupant; then a second click on the anchor cell cycles the unit
+                            ' list.
+                            If Me._cellGrid(cellX, cellY).IsLocked() AndAlso Not Me._activeUnits2(Me._cellGrid(cellX, cellY).GetSourceId()).IsFinished() Then
+                                Me._controller.SetPhase(2)
+                                Me._controller.SetSelectedIndex(Me._cellGrid(cellX, cellY).GetSourceId())
+                            ElseIf Me._cellGrid(cellX, cellY).IsOccupied() Then
+                                Me._controller.SetPhase(3)
+                                Me._controller.SetSelectedIndex(Me._cellGrid(cellX, cellY).PickRandomOccupant())
+                            Else
+                                If Me._controller.GetAnchor().X = cellX AndAlso Me._controller.GetAnchor().Y = cellY AndAlso Not Me._cellGrid(cellX, cellY).IsLocked() Then
+                                    ' Starts after the current selection. It restarts at 0 only
+                                    ' when not in phase 2 or past the end, and only the first
+                                    ' undeployed unit found from there is offered.
+                                    Dim startIndex As Integer = Me._controller.GetSelectedIndex() + 1
+                                    If Me._controller.GetPhase() <> 2 OrElse startIndex >= Me._activeUnits2.Length Then
+                                        startIndex = 0
+                                    End If
+                                    For i As Integer = startIndex To Me._activeUnits2.Length - 1
+                                        If Me._activeUnits2(i).IsDeployed() = False Then
+                                            Dim candidates As System.Collections.ArrayList = New System.Collections.ArrayList()
+                                            For j As Integer = 0 To Me._unitPool.Length - 1
+                                                If Me._unitPool(j).GetAttack() > 0 Then
+                                                    ' A pool unit is listed only when its attack is
+                                                    ' above zero and its index appears in Log.
+                                                    If Me._controller.Log.IndexOf(j) > -1 Then
+                                                        candidates.Add(Me._unitPool(j).GetIndex())
+                                                    End If
+                                                End If
+
+                                            Next
+
+                                            If candidates.Count > 0 Then
+
+                                                Me._controller.SetPhase(2)
+                                                Me._controller.SetSelectedIndex(i)
+
+                                                Me._controller.SetSubIndex(-1)
+                                                Me._controller.SetSubPhase(Me._activeUnits2(i).GetPower())
+                                                Me._controller.SetRowsB(candidates.ToArray(GetType(Integer)))
+                                                Exit Sub
+                                            Else
+                                                Me._controller.SetPhase(0)
+                                            End If
+                                            Exit Sub
+                                        End If
+                                    Next
+
+                                End If
+                            End If
+
+                        End If
+                    End If
+                End If
+            Case 3
+                If Me._isInputBlocked Then
+                    Exit Sub
+                End If
+                Select Case Me._controller.GetPhase()
+                    Case 2
+                        If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).IsDeployed() Then
+                            If Me._controller.GetSubIndex() = -1 Then
+                                ' Row widgets 29–34 pick rows 0–5, and only when that many rows
+                                ' exist.
+                                If Me._controller.TestWidgetHit(29, cmdPoint) AndAlso Me._controller.GetRowsB().Length >= 1 Then
+                                    Me._controller.SetSubIndex(0)
+                                ElseIf Me._controller.TestWidgetHit(30, cmdPoint) AndAlso Me._controller.GetRowsB().Length >= 2 Then
+                                    Me._controller.SetSubIndex(1)
+                                ElseIf Me._controller.TestWidgetHit(31, cmdPoint) AndAlso Me._controller.GetRowsB().Length >= 3 Then
+                                    Me._controller.SetSubIndex(2)
+                                ElseIf Me._controller.TestWidgetHit(32, cmdPoint) AndAlso Me._controller.GetRowsB().Length >= 4 Then
+                                    Me._controller.SetSubIndex(3)
+                                ElseIf Me._controller.TestWidgetHit(33, cmdPoint) AndAlso Me._controller.GetRowsB().Length >= 5 Then
+                                    Me._controller.SetSubIndex(4)
+                                ElseIf Me._controller.TestWidgetHit(34, cmdPoint) AndAlso Me._controller.GetRowsB().Length >= 6 Then
+                                    Me._controller.SetSubIndex(5)
+                                ElseIf Me._controller.TestWidgetHit(21, cmdPoint) Then
+                                    Me._controller.SetPhase(0)
+                                End If
+                            ElseIf Me._controller.TestWidgetHit(18, cmdPoint) Then
+                                ' Previous and next wrap around the row list.
+                                Me._controller.SetSubIndex(Me._controller.GetSubIndex() - 1)
+                                If Me._controller.GetSubIndex() < 0 Then Me._controller.SetSubIndex(Me._controller.GetRowsB().Length - 1)
+                            ElseIf Me._controller.TestWidgetHit(19, cmdPoint) Then
+                                Me._controller.SetSubIndex(Me._controller.GetSubIndex() + 1)
+                                If Me._controller.GetSubIndex() >= Me._controller.GetRowsB().Length Then Me._controller.SetSubIndex(0)
+                            ElseIf Me._controller.TestWidgetHit(20, cmdPoint) AndAlso Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())).GetAttack() <= Me._controller.GetHp() Then
+                                If Me._controller.TryConsumeHp(Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())).GetAttack()) Then
+                                    '行動力を減らして、スロットにユニットを設定
+                                    Me._controller.ShowApDelta(-Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())).GetAttack())
+
+                                    ' The sub-phase holds the panel tag (5, 6 or 7) chosen on
+                                    ' entry, and it selects which slot's template the unit is
+                                    ' placed with.
+                                    Select Case Me._controller.GetSubPhase()
+                                        Case 5
+                                            Me._controller.PlaceUnit(Me._cellGrid, Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())), Me._activeTemplates(Me._controller.GetSlotValue(5)))
+                                        Case 6
+                                            Me._controller.PlaceUnit(Me._cellGrid, Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())), Me._activeTemplates(Me._controller.GetSlotValue(6)))
+                                        Case 7
+                                            Me._controller.PlaceUnit(Me._cellGrid, Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())), Me._activeTemplates(Me._controller.GetSlotValue(7)))
+                                    End Select
+
+                                    ' Each unit ID is added to UsedUnitIds only once, and the
+                                    ' array is kept sorted after each addition.
+                                    If Array.IndexOf(GlobalData.ActiveSession.UsedUnitIds, Me._controller.GetRowsB()(Me._controller.GetSubIndex())) = -1 Then
+                                        ReDim Preserve GlobalData.ActiveSession.UsedUnitIds(GlobalData.ActiveSession.UsedUnitIds.Length)
+                                        GlobalData.ActiveSession.UsedUnitIds(GlobalData.ActiveSession.UsedUnitIds.Length - 1) = Me._controller.GetRowsB()(Me._controller.GetSubIndex())
+                                        Array.Sort(GlobalData.ActiveSession.UsedUnitIds)
+                                    End If
+                                Else
+                                    Me._controller.SetPhase(0)
+                                End If
+                            ElseIf Me._controller.TestWidgetHit(21, cmdPoint) Then
+                                Me._controller.SetSubIndex(-1)
+                            End If
+                        Else
+                            If Me._controller.IsWaiting2() Then
+                                If Me._controller.GetSubIndex() = -1 Then
+                                    If Me._controller.TestWidgetHit(29, cmdPoint) AndAlso Me._controller.GetRowsB().Length >= 1 Then
+                                        Me._controller.SetSubIndex(0)
+                                    ElseIf Me._controller.TestWidgetHit(30, cmdPoint) AndAlso Me._controller.GetRowsB().Length >= 2 Then
+                                        Me._controller.SetSubIndex(1)
+                                    ElseIf Me._controller.TestWidgetHit(31, cmdPoint) AndAlso Me._controller.GetRowsB().Length >= 3 Then
+                                        Me._controller.SetSubIndex(2)
+                                    ElseIf Me._controller.TestWidgetHit(32, cmdPoint) AndAlso Me._controller.GetRowsB().Length >= 4 Then
+                                        Me._controller.SetSubIndex(3)
+                                    ElseIf Me._controller.TestWidgetHit(33, cmdPoint) AndAlso Me._controller.GetRowsB().Length >= 5 Then
+                                        Me._controller.SetSubIndex(4)
+                                    ElseIf Me._controller.TestWidgetHit(34, cmdPoint) AndAlso Me._controller.GetRowsB().Length >= 6 Then
+                                        Me._controller.SetSubIndex(5)
+                                    ElseIf Me._controller.TestWidgetHit(21, cmdPoint) Then
+                                        'キャンセル
+                                        Me._controller.SetWaiting(False)
+                                    End If
+                                ElseIf Me._controller.TestWidgetHit(18, cmdPoint) Then
+                                    Me._controller.SetSubIndex(Me._controller.GetSubIndex() - 1)
+                                    If Me._controller.GetSubIndex() < 0 Then Me._controller.SetSubIndex(Me._controller.GetRowsB().Length - 1)
+                                ElseIf Me._controller.TestWidgetHit(19, cmdPoint) Then
+                                    Me._controller.SetSubIndex(Me._controller.GetSubIndex() + 1)
+                                    If Me._controller.GetSubIndex() >= Me._controller.GetRowsB().Length Then Me._controller.SetSubIndex(0)
+                                ElseIf Me._controller.TestWidgetHit(20, cmdPoint) Then
+                                    Me._controller.MoveUnit(Me._cellGrid, Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())), Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCooldown()))
+                                    Me._controller.SetWaiting(False)
+                                ElseIf Me._controller.TestWidgetHit(21, cmdPoint) Then
+                                    Me._controller.SetSubIndex(-1)
+                                End If
+                            Else
+                                If Me._controller.TestWidgetHit(22, cmdPoint) Then
+                                    ' Repair costs the difference between GetAttack and GetStep,
+                                    ' and applies only when that difference is positive.
+                                    Dim repairCost As Integer = Me._activeUnits2(Me._controller.GetSelectedIndex()).GetAttack() - Me._activeUnits2(Me._controller.GetSelectedIndex()).GetStep()
+                                    If repairCost > 0 Then
+                                        If Me._controller.TryConsumeHp(repairCost) Then
+                                            If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).TryRepair(repairCost) Then Exit Sub
+                                            Me._activeUnits2(Me._controller.GetSelectedIndex()).RefreshStats(Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCooldown()), Me._cellGrid)
+                                            Me._controller.ShowLevelUpUnit(Me._activeUnits2(Me._controller.GetSelectedIndex()))
+                                            Me._controller.ShowApDelta(-repairCost)
+                                            Exit Sub
+                                        Else
+                                            Me._controller.SetPhase(0)
+                                        End If
+                                    End If
+                                End If
+                                If Me._controller.TestWidgetHit(23, cmdPoint) Then
+                                    ' A tier list holding only −1 means no upgrade. Upgrading also
+                                    ' requires the unit's state to be at least 19.
+                                    If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).GetTiers().Length = 1 OrElse Not Me._activeUnits2(Me._controller.GetSelectedIndex()).GetTiers()(0) = -1 Then
+                                        If Me._activeUnits2(Me._controller.GetSelectedIndex()).GetState() >= 19 Then
+                                            Me._controller.SetRowsB(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetTiers())
+                                            Me._controller.SetSubIndex(-1)
+                                            Me._controller.SetWaiting(True)
+                                        End If
+                                    End If
+                                End If
+                            End If
+                        End If
+                    Case 1
+
+                        If Me._controller.TestWidgetHit(18, cmdPoint) Then
+                            Me._controller.SetSubIndex(Me._controller.GetSubIndex() - 1)
+                            If Me._controller.GetSubIndex() < 0 Then Me._controller.SetSubIndex(Me._controller.GetRowsA().Length - 1)
+                        ElseIf Me._controller.TestWidgetHit(19, cmdPoint) Then
+                            Me._controller.SetSubIndex(Me._controller.GetSubIndex() + 1)
+                            If Me._controller.GetSubIndex() >= Me._controller.GetRowsA().Length Then Me._controller.SetSubIndex(0)
+                        ElseIf Me._controller.TestWidgetHit(20, cmdPoint) AndAlso Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())).GetSequenceValue(0) <= Me._controller.GetHp() Then
+                            If Me._controller.TryConsumeHp(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())).GetSequenceValue(0)) Then
+                                Select Case Me._controller.GetSubPhase()
+                                    Case 5
+                                        Me._controller.UseItem(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())), 5)
+                                    Case 6
+                                        Me._controller.UseItem(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())), 6)
+                                    Case 7
+                                        Me._controller.UseItem(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())), 7)
+                                End Select
+                                Me._controller.SetPhase(0)
+                                Exit Sub
+                            Else
+                                Me._controller.SetPhase(0)
+                            End If
+
+                        ElseIf Me._controller.TestWidgetHit(21, cmdPoint) Then
+                            Me._controller.SetPhase(0)
+                        End If
+                End Select
+
+            Case 4
+                If Me._isInputBlocked Then
+                    Exit Sub
+                End If
+            Case 5, 6, 7
+                If Me._isInputBlocked Then
+                    Exit Sub
+                End If
+                ' Panel clicks act only in phase 0; in any other phase a click here just returns
+                ' to phase 0.
+                If Me._controller.GetPhase() = 0 Then
+
+                    Dim slotIndex As Integer = 0
+                    Select Case tag
+                        Case 5
+                            slotIndex = 0
+                        Case 6
+                            slotIndex = 1
+                        Case 7
+                            slotIndex = 2
+
+                    End Select
+
+                    Dim widgetIndex As Integer = -1
+                    ' Widget 15 opens production only for an empty slot (value −1). The list holds
+                    ' every template at level 0, and the first one starts selected.
+                    If Me._controller.TestWidgetHit(15, cmdPoint) Then
+                        Select Case tag
+                            Case 5
+                                If Me._controller.GetSlotValue(5) <> -1 Then
+                                    Me._controller.SetPhase(0)
+                                    Exit Sub
+                                End If
+                            Case 6
+                                If Me._controller.GetSlotValue(6) <> -1 Then
+                                    Me._controller.SetPhase(0)
+                                    Exit Sub
+                                End If
+                            Case 7
+                                If Me._controller.GetSlotValue(7) <> -1 Then
+                                    Me._controller.SetPhase(0)
+                                    Exit Sub
+                                End If
+                        End Select
+                        '生産
+                        Dim producible As System.Collections.ArrayList = New System.Collections.ArrayList()
+                        For i As Integer = 0 To Me._activeTemplates.Length - 1
+                            If Me._activeTemplates(i).GetLevel() = 0 Then
+                                producible.Add(i)
+                            End If
+                        Next
+
+                        If producible.Count > 0 Then
+                            Me._controller.SetPhase(1)
+                            Me._controller.SetSubIndex(0)
+                            Me._controller.SetSelectedIndex(Integer.Parse(producible(Me._controller.GetSubIndex()).ToString))
+                            Me._controller.SetSubPhase(tag)
+                            Me._controller.SetRowsA(producible.ToArray(GetType(Integer)))
+                            Exit Sub
+                        Else
+                            Me._controller.SetPhase(0)
+                        End If
+                        Exit Sub
+                    End If
+
+                    If Me._controller.TestWidgetHit(0, cmdPoint) Then
+                        widgetIndex = 0
+                    ElseIf Me._controller.TestWidgetHit(1, cmdPoint) Then
+                        widgetIndex = 1
+                    ElseIf Me._controller.TestWidgetHit(2, cmdPoint) Then
+                        widgetIndex = 2
+                    ElseIf Me._controller.TestWidgetHit(3, cmdPoint) Then
+                        widgetIndex = 3
+                    ElseIf Me._controller.TestWidgetHit(4, cmdPoint) Then
+                        widgetIndex = 4
+                    End If
+
+                    ' No unit widget was hit, so the phase resets.
+                    If widgetIndex < 0 OrElse widgetIndex > 4 Then
+                        Me._controller.SetPhase(0)
+                        Exit Sub
+                    End If
+
+                    Me._controller.SetPhase(2)
+                    ' Each panel owns five units. For example, tag 6 (slot 1) with widget 3
+                    ' selects unit 8.
+                    Me._controller.SetSelectedIndex(slotIndex * 5 + widgetIndex)
+                    Me._controller.SetSubPhase(tag)
+
+                    If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).IsDeployed() Then
+                        ' A new unit cannot be chosen while the anchor cell is locked.
+                        If Me._cellGrid(Me._controller.GetAnchor().X, Me._controller.GetAnchor().Y).IsLocked() Then
+
+                            Me._controller.SetPhase(0)
+                            Exit Sub
+                        End If
+                        Dim candidates As System.Collections.ArrayList = New System.Collections.ArrayList()
+                        For i As Integer = 0 To Me._unitPool.Length - 1
+                            If Me._unitPool(i).GetAttack() > 0 Then
+                                If Me._controller.Log.IndexOf(i) > -1 Then
+                                    candidates.Add(Me._unitPool(i).GetIndex())
+                                End If
+                            End If
+
+                        Next
+
+                        If candidates.Count > 0 Then
+                            Me._controller.SetSubIndex(-1)
+                            Me._controller.SetRowsB(candidates.ToArray(GetType(Integer)))
+                        Else
+                            Me._controller.SetPhase(0)
+                        End If
+
+
+                    Else
+                        If Me._activeUnits2(Me._controller.GetSelectedIndex()).IsFinished() Then
+                            Me._controller.SetPhase(0)
+                        End If
+                    End If
+
+                Else
+                    Me._controller.SetPhase(0)
+                End If
+
+        End Select
+    End Sub
+
+#End Region
+
+End Class

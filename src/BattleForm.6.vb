@@ -1,0 +1,939 @@
+Partial Public Class BattleForm
+    Inherits Form
+
+    Public Sub DrawStage(ByRef g As Graphics)
+
+        Dim enemyKind As Integer
+        Dim enemyDir As Integer
+        Dim enemyFrame As Integer
+        Dim dir As Integer
+
+        Dim offsetX As Integer
+        Dim offsetY As Integer
+        Dim col As Integer
+        Dim row As Integer
+
+        Dim textFont As Font
+
+        Dim kind As Integer
+        Dim frame As Integer
+        Dim drawX As Integer
+        Dim drawY As Integer
+
+        Dim markerFont As Font
+        Dim markerLabel As String
+
+        Dim startCol As Integer
+        Dim endCol As Integer
+        Dim stepCol As Integer
+
+        Dim highlightBrush As SolidBrush
+
+        Dim unitIds() As Integer
+
+        Dim gaugeWidth As Integer
+        Dim gaugeX As Integer
+
+        Dim gaugeBrush As SolidBrush
+        Dim mainBrush As SolidBrush
+        Dim fadeBrush As SolidBrush
+
+        Dim smallFont As Font
+
+        Dim shade As Integer
+        Dim chargeShade As Integer
+
+        Dim sealFont As Font
+
+        Dim cacheGraphics As Graphics
+
+        Dim timerValue As Integer
+
+        Dim ringRect As Rectangle
+
+        Dim greenBrush As SolidBrush
+        Dim purpleBrush As SolidBrush
+        Dim redBrush As SolidBrush
+
+        Dim enemyIds() As Integer
+
+        Dim hpWidth As Integer
+        Dim hpX As Integer
+
+        Dim enemyRing As Rectangle
+
+        Dim hpWidth2 As Integer
+        Dim hpX2 As Integer
+
+        Dim speedText As String
+
+        Dim reachBrush As SolidBrush
+        Dim blockedBrush As SolidBrush
+
+        Dim remaining As Integer
+
+        Dim dragBrush As SolidBrush
+        Dim dragUnitId As Integer
+        Dim dragEnemyId As Integer
+
+        Dim idleBrush As SolidBrush
+        Dim idleUnitId As Integer
+
+        Dim deadRing As Rectangle
+
+        Dim leftDir As Integer
+        Dim rightDir As Integer
+
+        Dim overlayFont As Font
+        Dim escortRect As Rectangle
+        Dim overlayLabel As String
+        Dim defendRect As Rectangle
+
+        Dim totalKills As Integer
+        Dim bestKills As Integer
+        Dim bestId As Integer
+
+        Dim colWidth As Integer
+        Dim lineHeight As Integer
+        Dim leftMargin As Integer
+        Dim topY As Integer
+        Dim lineIndex As Integer
+
+        Dim colWidth2 As Integer
+        Dim lineHeight2 As Integer
+        Dim leftMargin2 As Integer
+        Dim topY2 As Integer
+
+        Dim rateLabel As String
+        Dim rateScore As Integer
+
+        Dim colWidth3 As Integer
+        Dim lineHeight3 As Integer
+        Dim leftMargin3 As Integer
+        Dim topY3 As Integer
+        Dim lineIndex2 As Integer
+
+        ' The shake offset is applied only while redrawing and shaking, and only when
+        ' animating or when input is not blocked. A paused frame draws the background
+        ' unshifted.
+        If _isRedrawing AndAlso _controller.IsShaking() Then
+            If _isAnimating OrElse Not _isInputBlocked Then
+                TextEffects.DrawTexture(g, _spawnTiles(_currentLevel), _controller.GetShakeOffset())
+            Else
+                TextEffects.DrawTexture(g, _spawnTiles(_currentLevel), New Point(0, 0))
+            End If
+        Else
+            TextEffects.DrawTexture(g, _spawnTiles(_currentLevel), New Point(0, 0))
+        End If
+
+        ' Defence markers are drawn here only while _isDirty. Tertiary 0 and 4 are skipped
+        ' here; 4 appears only in the fade overlay as an escort label. " 線 " is padded with a
+        ' half-width space on each side to match the two full-width characters of the other
+        ' labels.
+        If _isDirty Then
+
+            markerFont = New Font("ＭＳ ゴシック", 10, FontStyle.Bold)
+
+            For Each marker As StatusCode In _controller.Markers
+
+                If Not marker.Tertiary = 0 AndAlso Not marker.Tertiary = 4 Then
+                    If marker.Tertiary = 1 Then
+                        markerLabel = "拠点"
+                    ElseIf marker.Tertiary = 2 Then
+                        markerLabel = " 線 "
+                    Else
+                        markerLabel = "対象"
+                    End If
+                    ' The two label lines sit 16 px apart inside the 32 px cell, starting 1 px
+                    ' down and 1 px left.
+                    TextEffects.DrawTwoToneOutlinedText(g, "防衛", markerFont, Color.White, Color.FromArgb(_controller.GetBlinkAlpha(), 255, 0, 0), marker.Primary * 32 - 1, marker.Secondary * 32 + 1)
+                    TextEffects.DrawTwoToneOutlinedText(g, markerLabel, markerFont, Color.White, Color.FromArgb(_controller.GetBlinkAlpha(), 255, 0, 0), marker.Primary * 32 - 1, marker.Secondary * 32 + 17)
+
+                End If
+
+            Next marker
+        End If
+        ' _levelStep is used as the alpha of a black veil over the game window. It must stay
+        ' within 0 to 255 or FromArgb throws, and 0 skips the veil.
+        If _levelStep > 0 Then
+            TextEffects.FillRect(g, Color.FromArgb(_levelStep, 0, 0, 0), New Rectangle(0, 0, _gameWindow.Bounds.Width, _gameWindow.Bounds.Height))
+        End If
+
+        ' Rows are drawn top to bottom, so sprites in lower rows paint over those above them.
+        ' Within each row the six passes run in the fixed order 1, 4, 2, 20, 3, 21, and later
+        ' passes overdraw earlier ones. Passes 20 and 21 draw friendly units. Every other pass
+        ' value is handed to SelectTargets for the enemies standing in occupied cells.
+        For row = 0 To _cellGrid.GetLength(1) - 1
+
+            For Each pass As Integer In New Integer() {1, 4, 2, 20, 3, 21}
+
+                Select Case pass
+
+                    Case 1
+                        startCol = 0
+                        endCol = _cellGrid.GetLength(0) - 1
+                        stepCol = 1
+                    Case 4
+                        ' Pass 4 is the only pass that walks columns right to left, so within
+                        ' that pass a left cell's enemy is drawn over its right neighbour.
+                        startCol = _cellGrid.GetLength(0) - 1
+                        endCol = 0
+                        stepCol = -1
+                    Case 2
+                        startCol = 0
+                        endCol = _cellGrid.GetLength(0) - 1
+                        stepCol = 1
+                    Case 3
+                        startCol = 0
+                        endCol = _cellGrid.GetLength(0) - 1
+                        stepCol = 1
+                    ' Passes 20 and 21 fall here and walk the columns left to right.
+                    Case Else
+                        startCol = 0
+                        endCol = _cellGrid.GetLength(0) - 1
+                        stepCol = 1
+                End Select
+
+                For col = startCol To endCol Step stepCol
+
+                    If pass = 20 OrElse pass = 21 Then
+
+                        ' _cursorX serves as an alpha value here and throughout, so it must
+                        ' stay within 0 to 255.
+                        highlightBrush = New SolidBrush(Color.FromArgb(_cursorX, GameSettings.HighlightColor))
+
+                        ' Pass 20 draws the unit that owns a locked cell, unless that unit is
+                        ' moving. Pass 21 draws each unit listed in the cell's targets. Every
+                        ' other case skips the cell, so a moving unit appears only if some
+                        ' cell lists it in pass 21.
+                        If pass = 20 AndAlso _cellGrid(col, row).IsLocked() AndAlso Not _activeUnits2(_cellGrid(col, row).GetSourceId()).IsMoving() Then
+                        ElseIf pass = 21 AndAlso _cellGrid(col, row).HasTargets() Then
+                        Else
+                            Continue For
+                        End If
+
+                        ' Gives a one-element array for the single source id. In pass 21 the
+                        ' whole array is replaced by the one GetTargets returns.
+                        ReDim unitIds(0)
+
+                        If pass = 20 Then
+                            unitIds(0) = _cellGrid(col, row).GetSourceId()
+                        Else
+                            unitIds = _cellGrid(col, row).GetTargets()
+                        End If
+
+                        For Each unitId As Integer In unitIds
+
+                            If _activeUnits2(unitId).IsAlive() Then
+
+                                frame = _activeUnits2(unitId).GetFrame()
+                                kind = _activeUnits2(unitId).GetSpriteKind()
+
+                                ' Sprites are centred on the 32 px cell and bottom-aligned to
+                                ' it. For example, a 48x64 frame gives offsetX -8 and offsetY
+                                ' -32. CInt rounds halves to even, so a 33 px wide frame gives
+                                ' -0.5, which becomes 0. Pose 1 also lifts the sprite by
+                                ' facing: 4 lifts 4 px, 3 lifts 7, 2 lifts 9, 1 lifts 5, and
+                                ' other facings are not lifted.
+                                Select Case _activeUnits2(unitId).GetPoseType()
+                                    Case 1
+                                        dir = _activeUnits2(unitId).GetDirection()
+                                        offsetX = CInt((GlobalData.MapCellRecords(kind, dir, frame).Width - 32) / -2)
+                                        offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1
+
+                                        Select Case _activeUnits2(unitId).GetFacing()
+                                            Case 4
+                                                offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1 - 4
+                                            Case 3
+                                                offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1 - 7
+                                            Case 2
+                                                offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1 - 9
+                                            Case 1
+                                                offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1 - 5
+                                        End Select
+
+                                    ' Offsets come from the direction-3 frame whatever
+                                    ' direction is then chosen. Facing pairs map to
+                                    ' directions: 7/8 to 4, 5/6 to 1, 3/4 to 2, and 1/2 to 3.
+                                    ' A facing outside 1 to 8 leaves dir at the value it last
+                                    ' held.
+                                    Case 2
+                                        offsetX = CInt((GlobalData.MapCellRecords(kind, 3, frame).Width - 32) / -2)
+                                        offsetY = (GlobalData.MapCellRecords(kind, 3, frame).Height - 32) * -1
+
+                                        Select Case _activeUnits2(unitId).GetFacing()
+                                            Case 7, 8
+                                                dir = 4
+                                            Case 5, 6
+                                                dir = 1
+                                            Case 3, 4
+                                                dir = 2
+                                            Case 1, 2
+                                                dir = 3
+                                        End Select
+
+                                    Case Else
+                                        dir = _activeUnits2(unitId).GetDirection()
+                                        offsetX = CInt((GlobalData.MapCellRecords(kind, dir, frame).Width - 32) / -2)
+                                        offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1
+                                End Select
+
+                                If _activeUnits2(unitId).HasFlag(1) Then
+                                    mainBrush = New SolidBrush(GameSettings.PinkColor)
+                                    fadeBrush = New SolidBrush(Color.FromArgb(_cursorX, GameSettings.PinkColor))
+                                Else
+                                    mainBrush = New SolidBrush(GameSettings.HighlightColor)
+                                    fadeBrush = New SolidBrush(Color.FromArgb(_cursorX, GameSettings.HighlightColor))
+                                End If
+
+                                ' A moving unit's position is interpolated as cell*32 +
+                                ' delta*progress + offset. For example, cellX 3, dx 32,
+                                ' progress 0.5 and offsetX -8 give 96 + 16 - 8 = 104. Only the
+                                ' small pad at the origin cell is drawn, and no shot or charge
+                                ' ring.
+                                If _activeUnits2(unitId).IsMoving() Then
+
+                                    drawX = CInt(_activeUnits2(unitId).GetCellX() * 32 + _activeUnits2(unitId).GetMoveDx() * _activeUnits2(unitId).GetMoveProgress() + offsetX)
+                                    drawY = CInt(_activeUnits2(unitId).GetCellY() * 32 + _activeUnits2(unitId).GetMoveDy() * _activeUnits2(unitId).GetMoveProgress() + offsetY)
+                                    TextEffects.FillRoundRect(g, New Rectangle(_activeUnits2(unitId).GetCellX() * 32 + 6, _activeUnits2(unitId).GetCellY() * 32 + 16, 20, 13), 0, highlightBrush.Color)
+
+                                Else
+                                    drawX = _activeUnits2(unitId).GetCellX() * 32 + offsetX
+                                    drawY = _activeUnits2(unitId).GetCellY() * 32 + offsetY
+
+                                    ' In state 2 with a charge level above 1, a full circle is
+                                    ' drawn whose colour darkens by 20 per level, clamped at
+                                    ' 0. For example, level 5 gives 155, and level 13 or
+                                    ' higher gives 0. Pink units fade toward black and the
+                                    ' others go from white toward red.
+                                    If _activeUnits2(unitId).HasState(2) Then
+                                        If _activeUnits2(unitId).GetChargeLevel() > 1 Then
+                                            shade = 255 - _activeUnits2(unitId).GetChargeLevel() * 20
+                                            If shade < 0 Then shade = 0
+                                            If _activeUnits2(unitId).HasFlag(1) Then
+                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetCellX() * 32 - 8, _activeUnits2(unitId).GetCellY() * 32 - 8, 48, 48), -90, 360, Color.FromArgb(GameSettings.MaxPercent, shade, 0, shade))
+                                            Else
+                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetCellX() * 32 - 8, _activeUnits2(unitId).GetCellY() * 32 - 8, 48, 48), -90, 360, Color.FromArgb(GameSettings.MaxPercent, 255, shade, shade))
+                                            End If
+                                        Else
+                                            ' The arc starts at -90 degrees, the top, and sweeps
+                                            ' shots/maxShots of a full turn. For example, 3 of 4
+                                            ' shots sweeps 270 degrees. GetMaxShots must not
+                                            ' return 0, since the infinite or NaN quotient makes
+                                            ' CInt throw.
+                                            TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetCellX() * 32 - 8, _activeUnits2(unitId).GetCellY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetShotCount() / _activeUnits2(unitId).GetMaxShots(_activeTemplates(_activeUnits2(unitId).GetTemplateId())) * 360), Color.FromArgb(GameSettings.MaxPercent, mainBrush.Color))
+                                        End If
+
+                                        If _activeUnits2(unitId).GetChargeCount() > 0 Then
+                                            chargeShade = 255 - (_activeUnits2(unitId).GetChargeLevel() + 1) * 20
+                                            If chargeShade < 0 Then chargeShade = 0
+                                            ' The charge arc is coloured by the current charge
+                                            ' level, on the same 20-per-level scale as the ring
+                                            ' beneath it.
+                                            chargeShade = 255 - _activeUnits2(unitId).GetChargeLevel() * 20
+                                            If chargeShade < 0 Then chargeShade = 0
+                                            If _activeUnits2(unitId).HasFlag(1) Then
+                                                ' The charge arc is drawn over the level ring, so
+                                                ' its sweep of chargeCount/maxShots shows on top.
+                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetCellX() * 32 - 8, _activeUnits2(unitId).GetCellY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetChargeCount() / _activeUnits2(unitId).GetMaxShots(_activeTemplates(_activeUnits2(unitId).GetTemplateId())) * 360), Color.FromArgb(GameSettings.MaxPercent, chargeShade, 0, chargeShade))
+                                            Else
+                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetCellX() * 32 - 8, _activeUnits2(unitId).GetCellY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetChargeCount() / _activeUnits2(unitId).GetMaxShots(_activeTemplates(_activeUnits2(unitId).GetTemplateId())) * 360), Color.FromArgb(GameSettings.MaxPercent, 255, chargeShade, chargeShade))
+                                            End If
+                                        End If
+                                    Else
+                                        TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetCellX() * 32 - 8, _activeUnits2(unitId).GetCellY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetShotCount() / _activeUnits2(unitId).GetMaxShots(_activeTemplates(_activeUnits2(unitId).GetTemplateId())) * 360), Color.FromArgb(GameSettings.MaxPercent, mainBrush.Color))
+                                    End If
+                                End If
+
+                                ' The sprite is drawn after the rings so it sits on top of
+                                ' them.
+                                TextEffects.DrawTexture(g, GlobalData.MapCellRecords(kind, dir, frame), New Point(drawX, drawY))
+
+                                ' Each flag picks a column of _mapTiles: flag 3 uses 3, flag 4
+                                ' uses 2, flag 1 uses 1 and flag 0 uses 0. The row is the
+                                ' unit's grade, so GetGrade must be a valid row.
+                                If _activeUnits2(unitId).HasFlag(3) Then
+                                    TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetGrade(), 3), New Point(drawX - 2, drawY - 7))
+                                End If
+
+                                If _activeUnits2(unitId).HasFlag(4) Then
+                                    sealFont = New Font("ＭＳ ゴシック", 16, FontStyle.Bold)
+
+                                    ' The seal icon is cached under a key that includes
+                                    ' _cursorX, because that alpha is baked into the image.
+                                    ' Each distinct alpha is built once and reused on later
+                                    ' frames. Anything else added to the image must also go
+                                    ' into the key.
+                                    If Not TextEffects.DrawCachedImage(g, "封技:" & _cursorX.ToString(), New Rectangle(drawX - 10, drawY, 52, 52)) Then
+                                        cacheGraphics = TextEffects.BeginCachedImage()
+                                        TextEffects.FillRoundRect(cacheGraphics, New Rectangle(10, 16, 32, 32), 10, Color.FromArgb(_cursorX, 255, 0, 0))
+                                        ' Drawn in order: a black copy offset by 1 px as a
+                                        ' shadow, then red, then the highlight colour at the
+                                        ' same spot over the red.
+                                        TextEffects.DrawText(cacheGraphics, "封", sealFont, Color.FromArgb(_cursorX, 0, 0, 0), 12, 24)
+                                        TextEffects.DrawText(cacheGraphics, "封", sealFont, Color.FromArgb(_cursorX, 255, 0, 0), 11, 23)
+                                        TextEffects.DrawText(cacheGraphics, "封", sealFont, Color.FromArgb(_cursorX, GameSettings.HighlightColor), 11, 23)
+                                        TextEffects.StoreCachedImage("封技:" & _cursorX.ToString())
+                                        TextEffects.DrawCachedImage(g, "封技:" & _cursorX.ToString(), New Rectangle(drawX - 10, drawY, 52, 52))
+                                    End If
+
+                                    TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetGrade(), 2), New Point(drawX - 2, drawY))
+                                End If
+
+                                If _activeUnits2(unitId).HasFlag(2) Then
+                                    ' The row cycles 0, 1, 2 as (unitId + StartTicks) mod 24
+                                    ' runs through 0-7, 8-15 and 16-23. Adding unitId staggers
+                                    ' units against each other. For example, unitId 5 and
+                                    ' StartTicks 100 give 105 mod 24 = 9, which is row 1.
+                                    TextEffects.DrawTexture(g, _mapTiles(CInt(((unitId + GlobalData.StartTicks) Mod 24) \ 8), 4), New Point(drawX - 2, drawY))
+                                End If
+
+                                If _activeUnits2(unitId).HasFlag(1) Then
+                                    TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetGrade(), 1), New Point(drawX - 2, drawY))
+                                End If
+
+                                If _activeUnits2(unitId).HasFlag(0) Then
+                                    TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetGrade(), 0), New Point(drawX - 2, drawY - 7))
+
+                                    ' The countdown is ceiling(timer/300). Above 9 it shows
+                                    ' light red, 4 to 9 light yellow, and 3 or less pale blue.
+                                    ' For example, 2701 gives 10 (red) and 900 gives 3 (blue).
+                                    ' Digits are widened and padded to two characters, so 3
+                                    ' becomes " ３".
+                                    timerValue = CInt(Math.Ceiling(_activeUnits2(unitId).GetTimer(0) / 300))
+                                    If timerValue > 9 Then
+                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), New Font("ＭＳ ゴシック", 9, FontStyle.Bold), GameSettings.LightRedColor, drawX + 1, drawY + 13)
+                                    ElseIf timerValue > 3 Then
+                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), New Font("ＭＳ ゴシック", 9, FontStyle.Bold), GameSettings.LightYellowColor, drawX + 1, drawY + 13)
+                                    Else
+                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), New Font("ＭＳ ゴシック", 9, FontStyle.Bold), GameSettings.PaleBlueColor, drawX + 1, drawY + 13)
+                                    End If
+
+                                End If
+
+                                smallFont = New Font("ＭＳ ゴシック", 8.5F)
+
+                                TextEffects.FillRect(g, Color.FromArgb(80, 0, 0, 0), New Rectangle(drawX, drawY - 5, 22, 10))
+
+                                TextEffects.FillRect(g, Color.FromArgb(80, 0, 0, 0), New Rectangle(drawX, drawY + 40, 32, 12))
+
+                                TextEffects.DrawTexture(g, GlobalData.UnitRecords(_activeUnits2(unitId).GetTemplateId()), New Point(drawX, drawY - 5))
+                                ' Rank is shown as (rank mod 5) + 1, so it cycles 1 to 5. For
+                                ' example, rank 7 shows 3.
+                                TextEffects.DrawText(g, (_activeUnits2(unitId).GetRank() Mod 5 + 1).ToString(), smallFont, mainBrush.Color, drawX + 12, drawY - 5)
+
+                                ' Only the exact text "MAX" gets the "LvMAX" form, shifted 1
+                                ' px right. Other values are padded to two characters, as in
+                                ' "Lv: 7".
+                                If _activeUnits2(unitId).GetLevelText().CompareTo("MAX") <> 0 Then
+                                    TextEffects.DrawText(g, "Lv:" & _activeUnits2(unitId).GetLevelText().PadLeft(2, " "c), smallFont, mainBrush.Color, drawX, drawY + 40)
+                                Else
+                                    TextEffects.DrawText(g, "LvMAX", smallFont, mainBrush.Color, drawX + 1, drawY + 40)
+                                End If
+
+                                ' The experience gauge is 22 px wide, centred on the sprite,
+                                ' inside a 24x7 black border, with red as the empty part. The
+                                ' fill is exp/nextExp*22. For example, 30/120 gives 5.5, which
+                                ' CInt rounds to 6. A NextExp of 0 makes CInt throw.
+                                gaugeBrush = New SolidBrush(GameSettings.RedColor)
+
+                                gaugeX = drawX + CInt((GlobalData.MapCellRecords(kind, dir, frame).Width - 22) / 2)
+                                gaugeWidth = CInt(_activeUnits2(unitId).GetExp() / _activeUnits2(unitId).GetNextExp() * 22)
+                                TextEffects.FillRect(g, Color.Black, New Rectangle(gaugeX - 1, drawY + GlobalData.MapCellRecords(kind, dir, frame).Height + 3 - 1, 24, 7))
+
+                                TextEffects.FillRect(g, gaugeBrush.Color, New Rectangle(gaugeX, drawY + GlobalData.MapCellRecords(kind, dir, frame).Height + 3, 22, 5))
+
+                                If _activeUnits2(unitId).HasFlag(1) Then
+                                    TextEffects.FillRect(g, GameSettings.DarkPurpleColor, New Rectangle(gaugeX, drawY + GlobalData.MapCellRecords(kind, dir, frame).Height + 3, gaugeWidth, 5))
+                                Else
+                                    TextEffects.FillRect(g, GameSettings.BlueColor, New Rectangle(gaugeX, drawY + GlobalData.MapCellRecords(kind, dir, frame).Height + 3, gaugeWidth, 5))
+                                End If
+
+                                ' Selection kind 2 means the selected id indexes
+                                ' _activeUnits2, and kind 3 means it indexes _activeUnits. The
+                                ' three rings are drawn with widths 2, 10 and 1.
+                                If _controller.GetSelectionKind() = 2 AndAlso _controller.GetSelectedId() = unitId Then
+                                    ringRect = New Rectangle(drawX - 8, drawY + 2, 48, 48)
+                                    TextEffects.DrawRings(g, {ringRect, ringRect, ringRect}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(_cursorX, 0, 0, 255), GameSettings.HighlightColor})
+                                End If
+
+                            End If
+
+                        Next unitId
+
+                    ElseIf _cellGrid(col, row).IsOccupied() Then
+
+                        redBrush = New SolidBrush(GameSettings.RedColor)
+                        greenBrush = New SolidBrush(GameSettings.GreenColor)
+                        purpleBrush = New SolidBrush(GameSettings.DarkPurpleColor)
+
+                        ' SelectTargets receives the pass and row, so each pass picks its own
+                        ' subset of the cell's enemies. A single -1 means there are none to
+                        ' draw.
+                        enemyIds = _cellGrid(col, row).SelectTargets(_activeUnits, pass, row)
+
+                        If enemyIds.Length = 1 AndAlso enemyIds(0) = -1 Then
+                        Else
+                            For Each enemyId As Integer In enemyIds
+
+                                If _activeUnits(enemyId).IsAlive() Then
+
+                                    enemyFrame = _activeUnits(enemyId).GetFrame()
+                                    enemyDir = _activeUnits(enemyId).GetDirection()
+                                    enemyKind = _activeUnits(enemyId).GetKind()
+
+                                    TextEffects.DrawTexture(g, _layerTiles(enemyKind, enemyDir, enemyFrame), New Point(_activeUnits(enemyId).PosX, _activeUnits(enemyId).PosY + _activeUnits(enemyId).GetBobOffset(enemyDir)))
+
+                                    If _activeUnits(enemyId).ShowGauge Then
+                                        TextEffects.FillRect(g, Color.Black, New Rectangle(_activeUnits(enemyId).PosX + CInt((_layerTiles(enemyKind, enemyDir, enemyFrame).Width - 22) / 2) - 1, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3 - 1, 24, 7))
+                                        TextEffects.FillRect(g, redBrush.Color, New Rectangle(_activeUnits(enemyId).PosX + CInt((_layerTiles(enemyKind, enemyDir, enemyFrame).Width - 22) / 2), _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3, 22, 5))
+                                        hpX = _activeUnits(enemyId).PosX + CInt((_layerTiles(enemyKind, enemyDir, enemyFrame).Width - 22) / 2)
+                                        ' HP fill is hp/maxHp*22 px. For example, 50/100 gives
+                                        ' 11. GetMaxHp must not return 0.
+                                        hpWidth = CInt(_activeUnits(enemyId).GetHp() / _activeUnits(enemyId).GetMaxHp() * 22)
+                                        If _activeUnits(enemyId).HasFlag(1) Then
+                                            TextEffects.FillRect(g, purpleBrush.Color, New Rectangle(hpX, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3, hpWidth, 5))
+                                        Else
+                                            TextEffects.FillRect(g, greenBrush.Color, New Rectangle(hpX, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3, hpWidth, 5))
+                                        End If
+                                    End If
+
+                                End If
+
+                                ' The enemy ring is centred on GetCenter, offset by -24 and
+                                ' -30. The alive test ensures the kind, direction and frame
+                                ' used below were set for this enemy. A selected enemy shows
+                                ' its HP gauge even when ShowGauge is off.
+                                If _controller.GetSelectionKind() = 3 AndAlso _controller.GetSelectedId() = enemyId AndAlso _activeUnits(enemyId).IsAlive() Then
+                                    enemyRing = New Rectangle(_activeUnits(enemyId).GetCenter().X - 16 - 8, _activeUnits(enemyId).GetCenter().Y - 32 + 2, 48, 48)
+                                    TextEffects.DrawRings(g, {enemyRing, enemyRing, enemyRing}, {2, 10, 1}, {GameSettings.LightRedColor, Color.FromArgb(_cursorX, 255, 0, 0), GameSettings.HighlightColor})
+                                    If Not _activeUnits(enemyId).ShowGauge Then
+                                        TextEffects.FillRect(g, Color.Black, New Rectangle(_activeUnits(enemyId).PosX + CInt((_layerTiles(enemyKind, enemyDir, enemyFrame).Width - 22) / 2) - 1, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3 - 1, 24, 7))
+                                        TextEffects.FillRect(g, redBrush.Color, New Rectangle(_activeUnits(enemyId).PosX + CInt((_layerTiles(enemyKind, enemyDir, enemyFrame).Width - 22) / 2), _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3, 22, 5))
+                                        hpX2 = _activeUnits(enemyId).PosX + CInt((_layerTiles(enemyKind, enemyDir, enemyFrame).Width - 22) / 2)
+                                        hpWidth2 = CInt(_activeUnits(enemyId).GetHp() / _activeUnits(enemyId).GetMaxHp() * 22)
+                                        If _activeUnits(enemyId).HasFlag(1) Then
+                                            TextEffects.FillRect(g, purpleBrush.Color, New Rectangle(hpX2, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3, hpWidth2, 5))
+                                        Else
+                                            TextEffects.FillRect(g, greenBrush.Color, New Rectangle(hpX2, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3, hpWidth2, 5))
+                                        End If
+                                    End If
+                                End If
+
+                            Next enemyId
+                        End If
+
+                    End If
+
+                Next col
+
+            Next pass
+
+        Next row
+
+        textFont = New Font("ＭＳ ゴシック", 12, FontStyle.Bold)
+        TextEffects.FillRect(g, GameSettings.ShadowColor, New Rectangle(0, 0, 245, 17))
+        ' The header reads END once _waveIndex reaches the number of pending lines. The score
+        ' is padded to seven characters.
+        If _waveIndex = _pendingLines.Length Then
+            TextEffects.DrawText(g, "敵群:    END　 SCORE:" & _controller.GetScore().ToString().PadLeft(7, " "c), textFont, Color.White, 2, 1)
+        Else
+            TextEffects.DrawText(g, "敵群: " & _waveIndex.ToString().PadLeft(2, " "c) & "/ " & _pendingLines.Length.ToString().PadLeft(2, " "c) & "　 SCORE:" & _controller.GetScore().ToString().PadLeft(7, " "c), textFont, Color.White, 2, 1)
+        End If
+
+        ' The banner is right-aligned and 32 px per character. For example, _coins 2 gives
+        ' "▶▶２倍速", five characters in a 160 px box.
+        If _coins > 1 Then
+            textFont = New Font("ＭＳ ゴシック", 22, FontStyle.Bold)
+            speedText = "▶▶" & StrConv("" & _coins.ToString(), VbStrConv.Wide) & "倍速"
+            TextEffects.FillRect(g, GameSettings.ShadowColor, New Rectangle(_gameWindow.Bounds.Width - speedText.Length * 32, 0, speedText.Length * 32, 32))
+            TextEffects.DrawText(g, speedText, textFont, Color.White, _gameWindow.Bounds.Width - speedText.Length * 32 + 16, 2)
+        End If
+
+        _controller.DrawCommand(g, 2)
+
+        ' Cells are marked only if they are revealed and not locked. With flag 0 set, cells
+        ' use the reach colour only once the countdown is 3 or less, the same
+        ' ceiling(timer/300) threshold that turns the badge pale blue; otherwise they are
+        ' drawn black.
+        If _controller.GetSelectionKind() = 2 AndAlso _activeUnits2(_controller.GetSelectedId()).IsAlive() Then
+            reachBrush = New SolidBrush(Color.FromArgb(_cursorX, 80, 80, 255))
+            blockedBrush = New SolidBrush(Color.FromArgb(_cursorX, 0, 0, 0))
+
+            For row = 0 To _cellGrid.GetLength(1) - 1
+
+                For col = 0 To _cellGrid.GetLength(0) - 1
+
+                    If _cellGrid(col, row).Revealed AndAlso Not _cellGrid(col, row).IsLocked() Then
+                        If _activeUnits2(_controller.GetSelectedId()).HasFlag(0) Then
+                            remaining = CInt(Math.Ceiling(_activeUnits2(_controller.GetSelectedId()).GetTimer(0) / 300))
+                            If remaining <= 3 Then
+                                TextEffects.FillRect(g, reachBrush.Color, New Rectangle(col * 32 + 5, row * 32 + 5, 22, 22))
+                            Else
+                                TextEffects.FillRect(g, blockedBrush.Color, New Rectangle(col * 32 + 5, row * 32 + 5, 22, 22))
+                            End If
+                        Else
+                            TextEffects.FillRect(g, reachBrush.Color, New Rectangle(col * 32 + 5, row * 32 + 5, 22, 22))
+                        End If
+                    End If
+
+                Next col
+
+            Next row
+
+        End If
+
+        If _controller.IsDragging() Then
+            dragBrush = New SolidBrush(Color.FromArgb(_cursorX, GameSettings.HighlightColor))
+            If _controller.GetSelectionKind() = 2 Then
+                dragUnitId = _controller.GetSelectedId()
+                If _activeUnits2(dragUnitId).IsAlive() Then
+                    ' The hover cell counts if it is revealed, or if it has terrain 6 owned by
+                    ' the dragged unit. It must also be unlocked or locked by the selected
+                    ' unit. GetHoverCell must lie inside _cellGrid.
+                    If _cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).Revealed OrElse (_cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).GetTerrain() = 6 AndAlso _cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).GetSourceId() = dragUnitId) Then
+                        If Not _cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).IsLocked() OrElse _cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).GetSourceId() = _controller.GetSelectedId() Then
+                            TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetHoverCell().X * 32 + 5, _controller.GetHoverCell().Y * 32 + 5, 22, 22))
+                            For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_controller.GetHoverCell())
+                                TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
+                            Next cell
+                            ' Skips the fallback below, which would otherwise draw move cells
+                            ' from the unit's current cell as well.
+                            GoTo fin
+                        End If
+                    End If
+                    ' When the hover cell is refused, the preview falls back to the unit's
+                    ' current cell.
+                    TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetHoverCell().X * 32 + 5, _controller.GetHoverCell().Y * 32 + 5, 22, 22))
+                    For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_activeUnits2(dragUnitId).GetCell())
+                        TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
+                    Next cell
+fin:
+                End If
+
+            ElseIf _controller.GetSelectionKind() = 3 Then
+
+                dragEnemyId = _controller.GetSelectedId()
+                ' Enemies show a drag preview only while alive and with moves left.
+                If _activeUnits(dragEnemyId).IsAlive() AndAlso _activeUnits(dragEnemyId).GetMoveCount() > 0 Then
+                    TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetHoverCell().X * 32 + 5, _controller.GetHoverCell().Y * 32 + 5, 22, 22))
+                    For Each cell As Point In _activeUnits(dragEnemyId).GetMoveCells()
+                        TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
+                    Next cell
+                End If
+
+            Else
+                TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetHoverCell().X * 32 + 5, _controller.GetHoverCell().Y * 32 + 5, 22, 22))
+            End If
+
+        Else
+            If _controller.GetSelectionKind() = 2 Then
+                idleBrush = New SolidBrush(Color.FromArgb(_cursorX, GameSettings.HighlightColor))
+
+                idleUnitId = _controller.GetSelectedId()
+                If _activeUnits2(idleUnitId).IsAlive() Then
+                    For Each cell As Point In _activeUnits2(idleUnitId).GetMoveCells(_activeUnits2(idleUnitId).GetCell())
+                        TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
+                    Next cell
+                End If
+
+            End If
+        End If
+
+        ' A selected unit that has died keeps its ring, placed at the stored selected cell
+        ' instead of at a sprite.
+        If _controller.GetSelectionKind() = 2 AndAlso Not _activeUnits2(_controller.GetSelectedId()).IsAlive() Then
+            deadRing = New Rectangle(_controller.GetSelectedCell().X * 32 - 8, _controller.GetSelectedCell().Y * 32 - 15, 48, 48)
+            TextEffects.DrawRings(g, {deadRing, deadRing, deadRing}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(_cursorX, 0, 0, 255), GameSettings.HighlightColor})
+        End If
+
+        If _isFadingOut OrElse _isFadingIn Then
+
+            If Not _hasRecord Then
+
+                ' Moves the origin back by the game window's position while the panel-sized
+                ' fill is drawn. The second translate must stay paired with the first, since g
+                ' is used for all later drawing.
+                g.TranslateTransform(-_gameWindow.Bounds.X, -_gameWindow.Bounds.Y)
+                TextEffects.FillRect(g, Color.FromArgb(_fadeLevel, 0, 0, 0), _panelWindow.Bounds)
+                g.TranslateTransform(_gameWindow.Bounds.X, _gameWindow.Bounds.Y)
+
+            End If
+
+            If Not _isDirty Then
+
+                ' Offsets up to 177 and above 178 give the same layout. Exactly 178 turns both
+                ' figures to direction 3. The left x is offset-32 and the right x is
+                ' 576-offset, so at 178 they stand at 146 and 398.
+                If _scrollOffset <= 177 Then
+                    _origin.X = _scrollOffset - 32
+                    leftDir = 2
+                    _dragStart.X = 576 - _scrollOffset
+                    rightDir = 4
+                ElseIf _scrollOffset = 178 Then
+                    _origin.X = _scrollOffset - 32
+                    leftDir = 3
+                    _dragStart.X = 576 - _scrollOffset
+                    rightDir = 3
+                Else
+                    _origin.X = _scrollOffset - 32
+                    leftDir = 2
+                    _dragStart.X = 576 - _scrollOffset
+                    rightDir = 4
+                End If
+
+                ' _bobPhase is used as the sprite kind index for both figures.
+                If GlobalData.ActiveSession.Units.Length > 0 Then
+                    TextEffects.DrawTexture(g, GlobalData.MapCellRecords(_bobPhase, leftDir, _idleCounterA), New Point(_origin.X, _origin.Y))
+                    TextEffects.DrawTexture(g, GlobalData.MapCellRecords(_bobPhase, rightDir, _idleCounterB), New Point(_dragStart.X, _dragStart.Y))
+                End If
+
+                ' The ready and back commands appear only at a fade level of exactly 127.
+                ' Markers appear at 127 or below.
+                If _fadeLevel = 127 Then
+                    _controller.DrawCommand(g, 27, "準備ＯＫ？")
+                    _controller.DrawCommand(g, 28, "戻　る")
+                End If
+
+                If _fadeLevel <= 127 Then
+                    overlayFont = New Font("ＭＳ ゴシック", 10, FontStyle.Bold)
+                    For Each overlayMarker As StatusCode In _controller.Markers
+                        If overlayMarker.Tertiary <> 0 Then
+                            If overlayMarker.Tertiary = 4 Then
+                                TextEffects.DrawTwoToneOutlinedText(g, "護衛", overlayFont, Color.White, Color.FromArgb(_controller.GetBlinkAlpha(), 255, 0, 0), overlayMarker.Primary * 32 - 1, overlayMarker.Secondary * 32 + 1)
+                                TextEffects.DrawTwoToneOutlinedText(g, "対象", overlayFont, Color.White, Color.FromArgb(_controller.GetBlinkAlpha(), 255, 0, 0), overlayMarker.Primary * 32 - 1, overlayMarker.Secondary * 32 + 17)
+
+                                escortRect = New Rectangle(overlayMarker.Primary * 32 - 8, overlayMarker.Secondary * 32 - 8, 48, 48)
+                                ' Overlay rings use MaxPercent for alpha, so they do not blink
+                                ' as the labels do.
+                                TextEffects.DrawRings(g, {escortRect, escortRect, escortRect}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(GameSettings.MaxPercent, 0, 0, 255), GameSettings.HighlightColor})
+                            Else
+                                If overlayMarker.Tertiary = 1 Then
+                                    overlayLabel = "拠点"
+                                ElseIf overlayMarker.Tertiary = 2 Then
+                                    overlayLabel = " 線 "
+                                Else
+                                    overlayLabel = "対象"
+                                End If
+                                TextEffects.DrawTwoToneOutlinedText(g, "防衛", overlayFont, Color.White, Color.FromArgb(_controller.GetBlinkAlpha(), 255, 0, 0), overlayMarker.Primary * 32 - 1, overlayMarker.Secondary * 32 + 1)
+                                TextEffects.DrawTwoToneOutlinedText(g, overlayLabel, overlayFont, Color.White, Color.FromArgb(_controller.GetBlinkAlpha(), 255, 0, 0), overlayMarker.Primary * 32 - 1, overlayMarker.Secondary * 32 + 17)
+
+                                defendRect = New Rectangle(overlayMarker.Primary * 32 - 8, overlayMarker.Secondary * 32 - 8, 48, 48)
+                                TextEffects.DrawRings(g, {defendRect, defendRect, defendRect}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(GameSettings.MaxPercent, 0, 0, 255), GameSettings.HighlightColor})
+                            End If
+                        End If
+                    Next overlayMarker
+                End If
+            End If
+
+            ' With a record, the fade is drawn after the figures and commands and covers them.
+            ' Without one, it is drawn before them.
+            If _hasRecord Then
+                g.TranslateTransform(-_gameWindow.Bounds.X, -_gameWindow.Bounds.Y)
+                TextEffects.FillRect(g, Color.FromArgb(_fadeLevel, 0, 0, 0), _panelWindow.Bounds)
+                g.TranslateTransform(_gameWindow.Bounds.X, _gameWindow.Bounds.Y)
+            End If
+
+        ElseIf _isInputBlocked Then
+            g.TranslateTransform(-_gameWindow.Bounds.X, -_gameWindow.Bounds.Y)
+            TextEffects.FillRect(g, GameSettings.DarkOverlayColor, _panelWindow.Bounds)
+            g.TranslateTransform(_gameWindow.Bounds.X, _gameWindow.Bounds.Y)
+            textFont = New Font("ＭＳ ゴシック", 24, FontStyle.Bold)
+
+            ' _isAnimating selects the result screen; otherwise this is the pause screen.
+            If _isAnimating Then
+
+                ' bestKills starts at -1, so the first slot wins even with zero kills. Ties
+                ' keep the earlier slot because the comparison is strict. totalKills sums all
+                ' three slots and is shown doubled below.
+                bestKills = -1
+                bestId = 0
+                totalKills = 0
+
+                For Each slot As Integer In New Integer() {5, 6, 7}
+
+                    If bestKills < _activeTemplates(_controller.GetUnitIndex(slot)).GetKills() Then
+                        bestId = _controller.GetUnitIndex(slot)
+                        bestKills = _activeTemplates(_controller.GetUnitIndex(slot)).GetKills()
+                    End If
+
+                    totalKills += _activeTemplates(_controller.GetUnitIndex(slot)).GetKills()
+
+                Next slot
+
+                ' _isDebugMode selects overlay row 0 with "STAGE CLEAR!" or row 1 with "STAGE
+                ' FAILED". Both are positioned from command 25's bounds.
+                If _isDebugMode Then
+
+                    TextEffects.DrawTexture(g, GlobalData.TileOverlayRecords(0, bestId), New Point(_panelWindow.Bounds.Right - GlobalData.TileOverlayRecords(0, bestId).Width - 30, _gameWindow.Bounds.Height - GlobalData.TileOverlayRecords(0, bestId).Height))
+                    TextEffects.DrawText(g, "STAGE CLEAR!", textFont, Color.White, 199, _controller.GetCommandBounds(25).Y - 125)
+
+                Else
+                    TextEffects.DrawTexture(g, GlobalData.TileOverlayRecords(1, bestId), New Point(_panelWindow.Bounds.Right - GlobalData.TileOverlayRecords(0, bestId).Width - 30, _gameWindow.Bounds.Height - GlobalData.TileOverlayRecords(0, bestId).Height))
+                    TextEffects.DrawText(g, "STAGE FAILED", textFont, Color.White, 199, _controller.GetCommandBounds(25).Y - 125)
+                End If
+
+                textFont = New Font("ＭＳ ゴシック", 20, FontStyle.Bold)
+                If _isBoss Then
+                    If _isRankUp Then
+                        TextEffects.DrawText(g, "ハイスコア更新：" & StrConv(_controller.GetScore().ToString().PadLeft(7, " "c), VbStrConv.Wide) & "点", textFont, Color.White, 30, _controller.GetCommandBounds(25).Y - 80)
+                    Else
+                        TextEffects.DrawText(g, "  今回のスコア：" & StrConv(_controller.GetScore().ToString().PadLeft(7, " "c), VbStrConv.Wide) & "点", textFont, Color.White, 30, _controller.GetCommandBounds(25).Y - 80)
+                    End If
+
+                    leftMargin = 20
+                    topY = _controller.GetCommandBounds(25).Y + 80
+                    colWidth = 100
+                    lineHeight = 30
+                    col = 0
+                    row = 0
+
+                    ' The panel height is 30*(1 + lines) + 10. For example, five ranking lines
+                    ' give 190 px. _rankingLines must not be Nothing here, unlike in the pause
+                    ' branch, which checks.
+                    TextEffects.FillRect(g, GameSettings.ShadowColor, New Rectangle(leftMargin + colWidth * col, topY + lineHeight * row - 15, _gameWindow.Bounds.Width - leftMargin * 2, lineHeight * (row + 1 + _rankingLines.Length) + 10))
+                    textFont = New Font("ＭＳ ゴシック", 18, FontStyle.Bold)
+                    TextEffects.DrawText(g, "ローカルランキング", textFont, Color.White, leftMargin + colWidth * col + 150, topY + lineHeight * row - 10)
+                    row += 1
+
+                    textFont = New Font("ＭＳ ゴシック", 14, FontStyle.Bold)
+                    If _rankingLines.Length > 0 Then
+                        lineIndex = 0
+                        For Each line As String In _rankingLines
+                            TextEffects.DrawText(g, _rankingLines(lineIndex), textFont, Color.White, leftMargin, topY + lineHeight * (row + lineIndex))
+                            lineIndex += 1
+                        Next line
+                    End If
+
+                    ' Command 26's label depends on state: score submission after a rank-up,
+                    ' the net ranking while _browser is Nothing, and the local ranking
+                    ' otherwise.
+                    If _canShowRanking Then
+                        If _isRankUp Then
+                            _controller.DrawCommand(g, 26, "スコア送信")
+                        ElseIf _browser Is Nothing Then
+                            _controller.DrawCommand(g, 26, "ネットランキング")
+                        Else
+                            _controller.DrawCommand(g, 26, "ローカルランキング")
+                        End If
+                    End If
+
+                    _controller.DrawCommand(g, 24, "再 挑 戦")
+                    _controller.DrawCommand(g, 25, "ステージ選択 ")
+
+                ElseIf _hasSubMenu Then
+
+                    ' Breakdown rows are 30 px apart from y 70. Row 0 holds the title and the
+                    ' first sum sits on row 2.
+                    leftMargin2 = 20
+                    topY2 = 70
+                    colWidth2 = 100
+                    lineHeight2 = 30
+                    col = 0
+                    row = 0
+
+                    If _isDebugMode Then
+                        TextEffects.DrawText(g, " " & _titleText, textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    Else
+                        TextEffects.DrawText(g, " " & _subtitleText, textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    End If
+
+                    textFont = New Font("ＭＳ ゴシック", 14, FontStyle.Bold)
+                    row += 1
+                    row += 1
+
+                    TextEffects.FillRect(g, GameSettings.ShadowColor, New Rectangle(leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row - 10, _gameWindow.Bounds.Width - leftMargin2 * 2, 250))
+                    ' Labels are padded to 23 Shift-JIS bytes, so full-width characters count
+                    ' double. For example, a 10-byte label gets 13 spaces. A label over 23
+                    ' bytes makes PadLeft throw.
+                    TextEffects.DrawText(g, "　" & _helpText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_helpText), " "c) & "＋" & StrConv((totalKills * 2).ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+
+                    row += 1
+                    TextEffects.DrawText(g, "　" & _nameInput & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_nameInput), " "c) & "＋" & StrConv((_controller.GetKillCount() * 2).ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+
+                    If _isDebugMode Then
+                        row += 1
+                        TextEffects.DrawText(g, "　" & _playerName & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_playerName), " "c) & "＋" & StrConv(_controller.GetAreaScore().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+
+                        row += 1
+                        If _controller.GetCapturedArea() = _controller.GetTotalArea() Then
+                            rateLabel = _modeText & " x 1000"
+                            ' The rate score is floor(captured/total*100) times 1000 when
+                            ' everything is captured, else times 500. For example, 37/50 gives
+                            ' 74*500 = 37000, and full capture gives 100000. GetTotalArea must
+                            ' not return 0.
+                            rateScore = CInt(Math.Floor(_controller.GetCapturedArea() / _controller.GetTotalArea() * 100) * 1000)
+                        Else
+                            rateLabel = _modeText & " x 500"
+                            rateScore = CInt(Math.Floor(_controller.GetCapturedArea() / _controller.GetTotalArea() * 100) * 500)
+                        End If
+
+                        TextEffects.DrawText(g, "　" & rateLabel & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(rateLabel), " "c) & "＋" & StrConv(rateScore.ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    Else
+                        ' Skips the two rows the _isDebugMode branch uses, so the subtotal
+                        ' lands on the same row either way.
+                        row += 2
+                    End If
+
+                    row += 1
+                    TextEffects.DrawText(g, "　" & _footerText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_footerText), " "c) & "＝" & StrConv(_controller.GetSubtotal().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    row += 1
+                    ' The combo multiplier is shown only with no penalty and a positive score;
+                    ' otherwise the penalty is shown.
+                    If _controller.GetPenalty() = 0 AndAlso _controller.GetScore() > 0 Then
+                        TextEffects.DrawText(g, "　" & _goldText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_goldText), " "c) & "×" & StrConv(_comboRate.ToString().PadLeft(12, " "c), VbStrConv.Wide) & "倍", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    Else
+                        TextEffects.DrawText(g, "　" & _scoreText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_scoreText), " "c) & "－" & StrConv(_controller.GetPenalty().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    End If
+
+                    ' The row advances even when the multiplier line is hidden, so the total
+                    ' keeps its position.
+                    row += 1
+                    If _isDebugMode AndAlso _multiplier > 1.0 Then
+                        TextEffects.DrawText(g, "　" & _stageName & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_stageName), " "c) & "×" & StrConv(_multiplier.ToString().PadLeft(12, " "c), VbStrConv.Wide) & "倍", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    End If
+
+                    row += 1
+                    TextEffects.DrawText(g, "　" & _waveText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_waveText), " "c) & "＝" & StrConv(_controller.GetScore().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+
+                    _controller.DrawCommand(g, 26, "次 へ")
+
+                End If
+
+            Else
+                TextEffects.DrawText(g, "Ｐａｕｓｅ", textFont, Color.White, 199, _controller.GetCommandBounds(25).Y - 80)
+
+                If _browser Is Nothing Then
+                    leftMargin3 = 20
+                    topY3 = _controller.GetCommandBounds(25).Y + 80
+                    colWidth3 = 100
+                    lineHeight3 = 30
+                    col = 0
+                    row = 0
+                    ' The pause ranking appears only while _browser is Nothing and at least
+                    ' one line exists.
+                    If _rankingLines IsNot Nothing AndAlso _rankingLines.Length > 0 Then
+                        TextEffects.FillRect(g, GameSettings.ShadowColor, New Rectangle(leftMargin3 + colWidth3 * col, topY3 + lineHeight3 * row - 15, _gameWindow.Bounds.Width - leftMargin3 * 2, lineHeight3 * (row + 1 + _rankingLines.Length) + 10))
+                        textFont = New Font("ＭＳ ゴシック", 18, FontStyle.Bold)
+                        TextEffects.DrawText(g, "ローカルランキング", textFont, Color.White, leftMargin3 + colWidth3 * col + 150, topY3 + lineHeight3 * row - 10)
+                        row += 1
+
+                        textFont = New Font("ＭＳ ゴシック", 14, FontStyle.Bold)
+                        If _rankingLines.Length > 0 Then
+                            lineIndex2 = 0
+                            For Each line As String In _rankingLines
+                                TextEffects.DrawText(g, _rankingLines(lineIndex2), textFont, Color.White, leftMargin3, topY3 + lineHeight3 * (row + lineIndex2))
+                                lineIndex2 += 1
+                            Next line
+                        End If
+                    End If
+                End If
+
+                _controller.DrawCommand(g, 24, "ポーズ解除")
+                _controller.DrawCommand(g, 25, "ステージ選択 ")
+                _controller.DrawCommand(g, 26, "最初から挑戦")
+
+            End If
+        End If
+    End Sub
+End Class

@@ -1,0 +1,5 @@
+''' <summary>
+''' Declares no members, so it holds no state.
+''' </summary>
+Friend Class InternalDefaults
+End Class

@@ -1,0 +1,1061 @@
+Public Class MenuForm
+    Private Const SEL_START As Integer = &H0
+    Private Const SEL_CONFIG As Integer = &H2
+    Private Const SEL_END As Integer = &H3
+
+    Private nn_CurStgNo As Integer
+    Private nn_SystemFrameRate As Double
+    Private s_LastCountTicks As Integer
+    Private nn_SPSIntervalMS As Double
+    Private nn_FPSCount As Integer
+    Private nn_FPS As Integer
+    Private nn_SystemFrameCount As Integer
+    Private nn_SystemFrame As Integer
+    Private nn_BGMIndex As Integer
+    Private nn_BGM As Integer
+
+    Private obj_SystemFrameStopwatch As New Stopwatch
+    Private obj_FPSStopwatch As New Stopwatch
+    Private obj_SPSStopwatch As New Stopwatch
+    Private b_Drawing As Boolean
+    Private b_JustDrawing As Boolean
+    Private b_LoadingNextArea As Boolean
+    Private b_PlayNowClick As Boolean
+    Private b_ShowHelpClick As Boolean
+    Private b_ConfigClick As Boolean
+    Private b_EndNowClick As Boolean
+    Private b_EndSystem As Boolean = False
+
+    Private s_os_MenuBase As TextEffects.CachedTexture
+
+    Private nn_BattlerCS As Integer = 0
+    Private nn_AllyCS As Integer = 0
+    Private nn_BtlKubiInterval As Integer = 0
+    Private nn_BtlKubiFrame As Integer = 0
+    Private b_BtlKubiIncrease As Boolean = True
+    Private PNM_y() As Integer
+
+    Private gs_RI_ShadowEffect(,,) As TextEffects.CachedTexture
+    Private nn_RI_ShadowEffectChanging As Integer = 0
+
+    Private Const SEL_HELP As Integer = &H1
+
+    Private nn_ButtonClicking As Integer = 0
+    Private nn_IdleStartTicks As Long
+    Private nn_PNM_y_Goal As Integer
+    Private nn_PNM_y As Integer
+    Private obj_Select As BattleState2
+    Private b_FadeOut As Boolean
+    Private b_FadeIn As Boolean
+
+    Private nn_FadeColor As Integer = 0
+    Private nn_SelectAnimation As Integer = 0
+    Private obj_WebBrowser As WebBrowser
+    Sub New()
+        Me.SetStyle(ControlStyles.UserPaint, True)
+        Me.SetStyle(ControlStyles.AllPaintingInWmPaint, True)
+        Me.SetStyle(ControlStyles.OptimizedDoubleBuffer, True)
+        Me.SetStyle(ControlStyles.CacheText, True)
+
+        InitializeComponent()
+        nn_CurStgNo = 0
+
+        GlobalData.ActiveSession.LoadSettings(Me)
+
+        ' Accepts 1..29; anything else becomes 30. A value of 30 gives 33.3 ms per drawing slot;
+        ' 20 gives 50 ms.
+        If Not (0 < GlobalData.ActiveSession.TimeLimit AndAlso GlobalData.ActiveSession.TimeLimit < 30) OrElse GlobalData.ActiveSession.TimeLimit.ToString.Length = 0 Then
+            GlobalData.ActiveSession.TimeLimit = 30
+            nn_SPSIntervalMS = 1000 / 30
+        Else
+            nn_SPSIntervalMS = 1000 / GlobalData.ActiveSession.TimeLimit
+        End If
+    End Sub
+
+    Private Sub FormMenu_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+        Me.Location = GlobalData.ActiveSession.WindowLocation
+        Me.Canvas.Visible = False
+    End Sub
+
+    Private Sub FormMenu_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Shown
+        GlobalData.ActiveBattle.apq(Me)
+        GlobalData.ActiveBattle.apq(Me, Me.BasePanel)
+
+        AddHandler Me.Canvas.Paint, AddressOf Canvas_Paint
+        AddHandler Me.Canvas.MouseUp, AddressOf Canvas_MouseUp
+        AddHandler Me.Canvas.MouseMove, AddressOf Canvas_MouseMove
+        AddHandler Me.KeyUp, AddressOf FormMenu_KeyUp
+
+        ' Screen id: the canvas handlers act only on 1, and MouseMove needs it as an Integer.
+        Canvas.Tag = 1
+
+        System.Threading.Thread.Sleep(600)
+
+        SpsTimer.Enabled = True
+
+        FpsTimer.Enabled = True
+
+        If GlobalData.ActiveSession.EnableBonus Then
+            SpsCheckTimer.Enabled = True
+        Else
+            SpsCheckTimer.Enabled = False
+        End If
+
+        b_JustDrawing = True
+
+        b_Drawing = False
+
+        InitializeMenu()
+    End Sub
+
+    Private Sub FormMenu_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles MyBase.FormClosed
+        CloseBrowser()
+
+        AudioPlayer.CloseAllEffects()
+        AudioPlayer.wn()
+
+        GlobalData.ActiveSession.SaveSettings(b_EndSystem, Me.Location)
+
+        System.Threading.Thread.Sleep(1000)
+    End Sub
+
+    Private Sub FormMenu_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles MyBase.FormClosing
+
+    End Sub
+
+    Private Sub FormMenu_MouseMove(ByVal sender As Object, ByVal e As System.EventArgs)
+        Me.Close()
+
+    End Sub
+
+    Private Sub FormMenu_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
+        If Not Me.b_FadeOut Then
+            If Not Me.b_FadeIn Then
+                Select Case e.KeyCode
+                    Case Keys.Escape, Keys.Space
+
+                End Select
+            End If
+        End If
+    End Sub
+
+    Public Sub StartGame()
+        ' InitializeMenu restarts timing itself; the stopwatches are restarted again here after
+        ' the timers are on.
+        InitializeMenu()
+
+        Me.obj_Select.SetTarget(New Point(0, 0), 1)
+
+        If Not GlobalData.ActiveSession.UseSavedPosition Then
+            Me.Location = GlobalData.ActiveSession.WindowLocation
+        End If
+
+        Me.Enabled = True
+
+        Me.SpsTimer.Enabled = True
+        Me.FpsTimer.Enabled = True
+
+        Me.obj_SystemFrameStopwatch.Reset()
+        Me.obj_SystemFrameStopwatch.Start()
+        Me.obj_SPSStopwatch.Reset()
+        Me.obj_SPSStopwatch.Start()
+
+        Me.nn_IdleStartTicks = 0
+    End Sub
+
+    Public Sub FadeIn()
+        If Not Me.Canvas.Visible Then
+            Me.Canvas.Visible = True
+        End If
+        Me.nn_FadeColor = 255
+        Me.b_FadeOut = True
+        Me.b_FadeIn = False
+        RefreshCanvas()
+    End Sub
+
+    Public Sub FadeOut()
+        If Not Me.Canvas.Visible Then
+            Me.Canvas.Visible = True
+        End If
+        Me.nn_FadeColor = 0
+        Me.b_FadeOut = False
+        Me.b_FadeIn = True
+        RefreshCanvas()
+
+        If Me.b_EndNowClick OrElse Me.b_PlayNowClick Then
+            AudioPlayer.wn(-3)
+        End If
+    End Sub
+
+    Private Sub RefreshCanvas()
+        Me.Canvas.Refresh()
+    End Sub
+
+    Private Sub SpsTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles SpsTimer.Tick
+        ' Ticks do nothing until the frame stopwatch runs. InitFrameTiming sets nn_SystemFrameRate
+        ' before starting it, so the division below never sees the initial zero.
+        If Not Me.obj_SystemFrameStopwatch.IsRunning Then Exit Sub
+        ' Once a second all 30 logic slots are cleared and the stopwatch restarts.
+        If Me.obj_SystemFrameStopwatch.ElapsedMilliseconds >= 1000 Then
+            For ii As Integer = 0 To GlobalData.ActiveSession.OtherFlags.Length - 1
+                GlobalData.ActiveSession.OtherFlags(ii) = False
+            Next
+            Me.obj_SystemFrameStopwatch.Reset()
+            Me.obj_SystemFrameStopwatch.Start()
+        Else
+
+            ' Slot of the current second on a 30-per-second grid, rounded by CInt to nearest with
+            ' halves to even. 500 ms / 33.3 gives 15. From about 984 ms the result is 30, and this
+            ' tick does nothing until the reset at 1000 ms.
+            Dim wnn_CurFrame As Integer = CInt(Me.obj_SystemFrameStopwatch.ElapsedMilliseconds / Me.nn_SystemFrameRate)
+
+            If wnn_CurFrame < 30 AndAlso Not GlobalData.ActiveSession.OtherFlags(wnn_CurFrame) Then
+                Me.b_JustDrawing = True
+                If Not Me.BasePanel.Visible Then
+                    Me.BasePanel.Visible = True
+                End If
+
+                Dim wnn_AddFrame As Integer = 0
+
+                ' Catch-up: up to four earlier slots of this second that were missed are marked
+                ' done and counted. One tick therefore runs at most five steps, and older gaps are
+                ' dropped.
+                If 0 < wnn_CurFrame AndAlso GlobalData.ActiveSession.OtherFlags(wnn_CurFrame - 1) = False Then
+                    wnn_AddFrame += 1
+                    GlobalData.ActiveSession.OtherFlags(wnn_CurFrame - 1) = True
+                    If 1 < wnn_CurFrame AndAlso GlobalData.ActiveSession.OtherFlags(wnn_CurFrame - 2) = False Then
+                        wnn_AddFrame += 1
+                        GlobalData.ActiveSession.OtherFlags(wnn_CurFrame - 2) = True
+                        If 2 < wnn_CurFrame AndAlso GlobalData.ActiveSession.OtherFlags(wnn_CurFrame - 3) = False Then
+                            wnn_AddFrame += 1
+                            GlobalData.ActiveSession.OtherFlags(wnn_CurFrame - 3) = True
+                            If 3 < wnn_CurFrame AndAlso GlobalData.ActiveSession.OtherFlags(wnn_CurFrame - 4) = False Then
+                                wnn_AddFrame += 1
+                                GlobalData.ActiveSession.OtherFlags(wnn_CurFrame - 4) = True
+                            End If
+                        End If
+                    End If
+                End If
+
+                ' Runs wnn_AddFrame + 1 steps, the current slot included.
+                For ii As Integer = 0 To wnn_AddFrame
+
+                    Me.nn_SelectAnimation = Me.obj_Select.GetAnimationValue()
+
+                    Me.obj_Select.CompactQueues()
+                    Me.obj_Select.AdvanceFrame()
+
+
+                    ' Sprite bob: every 8 steps nn_BtlKubiInterval walks 0,1,2,1,0,1,2 and so on.
+                    ' It must stay in 0..2, the first bound of gs_RI_ShadowEffect.
+                    Me.nn_BtlKubiFrame += 1
+                    If Me.nn_BtlKubiFrame >= 8 Then
+                        Me.nn_BtlKubiFrame = 0
+
+                        If Me.b_BtlKubiIncrease Then
+                            Me.nn_BtlKubiInterval += 1
+                            If Me.nn_BtlKubiInterval > 2 Then
+                                Me.b_BtlKubiIncrease = False
+                                Me.nn_BtlKubiInterval = 1
+                            End If
+                        Else
+                            Me.nn_BtlKubiInterval -= 1
+                            If Me.nn_BtlKubiInterval < 0 Then
+                                Me.b_BtlKubiIncrease = True
+                                Me.nn_BtlKubiInterval = 1
+                            End If
+                        End If
+                    End If
+
+                    ' Sprites slide 4 px per step toward nn_PNM_y_Goal and snap onto it. While a
+                    ' gesture is still counting down, the counter drains first and the slide
+                    ' waits.
+                    If Me.nn_PNM_y < Me.nn_PNM_y_Goal Then
+                        If Me.nn_ButtonClicking <= 0 Then
+                            Me.nn_PNM_y += 4
+                            If Me.nn_PNM_y >= Me.nn_PNM_y_Goal Then
+                                Me.nn_PNM_y = Me.nn_PNM_y_Goal
+                            End If
+                            Me.nn_IdleStartTicks = 0
+                        Else
+
+                            Me.nn_ButtonClicking -= 1
+
+                            If Me.nn_ButtonClicking <= 0 Then
+                                Me.nn_ButtonClicking = 0
+                                Me.nn_RI_ShadowEffectChanging = 0
+                            End If
+                        End If
+                    ElseIf Me.nn_PNM_y > Me.nn_PNM_y_Goal Then
+                        If Me.nn_ButtonClicking <= 0 Then
+                            Me.nn_PNM_y -= 4
+                            If Me.nn_PNM_y <= Me.nn_PNM_y_Goal Then
+                                Me.nn_PNM_y = Me.nn_PNM_y_Goal
+                            End If
+                            Me.nn_IdleStartTicks = 0
+                        Else
+
+                            Me.nn_ButtonClicking -= 1
+
+                            If Me.nn_ButtonClicking <= 0 Then
+                                Me.nn_ButtonClicking = 0
+                                Me.nn_RI_ShadowEffectChanging = 0
+                            End If
+                        End If
+                    Else
+                        ' Idle gestures play only with the sprites at rest, no dialog or help
+                        ' open, and the logic timer enabled. Times are in GlobalData.StartTicks
+                        ' units, and 0 in nn_IdleStartTicks means not yet started.
+                        If Not Me.b_ConfigClick AndAlso Not Me.b_ShowHelpClick AndAlso Me.SpsTimer.Enabled Then
+                            If Me.nn_IdleStartTicks = 0 Then
+                                Me.nn_IdleStartTicks = GlobalData.StartTicks
+                            ElseIf Me.nn_IdleStartTicks > 0 Then
+                                ' A running gesture counts down its 32 steps before the idle time
+                                ' is checked again.
+                                If Me.nn_ButtonClicking > 0 Then
+                                    Me.nn_ButtonClicking -= 1
+
+                                    If Me.nn_ButtonClicking <= 0 Then
+                                        Me.nn_ButtonClicking = 0
+                                        Me.nn_RI_ShadowEffectChanging = 0
+                                    End If
+                                Else
+                                    ' After 900 the idle cycle restarts. From 600 gesture 3 plays
+                                    ' and from 300 gesture 2, each for 32 steps.
+                                    If Me.nn_IdleStartTicks + 900 <= GlobalData.StartTicks Then
+                                        Me.nn_IdleStartTicks = 0
+                                        Me.nn_ButtonClicking = 0
+                                        Me.nn_RI_ShadowEffectChanging = 0
+                                    ElseIf Me.nn_IdleStartTicks + 600 <= GlobalData.StartTicks Then
+                                        Me.nn_RI_ShadowEffectChanging = 3
+                                        Me.nn_ButtonClicking = 32
+                                    ElseIf Me.nn_IdleStartTicks + 300 <= GlobalData.StartTicks Then
+                                        Me.nn_RI_ShadowEffectChanging = 2
+                                        Me.nn_ButtonClicking = 32
+                                    End If
+                                End If
+                            End If
+                        Else
+                            Me.nn_IdleStartTicks = 0
+                        End If
+                    End If
+
+                    ' b_FadeOut lowers the black overlay's alpha by 8 per step: 255 reaches -1
+                    ' after 32 steps and is clamped to 0, about a second at 30 steps. b_FadeIn
+                    ' raises it the same way to 255. FadeIn sets b_FadeOut, and FadeOut sets
+                    ' b_FadeIn.
+                    If Me.b_FadeOut Then
+                        Me.nn_FadeColor -= 8
+                        If Me.nn_FadeColor < 0 Then
+                            Me.b_FadeOut = False
+                            Me.nn_FadeColor = 0
+                        End If
+                    ElseIf Me.b_FadeIn Then
+                        Me.nn_FadeColor += 8
+                        If Me.nn_FadeColor > 255 Then
+                            Me.nn_FadeColor = 255
+                            ' The screen stays black, and this is checked again each step until
+                            ' AudioPlayer.atu() returns 0. Only then does the map screen open or
+                            ' the form close.
+                            If Me.b_PlayNowClick AndAlso AudioPlayer.atu() = 0 Then
+                                Me.Canvas.Visible = False
+                                Me.b_PlayNowClick = False
+
+
+                                Try
+                                    CloseBrowser()
+
+                                    ' Kept so StartGame can restore the window position.
+                                    If Not GlobalData.ActiveSession.UseSavedPosition Then
+                                        GlobalData.ActiveSession.WindowLocation = Me.Location
+                                    End If
+
+                                    ' Timers and stopwatches stop before the map form appears, so
+                                    ' neither tick handler does anything while the menu is hidden.
+                                    Me.SpsTimer.Enabled = False
+                                    Me.FpsTimer.Enabled = False
+                                    Me.obj_SystemFrameStopwatch.Stop()
+                                    Me.obj_SPSStopwatch.Stop()
+
+                                    Dim wobj_FormMap As New WorldMapForm(Me, Me.nn_CurStgNo)
+                                    wobj_FormMap.Show()
+                                    Me.b_FadeIn = False
+                                Catch ex As Exception
+                                    ' A failure while opening the map brings the menu back from
+                                    ' black with a message.
+                                    Me.Enabled = True
+                                    MessageBox.Show("ファイルが破損しています", "エラー：ステージファイル取得失敗", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                                    Me.FadeIn()
+                                    Me.obj_SystemFrameStopwatch.Reset()
+                                    Me.obj_SystemFrameStopwatch.Start()
+                                    Me.obj_SPSStopwatch.Reset()
+                                    Me.obj_SPSStopwatch.Start()
+                                End Try
+
+                            ElseIf Me.b_EndNowClick AndAlso AudioPlayer.atu() = 0 Then
+                                Me.b_FadeIn = False
+
+                                Threading.Thread.Sleep(300)
+
+                                Me.Close()
+                            End If
+                        End If
+                    End If
+
+                    Me.nn_FPSCount += 1
+                    GlobalData.ActiveSession.OtherFlags(wnn_CurFrame) = True
+                Next
+            End If
+
+            b_JustDrawing = False
+        End If
+    End Sub
+
+    Private Sub FpsTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles FpsTimer.Tick
+        If Not Me.obj_SystemFrameStopwatch.IsRunning Then Exit Sub
+
+        If Me.obj_SPSStopwatch.ElapsedMilliseconds >= 1000 Then
+            For ii As Integer = 0 To GlobalData.ActiveSession.Flags.Length - 1
+                GlobalData.ActiveSession.Flags(ii) = False
+            Next
+            Me.obj_SPSStopwatch.Reset()
+            Me.obj_SPSStopwatch.Start()
+        End If
+
+        ' Drawing slot on a grid of TimeLimit slots per second. With TimeLimit 20 each slot is 50
+        ' ms, and 525 ms gives 10 (CInt rounds 10.5 to even). Missed drawing slots are not made
+        ' up.
+        Dim wnn_CurFrame As Integer = CInt(Me.obj_SPSStopwatch.ElapsedMilliseconds / Me.nn_SPSIntervalMS)
+
+        ' Flags must hold TimeLimit entries. InitFrameTiming sizes it, so any change to TimeLimit
+        ' needs InitFrameTiming after it.
+        If wnn_CurFrame < GlobalData.ActiveSession.TimeLimit AndAlso Not GlobalData.ActiveSession.Flags(wnn_CurFrame) Then
+            b_Drawing = True
+
+            RefreshCanvas()
+
+            b_Drawing = False
+
+            AudioPlayer.UpdateBgm()
+
+            ' Drawn frames feed the "フレームレート" figure; logic steps (nn_FPSCount) feed "システムレート".
+            Me.nn_SystemFrameCount += 1
+            GlobalData.ActiveSession.Flags(wnn_CurFrame) = True
+        End If
+    End Sub
+
+    Private Sub SpsCheckTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles SpsCheckTimer.Tick
+        ' A stopped FPS stopwatch, as InitFrameTiming leaves it, is restarted here with both
+        ' counters zeroed. Until then the rate text is hidden.
+        If Not Me.obj_FPSStopwatch.IsRunning Then
+            Me.obj_FPSStopwatch.Start()
+            Me.nn_FPSCount = 0
+            Me.nn_SystemFrameCount = 0
+        End If
+
+        ' Every second the counts are published to nn_FPS and nn_SystemFrame and the window
+        ' restarts.
+        If Me.obj_FPSStopwatch.ElapsedMilliseconds >= 1000 Then
+            Me.nn_FPS = Me.nn_FPSCount
+            Me.nn_FPSCount = 0
+            Me.nn_SystemFrame = Me.nn_SystemFrameCount
+            Me.nn_SystemFrameCount = 0
+            Me.obj_FPSStopwatch.Reset()
+            Me.obj_FPSStopwatch.Start()
+        End If
+    End Sub
+
+    Private Sub Canvas_MouseUp(ByVal sender As Object, ByVal e As MouseEventArgs)
+        If Me.b_FadeOut OrElse Me.b_FadeIn Then Exit Sub
+
+        If e.Button = Windows.Forms.MouseButtons.Right Then
+            Me.obj_Select.SetPhase(0)
+            Me.obj_Select.SetSelectedIndex(-1)
+            CloseBrowser()
+        ElseIf e.Button = Windows.Forms.MouseButtons.Left Then
+            Dim wnn_Tag As Integer = Integer.Parse(CType(sender, PictureBox).Tag.ToString)
+
+            Select Case wnn_Tag
+                Case 1
+                    If Me.obj_Select.TestWidgetHit(SEL_START, e.Location) Then
+                        Me.b_PlayNowClick = True
+                        FadeOut()
+                        ' The form stays disabled through the fade until StartGame or the map
+                        ' error path enables it again.
+                        Me.Enabled = False
+                        Exit Sub
+                    ElseIf GlobalData.ActiveSession.EnableExtra AndAlso Me.obj_Select.TestWidgetHit(SEL_HELP, e.Location) Then
+                        Me.b_ShowHelpClick = True
+                        ShowBrowser()
+                        Exit Sub
+                    ElseIf Me.obj_Select.TestWidgetHit(SEL_CONFIG, e.Location) Then
+                        ' b_ConfigClick hides the buttons and halts the idle gestures while the
+                        ' modal dialog is open.
+                        Me.b_ConfigClick = True
+                        Dim formConfig As New ConfigDialog()
+                        Dim formConfigResult As DialogResult = Nothing
+                        formConfigResult = formConfig.ShowDialog()
+
+                        If formConfigResult = Windows.Forms.DialogResult.OK Then
+                            GlobalData.ActiveBattle.apq(Me, Me.BasePanel)
+
+                            ' Rebuilds the slot tables so Flags matches a TimeLimit changed in the
+                            ' dialog, and restarts all timing.
+                            InitFrameTiming(False)
+
+                            If GlobalData.ActiveSession.EnableBonus Then
+                                Me.SpsCheckTimer.Enabled = True
+                            Else
+                                Me.SpsCheckTimer.Enabled = False
+                            End If
+
+                            If GlobalData.ActiveSession.EnableExtra Then
+                                GlobalData.hz()
+                            End If
+                        End If
+                        ' Volumes are reapplied whatever the dialog result.
+                        AudioPlayer.ApplyVolumes()
+                        Me.b_ConfigClick = False
+                        Exit Sub
+                    ElseIf Me.obj_Select.TestWidgetHit(SEL_END, e.Location) Then
+                        Me.b_EndNowClick = True
+                        FadeOut()
+                        Me.Enabled = False
+                        Exit Sub
+                    ElseIf Me.obj_Select.TestWidgetHit(SEL_CONFIG + 1 + 1, e.Location) Then
+                        CloseBrowser()
+                        Exit Sub
+                    End If
+            End Select
+        End If
+    End Sub
+
+    Private Sub Canvas_MouseMove(ByVal sender As Object, ByVal e As MouseEventArgs)
+        ' Canvas.Tag must stay a boxed Integer here. DirectCast does not convert a string, unlike
+        ' the Integer.Parse used in the other handlers.
+        Dim wnn_Tag As Integer = DirectCast(CType(sender, PictureBox).Tag, Integer)
+
+        If Me.b_FadeOut OrElse Me.b_FadeIn Then Exit Sub
+
+        Me.obj_Select.SetTarget(New Point(e.X, e.Y), wnn_Tag)
+
+    End Sub
+
+    Private Sub Canvas_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs)
+        ' Paints not started by FpsTimer and outside a fade use up the current logic slot in
+        ' OtherFlags, so SpsTimer_Tick skips that slot's step. When the slot is already taken,
+        ' nothing is painted.
+        If Not Me.b_Drawing AndAlso Not Me.b_FadeOut AndAlso Not Me.b_FadeIn Then
+            Dim wnn_CurFrame As Integer = CInt(Me.obj_SystemFrameStopwatch.ElapsedMilliseconds / Me.nn_SystemFrameRate)
+
+            If wnn_CurFrame < 30 AndAlso Not GlobalData.ActiveSession.OtherFlags(wnn_CurFrame) Then
+                GlobalData.ActiveSession.OtherFlags(wnn_CurFrame) = True
+                Me.nn_SystemFrameCount += 1
+            Else
+                Exit Sub
+            End If
+        End If
+
+        Dim wgr_End As Graphics = e.Graphics
+        TextEffects.akt(wgr_End)
+
+        Dim wpnl_Canvas As PictureBox = CType(sender, PictureBox)
+        Dim wnn_Tag As Integer = Integer.Parse(wpnl_Canvas.Tag.ToString)
+
+        Select Case wnn_Tag
+            Case 1
+                TextEffects.akt(wgr_End, Me.s_os_MenuBase, New Point(0, 0))
+
+                If Me.SpsCheckTimer.Enabled AndAlso Me.obj_FPSStopwatch.IsRunning Then
+                    Dim wobj_Font As New Font("ＭＳ ゴシック", 8.5, FontStyle.Bold)
+                    TextEffects.DrawOutlinedText(wgr_End, "フレームレート：" & StrConv(Me.nn_SystemFrame.ToString.PadLeft(3, " "c), VbStrConv.Wide, 0) & "　システムレート：" & StrConv(Me.nn_FPS.ToString.PadLeft(3, " "c), VbStrConv.Wide, 0), wobj_Font, Color.White, 0, 0)
+                End If
+
+                Dim wnn_Space As Integer = 20
+                ' Panel behind the buttons: widget 0's rect widened by 20 px on each side, 242 px
+                ' tall.
+                Dim wrct_Filter As New Rectangle(Me.obj_Select.GetWidgetRect(0).X - 20, Me.obj_Select.GetWidgetRect(0).Y - 20, Me.obj_Select.GetWidgetRect(0).Width + 20 * 2, 121 * 2)
+                ' Three passes over it: 150-alpha black, then white, then white again inset 5 px
+                ' per side.
+                Dim wrct_a() As Rectangle = {wrct_Filter, wrct_Filter, New Rectangle(wrct_Filter.X + 5, wrct_Filter.Y + 5, wrct_Filter.Width - 5 * 2, wrct_Filter.Height - 5 * 2)}
+                Dim wnn_WidthArray() As Integer = {wnn_Space, wnn_Space, wnn_Space}
+                Dim wnn_MarginArray() As Integer = {0, 5, 1}
+                Dim wclr_Array() As Color = {Color.FromArgb(150, 0, 0, 0), Color.White, Color.White}
+                TextEffects.akt(wgr_End, wrct_a, wnn_WidthArray, wnn_MarginArray, wclr_Array)
+
+
+                ' A True from DrawWidget moves the sprites' goal to that button's row, PNM_y(index
+                ' + 1). All four buttons are hidden while help or the dialog is open.
+                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso Me.obj_Select.DrawWidget(wgr_End, 0, "開　始") Then
+                    If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick Then
+                        If Me.nn_PNM_y_Goal <> Me.PNM_y(1) Then
+                            Me.nn_PNM_y_Goal = Me.PNM_y(1)
+                        End If
+                    End If
+                End If
+
+                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso GlobalData.ActiveSession.EnableExtra Then
+                    If Me.obj_Select.DrawWidget(wgr_End, 1, "説　明") Then
+                        If Me.nn_PNM_y_Goal <> Me.PNM_y(2) Then
+                            Me.nn_PNM_y_Goal = Me.PNM_y(2)
+                        End If
+                    End If
+                End If
+
+                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso Me.obj_Select.DrawWidget(wgr_End, 2, "設　定") Then
+                    If Me.nn_PNM_y_Goal <> Me.PNM_y(3) Then
+                        Me.nn_PNM_y_Goal = Me.PNM_y(3)
+                    End If
+                End If
+
+                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso Me.obj_Select.DrawWidget(wgr_End, 3, "終　了") Then
+                    If Me.nn_PNM_y_Goal <> Me.PNM_y(4) Then
+                        Me.nn_PNM_y_Goal = Me.PNM_y(4)
+                    End If
+                End If
+
+                If Me.b_ShowHelpClick Then
+                    Me.obj_Select.DrawWidget(wgr_End, 4, "戻　る")
+                End If
+
+                ' Pose is the second index of gs_RI_ShadowEffect. Only rows 1..4 are built, so it
+                ' never takes 0.
+                If GlobalData.ActiveSession.UsedUnitNumbers.Length > 0 Then
+
+
+                    Dim wnn_MoveArm As Integer
+                    Dim wnn_Pose As Integer
+
+                    ' Gesture 3 steps through poses 4, 1, 2, then 3 as nn_ButtonClicking falls
+                    ' from 32.
+                    If Me.nn_RI_ShadowEffectChanging = 3 Then
+                        Select Case Me.nn_ButtonClicking
+                            Case 28 To 32
+                                wnn_Pose = 4
+                            Case 23 To 27
+                                wnn_Pose = 1
+                            Case 18 To 22
+                                wnn_Pose = 2
+                            Case Else
+                                wnn_Pose = 3
+                        End Select
+
+                        wnn_MoveArm = 0
+                    Else
+                        ' Gesture 2 lifts the sprites by up to 48 px over counts 32..25, then puts
+                        ' them back.
+                        If Me.nn_RI_ShadowEffectChanging = 2 Then
+                            Select Case Me.nn_ButtonClicking
+                                Case 32
+                                    wnn_MoveArm = -20
+                                Case 31
+                                    wnn_MoveArm = -30
+                                Case 30
+                                    wnn_MoveArm = -35
+                                Case 29
+                                    wnn_MoveArm = -37
+                                Case 28
+                                    wnn_MoveArm = -48
+                                Case 27
+                                    wnn_MoveArm = -48
+                                Case 26
+                                    wnn_MoveArm = -32
+                                Case 25
+                                    wnn_MoveArm = -16
+                                Case Else
+                                    wnn_MoveArm = 0
+                            End Select
+                        Else
+                            wnn_MoveArm = 0
+                        End If
+
+                        ' Otherwise pose 1 while rising and pose 3 while falling or at rest.
+                        If Me.nn_PNM_y <= Me.nn_PNM_y_Goal Then
+                            wnn_Pose = 3
+                        ElseIf Me.nn_PNM_y > Me.nn_PNM_y_Goal Then
+                            wnn_Pose = 1
+                        End If
+                    End If
+
+                    TextEffects.akt(wgr_End, Me.gs_RI_ShadowEffect(Me.nn_BtlKubiInterval, wnn_Pose, 0), New Point(130, Me.nn_PNM_y + wnn_MoveArm))
+                    ' The second sprite sits 290 px from the right edge, at 510 on the 800 px
+                    ' canvas.
+                    TextEffects.akt(wgr_End, Me.gs_RI_ShadowEffect(Me.nn_BtlKubiInterval, wnn_Pose, 1), New Point(Me.Canvas.Width - 290, Me.nn_PNM_y + wnn_MoveArm))
+                End If
+
+
+                Dim wobj_Font2 As New Font("ＭＳ ゴシック", 8.5, FontStyle.Bold)
+                TextEffects.DrawOutlinedText(wgr_End, "Version：" & StrConv(GameSettings.VersionText, VbStrConv.Wide, 0), wobj_Font2, Color.White, 680, 588)
+
+                Dim wnn_X As Integer = 20
+                Dim wnn_Y As Integer = 440 - 5
+                Dim wnn_Height As Integer = 15
+                Dim wnn_Lines As Integer = 0
+                TextEffects.DrawOutlinedText(wgr_End, "制作：サンプル工房 (http://studio.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                wnn_Lines += 1
+                TextEffects.DrawOutlinedText(wgr_End, "　　　協力者Ｂ", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                wnn_Lines += 2
+                TextEffects.DrawOutlinedText(wgr_End, "素材提供", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                wnn_Lines += 1
+                TextEffects.DrawOutlinedText(wgr_End, "素材サイトＡ (http://assets-a.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                wnn_Lines += 1
+                TextEffects.DrawOutlinedText(wgr_End, "素材サイトＢ (http://assets-b.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                wnn_Lines += 1
+                TextEffects.DrawOutlinedText(wgr_End, "素材サイトＣ (http://assets-c.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                wnn_Lines += 1
+                TextEffects.DrawOutlinedText(wgr_End, "素材サイトＤ (http://assets-d.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                wnn_Lines += 1
+                TextEffects.DrawOutlinedText(wgr_End, "素材サイトＥ (http://assets-e.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                wnn_Lines += 1
+                TextEffects.DrawOutlinedText(wgr_End, "ニュースレ・ディフェンス！は各素材サイト様の素材を使用し作成しております。同梱されているデータの２次使用を禁止致します。", New Font("ＭＳ ゴシック", 8.5, FontStyle.Bold), Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+
+                Me.obj_Select.DrawUnitEffects(wgr_End, 1)
+
+                ' The fade overlay is drawn last so it also covers the sprites and text.
+                If Me.b_FadeOut OrElse Me.b_FadeIn Then
+                    Dim wClearColor As Color = Color.FromArgb(Me.nn_FadeColor, 0, 0, 0)
+                    Dim rct_All As New Rectangle(0, 0, wpnl_Canvas.Width, wpnl_Canvas.Height)
+                    TextEffects.akt(wgr_End, wClearColor, rct_All)
+                End If
+        End Select
+    End Sub
+
+    Public Sub ShowBrowser()
+        If Not GlobalData.ActiveSession.EnableExtra Then Exit Sub
+
+        Try
+            ' The browser is built once; further clicks while it exists do nothing.
+            If Me.obj_WebBrowser Is Nothing Then
+                If GlobalData.hz() Then
+                    Me.obj_WebBrowser = New WebBrowser
+                    Me.obj_WebBrowser.MinimumSize = New Size(0, 0)
+                    Me.obj_WebBrowser.Name = "WebBrowser"
+                    Me.obj_WebBrowser.Size = New System.Drawing.Size(576, 350)
+                    ' Centred over the canvas: (800 - 576) \ 2 = 112 across, 160 down.
+                    Me.obj_WebBrowser.Location = New System.Drawing.Point( _
+                        Me.BasePanel.Location.X + Me.Canvas.Location.X + (Me.Canvas.Size.Width - Me.obj_WebBrowser.Size.Width) \ 2, _
+                        Me.BasePanel.Location.Y + Me.Canvas.Location.Y + 160)
+                    Me.obj_WebBrowser.ScriptErrorsSuppressed = True
+                    Me.obj_WebBrowser.Navigate("http://studio.example/Game01.html")
+                    Me.Controls.Add(Me.obj_WebBrowser)
+                    Me.obj_WebBrowser.BringToFront()
+
+                Else
+                    MessageBox.Show("studio.exampleに接続できませんでした", "インターネット接続エラー", MessageBoxButtons.OK, MessageBoxIcon.Error)
+                    Me.obj_Select.SetPhase(0)
+                    Me.obj_Select.SetSelectedIndex(-1)
+                    CloseBrowser()
+                End If
+            End If
+        Catch ex As Exception
+            Me.obj_Select.SetPhase(0)
+            Me.obj_Select.SetSelectedIndex(-1)
+            CloseBrowser()
+        End Try
+    End Sub
+    Public Sub CloseBrowser()
+        If Not Me.obj_WebBrowser Is Nothing Then
+            Me.obj_WebBrowser.Dispose()
+            Me.obj_WebBrowser = Nothing
+            Me.Controls.Remove(Me.obj_WebBrowser)
+        End If
+        ' Always leaves help mode, even with no browser open.
+        Me.b_ShowHelpClick = False
+    End Sub
+
+    Public Sub QuitGame()
+        ' b_EndSystem is passed to SaveSettings on close. Close does not end the caller, so code
+        ' after a QuitGame call still runs.
+        Me.b_EndSystem = True
+        Me.Close()
+    End Sub
+
+    <STAThread()> _
+    Public Shared Sub Main()
+
+        ' The count includes this process, so more than one means another copy is running.
+        If Process.GetProcessesByName(Process.GetCurrentProcess.ProcessName).Length > 1 Then
+            MessageBox.Show("多重起動はできません。")
+            Exit Sub
+        End If
+
+        Application.Run(New MenuForm)
+    End Sub
+    Private Sub InitializeMenu()
+        Me.b_FadeOut = False
+        Me.b_FadeIn = False
+        Me.b_PlayNowClick = False
+        Me.b_ShowHelpClick = False
+        Me.b_ConfigClick = False
+        Me.b_EndNowClick = False
+
+        ' Assets load only while s_os_MenuBase has no Brush. Later calls, such as from StartGame,
+        ' only repick sprites, redo the layout and restart music.
+        If Me.s_os_MenuBase.Brush Is Nothing Then
+            Dim ImgBase As New Bitmap(1, 1)
+            Try
+                Dim wstr_TitlePath As String = System.IO.Path.Combine(GameSettings.ImageFolder, "Title.sgi")
+                Dim wbmp_Title As Bitmap = RecordCache.LoadBitmap(wstr_TitlePath)
+                ImgBase = TextEffects.akt(wbmp_Title, New Rectangle(0, 0, 800, 600))
+                Me.s_os_MenuBase.BuildTexture(ImgBase)
+            Catch ex As FileIO.MalformedLineException
+                MessageBox.Show("Title" & ex.ToString())
+                QuitGame()
+            End Try
+
+            Dim wnn_Count As Integer
+            ' Ends on the last unit index with a non-empty IMGAI, stopping at the first gap. The
+            ' result is -1 when entry 0 is empty.
+            For wnn_Count = 0 To 99
+                If RecordCache.GetValue(wnn_Count.ToString, "IMGAI", "", GameSettings.UnitFilePath).Length = 0 Then
+                    wnn_Count -= 1
+                    Exit For
+                End If
+            Next
+
+            If wnn_Count < 0 Then
+                QuitGame()
+            End If
+
+            ' Three columns and five rows per unit; row 0 is never built.
+            GlobalData.MapCellRecords = New TextEffects.CachedTexture(2, 4, wnn_Count) {}
+            GlobalData.MapLayerRecords = New TextEffects.CachedTexture(2, 4, wnn_Count) {}
+            GlobalData.StageRecords = New TextEffects.CachedTexture(wnn_Count) {}
+            Me.gs_RI_ShadowEffect = New TextEffects.CachedTexture(2, 4, 1) {}
+
+            Dim ImgFileName As String = "Dummy.sgi"
+            For ii As Integer = 0 To GlobalData.MapCellRecords.GetLength(2) - 1
+
+                ' The sheet is reloaded only when IMGName changes, so consecutive units on one
+                ' sheet share a load. A unit without IMGName reuses the previous sheet.
+                If ImgFileName.CompareTo(RecordCache.GetValue(ii.ToString, "IMGName", ImgFileName, GameSettings.UnitFilePath)) <> 0 Then
+                    ImgFileName = RecordCache.GetValue(ii.ToString, "IMGName", ImgFileName, GameSettings.UnitFilePath)
+                    Dim ImgAddress As String = System.IO.Path.Combine(GameSettings.ImageFolder, ImgFileName)
+                    ImgBase = RecordCache.LoadBitmap(ImgAddress)
+                End If
+
+                ' Cell size defaults to 32x48 and the origin to 0,0. A malformed value quits.
+                Dim wstr_ImgP() As String = Split(RecordCache.GetValue(ii.ToString, "IMGSize", "32,48", GameSettings.UnitFilePath), ",")
+                Dim size_os_ImgBase_1 As Size
+                If wstr_ImgP.Length = 2 Then
+                    If Integer.TryParse(wstr_ImgP(0), size_os_ImgBase_1.Width) AndAlso Integer.TryParse(wstr_ImgP(1), size_os_ImgBase_1.Height) Then
+                    Else
+                        QuitGame()
+                    End If
+                Else
+                    QuitGame()
+                End If
+
+                Dim wstr_ImgBasePoint() As String = Split(RecordCache.GetValue(ii.ToString, "IMGP", "0,0", GameSettings.UnitFilePath), ",")
+                Dim point_ImgBase_1 As Point
+                If wstr_ImgBasePoint.Length = 2 Then
+                    If Integer.TryParse(wstr_ImgBasePoint(0), point_ImgBase_1.X) AndAlso Integer.TryParse(wstr_ImgBasePoint(1), point_ImgBase_1.Y) Then
+                    Else
+                        QuitGame()
+                    End If
+                Else
+                    QuitGame()
+                End If
+
+                Try
+                    For y As Integer = 0 To GlobalData.MapCellRecords.GetLength(1) - 1
+
+                        Dim wnn_Y_i As Integer
+
+                        ' Sheet rows map as y 1→3, 2→2, 3→0, 4→1, and y 0 is skipped. With 32x48
+                        ' cells at 0,0, x 2 y 1 reads (64, 144, 32, 48).
+                        Select Case y
+                            Case 1
+                                wnn_Y_i = size_os_ImgBase_1.Height * 3
+                            Case 4
+                                wnn_Y_i = size_os_ImgBase_1.Height * 1
+                            Case 2
+                                wnn_Y_i = size_os_ImgBase_1.Height * 2
+                            Case 3
+                                wnn_Y_i = size_os_ImgBase_1.Height * 0
+                            Case Else
+                                wnn_Y_i = -1
+                        End Select
+
+                        If 0 <= wnn_Y_i Then
+                            For x As Integer = 0 To GlobalData.MapCellRecords.GetLength(0) - 1
+
+                                Dim rct_ImgSrc As New Rectangle(point_ImgBase_1.X + x * size_os_ImgBase_1.Width, point_ImgBase_1.Y + wnn_Y_i, size_os_ImgBase_1.Width, size_os_ImgBase_1.Height)
+
+                                Dim wP As Bitmap = TextEffects.akt(ImgBase, rct_ImgSrc)
+                                GlobalData.MapCellRecords(x, y, ii).BuildTexture(wP)
+
+                                ' Each cell is also kept at 64x96, twice the default size.
+                                Dim wB As New Bitmap(64, 96, Imaging.PixelFormat.Format32bppArgb)
+                                Dim gr_ImgBase_1 As Graphics = Graphics.FromImage(wB)
+                                TextEffects.akt(gr_ImgBase_1)
+                                gr_ImgBase_1.DrawImage(wP, 0, 0, 64, 96)
+                                GlobalData.MapLayerRecords(x, y, ii).BuildTexture(wB)
+
+                                ' Column 1 of y 3 (sheet row 0) becomes the unit's 26x40 icon.
+                                If y = 3 AndAlso x = 1 Then
+                                    wB = New Bitmap(26, 40, Imaging.PixelFormat.Format32bppArgb)
+                                    gr_ImgBase_1 = Graphics.FromImage(wB)
+                                    TextEffects.akt(gr_ImgBase_1)
+                                    gr_ImgBase_1.DrawImage(wP, 0, 0, 26, 40)
+                                    GlobalData.StageRecords(ii).BuildTexture(wB)
+                                End If
+                            Next
+                        End If
+                    Next
+                Catch ex As Exception
+                    QuitGame()
+                End Try
+            Next
+            Dim wstr_SEPath As String
+            ' Probes SE_000..SE_999 and opens each existing file under its name without extension,
+            ' e.g. "SE_007".
+            For ii As Integer = 0 To 999
+                wstr_SEPath = System.IO.Path.Combine(GameSettings.SoundFolder, "SE_" & ii.ToString.PadLeft(3, CChar("0")) & ".sgs")
+
+                If System.IO.File.Exists(wstr_SEPath) Then
+                    AudioPlayer.OpenEffect(System.IO.Path.GetFileNameWithoutExtension(wstr_SEPath), wstr_SEPath, GlobalData.ActiveSession.SeVolume)
+                End If
+            Next
+
+
+            Me.obj_Select.Initialize(0)
+        End If
+
+        If GlobalData.ActiveSession.UsedUnitNumbers.Length > 0 Then
+
+            ' Two random units, possibly the same one. Each value must be a loaded unit index.
+            Me.nn_BattlerCS = GlobalData.ActiveSession.UsedUnitNumbers(Me.obj_Select.Random.Next(GlobalData.ActiveSession.UsedUnitNumbers.Length))
+            Me.nn_AllyCS = GlobalData.ActiveSession.UsedUnitNumbers(Me.obj_Select.Random.Next(GlobalData.ActiveSession.UsedUnitNumbers.Length))
+
+            ' Starts at y 1, matching the rows built above.
+            For y As Integer = 1 To GlobalData.MapCellRecords.GetLength(1) - 1
+                For x As Integer = 0 To GlobalData.MapCellRecords.GetLength(0) - 1
+
+                    Dim wB As New Bitmap(32, 48, Imaging.PixelFormat.Format32bppArgb)
+                    Dim gr_ImgBase_1 As Graphics = Graphics.FromImage(wB)
+                    TextEffects.akt(gr_ImgBase_1)
+                    TextEffects.akt(gr_ImgBase_1, GlobalData.MapCellRecords(x, y, Me.nn_BattlerCS), New Point(0, 0))
+                    Me.gs_RI_ShadowEffect(x, y, 0).BuildTexture(TextEffects.akt(wB, New Rectangle(0, 0, wB.Width, wB.Height), 5))
+
+                    ' The bitmap is cleared before the second unit is drawn, so the two sprites do
+                    ' not overlap.
+                    TextEffects.akt(wB, Color.FromArgb(0, 0, 0, 0))
+                    TextEffects.akt(gr_ImgBase_1, GlobalData.MapCellRecords(x, y, Me.nn_AllyCS), New Point(0, 0))
+                    Me.gs_RI_ShadowEffect(x, y, 1).BuildTexture(TextEffects.akt(wB, New Rectangle(0, 0, wB.Width, wB.Height), 5))
+                Next
+            Next
+
+
+
+        End If
+
+        Me.nn_BtlKubiInterval = 0
+        Me.nn_BtlKubiFrame = 0
+        Me.nn_RI_ShadowEffectChanging = 0
+        ' PNM_y(0) is the rest height, and PNM_y(1..4) hold one height per button.
+        ReDim Me.PNM_y(5 - 1)
+
+        For ii As Integer = 0 To Me.PNM_y.Length - 1
+            Dim wnn_TempNum As Integer = 10
+
+            If ii = 0 Then
+                wnn_TempNum = 25
+            Else
+                wnn_TempNum *= ii
+            End If
+
+            ' Depends on obj_Select.Initialize having run. With widget 0 at y 300 and widget 1 at
+            ' 340, PNM_y is 230, 170, 210, 250, 290, so the rest spot is 2.5 gaps down.
+            Me.PNM_y(ii) = Me.obj_Select.GetWidgetRect(0).Y - 170 + (Me.obj_Select.GetWidgetRect(1).Y - Me.obj_Select.GetWidgetRect(0).Y) * wnn_TempNum \ 10
+        Next
+
+        Me.nn_PNM_y = Me.PNM_y(0)
+        Me.nn_PNM_y_Goal = Me.PNM_y(0)
+        Me.nn_IdleStartTicks = 0
+
+        Me.nn_ButtonClicking = -1
+
+        AudioPlayer.wn()
+
+        Dim wAL_BackMusic As New ArrayList
+
+        ' Only BGM_00 of CommonSetting is read: "7" plays BGM_07.sgs. An unparsable value leaves
+        ' no track and quits.
+        Dim wstr_BGM_CS As String = RecordCache.GetValue("CommonSetting", "BGM_" & 0.ToString.PadLeft(2, CChar("0")), "00", GameSettings.SettingFilePath)
+        Dim wnn_BackMusic As Integer
+        If 0 < wstr_BGM_CS.Length AndAlso Integer.TryParse(wstr_BGM_CS, wnn_BackMusic) Then
+
+            Dim wstr_BGMPath As String = System.IO.Path.Combine(GameSettings.SoundFolder, "BGM_" & wnn_BackMusic.ToString.PadLeft(2, CChar("0")) & ".sgs")
+
+            AudioPlayer.wn(System.IO.Path.GetFileNameWithoutExtension(wstr_BGMPath), wstr_BGMPath, GlobalData.ActiveSession.BgmVolume)
+            wAL_BackMusic.Add(wnn_BackMusic)
+        End If
+
+        If wAL_BackMusic.Count < 1 Then
+            QuitGame()
+        End If
+
+        AudioPlayer.BgmTracks = CType(wAL_BackMusic.ToArray(GetType(Integer)), Integer())
+
+        AudioPlayer.wn(0)
+
+        Me.InitFrameTiming(False)
+
+        Me.FadeIn()
+
+    End Sub
+
+
+    Private Sub InitFrameTiming(ByVal bln_RandomBattleBG As Boolean)
+        Dim wnn_RandomBattleBGRET As Integer
+
+        ' Tries at most five SpawnRates positions, wrapping to 0, for a positive entry, and falls
+        ' back to nn_BGM = 1. Both calls in this class pass False.
+        If bln_RandomBattleBG Then
+
+            wnn_RandomBattleBGRET = 5
+
+            Do While wnn_RandomBattleBGRET > 0
+                Me.nn_BGMIndex += 1
+                If Me.nn_BGMIndex >= GlobalData.ActiveSession.SpawnRates.Length Then Me.nn_BGMIndex = 0
+
+                If GlobalData.ActiveSession.SpawnRates(Me.nn_BGMIndex) > 0 Then
+                    Exit Do
+                End If
+                wnn_RandomBattleBGRET -= 1
+            Loop
+
+            If wnn_RandomBattleBGRET = 0 Then
+                Me.nn_BGM = 1
+            Else
+                Me.nn_BGM = GlobalData.ActiveSession.SpawnRates(Me.nn_BGMIndex)
+            End If
+        Else
+            Me.nn_BGMIndex = 0
+            Me.nn_BGM = 1
+        End If
+
+        ReDim GlobalData.ActiveSession.OtherFlags(30 - 1)
+        For ii As Integer = 0 To GlobalData.ActiveSession.OtherFlags.Length - 1
+            GlobalData.ActiveSession.OtherFlags(ii) = False
+        Next
+
+        ' 30 logic slots of 33.3 ms each per second, independent of TimeLimit.
+        Me.nn_SystemFrameRate = 1000 / 30
+
+        ' Expects TimeLimit of at least 1; only the constructor clamps it.
+        ReDim GlobalData.ActiveSession.Flags(GlobalData.ActiveSession.TimeLimit - 1)
+        For ii As Integer = 0 To GlobalData.ActiveSession.Flags.Length - 1
+            GlobalData.ActiveSession.Flags(ii) = False
+        Next
+        Me.nn_SPSIntervalMS = 1000 / GlobalData.ActiveSession.TimeLimit
+
+        Me.obj_SystemFrameStopwatch.Reset()
+        Me.obj_SystemFrameStopwatch.Start()
+        Me.obj_SPSStopwatch.Reset()
+        Me.obj_SPSStopwatch.Start()
+        ' Stopped, not reset; SpsCheckTimer_Tick restarts it and zeros the counters.
+        Me.obj_FPSStopwatch.Stop()
+    End Sub
+End Class

@@ -1,0 +1,418 @@
+Imports System.IO
+Imports System.Security.Cryptography
+
+Friend Module RecordCache
+    '仮想INIファイル。すべて読み込んだ状態にする
+    Private cryptionData As New Hashtable
+    'AES暗号化用オブジェクト
+    Private cry As RijndaelManaged = Nothing
+
+	'仮想INIファイル読み込み
+	'「False」が返って来たら失敗。「True」で無事
+	Public Function LoadFile(ByVal fileName As String) As Boolean
+		If cryptionData.ContainsKey(fileName) = True Then Return False
+		If IO.File.Exists(fileName) = False Then Return False
+
+		Dim targetVirtualIniData As Hashtable
+        Dim key As String = "None"		'セクション名
+        Dim innerKey As String = "None" '実際のキー名
+        Dim value As String = ""		'実際の値
+
+		'それぞれのハッシュを宣言
+		targetVirtualIniData = New Hashtable
+        Dim sectionHash As New Hashtable
+
+		Dim rc As Boolean = False
+
+
+		'仮想INIファイルに追加
+		cryptionData.Add(fileName, targetVirtualIniData)
+
+        Dim sgfkiki As Boolean
+        If Path.GetExtension(fileName).CompareTo(".sgf") = 0 _
+        OrElse Path.GetExtension(fileName).CompareTo(".sgfx") = 0 Then
+            sgfkiki = True
+            Dim sgftxt As String = Path.GetFileNameWithoutExtension(fileName)
+            If fileName.CompareTo(GameSettings.FileListPath) = 0 Then
+                Dim trypwstr6aa As String = ComputeFileHash(GameSettings.FileListPath)
+                If trypwstr6aa.CompareTo("6a89f62afb1f8fb72c16da69d7639c9e1056fb9252c8e4173ac43700d029aaf2c385a801381ae60a9b0ba978044d25d6b078ec1d8914e82577ea1b5359b2d115") <> 0 Then
+                    Environment.Exit(0)
+                End If
+            ElseIf sgftxt.CompareTo(Path.GetFileNameWithoutExtension(GameSettings.SettingFilePath)) = 0 Then
+            ElseIf sgftxt.CompareTo(Path.GetFileNameWithoutExtension(GameSettings.RankingFilePath)) = 0 Then
+            Else
+                If RecordCache.GetValue("SGF", sgftxt, "", GameSettings.FileListPath).CompareTo(ComputeFileHash(fileName)) <> 0 Then
+                    MessageBox.Show("Error:" & sgftxt)
+                    Environment.Exit(0)
+                End If
+            End If
+        Else
+            sgfkiki = False
+        End If
+
+		'ファイルオープン
+		Try
+
+			Dim sr As StreamReader = New StreamReader(fileName, GameSettings.TextEncoding)
+			While sr.Peek() >= 0			'ファイルが終わるまで繰り返し
+
+                'ファイル(.ini)から、1行読み込む
+                Dim dm As String = sr.ReadLine()
+                If sgfkiki = True Then
+                    dm = DecryptText(dm)
+                End If
+
+                If dm.Length > 0 Then
+                    If dm.IndexOf("["c) = 0 AndAlso dm.IndexOf("]"c) > 1 Then
+
+
+                        key = dm.Substring(1, dm.IndexOf("]"c) - 1)
+                        sectionHash = New Hashtable()
+                        If targetVirtualIniData.ContainsKey(key) = False Then
+                            rc = True
+                            targetVirtualIniData.Add(key, sectionHash)
+                        Else
+                            rc = False
+                        End If
+
+                    ElseIf rc = True AndAlso dm.IndexOf("="c) > 0 Then
+                        innerKey = dm.Substring(0, dm.IndexOf("="c))
+                        value = dm.Substring(dm.IndexOf("="c) + 1, dm.Length - dm.IndexOf("="c) - 1)
+                        sectionHash.Add(innerKey, value)
+                    End If
+                End If
+
+            End While
+
+            'ファイルクローズ
+            sr.Close()
+
+            Return True
+		Catch ex As Exception
+			Return False
+		End Try
+	End Function
+
+	'読み込み
+	Public Function GetValue(ByVal fileName As String, ByVal section As String, ByVal entry As String, ByVal retFileName As String) As String
+		If cryptionData.ContainsKey(retFileName) = False AndAlso LoadFile(retFileName) = False Then Return entry
+
+		Dim targetVirtualIniData As Hashtable = DirectCast(cryptionData(retFileName), Hashtable)
+		If targetVirtualIniData.ContainsKey(fileName) = False Then Return entry
+
+		targetVirtualIniData = DirectCast(targetVirtualIniData(fileName), Hashtable)
+		If targetVirtualIniData.ContainsKey(section) = False Then Return entry
+		Return targetVirtualIniData(section).ToString
+	End Function
+
+	'書き込み
+    Public Sub SetValue(ByVal fileName As String, ByVal section As String, ByVal entry As String, ByVal retFileName As String, ByVal sa As Boolean)
+        '保存の必要があるならTrue
+        Dim flg As Boolean = False
+        '仮想INIファイルがまだ読み込まれていない場合、読み込む
+        If cryptionData.ContainsKey(retFileName) = False AndAlso LoadFile(retFileName) = False Then
+            cryptionData.Add(retFileName, New Hashtable())
+            flg = True
+        End If
+
+        '対象ファイル(仮想INI)の取得
+        Dim targetVirtualIniData As Hashtable = DirectCast(cryptionData(retFileName), Hashtable)
+
+        '対象ファイルにセクションがなかったら追加
+        If targetVirtualIniData.ContainsKey(fileName) = False Then
+            targetVirtualIniData.Add(fileName, New Hashtable())
+            flg = True
+        End If
+
+        targetVirtualIniData = DirectCast(targetVirtualIniData(fileName), Hashtable)
+
+        'セクションの指定したエントリがなかったら追加
+        If targetVirtualIniData.ContainsKey(section) = False Then
+            targetVirtualIniData.Add(section, entry)
+            flg = True
+        ElseIf flg = True Then
+            targetVirtualIniData(section) = entry
+        ElseIf targetVirtualIniData(section).ToString.CompareTo(entry) <> 0 Then
+            flg = True
+            targetVirtualIniData(section) = entry
+        End If
+
+        '保存が必要な状況かつsaがtrueの場合
+        If flg = True AndAlso sa = True Then
+            SaveEncryptedIni(retFileName)
+        End If
+    End Sub
+
+    'オーバーロード
+    Public Sub SetAndSave(ByVal fileName As String, ByVal section As String, ByVal entry As String, ByVal retFileName As String)
+        SetValue(fileName, section, entry, retFileName, True)
+    End Sub
+
+    '仮想INIファイルを書き込む
+    Public Sub SaveIniFile(ByVal retFileName As String)
+        If cryptionData.ContainsKey(retFileName) = False AndAlso LoadFile(retFileName) = False Then
+            cryptionData.Add(retFileName, New Hashtable())
+        End If
+
+        '書き込む情報
+        Try
+            If Directory.Exists(GameSettings.IniFolder) = False Then
+                Try
+                    Directory.CreateDirectory(".ini")
+                Catch ex As Exception
+                    Return
+                End Try
+            End If
+            Dim sw As New StreamWriter(Path.Combine(GameSettings.IniFolder, Path.GetFileNameWithoutExtension(retFileName) & ".ini"), False, GameSettings.TextEncoding)
+            Dim targetVirtualIniData As Hashtable = DirectCast(cryptionData(retFileName), Hashtable)
+
+
+            Dim d As DictionaryEntry
+            Dim d2 As DictionaryEntry
+            Dim hash As Hashtable
+            Dim output As String
+
+            For Each d In targetVirtualIniData
+                hash = DirectCast(targetVirtualIniData(d.Key.ToString), Hashtable)
+                output = "[" & d.Key.ToString & "]"
+                sw.WriteLine(output)
+
+
+                For Each d2 In hash
+                    output = d2.Key.ToString & "=" & d2.Value.ToString
+                    sw.WriteLine(output)
+                Next
+
+            Next
+
+            sw.Close()
+        Catch ex As Exception
+
+        End Try
+
+    End Sub
+
+    '仮想INIファイルを書き込む
+    Public Sub SaveEncryptedIni(ByVal retFileName As String)
+        If cryptionData.ContainsKey(retFileName) = False AndAlso LoadFile(retFileName) = False Then
+            cryptionData.Add(retFileName, New Hashtable())
+        End If
+
+        '書き込む情報
+        Try
+            If Directory.Exists(GameSettings.DataFolder) = False Then
+                Try
+                    Directory.CreateDirectory(GameSettings.DataFolder)
+                Catch ex As Exception
+                    Return
+                End Try
+            End If
+
+            Dim sw As New StreamWriter(retFileName, False, GameSettings.TextEncoding)
+            Dim targetVirtualIniData As Hashtable = DirectCast(cryptionData(retFileName), Hashtable)
+
+
+            Dim d As DictionaryEntry
+            Dim d2 As DictionaryEntry
+            Dim hash As Hashtable
+            Dim output As String
+
+            For Each d In targetVirtualIniData
+                hash = DirectCast(targetVirtualIniData(d.Key.ToString), Hashtable)
+                output = "[" & d.Key.ToString & "]"
+                sw.WriteLine(EncryptText(output))
+
+
+                For Each d2 In hash
+                    sw.WriteLine(EncryptText(d2.Key.ToString & "=" & d2.Value.ToString))
+                Next
+
+            Next
+
+            sw.Close()
+        Catch ex As Exception
+
+        End Try
+
+    End Sub
+    '仮想INIファイルを書き込む
+    Public Sub SaveIndex()
+        LoadFile(GameSettings.FileListPath)
+        Dim list As New ArrayList
+        '書き込む情報
+        Dim d As DictionaryEntry
+        For Each d In cryptionData
+            If Path.GetExtension(d.Key.ToString).CompareTo(".sgf") = 0 AndAlso IO.File.Exists(d.Key.ToString) = False Then
+                SaveEncryptedIni(d.Key.ToString)
+                list.Add("SGF," & Path.GetFileNameWithoutExtension(d.Key.ToString) & "," & ComputeFileHash(d.Key.ToString) & "," & GameSettings.FileListPath)
+            End If
+        Next
+
+        Dim templist As String
+        If list.Count > 0 Then
+            For Each templist In list
+                Dim txt() As String = Split(templist, ",")
+                If txt(1).CompareTo(Path.GetFileNameWithoutExtension(GameSettings.SettingFilePath)) <> 0 _
+                AndAlso txt(1).CompareTo(Path.GetFileNameWithoutExtension(GameSettings.RankingFilePath)) <> 0 Then
+                    SetAndSave(txt(0), txt(1), txt(2), txt(3))
+                End If
+            Next
+            SaveEncryptedIni(GameSettings.FileListPath)
+            SetAndSave("List", Path.GetFileNameWithoutExtension(GameSettings.FileListPath), ComputeFileHash(GameSettings.FileListPath), System.IO.Path.Combine(Application.StartupPath, "このファイルは削除すること.ini"))
+        End If
+
+    End Sub
+
+    ''' <summary>
+	''' SHA512によるハッシュ値の生成
+	''' </summary>
+	''' <param name="cryptionPath"></param>
+	''' <returns></returns>
+	Public Function ComputeFileHash(ByVal cryptionPath As String) As String
+		If File.Exists(cryptionPath) = True Then
+			Dim checkSum As String
+            Try
+                Dim fs As New FileStream(cryptionPath, FileMode.Open, FileAccess.Read)
+                Dim sha As New System.Security.Cryptography.SHA512Managed()
+
+                Dim bs As Byte() = sha.ComputeHash(fs)
+                fs.Close()
+                Dim result As New System.Text.StringBuilder()
+                For Each b As Byte In bs
+                    result.Append(b.ToString("x2"))
+                Next
+                checkSum = result.ToString()
+                Return checkSum
+            Catch ex As Exception
+                Return ""
+            End Try
+        Else
+            Return ""
+        End If
+    End Function
+
+    ''' <summary>
+    ''' 暗号化する
+    ''' </summary>
+    Public Function EncryptText(ByVal str As String) As String
+        '気を利かせて自動生成
+        If cry Is Nothing Then InitCryption()
+
+        Dim strBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(str)
+        Dim encrypt As ICryptoTransform = cry.CreateEncryptor()
+
+        Dim encBytes As Byte() = encrypt.TransformFinalBlock(strBytes, 0, strBytes.Length)
+        encrypt.Dispose()
+
+        Return Convert.ToBase64String(encBytes)
+    End Function
+
+    ''' <summary>
+    ''' 暗号化する
+    ''' </summary>
+    Public Function EncryptFile(ByVal readFilePath As String, ByVal writeFilePath As String) As Boolean
+        If File.Exists(readFilePath) = False Then Return False
+        Dim writeFolder As String = Path.GetDirectoryName(writeFilePath)
+        If writeFolder <> "" AndAlso IO.Directory.Exists(writeFolder) = False Then Directory.CreateDirectory(writeFolder)
+        '気を利かせて自動生成
+        If cry Is Nothing Then InitCryption()
+
+        Try
+            Dim destFile As New FileStream(writeFilePath, FileMode.Create, FileAccess.Write)
+            Dim encrypt As ICryptoTransform = cry.CreateEncryptor(cry.Key, cry.IV)
+            Dim cse As New CryptoStream(destFile, encrypt, CryptoStreamMode.Write)
+
+            Dim readFile As New FileStream(readFilePath, FileMode.Open, FileAccess.Read)
+            Dim buffer As Byte() = New Byte(1023) {}
+            Dim readLen As Integer
+            Do
+                readLen = readFile.Read(buffer, 0, buffer.Length)
+                If readLen = 0 Then Exit Do
+                cse.Write(buffer, 0, readLen)
+            Loop
+
+            readFile.Close()
+            cse.Close()
+            encrypt.Dispose()
+            destFile.Close()
+            Return True
+        Catch ex As Exception
+            Return False
+        End Try
+
+    End Function
+
+    ''' <summary>
+    ''' 復号化して画像を読み込む
+    ''' </summary>
+    Public Function LoadBitmap(ByVal readFilePath As String) As Bitmap
+        If File.Exists(readFilePath) = False Then
+            Environment.Exit(0)
+            Return New Bitmap(1, 1)
+        End If
+        If GetValue("SGI", Path.GetFileNameWithoutExtension(readFilePath), "", GameSettings.FileListPath).CompareTo(ComputeFileHash(readFilePath)) <> 0 Then
+            Environment.Exit(0)
+            Return New Bitmap(1, 1)
+        End If
+        '気を利かせて自動生成
+        If cry Is Nothing Then InitCryption()
+
+		Try
+			Dim sourceFile As New FileStream(readFilePath, FileMode.Open, FileAccess.Read)
+			Dim decrypt As ICryptoTransform = cry.CreateDecryptor(cry.Key, cry.IV)
+			Dim cse As New CryptoStream(sourceFile, decrypt, CryptoStreamMode.Read)
+
+            Dim newBitmap As Bitmap
+            Dim ms As New MemoryStream()
+            Dim readBytes As Byte() = New Byte(1023) {}
+			Dim readSize As Integer
+			Do
+                readSize = cse.Read(readBytes, 0, readBytes.Length)
+                If readSize = 0 Then Exit Do
+                ms.Write(readBytes, 0, readSize)
+            Loop
+            newBitmap = New Bitmap(ms)
+            ms.Close()
+            cse.Close()
+            decrypt.Dispose()
+            sourceFile.Close()
+            Return newBitmap
+        Catch ex As Exception
+            Environment.Exit(0)
+            Return New Bitmap(1, 1)
+        Finally
+		End Try
+	End Function
+
+	''' <summary>
+	''' 復号化
+	''' </summary>
+	Public Function DecryptText(ByVal str As String) As String
+		'気を利かせて自動生成
+        If cry Is Nothing Then InitCryption()
+
+        Dim strBytes As Byte() = System.Convert.FromBase64String(str)
+        Dim decrypt As ICryptoTransform = cry.CreateDecryptor()
+        Dim decBytes As Byte()
+        Try
+            decBytes = decrypt.TransformFinalBlock(strBytes, 0, strBytes.Length)
+        Catch ex As Exception
+            decBytes = System.Text.Encoding.UTF8.GetBytes("")
+            MessageBox.Show(str & vbCrLf & ex.ToString)
+        End Try
+
+        decrypt.Dispose()
+
+        Return System.Text.Encoding.UTF8.GetString(decBytes)
+    End Function
+
+    '暗号化するためのIVとパスワード hashAlgorisumで強化
+    Private Sub InitCryption()
+        cry = New RijndaelManaged()
+        Dim saly As Byte() = System.Text.Encoding.UTF8.GetBytes("SALT_PLACEHOLDER")
+        Dim pas As New Security.Cryptography.Rfc2898DeriveBytes("PASSWORD_PLACEHOLDER", saly)
+        pas.IterationCount = 1000
+        cry.Key = pas.GetBytes(cry.KeySize \ 8)
+        cry.IV = pas.GetBytes(cry.BlockSize \ 8)
+	End Sub
+End Module
