@@ -178,7 +178,7 @@ Partial Module AudioPlayer
                 If nextBgmIndex < 0 OrElse nextBgmIndex >= BgmTracks.Length Then
                     ' An out-of-range next index, such as -1, stops the current track instead of
                     ' starting a new one.
-                    StopMusic("BGM_" & BgmTracks(currentBgmIndex).ToString.PadLeft(2, "0"c))
+                    StopBgm()
                 Else
                     SetVolume("BGM_" & BgmTracks(nextBgmIndex).ToString.PadLeft(2, "0"c), GlobalData.ActiveSession.BgmVolume)
                 End If
@@ -200,4 +200,99 @@ Partial Module AudioPlayer
             PlayMusic("BGM_" & BgmTracks(currentBgmIndex).ToString.PadLeft(2, "0"c))
         End If
     End Sub
+
+    ''' <summary>
+    ''' Volume is 0 to 100 as in the settings. MCI's MPEGVideo scale is 0 to 1000, so it is sent times 10.
+    ''' </summary>
+    Private Sub SetVolume(ByVal name As String, ByVal volume As Integer)
+        Dim command As String = "setaudio " & name & " volume to " & (volume * 10).ToString
+        mciSendString(command, Nothing, 0, IntPtr.Zero)
+    End Sub
+
+    'BGMを開く
+    Public Sub wn(ByVal name As String, ByVal filePath As String, ByVal volume As Integer)
+        If musicTable Is Nothing Then
+            musicTable = New Hashtable
+        ElseIf musicTable.ContainsKey(name) Then
+            Exit Sub
+        End If
+        ' As with effects, a missing file is recorded as False and never sent to MCI.
+        Dim exists As Boolean = File.Exists(filePath)
+        musicTable.Add(name, exists)
+        If Not exists Then
+            Exit Sub
+        End If
+        Dim command As String = "open """ & filePath & """ type MPEGVideo alias " & name
+        mciSendString(command, Nothing, 0, IntPtr.Zero)
+        If volume < 0 OrElse 100 < volume Then
+            volume = 100
+        End If
+        SetVolume(name, volume)
+    End Sub
+
+    'BGMをすべて止めて閉じる
+    Public Sub wn()
+        If musicTable IsNot Nothing Then
+            For Each entry As DictionaryEntry In musicTable
+                If CBool(entry.Value) Then
+                    mciSendString("stop " & entry.Key.ToString, Nothing, 0, IntPtr.Zero)
+                    mciSendString("close " & entry.Key.ToString, Nothing, 0, IntPtr.Zero)
+                End If
+            Next
+            musicTable.Clear()
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Asks UpdateBgm for track index of BgmTracks. The current track fades over the next 60 calls
+    ''' first. An index outside BgmTracks, such as -1 or -3, fades to silence and stops the track.
+    ''' </summary>
+    Public Sub PlayBgm(ByVal index As Integer)
+        nextBgmIndex = index
+        fadeCount = 60
+    End Sub
+
+    ''' <summary>
+    ''' Result jingle, 1 for a win and 2 for a loss: track index of BgmTracks starts on the next
+    ''' UpdateBgm without a fade, after the current track is stopped.
+    ''' </summary>
+    Public Sub PlayResultJingle(ByVal index As Integer)
+        StopBgm()
+        nextBgmIndex = index
+        fadeCount = 0
+    End Sub
+
+    ''' <summary>
+    ''' Called by UpdateBgm for the current track, so a track that has run out starts again.
+    ''' </summary>
+    Private Sub PlayMusic(ByVal name As String)
+        If musicTable Is Nothing OrElse Not musicTable.ContainsKey(name) OrElse Not CBool(musicTable(name)) Then
+            Exit Sub
+        End If
+        Dim status As New StringBuilder(255)
+        mciSendString("status " & name & " mode", status, 255, IntPtr.Zero)
+        If status.ToString.CompareTo("stopped") = 0 Then
+            mciSendString("play " & name & " from 0", Nothing, 0, IntPtr.Zero)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Number of opened music tracks that are playing. Screens wait for 0, which comes once a fade
+    ''' to silence has stopped the track.
+    ''' </summary>
+    Public Function GetPlayingCount() As Integer
+        Dim count As Integer = 0
+        If musicTable IsNot Nothing Then
+            Dim status As New StringBuilder(255)
+            For Each entry As DictionaryEntry In musicTable
+                If CBool(entry.Value) Then
+                    mciSendString("status " & entry.Key.ToString & " mode", status, 255, IntPtr.Zero)
+                    If status.ToString.CompareTo("playing") = 0 Then
+                        count += 1
+                    End If
+                End If
+            Next
+        End If
+        Return count
+    End Function
 End Module

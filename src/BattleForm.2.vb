@@ -9,17 +9,17 @@ Partial Public Class BattleForm
     ''' which compares by the current culture, and an unknown kind does nothing.
     ''' </summary>
     Private Sub ProcessEvent()
-        If Me._animator.TryDequeue(GlobalData.StartTicks, GlobalData.ActiveSession) Then
-            If Me._animator.Kind.CompareTo("Com") = 0 Then
+        If Me._animator.TryGetNextEvent(GlobalData.StartTicks, GlobalData.ActiveSession) Then
+            If Me._animator._eventType.CompareTo("Com") = 0 Then
                 Dim msgAlpha As Integer = 0
                 ' This key includes X, so the same text at different X values is cached
                 ' separately. The same key must be used in CommitCache and QueueTextEffect.
-                If Not TextEffects.HasCache(Me._animator.X & "," & Me._animator.Dsc) Then
+                If Not TextEffects.HasCache(Me._animator._unitId & "," & Me._animator._text) Then
                     Dim ic As Graphics = TextEffects.CreateCache(New Rectangle(0, 0, 140, 80))
                     Dim isUsingFace As Boolean
                     ' The length check guards Substring against descriptions shorter than two
                     ' characters.
-                    If (Me._animator.Dsc.Length >= 2 AndAlso Me._animator.Dsc.Substring(0, 2).CompareTo("心&") = 0) Then
+                    If (Me._animator._text.Length >= 2 AndAlso Me._animator._text.Substring(0, 2).CompareTo("心&") = 0) Then
                         isUsingFace = False
                     Else
                         isUsingFace = True
@@ -49,7 +49,7 @@ Partial Public Class BattleForm
                         ' border does not cut across where they overlap.
                         TextEffects.DrawEllipse(ic, New Rectangle(21, 38, 15, 15), 0, GameSettings.PaleGrayColor)
                     End If
-                    Dim ss() As String = Split(Me._animator.Dsc, "+")
+                    Dim ss() As String = Split(Me._animator._text, "+")
                     If (Not isUsingFace) Then
                         ' Drops the two-character "心&" marker so it is not printed. Only the first
                         ' segment carries it.
@@ -81,28 +81,28 @@ Partial Public Class BattleForm
                         TextEffects.DrawText(ic, "".PadLeft((20 - ShiftJisText.ByteCountShiftJis(ss(1))) \ 2, " "c) & ss(1), New Font("ＭＳ ゴシック", 9), GameSettings.DarkGrayColor, 6, 19)
                         TextEffects.DrawText(ic, "".PadLeft(20 - ShiftJisText.ByteCountShiftJis(ss(2)), " "c) & ss(2), New Font("ＭＳ ゴシック", 9), GameSettings.DarkGrayColor, 6, 35)
                     End If
-                    TextEffects.CommitCache(Me._animator.X & "," & Me._animator.Dsc)
+                    TextEffects.StoreCachedImage(Me._animator._unitId & "," & Me._animator._text)
                     ' Display time grows by three quarters of Lng for each extra line. With Lng =
                     ' 40 and three lines, 40 + 2*40*0.75 = 100. Convert.ToInt32 rounds halves to
                     ' even, so Lng = 6 with two lines gives 6 + 4 (from 4.5), not 6 + 5.
-                    msgAlpha = Me._animator.Lng + Convert.ToInt32((ss.Length - 1) * Me._animator.Lng * 0.75)
+                    msgAlpha = Me._animator._delayTime + Convert.ToInt32((ss.Length - 1) * Me._animator._delayTime * 0.75)
                 Else
                     ' On a cache hit the line count is taken again from Dsc, so the time matches
                     ' the first showing. The stripped prefix never changes the count because it
                     ' sits inside the first segment.
-                    msgAlpha = Me._animator.Lng + Convert.ToInt32((Split(Me._animator.Dsc, "+").Length - 1) * Me._animator.Lng * 0.75)
+                    msgAlpha = Me._animator._delayTime + Convert.ToInt32((Split(Me._animator._text, "+").Length - 1) * Me._animator._delayTime * 0.75)
                 End If
                 ' The balloon is cached even when LogDSC is off. Only the queuing depends on it.
-                If GlobalData.ActiveSession.LogDSC Then
-                    Me._controller.QueueTextEffect(990, Me._animator.X & "," & Me._animator.Dsc, msgAlpha, New Point(64, -10), New Point(0, 0), Me._animator.Fnt)
+                If GlobalData.ActiveSession.EnableRanking Then
+                    Me._controller.QueueTextEffect(990, Me._animator._unitId & "," & Me._animator._text, msgAlpha, New Point(64, -10), New Point(0, 0), Me._animator._animationIndex)
                 End If
-            ElseIf Me._animator.Kind.CompareTo("Unit") = 0 Then
+            ElseIf Me._animator._eventType.CompareTo("Unit") = 0 Then
                 Dim unitMsgAlpha As Integer = 0
                 ' Same layout as the Com branch, but keyed by Kind, so one image serves every X.
-                If Not TextEffects.HasCache(Me._animator.Kind & "," & Me._animator.Dsc) Then
+                If Not TextEffects.HasCache(Me._animator._eventType & "," & Me._animator._text) Then
                     Dim ic As Graphics = TextEffects.CreateCache(New Rectangle(0, 0, 140, 80))
                     Dim isUsingFace As Boolean
-                    If (Me._animator.Dsc.Length >= 2 AndAlso Me._animator.Dsc.Substring(0, 2).CompareTo("心&") = 0) Then
+                    If (Me._animator._text.Length >= 2 AndAlso Me._animator._text.Substring(0, 2).CompareTo("心&") = 0) Then
                         isUsingFace = False
                     Else
                         isUsingFace = True
@@ -122,7 +122,7 @@ Partial Public Class BattleForm
                         TextEffects.DrawRoundRect(ic, New Rectangle(0, 0, 140, 50), 10, 2, Color.Black)
                         TextEffects.DrawEllipse(ic, New Rectangle(21, 38, 15, 15), 0, GameSettings.PaleGrayColor)
                     End If
-                    Dim ss() As String = Split(Me._animator.Dsc, "+")
+                    Dim ss() As String = Split(Me._animator._text, "+")
                     If (Not isUsingFace) Then
                         ss(0) = ss(0).Substring(2, ss(0).Length - 2)
                     End If
@@ -142,18 +142,18 @@ Partial Public Class BattleForm
                         TextEffects.DrawText(ic, "".PadLeft((20 - ShiftJisText.ByteCountShiftJis(ss(1))) \ 2, " "c) & ss(1), New Font("ＭＳ ゴシック", 9), GameSettings.DarkGrayColor, 6, 19)
                         TextEffects.DrawText(ic, "".PadLeft(20 - ShiftJisText.ByteCountShiftJis(ss(2)), " "c) & ss(2), New Font("ＭＳ ゴシック", 9), GameSettings.DarkGrayColor, 6, 35)
                     End If
-                    TextEffects.CommitCache(Me._animator.Kind & "," & Me._animator.Dsc)
-                    unitMsgAlpha = Me._animator.Lng + Convert.ToInt32((ss.Length - 1) * Me._animator.Lng * 0.75)
+                    TextEffects.StoreCachedImage(Me._animator._eventType & "," & Me._animator._text)
+                    unitMsgAlpha = Me._animator._delayTime + Convert.ToInt32((ss.Length - 1) * Me._animator._delayTime * 0.75)
                 Else
-                    unitMsgAlpha = Me._animator.Lng + Convert.ToInt32((Split(Me._animator.Dsc, "+").Length - 1) * Me._animator.Lng * 0.75)
+                    unitMsgAlpha = Me._animator._delayTime + Convert.ToInt32((Split(Me._animator._text, "+").Length - 1) * Me._animator._delayTime * 0.75)
                 End If
-                If GlobalData.ActiveSession.LogDSC Then
+                If GlobalData.ActiveSession.EnableRanking Then
                     ' X gives the horizontal position of this balloon.
-                    Me._controller.QueueTextEffect(991, Me._animator.Kind & "," & Me._animator.Dsc, unitMsgAlpha, New Point(Me._animator.X, 0), New Point(0, 0), 2)
+                    Me._controller.QueueTextEffect(991, Me._animator._eventType & "," & Me._animator._text, unitMsgAlpha, New Point(Me._animator._unitId, 0), New Point(0, 0), 2)
                 End If
-            ElseIf Me._animator.Kind.CompareTo("Enemy") = 0 Then
+            ElseIf Me._animator._eventType.CompareTo("Enemy") = 0 Then
                 Dim eneMsgAlpha As Integer = 0
-                If Not TextEffects.HasCache(Me._animator.Kind & "," & Me._animator.Dsc) Then
+                If Not TextEffects.HasCache(Me._animator._eventType & "," & Me._animator._text) Then
                     Dim ic As Graphics = TextEffects.CreateCache(New Rectangle(0, 0, 140, 80))
                     TextEffects.DrawRoundRect(ic, New Rectangle(0, 0, 140, 50), 10, 0, Color.White)
                     TextEffects.DrawRoundRect(ic, New Rectangle(0, 0, 140, 50), 10, 2, Color.Black)
@@ -161,7 +161,7 @@ Partial Public Class BattleForm
                     Dim more() As Point = New Point() {New Point(19, 49), New Point(18, 56), New Point(10, 64), New Point(28, 56), New Point(41, 49)}
                     ic.FillClosedCurve(Brushes.White, moreBack)
                     ic.DrawCurve(New Pen(Brushes.Black), more)
-                    Dim ss() As String = Split(Me._animator.Dsc, "+")
+                    Dim ss() As String = Split(Me._animator._text, "+")
                     If ss.Length = 1 Then
                         TextEffects.DrawText(ic, "".PadLeft((20 - ShiftJisText.ByteCountShiftJis(ss(0))) \ 2, " "c) & ss(0), New Font("ＭＳ ゴシック", 9), GameSettings.LightGrayColor, 7, 19)
                         TextEffects.DrawText(ic, "".PadLeft((20 - ShiftJisText.ByteCountShiftJis(ss(0))) \ 2, " "c) & ss(0), New Font("ＭＳ ゴシック", 9), GameSettings.DarkGrayColor, 6, 18)
@@ -178,32 +178,32 @@ Partial Public Class BattleForm
                         TextEffects.DrawText(ic, "".PadLeft((20 - ShiftJisText.ByteCountShiftJis(ss(1))) \ 2, " "c) & ss(1), New Font("ＭＳ ゴシック", 9), GameSettings.DarkGrayColor, 6, 19)
                         TextEffects.DrawText(ic, "".PadLeft(20 - ShiftJisText.ByteCountShiftJis(ss(2)), " "c) & ss(2), New Font("ＭＳ ゴシック", 9), GameSettings.DarkGrayColor, 6, 35)
                     End If
-                    TextEffects.CommitCache(Me._animator.Kind & "," & Me._animator.Dsc)
-                    eneMsgAlpha = Me._animator.Lng + Convert.ToInt32((ss.Length - 1) * Me._animator.Lng * 0.75)
+                    TextEffects.StoreCachedImage(Me._animator._eventType & "," & Me._animator._text)
+                    eneMsgAlpha = Me._animator._delayTime + Convert.ToInt32((ss.Length - 1) * Me._animator._delayTime * 0.75)
                 Else
-                    eneMsgAlpha = Me._animator.Lng + Convert.ToInt32((Split(Me._animator.Dsc, "+").Length - 1) * Me._animator.Lng * 0.75)
+                    eneMsgAlpha = Me._animator._delayTime + Convert.ToInt32((Split(Me._animator._text, "+").Length - 1) * Me._animator._delayTime * 0.75)
                 End If
                 ' The balloon attaches to the first active unit of wave X. If there is none,
                 ' nothing is queued, although the image stays cached.
                 For i = 0 To Me._activeUnits.Length - 1
-                    If Me._activeUnits(i).IsActive() AndAlso Me._activeUnits(i).WaveNo() = Me._animator.X Then
-                        If GlobalData.ActiveSession.LogDSC Then
+                    If Me._activeUnits(i).IsAlive() AndAlso Me._activeUnits(i).GetRewardValue() = Me._animator._unitId Then
+                        If GlobalData.ActiveSession.EnableRanking Then
                             ' Passes the unit's index and wave number as the point, not pixel
                             ' coordinates.
-                            Me._controller.QueueTextEffect(992, Me._animator.Kind & "," & Me._animator.Dsc, eneMsgAlpha, New Point(i, Me._activeUnits(i).WaveNo()), New Point(0, 0), 2)
+                            Me._controller.QueueTextEffect(992, Me._animator._eventType & "," & Me._animator._text, eneMsgAlpha, New Point(i, Me._activeUnits(i).GetRewardValue()), New Point(0, 0), 2)
                             Exit For
                         Else
                             Exit For
                         End If
                     End If
                 Next i
-            ElseIf Me._animator.Kind.CompareTo("Message") = 0 Then
+            ElseIf Me._animator._eventType.CompareTo("Message") = 0 Then
                 Dim msgAlpha As Integer = 0
                 ' Chooses the balloon style from the two-character prefix. 心& draws circles, 言&
                 ' draws a tail and 文& draws a plain box.
-                If Not TextEffects.HasCache(Me._animator.Kind & "," & Me._animator.Dsc) Then
+                If Not TextEffects.HasCache(Me._animator._eventType & "," & Me._animator._text) Then
                     Dim ic As Graphics
-                    If (Me._animator.Dsc.Length >= 2 AndAlso Me._animator.Dsc.Substring(0, 2).CompareTo("心&") = 0) Then
+                    If (Me._animator._text.Length >= 2 AndAlso Me._animator._text.Substring(0, 2).CompareTo("心&") = 0) Then
                         ic = TextEffects.CreateCache(New Rectangle(0, 0, 140, 80))
                         TextEffects.DrawEllipses(ic, New Rectangle() {New Rectangle(20, 37, 16, 16), New Rectangle(16, 52, 10, 10), New Rectangle(16, 52, 10, 10), New Rectangle(10, 60, 5, 5), New Rectangle(10, 60, 5, 5)}, New Integer() {1, 0, 1, 0, 1}, New Color() {Color.Black, GameSettings.PaleGrayColor, Color.Black, GameSettings.PaleGrayColor, Color.Black})
 
@@ -211,7 +211,7 @@ Partial Public Class BattleForm
                         TextEffects.DrawRoundRect(ic, New Rectangle(0, 0, 140, 50), 10, 2, Color.Black)
                         TextEffects.DrawEllipse(ic, New Rectangle(21, 38, 15, 15), 0, GameSettings.PaleGrayColor)
 
-                    ElseIf (Me._animator.Dsc.Length >= 2 AndAlso Me._animator.Dsc.Substring(0, 2).CompareTo("言&") = 0) Then
+                    ElseIf (Me._animator._text.Length >= 2 AndAlso Me._animator._text.Substring(0, 2).CompareTo("言&") = 0) Then
                         ic = TextEffects.CreateCache(New Rectangle(0, 0, 140, 80))
                         TextEffects.DrawRoundRect(ic, New Rectangle(0, 0, 140, 50), 10, 0, Color.White)
                         TextEffects.DrawRoundRect(ic, New Rectangle(0, 0, 140, 50), 10, 2, Color.Black)
@@ -221,7 +221,7 @@ Partial Public Class BattleForm
                         ic.FillClosedCurve(Brushes.White, moreBack)
                         ic.DrawCurve(New Pen(Brushes.Black), more)
 
-                    ElseIf (Me._animator.Dsc.Length >= 2 AndAlso Me._animator.Dsc.Substring(0, 2).CompareTo("文&") = 0) Then
+                    ElseIf (Me._animator._text.Length >= 2 AndAlso Me._animator._text.Substring(0, 2).CompareTo("文&") = 0) Then
                         ic = TextEffects.CreateCache(New Rectangle(0, 0, 140, 80))
                         TextEffects.DrawRoundRect(ic, New Rectangle(0, 0, 140, 50), 10, 0, Color.White)
 
@@ -231,7 +231,7 @@ Partial Public Class BattleForm
                         ' queuing anything.
                         Exit Sub
                     End If
-                    Dim ss() As String = Split(Me._animator.Dsc, "+")
+                    Dim ss() As String = Split(Me._animator._text, "+")
                     ' Every path that reaches here has a two-character prefix, so the strip is
                     ' done unconditionally.
                     ss(0) = ss(0).Substring(2, ss(0).Length - 2)
@@ -251,76 +251,76 @@ Partial Public Class BattleForm
                         TextEffects.DrawText(ic, "".PadLeft((20 - ShiftJisText.ByteCountShiftJis(ss(1))) \ 2, " "c) & ss(1), New Font("ＭＳ ゴシック", 9), GameSettings.DarkGrayColor, 6, 19)
                         TextEffects.DrawText(ic, "".PadLeft(20 - ShiftJisText.ByteCountShiftJis(ss(2)), " "c) & ss(2), New Font("ＭＳ ゴシック", 9), GameSettings.DarkGrayColor, 6, 35)
                     End If
-                    TextEffects.CommitCache(Me._animator.Kind & "," & Me._animator.Dsc)
-                    msgAlpha = Me._animator.Lng + Convert.ToInt32((ss.Length - 1) * Me._animator.Lng * 0.75)
+                    TextEffects.StoreCachedImage(Me._animator._eventType & "," & Me._animator._text)
+                    msgAlpha = Me._animator._delayTime + Convert.ToInt32((ss.Length - 1) * Me._animator._delayTime * 0.75)
                 Else
-                    msgAlpha = Me._animator.Lng + Convert.ToInt32((Split(Me._animator.Dsc, "+").Length - 1) * Me._animator.Lng * 0.75)
+                    msgAlpha = Me._animator._delayTime + Convert.ToInt32((Split(Me._animator._text, "+").Length - 1) * Me._animator._delayTime * 0.75)
                 End If
-                If GlobalData.ActiveSession.LogDSC Then
-                    Me._controller.QueueTextEffect(990, Me._animator.Kind & "," & Me._animator.Dsc, msgAlpha, New Point(Me._animator.X, Me._animator.Y), New Point(0, 0), 2)
+                If GlobalData.ActiveSession.EnableRanking Then
+                    Me._controller.QueueTextEffect(990, Me._animator._eventType & "," & Me._animator._text, msgAlpha, New Point(Me._animator._unitId, Me._animator._amount), New Point(0, 0), 2)
                 End If
-            ElseIf Me._animator.Kind.CompareTo("Quake") = 0 Then
+            ElseIf Me._animator._eventType.CompareTo("Quake") = 0 Then
                 ' X is passed straight through as the argument for the screen shake and sound.
-                Me._controller.PlayHitSound(Me._animator.X)
-            ElseIf Me._animator.Kind.CompareTo("H") = 0 Then
-                Me.TransformUnit(Me._animator.X)
-            ElseIf Me._animator.Kind.CompareTo("EnemyReborn") = 0 Then
+                Me._controller.PlayHitSound(Me._animator._unitId)
+            ElseIf Me._animator._eventType.CompareTo("H") = 0 Then
+                Me.OccurHiddenEvent(Me._animator._unitId)
+            ElseIf Me._animator._eventType.CompareTo("EnemyReborn") = 0 Then
                 ' Only the first active unit of wave X is revived.
                 For ipp = 0 To Me._activeUnits.Length - 1
-                    If Me._activeUnits(ipp).IsActive() AndAlso Me._activeUnits(ipp).WaveNo() = Me._animator.X Then
-                        Me._activeUnits(ipp).Revive(Me._controller, Me._cellGrid, Me._baseTemplates)
+                    If Me._activeUnits(ipp).IsAlive() AndAlso Me._activeUnits(ipp).GetRewardValue() = Me._animator._unitId Then
+                        Me._activeUnits(ipp).ResolveAction(Me._controller, Me._cellGrid, Me._baseTemplates)
                         Exit For
                     End If
                 Next ipp
-            ElseIf Me._animator.Kind.CompareTo("EnemyRebornAll") = 0 Then
+            ElseIf Me._animator._eventType.CompareTo("EnemyRebornAll") = 0 Then
                 ' Every active unit of wave X is revived.
                 For ipp = 0 To Me._activeUnits.Length - 1
-                    If Me._activeUnits(ipp).IsActive() AndAlso Me._activeUnits(ipp).WaveNo() = Me._animator.X Then
-                        Me._activeUnits(ipp).Revive(Me._controller, Me._cellGrid, Me._baseTemplates)
+                    If Me._activeUnits(ipp).IsAlive() AndAlso Me._activeUnits(ipp).GetRewardValue() = Me._animator._unitId Then
+                        Me._activeUnits(ipp).ResolveAction(Me._controller, Me._cellGrid, Me._baseTemplates)
                     End If
                 Next ipp
-            ElseIf Me._animator.Kind.CompareTo("EnemyKillAll") = 0 Then
+            ElseIf Me._animator._eventType.CompareTo("EnemyKillAll") = 0 Then
                 For ipp = 0 To Me._activeUnits.Length - 1
-                    If Me._activeUnits(ipp).IsActive() Then
+                    If Me._activeUnits(ipp).IsAlive() Then
                         ' X = -1 targets all active units, and any other value targets one wave
                         ' only.
-                        If Me._animator.X = -1 OrElse Me._animator.X = Me._activeUnits(ipp).WaveNo() Then
+                        If Me._animator._unitId = -1 OrElse Me._animator._unitId = Me._activeUnits(ipp).GetRewardValue() Then
                             ' The effect size is chosen by MaxHp: below 100000, below 1000000, or
                             ' above that.
-                            If Me._activeUnits(ipp).MaxHp() < 100000 Then
+                            If Me._activeUnits(ipp).GetMaxHp() < 100000 Then
                                 ' The effect is queued at the unit's position before the unit is
                                 ' damaged and removed from its cell.
-                                Me._controller.QueueEffect(103, 0, 12, Me._activeUnits(ipp).Position(), New Point(0, 0), 2)
-                            ElseIf Me._activeUnits(ipp).MaxHp() < 1000000 Then
-                                Me._controller.QueueEffect(104, 0, 9, Me._activeUnits(ipp).Position(), New Point(0, 0), 2)
+                                Me._controller.QueueEffect(103, 0, 12, Me._activeUnits(ipp).GetAimPoint(), New Point(0, 0), 2)
+                            ElseIf Me._activeUnits(ipp).GetMaxHp() < 1000000 Then
+                                Me._controller.QueueEffect(104, 0, 9, Me._activeUnits(ipp).GetAimPoint(), New Point(0, 0), 2)
                             Else
-                                Me._controller.QueueEffect(105, 0, 7, Me._activeUnits(ipp).Position(), New Point(0, 0), 2)
+                                Me._controller.QueueEffect(105, 0, 7, Me._activeUnits(ipp).GetAimPoint(), New Point(0, 0), 2)
                             End If
                             ' Deals exactly the current HP, so the unit drops to zero regardless
                             ' of defence rules inside TakeDamage.
-                            Me._activeUnits(ipp).TakeDamage(Me._activeUnits(ipp).Hp())
-                            Me._cellGrid(Me._activeUnits(ipp).CellX(), Me._activeUnits(ipp).CellY()).RemoveUnit(Me._activeUnits(ipp))
+                            Me._activeUnits(ipp).TakeFlatDamage(Me._activeUnits(ipp).GetHp())
+                            Me._cellGrid(Me._activeUnits(ipp).GetColumn(), Me._activeUnits(ipp).GetRow()).RemoveOccupant(Me._activeUnits(ipp))
                         End If
                     End If
                 Next ipp
                 ' These are the same three assignments as WaveEnd and should be kept in step with
                 ' them.
-                If Me._animator.X = -1 Then
+                If Me._animator._unitId = -1 Then
                     Me._entryIndex = Me._savedLines.Length - 1
                     Me._deaths = -1
                     Me._turnCount = 1
                 End If
-            ElseIf Me._animator.Kind.CompareTo("WaveEnd") = 0 Then
+            ElseIf Me._animator._eventType.CompareTo("WaveEnd") = 0 Then
                 ' Ends the wave when X matches _gridWidth or is -1. Any other X is ignored.
-                If Me._gridWidth = Me._animator.X OrElse Me._animator.X = -1 Then
+                If Me._gridWidth = Me._animator._unitId OrElse Me._animator._unitId = -1 Then
                     Me._entryIndex = Me._savedLines.Length - 1
                     Me._deaths = -1
                     Me._turnCount = 1
                 End If
-            ElseIf Me._animator.Kind.CompareTo("↑TeamBUnit") = 0 Then
+            ElseIf Me._animator._eventType.CompareTo("↑TeamBUnit") = 0 Then
                 ' Cached by Kind alone, so the width of _panelSlot1 at the first draw is kept.
-                If Not TextEffects.HasCache(Me._animator.Kind) Then
-                    Dim ic As Graphics = TextEffects.CreateCache(New Rectangle(0, 0, Me._panelSlot1.Canvas.Width, 50))
+                If Not TextEffects.HasCache(Me._animator._eventType) Then
+                    Dim ic As Graphics = TextEffects.CreateCache(New Rectangle(0, 0, Me._panelSlot1.Bounds.Width, 50))
                     For i = 0 To 4
                         ' The arrows are spaced 37 pixels apart, so cl is 27, 64, 101, 138, 175.
                         Dim cl As Integer = 27 + 5 * i + 32 * i, ct As Integer = 10
@@ -328,55 +328,55 @@ Partial Public Class BattleForm
                         ' before the coloured passes, or they would shift too and the offsets
                         ' would add up across iterations.
                         ic.TranslateTransform(2, 2)
-                        TextEffects.DrawArrow(ic, New Point() {New Point(cl, ct), New Point(cl + 1, ct - 1), New Point(cl - 1, ct - 1)}, New Point() {New Point(cl, ct + 32), New Point(cl - 10, ct + 12), New Point(cl + 10, ct + 12)}, 2, Color.Black)
+                        TextEffects.DrawLines(ic, New Point() {New Point(cl, ct), New Point(cl + 1, ct - 1), New Point(cl - 1, ct - 1)}, New Point() {New Point(cl, ct + 32), New Point(cl - 10, ct + 12), New Point(cl + 10, ct + 12)}, 2, Color.Black)
                         ic.TranslateTransform(-2, -2)
                         ' A 4-wide blue pass with a 2-wide white pass on top gives a blue-edged
                         ' white arrow. The order matters.
-                        TextEffects.DrawArrow(ic, New Point() {New Point(cl, ct), New Point(cl + 2, ct - 2), New Point(cl - 2, ct - 2)}, New Point() {New Point(cl, ct + 32), New Point(cl - 10, ct + 12), New Point(cl + 10, ct + 12)}, 4, Color.FromArgb(240, 0, 0, 255))
-                        TextEffects.DrawArrow(ic, New Point() {New Point(cl, ct), New Point(cl + 1, ct - 1), New Point(cl - 1, ct - 1)}, New Point() {New Point(cl, ct + 32), New Point(cl - 10, ct + 12), New Point(cl + 10, ct + 12)}, 2, Color.FromArgb(240, 255, 255, 255))
+                        TextEffects.DrawLines(ic, New Point() {New Point(cl, ct), New Point(cl + 2, ct - 2), New Point(cl - 2, ct - 2)}, New Point() {New Point(cl, ct + 32), New Point(cl - 10, ct + 12), New Point(cl + 10, ct + 12)}, 4, Color.FromArgb(240, 0, 0, 255))
+                        TextEffects.DrawLines(ic, New Point() {New Point(cl, ct), New Point(cl + 1, ct - 1), New Point(cl - 1, ct - 1)}, New Point() {New Point(cl, ct + 32), New Point(cl - 10, ct + 12), New Point(cl + 10, ct + 12)}, 2, Color.FromArgb(240, 255, 255, 255))
                     Next i
-                    TextEffects.CommitCache(Me._animator.Kind)
+                    TextEffects.StoreCachedImage(Me._animator._eventType)
                 End If
-                If GlobalData.ActiveSession.LogDSC Then
-                    Me._controller.QueueTextEffect(990, Me._animator.Kind, Me._animator.Lng, New Point(0, -20), New Point(0, 0), 6)
+                If GlobalData.ActiveSession.EnableRanking Then
+                    Me._controller.QueueTextEffect(990, Me._animator._eventType, Me._animator._delayTime, New Point(0, -20), New Point(0, 0), 6)
                 End If
-            ElseIf Me._animator.Kind.CompareTo("↓Guild") = 0 Then
-                If Not TextEffects.HasCache(Me._animator.Kind) Then
-                    Dim ic As Graphics = TextEffects.CreateCache(New Rectangle(0, 0, Me._panelSlot1.Canvas.Width, 50))
+            ElseIf Me._animator._eventType.CompareTo("↓Guild") = 0 Then
+                If Not TextEffects.HasCache(Me._animator._eventType) Then
+                    Dim ic As Graphics = TextEffects.CreateCache(New Rectangle(0, 0, Me._panelSlot1.Bounds.Width, 50))
                     For i = 0 To 4
                         Dim cl As Integer = 16, ct As Integer = 37
                         ic.TranslateTransform(2, 2)
-                        TextEffects.DrawArrow(ic, New Point() {New Point(cl, ct - 32), New Point(cl + 1, ct - 1), New Point(cl - 1, ct - 1)}, New Point() {New Point(cl, ct), New Point(cl - 10, ct - 12), New Point(cl + 10, ct - 12)}, 2, Color.Black)
+                        TextEffects.DrawLines(ic, New Point() {New Point(cl, ct - 32), New Point(cl + 1, ct - 1), New Point(cl - 1, ct - 1)}, New Point() {New Point(cl, ct), New Point(cl - 10, ct - 12), New Point(cl + 10, ct - 12)}, 2, Color.Black)
                         ic.TranslateTransform(-2, -2)
-                        TextEffects.DrawArrow(ic, New Point() {New Point(cl, ct - 32), New Point(cl + 1, ct - 2), New Point(cl - 1, ct - 2)}, New Point() {New Point(cl, ct), New Point(cl - 10, ct - 12), New Point(cl + 10, ct - 12)}, 4, Color.FromArgb(240, 0, 0, 255))
-                        TextEffects.DrawArrow(ic, New Point() {New Point(cl, ct - 32), New Point(cl + 1, ct - 1), New Point(cl - 1, ct - 1)}, New Point() {New Point(cl, ct), New Point(cl - 10, ct - 12), New Point(cl + 10, ct - 12)}, 2, Color.FromArgb(240, 255, 255, 255))
+                        TextEffects.DrawLines(ic, New Point() {New Point(cl, ct - 32), New Point(cl + 1, ct - 2), New Point(cl - 1, ct - 2)}, New Point() {New Point(cl, ct), New Point(cl - 10, ct - 12), New Point(cl + 10, ct - 12)}, 4, Color.FromArgb(240, 0, 0, 255))
+                        TextEffects.DrawLines(ic, New Point() {New Point(cl, ct - 32), New Point(cl + 1, ct - 1), New Point(cl - 1, ct - 1)}, New Point() {New Point(cl, ct), New Point(cl - 10, ct - 12), New Point(cl + 10, ct - 12)}, 2, Color.FromArgb(240, 255, 255, 255))
 
                     Next i
-                    TextEffects.CommitCache(Me._animator.Kind)
+                    TextEffects.StoreCachedImage(Me._animator._eventType)
                 End If
-                If GlobalData.ActiveSession.LogDSC Then
+                If GlobalData.ActiveSession.EnableRanking Then
                     ' Converts the anchor cell to pixels at 32 per cell. The -37 lifts the image
                     ' so the arrow tip, drawn at y 37, lands on the cell's top edge.
-                    Me._controller.QueueTextEffect(990, Me._animator.Kind, Me._animator.Lng, New Point(Me._controller.Anchor.X * 32, -37 + Me._controller.Anchor.Y * 32), New Point(0, 0), 2)
+                    Me._controller.QueueTextEffect(990, Me._animator._eventType, Me._animator._delayTime, New Point(Me._controller.Anchor.X * 32, -37 + Me._controller.Anchor.Y * 32), New Point(0, 0), 2)
                 End If
-            ElseIf Me._animator.Kind.CompareTo("↓EnemyRoad") = 0 Then
-                If Not TextEffects.HasCache(Me._animator.Kind) Then
-                    Dim ic As Graphics = TextEffects.CreateCache(New Rectangle(0, 0, Me._gameWindow.Canvas.Width, Me._gameWindow.Canvas.Height))
+            ElseIf Me._animator._eventType.CompareTo("↓EnemyRoad") = 0 Then
+                If Not TextEffects.HasCache(Me._animator._eventType) Then
+                    Dim ic As Graphics = TextEffects.CreateCache(New Rectangle(0, 0, Me._gameWindow.Bounds.Width, Me._gameWindow.Bounds.Height))
                     ' Cached once by Kind, so the markers show the road directions at the first
                     ' draw, not any later changes.
                     For j = 0 To Me._cellGrid.GetLength(1) - 1
                         For i = 0 To Me._cellGrid.GetLength(0) - 1
                             ' RoadDirection 1 to 4 map to up, right, down and left arrows, and 5
                             ' to a ring. Other values draw nothing.
-                            If Me._cellGrid(i, j).RoadDirection() = 4 Then
+                            If Me._cellGrid(i, j).GetTerrain() = 4 Then
                                 TextEffects.DrawTwoToneOutlinedText(ic, "←", New Font("ＭＳ ゴシック", 20), Color.White, Color.Red, i * 32, j * 32)
-                            ElseIf Me._cellGrid(i, j).RoadDirection() = 1 Then
+                            ElseIf Me._cellGrid(i, j).GetTerrain() = 1 Then
                                 TextEffects.DrawTwoToneOutlinedText(ic, "↑", New Font("ＭＳ ゴシック", 20), Color.White, Color.Red, i * 32, j * 32)
-                            ElseIf Me._cellGrid(i, j).RoadDirection() = 2 Then
+                            ElseIf Me._cellGrid(i, j).GetTerrain() = 2 Then
                                 TextEffects.DrawTwoToneOutlinedText(ic, "→", New Font("ＭＳ ゴシック", 20), Color.White, Color.Red, i * 32, j * 32)
-                            ElseIf Me._cellGrid(i, j).RoadDirection() = 3 Then
+                            ElseIf Me._cellGrid(i, j).GetTerrain() = 3 Then
                                 TextEffects.DrawTwoToneOutlinedText(ic, "↓", New Font("ＭＳ ゴシック", 20), Color.White, Color.Red, i * 32, j * 32)
-                            ElseIf Me._cellGrid(i, j).RoadDirection() = 5 Then
+                            ElseIf Me._cellGrid(i, j).GetTerrain() = 5 Then
                                 ' A 48-pixel square offset by -8 centres the ring on the 32-pixel
                                 ' cell with 8 pixels of overhang on each side.
                                 Dim r As New Rectangle(i * 32 - 8, j * 32 - 8, 48, 48)
@@ -384,10 +384,10 @@ Partial Public Class BattleForm
                             End If
                         Next i
                     Next j
-                    TextEffects.CommitCache(Me._animator.Kind)
+                    TextEffects.StoreCachedImage(Me._animator._eventType)
                 End If
-                If GlobalData.ActiveSession.LogDSC Then
-                    Me._controller.QueueTextEffect(990, Me._animator.Kind, Me._animator.Lng, New Point(-1, 1), New Point(0, 0), 2)
+                If GlobalData.ActiveSession.EnableRanking Then
+                    Me._controller.QueueTextEffect(990, Me._animator._eventType, Me._animator._delayTime, New Point(-1, 1), New Point(0, 0), 2)
                 End If
             End If
         End If

@@ -35,7 +35,7 @@ Partial Public Class BattleForm
                     If Not _activeUnits2(PosNO).HasBuff(0) AndAlso Not _activeUnits2(PosNO).IsFinished Then
                         If _controller.SlotGroup1(i).Tick Then
                             _activeUnits2(PosNO).TryApplyHaste(_controller.SlotGroup1(i).Level)
-                            _controller.QueueEffect(110, 0, 10, _activeUnits2(PosNO).GetDisplayPoint, New Point(0, 0), 2)
+                            _controller.QueueEffect(110, 0, 10, _activeUnits2(PosNO).GetScreenLocation, New Point(0, 0), 2)
                         End If
                     End If
                 Else
@@ -51,7 +51,7 @@ Partial Public Class BattleForm
                     If Not _activeUnits2(PosNO).IsFinished Then
                         If _controller.SlotGroup2(i).Tick Then
                             _activeUnits2(PosNO).TryApplyCurse(_controller.SlotGroup2(i).Level)
-                            _controller.QueueEffect(106, 0, 15, _activeUnits2(PosNO).GetDisplayPoint, New Point(0, 0), 2)
+                            _controller.QueueEffect(106, 0, 15, _activeUnits2(PosNO).GetScreenLocation, New Point(0, 0), 2)
                         End If
                     End If
                 Else
@@ -67,7 +67,7 @@ Partial Public Class BattleForm
                     If Not _activeUnits2(PosNO).IsFinished Then
                         If _controller.SlotGroup3(i).Tick Then
                             _activeUnits2(PosNO).TryApplyShield(_controller.SlotGroup3(i).Level)
-                            _controller.QueueEffect(114, 0, 10, _activeUnits2(PosNO).GetDisplayPoint, New Point(0, 0), 2)
+                            _controller.QueueEffect(114, 0, 10, _activeUnits2(PosNO).GetScreenLocation, New Point(0, 0), 2)
                         End If
                     End If
                 Else
@@ -85,7 +85,7 @@ Partial Public Class BattleForm
                     If Not _activeUnits2(PosNO).HasBuff(0) AndAlso Not _activeUnits2(PosNO).IsFinished Then
                         If _controller.SlotGroup4(i).Tick Then
                             _controller.ShowDamage(_activeUnits2(PosNO), _activeUnits2(PosNO).ApplyDamage(_controller.SlotGroup4(i).Level))
-                            _controller.QueueEffect(122, 0, 9, _activeUnits2(PosNO).GetDisplayPoint, New Point(0, 0), 2)
+                            _controller.QueueEffect(122, 0, 9, _activeUnits2(PosNO).GetScreenLocation, New Point(0, 0), 2)
                             If _activeUnits2(PosNO).HasBuff(0) Then
                                 _controller.DefeatCount += 1 + _activeUnits2(PosNO).GetSpeed
                             End If
@@ -106,7 +106,7 @@ Partial Public Class BattleForm
                     If Not _activeUnits2(PosNO).IsFinished AndAlso _controller.SlotGroup5(i).IsLoaded AndAlso _controller.SlotGroup5(i).Charge > 0 Then
                         _controller.SlotGroup5(i).Charge -= 1
                         _controller.SlotGroup5(i).IsLoaded = False
-                        _controller.QueueEffect(124, 0, 11, _activeUnits2(PosNO).GetDisplayPoint, New Point(0, 0), 2)
+                        _controller.QueueEffect(124, 0, 11, _activeUnits2(PosNO).GetScreenLocation, New Point(0, 0), 2)
                         ' Bonus indexes _pointTable for the spawn cell, and Level indexes
                         ' _baseTemplates.
                         Masu = _pointTable(_controller.SlotGroup5(i).Bonus)
@@ -189,19 +189,19 @@ Partial Public Class BattleForm
                                         Case 5
                                             For k = 0 To 4
                                                 If _activeUnits2(k).IsDeployed Then
-                                                    _activeUnits2(k).ApplyClassBonus(_activeTemplates(_activeUnits2(k).GetCooldown), _cellGrid)
+                                                    _activeUnits2(k).UpdateState(_activeTemplates(_activeUnits2(k).GetCooldown), _cellGrid)
                                                 End If
                                             Next
                                         Case 6
                                             For k = 5 To 9
                                                 If _activeUnits2(k).IsDeployed Then
-                                                    _activeUnits2(k).ApplyClassBonus(_activeTemplates(_activeUnits2(k).GetCooldown), _cellGrid)
+                                                    _activeUnits2(k).UpdateState(_activeTemplates(_activeUnits2(k).GetCooldown), _cellGrid)
                                                 End If
                                             Next
                                         Case 7
                                             For k = 10 To 14
                                                 If _activeUnits2(k).IsDeployed Then
-                                                    _activeUnits2(k).ApplyClassBonus(_activeTemplates(_activeUnits2(k).GetCooldown), _cellGrid)
+                                                    _activeUnits2(k).UpdateState(_activeTemplates(_activeUnits2(k).GetCooldown), _cellGrid)
                                                 End If
                                             Next
                                     End Select
@@ -220,7 +220,7 @@ Partial Public Class BattleForm
                         ' equal to its max HP.
                         If _cellGrid(Masu.X, Masu.Y).GetTerrain = 5 AndAlso Not _activeUnits(i).HasExtraTurn Then
                             If _activeUnits(i).GetBaseDefense > 0 Then
-                                If _controller.FindEffect(Masu.X, Masu.Y).Value <> 0 Then
+                                If _controller.FindEffect(Masu.X, Masu.Y).Tertiary <> 0 Then
                                     ' Damage here only sets the hit sound: 2 plus 2 per defence
                                     ' point, capped at 30. For example, defence 5 gives 12, and
                                     ' defence 14 or more gives 30.
@@ -251,7 +251,7 @@ Partial Public Class BattleForm
                                 ' is Y-1, 2 is X+1, 3 is Y+1, 4 is X-1. After a move the code
                                 ' becomes the old direction digit plus the terrain of the cell
                                 ' entered, so that cell sets the next step.
-                                PopDirection = _activeUnits(i).GetDirectionCode.Substring(1, 1)
+                                PopDirection = _activeUnits(i).GetPlacementKey.Substring(1, 1)
                                 Direction = Integer.Parse(PopDirection)
                                 Select Case Direction
                                     Case 1
@@ -325,7 +325,7 @@ Partial Public Class BattleForm
                             '攻撃・補助処理
                             Targets = _controller.CollectTargets(_cellGrid, _activeUnits2, _activeUnits(i).GetPosition, _activeUnits(i).GetAttackRange, _activeUnits(i).CanApplyAbility(0))
                             For Each TargetNO In Targets
-                                Offset = _activeUnits2(TargetNO).GetDisplayPoint
+                                Offset = _activeUnits2(TargetNO).GetScreenLocation
                                 ' The offset to the target is scaled by 100 so that the integer
                                 ' division below keeps fractions. For example, 7 px over 10 steps
                                 ' gives 70 rather than 0. Each divisor matches the third argument
@@ -505,7 +505,7 @@ Partial Public Class BattleForm
         Dim Level As Integer
         Dim k As Integer
 
-        For Each ID As Integer In GlobalData.ActiveSession.ClassIds
+        For Each ID As Integer In GlobalData.ActiveSession.TeamComrades
             If _activeTemplates(ID).IsActive Then
                 Level = _activeTemplates(ID).GetLevel
                 ' Class level 5 maps to slots 0 to 4, 6 maps to 5 to 9, and any other level maps
@@ -520,7 +520,7 @@ Partial Public Class BattleForm
                 End Select
                 For k = First To First + 4
                     If _activeUnits2(k).IsDeployed Then
-                        _activeUnits2(k).ApplyClassBonus(_activeTemplates(ID), _cellGrid)
+                        _activeUnits2(k).UpdateState(_activeTemplates(ID), _cellGrid)
                     End If
                 Next
             End If
@@ -702,7 +702,16 @@ Partial Public Class BattleForm
 
     End Sub
 
-    Private Sub HandleFormLoad(ByVal sender As Object, ByVal e As EventArgs) Handles BoardPicture.Disposed
+    ''' <summary>
+    ''' The hidden event H:n, from a wave line (AdvanceWave) or an event line (ProcessEvent):
+    ''' the stage background moves to level n. OnGameTick then cross-fades _currentLevel to it
+    ''' under the _levelStep veil, and DrawStage draws _spawnTiles(_currentLevel).
+    ''' </summary>
+    Private Sub OccurHiddenEvent(ByVal level As Integer)
+        _cellSize = level
+    End Sub
+
+    Private Sub HandleFormLoad(ByVal sender As Object, ByVal e As EventArgs) Handles PB_Canvas.Disposed
     End Sub
 
 #End Region

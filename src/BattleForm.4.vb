@@ -24,8 +24,8 @@ Partial Public Class BattleForm
 
     Private Sub OnFormLoad(ByVal first As Object, ByVal mea As EventArgs) Handles Me.Load
 
-        Location = GlobalData.ActiveSession.WindowPosition
-        Canvas.Visible = False
+        Location = GlobalData.ActiveSession.WindowLocation
+        PB_Canvas.Visible = False
 
     End Sub
 
@@ -34,18 +34,18 @@ Partial Public Class BattleForm
     ''' </summary>
     Private Sub OnFormShown(ByVal first As Object, ByVal mea As EventArgs) Handles Me.Shown
 
-        Call GlobalData.ActiveBattle.ApplyLayout(Me, MainPanel)
+        Call GlobalData.ActiveBattle.ApplyLayout(Me, P_Base)
         If _isForcedClose Then
             Call SaveAndClose()
             Exit Sub
         End If
 
-        AddHandler Canvas.Paint, AddressOf OnCanvasPaint
+        AddHandler PB_Canvas.Paint, AddressOf OnCanvasPaint
 
-        AddHandler Canvas.MouseUp, AddressOf OnBoardMouseUp
-        AddHandler Canvas.MouseMove, AddressOf OnCanvasMouseMove
+        AddHandler PB_Canvas.MouseUp, AddressOf OnBoardMouseUp
+        AddHandler PB_Canvas.MouseMove, AddressOf OnCanvasMouseMove
         AddHandler Me.KeyUp, AddressOf OnCanvasKeyUp
-        AddHandler Canvas.KeyUp, AddressOf OnCanvasKeyUp
+        AddHandler PB_Canvas.KeyUp, AddressOf OnCanvasKeyUp
 
         ' Blocks the UI thread for 600 ms while the world map is still shown.
         Thread.Sleep(600)
@@ -54,15 +54,16 @@ Partial Public Class BattleForm
 
         Call StartBattle()
 
-        ' One logic step per slot; the high score starts at 0 for this run.
+        ' One logic step per slot, from the first entry of the speed list (_highScore indexes
+        ' SpawnRates; Space in OnCanvasKeyUp moves it on).
         _coins = 1
         _highScore = 0
 
         ' Timers start only after StartBattle, so their first ticks see the new battle.
         SpsTimer.Enabled = True
-        RedrawTimer.Enabled = True
+        TimerFPS.Enabled = True
 
-        If GlobalData.ActiveSession.ShowSps Then
+        If GlobalData.ActiveSession.EnableBonus Then
             SpsCheckTimer.Enabled = True
         Else
             SpsCheckTimer.Enabled = False
@@ -112,8 +113,8 @@ Partial Public Class BattleForm
                 Call RecordCache.SaveEncryptedIni(GameSettings.RankingFilePath)
             End If
         End If
-        If Not GlobalData.ActiveSession.KeepWindowPosition Then
-            GlobalData.ActiveSession.WindowPosition = Me.Location
+        If Not GlobalData.ActiveSession.UseSavedPosition Then
+            GlobalData.ActiveSession.WindowLocation = Me.Location
         End If
         _parentMenu.LoadStageEntries()
         _parentMenu.RefreshDisplay()
@@ -144,7 +145,7 @@ Partial Public Class BattleForm
     ''' </summary>
     Public Sub BeginFadeIn()
 
-        If Canvas.Visible = False Then Canvas.Visible = True
+        If PB_Canvas.Visible = False Then PB_Canvas.Visible = True
 
         'フェードイン
         _isFadingOut = False
@@ -152,7 +153,7 @@ Partial Public Class BattleForm
         Call RefreshPanel()
 
         If _hasRecord Then
-            AudioPlayer.PlayJingle(-3)
+            AudioPlayer.PlayBgm(-3)
         End If
     End Sub
 
@@ -290,15 +291,15 @@ Partial Public Class BattleForm
 
         ' Draw rates of 30 and above, and non-positive rates, become 30. The draw slot length is
         ' 1000 / fps ms, for example 20 fps gives 50 ms.
-        If GlobalData.ActiveSession.DrawFps >= 30 OrElse GlobalData.ActiveSession.DrawFps <= 0 Then
+        If GlobalData.ActiveSession.TimeLimit >= 30 OrElse GlobalData.ActiveSession.TimeLimit <= 0 Then
             'フレームレートが30以上の場合、常に30とする
-            GlobalData.ActiveSession.DrawFps = 30
-            GlobalData.ActiveSession.DrawFps = 30
+            GlobalData.ActiveSession.TimeLimit = 30
+            GlobalData.ActiveSession.TimeLimit = 30
             Me._bonusRate = 33.333333333333336
 
         Else
-            GlobalData.ActiveSession.DrawFps = GlobalData.ActiveSession.DrawFps
-            Me._bonusRate = 1000 / GlobalData.ActiveSession.DrawFps
+            GlobalData.ActiveSession.TimeLimit = GlobalData.ActiveSession.TimeLimit
+            Me._bonusRate = 1000 / GlobalData.ActiveSession.TimeLimit
         End If
 
     End Sub
@@ -336,7 +337,21 @@ Partial Public Class BattleForm
     'キャンバスを初期化する
     Private Sub RefreshPanel()
         ' Refresh invalidates and paints immediately, so the caller waits for the paint to finish.
-        Canvas.Refresh()
+        PB_Canvas.Refresh()
+    End Sub
+
+    ''' <summary>
+    ''' The battle's controls are the canvas clicks and the speed key, both stopped by
+    ''' _isInputBlocked. Turning them off, when a battle ends, also drops the speed back to the
+    ''' first entry (one step per slot), so the result screen and the closing fade run at normal
+    ''' speed.
+    ''' </summary>
+    Private Sub SetControlsEnabled(ByVal enabled As Boolean)
+        Me._isInputBlocked = Not enabled
+        If Not enabled Then
+            Me._highScore = 0
+            Me._coins = 1
+        End If
     End Sub
 
 #End Region
@@ -353,8 +368,8 @@ Partial Public Class BattleForm
         If Me._frameClock.ElapsedMilliseconds >= 1000 Then
 
             '初期化してやり直し
-            For i As Integer = 0 To GlobalData.ActiveSession.LogicFrameDone.Length - 1
-                GlobalData.ActiveSession.LogicFrameDone(i) = False
+            For i As Integer = 0 To GlobalData.ActiveSession.OtherFlags.Length - 1
+                GlobalData.ActiveSession.OtherFlags(i) = False
             Next
 
             Call Me._frameClock.Reset()
@@ -367,26 +382,26 @@ Partial Public Class BattleForm
             Dim frameIndex As Integer = CType(Me._frameClock.ElapsedMilliseconds / Me._msPerTick, Integer)
             ' At most 30 logic slots run per second. Slots past 29 are ignored until the clock
             ' passes 1000 ms and the flags are cleared.
-            If frameIndex < 30 AndAlso GlobalData.ActiveSession.LogicFrameDone(frameIndex) = False Then
+            If frameIndex < 30 AndAlso GlobalData.ActiveSession.OtherFlags(frameIndex) = False Then
 
                 Me._isPaused = True
 
-                If Not MainPanel.Visible Then MainPanel.Visible = True
+                If Not P_Base.Visible Then P_Base.Visible = True
 
                 '飛び越えた分のタイマーフレームの処理を追いつくまでする
                 Dim skippedFrames As Integer = 0
-                If frameIndex > 0 AndAlso GlobalData.ActiveSession.LogicFrameDone(frameIndex - 1) = False Then
+                If frameIndex > 0 AndAlso GlobalData.ActiveSession.OtherFlags(frameIndex - 1) = False Then
                     skippedFrames += 1
-                    GlobalData.ActiveSession.LogicFrameDone(frameIndex - 1) = True
-                    If frameIndex > 1 AndAlso GlobalData.ActiveSession.LogicFrameDone(frameIndex - 2) = False Then
+                    GlobalData.ActiveSession.OtherFlags(frameIndex - 1) = True
+                    If frameIndex > 1 AndAlso GlobalData.ActiveSession.OtherFlags(frameIndex - 2) = False Then
                         skippedFrames += 1
-                        GlobalData.ActiveSession.LogicFrameDone(frameIndex - 2) = True
-                        If frameIndex > 2 AndAlso GlobalData.ActiveSession.LogicFrameDone(frameIndex - 3) = False Then
+                        GlobalData.ActiveSession.OtherFlags(frameIndex - 2) = True
+                        If frameIndex > 2 AndAlso GlobalData.ActiveSession.OtherFlags(frameIndex - 3) = False Then
                             skippedFrames += 1
-                            GlobalData.ActiveSession.LogicFrameDone(frameIndex - 3) = True
-                            If frameIndex > 3 AndAlso GlobalData.ActiveSession.LogicFrameDone(frameIndex - 4) = False Then
+                            GlobalData.ActiveSession.OtherFlags(frameIndex - 3) = True
+                            If frameIndex > 3 AndAlso GlobalData.ActiveSession.OtherFlags(frameIndex - 4) = False Then
                                 skippedFrames += 1
-                                GlobalData.ActiveSession.LogicFrameDone(frameIndex - 4) = True
+                                GlobalData.ActiveSession.OtherFlags(frameIndex - 4) = True
                             End If
                         End If
                     End If
@@ -558,7 +573,7 @@ Partial Public Class BattleForm
                                 Me._isDirty = True
 
                                 Me._fadeLevel = 0
-                                Call AudioPlayer.PlayJingle(-2)
+                                Call AudioPlayer.PlayBgm(-2)
 
                             End If
                         ElseIf Me._isFadingIn Then
@@ -634,7 +649,7 @@ Partial Public Class BattleForm
                     Next
                     ' Marks the current slot done on every catch-up pass, so a later tick in the
                     ' same slot does nothing.
-                    GlobalData.ActiveSession.LogicFrameDone(frameIndex) = True
+                    GlobalData.ActiveSession.OtherFlags(frameIndex) = True
                 Next
             End If
             ' Cleared on every tick that reaches here, including ticks whose slot was already
@@ -644,12 +659,12 @@ Partial Public Class BattleForm
 
     End Sub
 
-    Private Sub OnRedrawTick(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub OnRedrawTick(ByVal sender As Object, ByVal e As EventArgs) Handles TimerFPS.Tick
         If Me._fpsClock.ElapsedMilliseconds >= 1000 Then
             'フレームコンテンツを初期化
 
-            For i As Integer = 0 To GlobalData.ActiveSession.DrawFrameDone.Length - 1
-                GlobalData.ActiveSession.DrawFrameDone(i) = False
+            For i As Integer = 0 To GlobalData.ActiveSession.Flags.Length - 1
+                GlobalData.ActiveSession.Flags(i) = False
             Next
 
             Call Me._fpsClock.Reset()
@@ -658,7 +673,7 @@ Partial Public Class BattleForm
         Else
             '次に描画可能な時間がきていれば描画する
             Dim frameIndex As Integer = CType(Me._fpsClock.ElapsedMilliseconds / Me._bonusRate, Integer)
-            If frameIndex < GlobalData.ActiveSession.DrawFps AndAlso GlobalData.ActiveSession.DrawFrameDone(frameIndex) = False Then
+            If frameIndex < GlobalData.ActiveSession.TimeLimit AndAlso GlobalData.ActiveSession.Flags(frameIndex) = False Then
 
                 '描画中フラグ
                 Me._isRedrawing = True
@@ -668,7 +683,7 @@ Partial Public Class BattleForm
                 Call AudioPlayer.UpdateBgm()
                 Me._pendingFrames += 1
 
-                GlobalData.ActiveSession.DrawFrameDone(frameIndex) = True
+                GlobalData.ActiveSession.Flags(frameIndex) = True
             End If
         End If
 
@@ -784,7 +799,7 @@ Partial Public Class BattleForm
                     If Me._hasSubMenu = True Then
                         If Me._isBoss = True Then
 
-                            If Me._canShowRanking AndAlso GlobalData.ActiveSession.RankingEnabled AndAlso Me._controller.TestWidgetHit(26, cmdPoint) Then
+                            If Me._canShowRanking AndAlso GlobalData.ActiveSession.EnableExtra AndAlso Me._controller.TestWidgetHit(26, cmdPoint) Then
 
                                 If _browser Is Nothing Then
                                     Call ShowRankingBrowser()
@@ -987,10 +1002,10 @@ Partial Public Class BattleForm
 
                                     ' Each unit ID is added to UsedUnitIds only once, and the
                                     ' array is kept sorted after each addition.
-                                    If Array.IndexOf(GlobalData.ActiveSession.UsedUnitIds, Me._controller.GetRowsB()(Me._controller.GetSubIndex())) = -1 Then
-                                        ReDim Preserve GlobalData.ActiveSession.UsedUnitIds(GlobalData.ActiveSession.UsedUnitIds.Length)
-                                        GlobalData.ActiveSession.UsedUnitIds(GlobalData.ActiveSession.UsedUnitIds.Length - 1) = Me._controller.GetRowsB()(Me._controller.GetSubIndex())
-                                        Array.Sort(GlobalData.ActiveSession.UsedUnitIds)
+                                    If Array.IndexOf(GlobalData.ActiveSession.UsedUnitNumbers, Me._controller.GetRowsB()(Me._controller.GetSubIndex())) = -1 Then
+                                        ReDim Preserve GlobalData.ActiveSession.UsedUnitNumbers(GlobalData.ActiveSession.UsedUnitNumbers.Length)
+                                        GlobalData.ActiveSession.UsedUnitNumbers(GlobalData.ActiveSession.UsedUnitNumbers.Length - 1) = Me._controller.GetRowsB()(Me._controller.GetSubIndex())
+                                        Array.Sort(GlobalData.ActiveSession.UsedUnitNumbers)
                                     End If
                                 Else
                                     Me._controller.SetPhase(0)
@@ -1036,8 +1051,8 @@ Partial Public Class BattleForm
                                     Dim repairCost As Integer = Me._activeUnits2(Me._controller.GetSelectedIndex()).GetAttack() - Me._activeUnits2(Me._controller.GetSelectedIndex()).GetStep()
                                     If repairCost > 0 Then
                                         If Me._controller.TryConsumeHp(repairCost) Then
-                                            If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).TryRepair(repairCost) Then Exit Sub
-                                            Me._activeUnits2(Me._controller.GetSelectedIndex()).RefreshStats(Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCooldown()), Me._cellGrid)
+                                            If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).AddExperience(repairCost) Then Exit Sub
+                                            Me._activeUnits2(Me._controller.GetSelectedIndex()).UpdateState(Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCooldown()), Me._cellGrid)
                                             Me._controller.ShowLevelUpUnit(Me._activeUnits2(Me._controller.GetSelectedIndex()))
                                             Me._controller.ShowApDelta(-repairCost)
                                             Exit Sub
@@ -1213,6 +1228,214 @@ Partial Public Class BattleForm
                 End If
 
         End Select
+    End Sub
+
+    ''' <summary>
+    ''' Hover: passes the point and region tag, mapped as OnBoardMouseUp maps a click, to the
+    ''' controller, whose widgets and panels show the hover from them. Nothing happens during a
+    ''' fade.
+    ''' </summary>
+    Private Sub OnCanvasMouseMove(ByVal first As Object, ByVal mea As System.Windows.Forms.MouseEventArgs)
+
+        If Me._isFadingOut OrElse Me._isFadingIn Then Exit Sub
+
+        Dim cmdPoint As Point
+        Dim tag As Integer
+
+        If Me._gameWindow.Bounds.Contains(mea.Location) Then
+            cmdPoint = New Point(mea.X - Me._gameWindow.Bounds.X, mea.Y - Me._gameWindow.Bounds.Y)
+            tag = 2
+        ElseIf Me._panelSlot1.Bounds.Contains(mea.Location) Then
+            cmdPoint = New Point(mea.X - Me._panelSlot1.Bounds.X, mea.Y - Me._panelSlot1.Bounds.Y)
+            tag = 5
+        ElseIf Me._panelSlot2.Bounds.Contains(mea.Location) Then
+            cmdPoint = New Point(mea.X - Me._panelSlot2.Bounds.X, mea.Y - Me._panelSlot2.Bounds.Y)
+            tag = 6
+        ElseIf Me._panelSlot3.Bounds.Contains(mea.Location) Then
+            cmdPoint = New Point(mea.X - Me._panelSlot3.Bounds.X, mea.Y - Me._panelSlot3.Bounds.Y)
+            tag = 7
+        ElseIf Me._host.Bounds.Contains(mea.Location) Then
+            cmdPoint = New Point(mea.X - Me._host.Bounds.X, mea.Y - Me._host.Bounds.Y)
+            tag = 4
+        ElseIf Me._panelMessage.Bounds.Contains(mea.Location) Then
+            cmdPoint = New Point(mea.X - Me._panelMessage.Bounds.X, mea.Y - Me._panelMessage.Bounds.Y)
+            tag = 3
+        Else
+            cmdPoint = New Point(0, 0)
+            tag = 1
+        End If
+
+        Me._controller.SetTarget(cmdPoint, tag)
+
+    End Sub
+
+    ''' <summary>
+    ''' Space switches the game speed (ゲーム速度はSpaceキーで切り替わります): _highScore moves to the next
+    ''' positive entry of SpawnRates, trying at most five entries and wrapping to 0, and _coins,
+    ''' the logic steps per slot, takes its value; with none found the speed is 1. This is the
+    ''' search MenuForm.InitFrameTiming makes. Keys do nothing during a fade or while input is
+    ''' blocked (pause and result screens).
+    ''' </summary>
+    Private Sub OnCanvasKeyUp(ByVal first As Object, ByVal kea As System.Windows.Forms.KeyEventArgs)
+
+        If Me._isFadingOut OrElse Me._isFadingIn OrElse Me._isInputBlocked Then Exit Sub
+
+        Select Case kea.KeyCode
+            Case Keys.Space
+                Dim tries As Integer = 5
+                Do While tries > 0
+                    Me._highScore += 1
+                    If Me._highScore >= GlobalData.ActiveSession.SpawnRates.Length Then Me._highScore = 0
+
+                    If GlobalData.ActiveSession.SpawnRates(Me._highScore) > 0 Then
+                        Exit Do
+                    End If
+                    tries -= 1
+                Loop
+
+                If tries = 0 Then
+                    Me._coins = 1
+                Else
+                    Me._coins = GlobalData.ActiveSession.SpawnRates(Me._highScore)
+                End If
+        End Select
+
+    End Sub
+
+    ''' <summary>
+    ''' Paints the whole canvas: the three unit panels, the gauge and the info panel each in its
+    ''' own region, then the stage, whose overlays cover all 800×600 and so come last, and the
+    ''' rate text when SpsCheckTimer runs. A paint that OnRedrawTick did not start, outside a
+    ''' fade, uses up the current logic slot so OnGameTick skips that slot's step, as
+    ''' MenuForm.Canvas_Paint does; when the slot is already taken nothing is painted.
+    ''' </summary>
+    Private Sub OnCanvasPaint(ByVal first As Object, ByVal pea As System.Windows.Forms.PaintEventArgs)
+
+        If Not Me._isRedrawing AndAlso Not Me._isFadingOut AndAlso Not Me._isFadingIn Then
+            Dim frameIndex As Integer = CType(Me._frameClock.ElapsedMilliseconds / Me._msPerTick, Integer)
+
+            If frameIndex < 30 AndAlso GlobalData.ActiveSession.OtherFlags(frameIndex) = False Then
+                GlobalData.ActiveSession.OtherFlags(frameIndex) = True
+                Me._pendingFrames += 1
+            Else
+                Exit Sub
+            End If
+        End If
+
+        Dim g As Graphics = pea.Graphics
+        TextEffects.SetQualityHints(g)
+
+        TextEffects.FillRect(g, Color.Black, Me._panelWindow.Bounds)
+
+        Call Me.DrawUnitPanel(g, Me._panelSlot1.Bounds, 5)
+        Call Me.DrawUnitPanel(g, Me._panelSlot2.Bounds, 6)
+        Call Me.DrawUnitPanel(g, Me._panelSlot3.Bounds, 7)
+
+        ' Each region draws from its own origin and is clipped to its size.
+        g.TranslateTransform(Me._host.Bounds.X, Me._host.Bounds.Y)
+        g.SetClip(New Rectangle(0, 0, Me._host.Bounds.Width, Me._host.Bounds.Height))
+        Call Me.DrawGauge(g)
+        g.ResetClip()
+        g.ResetTransform()
+
+        g.TranslateTransform(Me._panelMessage.Bounds.X, Me._panelMessage.Bounds.Y)
+        g.SetClip(New Rectangle(0, 0, Me._panelMessage.Bounds.Width, Me._panelMessage.Bounds.Height))
+        Call Me.DrawBattleScreen(g)
+        g.ResetClip()
+        g.ResetTransform()
+
+        ' Not clipped: the fade and result overlays move back by the game window's position and
+        ' fill _panelWindow.
+        g.TranslateTransform(Me._gameWindow.Bounds.X, Me._gameWindow.Bounds.Y)
+        Call Me.DrawStage(g)
+        g.ResetTransform()
+
+        ' Drawn frames (_lastPendingFrames) and logic steps (_kills) of the last second, counted by
+        ' FrameTimerTick, in the free strip under the game window.
+        If Me.SpsCheckTimer.Enabled AndAlso Me._fpsStopwatch.IsRunning Then
+            Dim rateFont As New Font("ＭＳ ゴシック", 8.5, FontStyle.Bold)
+            TextEffects.DrawOutlinedText(g, "フレームレート：" & StrConv(Me._lastPendingFrames.ToString.PadLeft(3, " "c), VbStrConv.Wide, 0) & "　システムレート：" & StrConv(Me._kills.ToString.PadLeft(3, " "c), VbStrConv.Wide, 0), rateFont, Color.White, Me._gameWindow.Bounds.X, Me._gameWindow.Bounds.Bottom)
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' One unit panel (tag 5, 6 or 7) in its region: the commander of the panel's slot at widget
+    ''' 15 with name, level and experience, the squad's five units (_activeUnits2 from (tag − 5) ×
+    ''' 5) on widgets 0–4, and the panel's effect queue, which has the tag's number, on top. The
+    ''' hover from OnCanvasMouseMove and the selection of OnBoardMouseUp are outlined.
+    ''' </summary>
+    Private Sub DrawUnitPanel(ByRef g As Graphics, ByVal bounds As Rectangle, ByVal tag As Integer)
+
+        g.TranslateTransform(bounds.X, bounds.Y)
+        g.SetClip(New Rectangle(0, 0, bounds.Width, bounds.Height))
+
+        TextEffects.FillRect(g, GameSettings.DarkGrayColor, New Rectangle(0, 0, bounds.Width, bounds.Height))
+        g.DrawRectangle(Pens.Gray, New Rectangle(0, 0, bounds.Width - 1, bounds.Height - 1))
+
+        Dim isHoverPanel As Boolean = Me._controller.GetTargetValue() = tag
+        Dim hoverPoint As Point = Me._controller.GetTargetPosition()
+        Dim selectPen As New Pen(Color.FromArgb(Me._cursorX, GameSettings.LightYellowColor), 2)
+
+        '指揮官
+        Dim faceRect As Rectangle = Me._controller.GetWidgetRect(15)
+        Dim commander As Integer = Me._controller.GetSlotValue(tag)
+        Dim textFont As New Font("ＭＳ ゴシック", 8.5, FontStyle.Regular)
+        If commander >= 0 Then
+            TextEffects.DrawTexture(g, GlobalData.TileRecords(0, commander), faceRect.Location)
+
+            Dim nameFont As New Font("ＭＳ ゴシック", 10, FontStyle.Bold)
+            TextEffects.DrawOutlinedText(g, Me._activeTemplates(commander).GetName(), nameFont, Color.White, faceRect.Right + 6, faceRect.Y + 2)
+            ' "Lv:MAX" has no next value, so the experience alone fills the "nnnn/nnnn" width.
+            If Me._activeTemplates(commander).atn().CompareTo("MAX") <> 0 Then
+                TextEffects.DrawOutlinedText(g, "Lv:" & Me._activeTemplates(commander).atn().PadLeft(3, " "c), textFont, Color.White, faceRect.Right + 6, faceRect.Y + 22)
+                TextEffects.DrawOutlinedText(g, "EXP:" & Me._activeTemplates(commander).GetTurnCount().ToString.PadLeft(4, " "c) & "/" & Me._activeTemplates(commander).GetNextSequenceValue().ToString.PadLeft(4, " "c), textFont, Color.White, faceRect.Right + 6, faceRect.Y + 37)
+            Else
+                TextEffects.DrawOutlinedText(g, "Lv:MAX", textFont, Color.White, faceRect.Right + 6, faceRect.Y + 22)
+                TextEffects.DrawOutlinedText(g, "EXP:" & Me._activeTemplates(commander).GetTurnCount().ToString.PadLeft(9, " "c), textFont, Color.White, faceRect.Right + 6, faceRect.Y + 37)
+            End If
+        Else
+            ' An empty slot: a click on widget 15 opens the list of free commanders.
+            TextEffects.FillRect(g, Color.Black, faceRect)
+            TextEffects.DrawOutlinedText(g, "未配属", textFont, Color.Gray, faceRect.X + 12, faceRect.Y + 24)
+        End If
+        If (Me._controller.GetPhase() = 1 AndAlso Me._controller.GetSubPhase() = tag) Then
+            g.DrawRectangle(selectPen, faceRect)
+        ElseIf isHoverPanel AndAlso faceRect.Contains(hoverPoint) Then
+            g.DrawRectangle(Pens.White, faceRect)
+        End If
+
+        'ユニット
+        For widgetIndex As Integer = 0 To 4
+            Dim unitRect As Rectangle = Me._controller.GetWidgetRect(widgetIndex)
+            Dim unitIndex As Integer = (tag - 5) * 5 + widgetIndex
+
+            TextEffects.FillRect(g, Color.Black, unitRect)
+            If Me._activeUnits2(unitIndex).IsDeployed() Then
+                TextEffects.DrawTexture(g, GlobalData.StageRecords(Me._activeUnits2(unitIndex).GetIndex()), New Point(unitRect.X + 3, unitRect.Y + 4))
+                ' A downed unit (buff 0) is shaded until it stands up again.
+                If Me._activeUnits2(unitIndex).HasBuff(0) Then
+                    TextEffects.FillRect(g, GameSettings.DarkOverlayColor, unitRect)
+                End If
+
+                ' Health bar under the button: red behind, green for the health left.
+                TextEffects.FillRect(g, GameSettings.RedColor, New Rectangle(unitRect.X, unitRect.Bottom + 1, unitRect.Width, 3))
+                TextEffects.FillRect(g, GameSettings.GreenColor, New Rectangle(unitRect.X, unitRect.Bottom + 1, unitRect.Width * Me._activeUnits2(unitIndex).GetHealth() \ Me._activeUnits2(unitIndex).GetMaxHealth(), 3))
+            End If
+            g.DrawRectangle(Pens.Gray, unitRect)
+
+            If Me._controller.GetPhase() = 2 AndAlso Me._controller.GetSelectedIndex() = unitIndex Then
+                g.DrawRectangle(selectPen, unitRect)
+            ElseIf isHoverPanel AndAlso unitRect.Contains(hoverPoint) Then
+                g.DrawRectangle(Pens.White, unitRect)
+            End If
+        Next
+
+        Call Me._controller.DrawUnitEffects(g, tag)
+
+        g.ResetClip()
+        g.ResetTransform()
+
     End Sub
 
 #End Region

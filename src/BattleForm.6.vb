@@ -116,7 +116,7 @@ Partial Public Class BattleForm
         ' The shake offset is applied only while redrawing and shaking, and only when
         ' animating or when input is not blocked. A paused frame draws the background
         ' unshifted.
-        If _isRedrawing AndAlso _controller.IsShaking() Then
+        If _isRedrawing AndAlso _controller.IsSoundPending() Then
             If _isAnimating OrElse Not _isInputBlocked Then
                 TextEffects.DrawTexture(g, _spawnTiles(_currentLevel), _controller.GetShakeOffset())
             Else
@@ -134,7 +134,7 @@ Partial Public Class BattleForm
 
             markerFont = New Font("ＭＳ ゴシック", 10, FontStyle.Bold)
 
-            For Each marker As StatusCode In _controller.Markers
+            For Each marker As StatusCode In _controller.Effects
 
                 If Not marker.Tertiary = 0 AndAlso Not marker.Tertiary = 4 Then
                     If marker.Tertiary = 1 Then
@@ -146,8 +146,8 @@ Partial Public Class BattleForm
                     End If
                     ' The two label lines sit 16 px apart inside the 32 px cell, starting 1 px
                     ' down and 1 px left.
-                    TextEffects.DrawTwoToneOutlinedText(g, "防衛", markerFont, Color.White, Color.FromArgb(_controller.GetBlinkAlpha(), 255, 0, 0), marker.Primary * 32 - 1, marker.Secondary * 32 + 1)
-                    TextEffects.DrawTwoToneOutlinedText(g, markerLabel, markerFont, Color.White, Color.FromArgb(_controller.GetBlinkAlpha(), 255, 0, 0), marker.Primary * 32 - 1, marker.Secondary * 32 + 17)
+                    TextEffects.DrawTwoToneOutlinedText(g, "防衛", markerFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), marker.Primary * 32 - 1, marker.Secondary * 32 + 1)
+                    TextEffects.DrawTwoToneOutlinedText(g, markerLabel, markerFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), marker.Primary * 32 - 1, marker.Secondary * 32 + 17)
 
                 End If
 
@@ -206,7 +206,7 @@ Partial Public Class BattleForm
                         ' moving. Pass 21 draws each unit listed in the cell's targets. Every
                         ' other case skips the cell, so a moving unit appears only if some
                         ' cell lists it in pass 21.
-                        If pass = 20 AndAlso _cellGrid(col, row).IsLocked() AndAlso Not _activeUnits2(_cellGrid(col, row).GetSourceId()).IsMoving() Then
+                        If pass = 20 AndAlso _cellGrid(col, row).IsLocked() AndAlso Not _activeUnits2(_cellGrid(col, row).GetSourceId()).IsFinished() Then
                         ElseIf pass = 21 AndAlso _cellGrid(col, row).HasTargets() Then
                         Else
                             Continue For
@@ -224,10 +224,10 @@ Partial Public Class BattleForm
 
                         For Each unitId As Integer In unitIds
 
-                            If _activeUnits2(unitId).IsAlive() Then
+                            If _activeUnits2(unitId).IsDeployed() Then
 
-                                frame = _activeUnits2(unitId).GetFrame()
-                                kind = _activeUnits2(unitId).GetSpriteKind()
+                                frame = _activeUnits2(unitId).GetIndex()
+                                kind = _activeUnits2(unitId).GetHits()
 
                                 ' Sprites are centred on the 32 px cell and bottom-aligned to
                                 ' it. For example, a 48x64 frame gives offsetX -8 and offsetY
@@ -235,13 +235,13 @@ Partial Public Class BattleForm
                                 ' -0.5, which becomes 0. Pose 1 also lifts the sprite by
                                 ' facing: 4 lifts 4 px, 3 lifts 7, 2 lifts 9, 1 lifts 5, and
                                 ' other facings are not lifted.
-                                Select Case _activeUnits2(unitId).GetPoseType()
+                                Select Case _activeUnits2(unitId).GetKind()
                                     Case 1
-                                        dir = _activeUnits2(unitId).GetDirection()
+                                        dir = _activeUnits2(unitId).GetTempo()
                                         offsetX = CInt((GlobalData.MapCellRecords(kind, dir, frame).Width - 32) / -2)
                                         offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1
 
-                                        Select Case _activeUnits2(unitId).GetFacing()
+                                        Select Case _activeUnits2(unitId).GetStage()
                                             Case 4
                                                 offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1 - 4
                                             Case 3
@@ -261,7 +261,7 @@ Partial Public Class BattleForm
                                         offsetX = CInt((GlobalData.MapCellRecords(kind, 3, frame).Width - 32) / -2)
                                         offsetY = (GlobalData.MapCellRecords(kind, 3, frame).Height - 32) * -1
 
-                                        Select Case _activeUnits2(unitId).GetFacing()
+                                        Select Case _activeUnits2(unitId).GetStage()
                                             Case 7, 8
                                                 dir = 4
                                             Case 5, 6
@@ -273,12 +273,12 @@ Partial Public Class BattleForm
                                         End Select
 
                                     Case Else
-                                        dir = _activeUnits2(unitId).GetDirection()
+                                        dir = _activeUnits2(unitId).GetTempo()
                                         offsetX = CInt((GlobalData.MapCellRecords(kind, dir, frame).Width - 32) / -2)
                                         offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1
                                 End Select
 
-                                If _activeUnits2(unitId).HasFlag(1) Then
+                                If _activeUnits2(unitId).HasBuff(1) Then
                                     mainBrush = New SolidBrush(GameSettings.PinkColor)
                                     fadeBrush = New SolidBrush(Color.FromArgb(_cursorX, GameSettings.PinkColor))
                                 Else
@@ -291,29 +291,29 @@ Partial Public Class BattleForm
                                 ' progress 0.5 and offsetX -8 give 96 + 16 - 8 = 104. Only the
                                 ' small pad at the origin cell is drawn, and no shot or charge
                                 ' ring.
-                                If _activeUnits2(unitId).IsMoving() Then
+                                If _activeUnits2(unitId).IsFinished() Then
 
-                                    drawX = CInt(_activeUnits2(unitId).GetCellX() * 32 + _activeUnits2(unitId).GetMoveDx() * _activeUnits2(unitId).GetMoveProgress() + offsetX)
-                                    drawY = CInt(_activeUnits2(unitId).GetCellY() * 32 + _activeUnits2(unitId).GetMoveDy() * _activeUnits2(unitId).GetMoveProgress() + offsetY)
-                                    TextEffects.FillRoundRect(g, New Rectangle(_activeUnits2(unitId).GetCellX() * 32 + 6, _activeUnits2(unitId).GetCellY() * 32 + 16, 20, 13), 0, highlightBrush.Color)
+                                    drawX = CInt(_activeUnits2(unitId).GetPosX() * 32 + _activeUnits2(unitId).GetRatio() * _activeUnits2(unitId).GetMana() + offsetX)
+                                    drawY = CInt(_activeUnits2(unitId).GetPosY() * 32 + _activeUnits2(unitId).GetScale() * _activeUnits2(unitId).GetMana() + offsetY)
+                                    TextEffects.FillRoundedRect(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 + 6, _activeUnits2(unitId).GetPosY() * 32 + 16, 20, 13), 0, highlightBrush.Color)
 
                                 Else
-                                    drawX = _activeUnits2(unitId).GetCellX() * 32 + offsetX
-                                    drawY = _activeUnits2(unitId).GetCellY() * 32 + offsetY
+                                    drawX = _activeUnits2(unitId).GetPosX() * 32 + offsetX
+                                    drawY = _activeUnits2(unitId).GetPosY() * 32 + offsetY
 
                                     ' In state 2 with a charge level above 1, a full circle is
                                     ' drawn whose colour darkens by 20 per level, clamped at
                                     ' 0. For example, level 5 gives 155, and level 13 or
                                     ' higher gives 0. Pink units fade toward black and the
                                     ' others go from white toward red.
-                                    If _activeUnits2(unitId).HasState(2) Then
-                                        If _activeUnits2(unitId).GetChargeLevel() > 1 Then
-                                            shade = 255 - _activeUnits2(unitId).GetChargeLevel() * 20
+                                    If _activeUnits2(unitId).CanUseSkill(2) Then
+                                        If _activeUnits2(unitId).GetStreakBonus() > 1 Then
+                                            shade = 255 - _activeUnits2(unitId).GetStreakBonus() * 20
                                             If shade < 0 Then shade = 0
-                                            If _activeUnits2(unitId).HasFlag(1) Then
-                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetCellX() * 32 - 8, _activeUnits2(unitId).GetCellY() * 32 - 8, 48, 48), -90, 360, Color.FromArgb(GameSettings.MaxPercent, shade, 0, shade))
+                                            If _activeUnits2(unitId).HasBuff(1) Then
+                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, 360, Color.FromArgb(GameSettings.MaxPercent, shade, 0, shade))
                                             Else
-                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetCellX() * 32 - 8, _activeUnits2(unitId).GetCellY() * 32 - 8, 48, 48), -90, 360, Color.FromArgb(GameSettings.MaxPercent, 255, shade, shade))
+                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, 360, Color.FromArgb(GameSettings.MaxPercent, 255, shade, shade))
                                             End If
                                         Else
                                             ' The arc starts at -90 degrees, the top, and sweeps
@@ -321,27 +321,27 @@ Partial Public Class BattleForm
                                             ' shots sweeps 270 degrees. GetMaxShots must not
                                             ' return 0, since the infinite or NaN quotient makes
                                             ' CInt throw.
-                                            TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetCellX() * 32 - 8, _activeUnits2(unitId).GetCellY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetShotCount() / _activeUnits2(unitId).GetMaxShots(_activeTemplates(_activeUnits2(unitId).GetTemplateId())) * 360), Color.FromArgb(GameSettings.MaxPercent, mainBrush.Color))
+                                            TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetTimer() / _activeUnits2(unitId).ComputeHitChance(_activeTemplates(_activeUnits2(unitId).GetCooldown())) * 360), Color.FromArgb(GameSettings.MaxPercent, mainBrush.Color))
                                         End If
 
-                                        If _activeUnits2(unitId).GetChargeCount() > 0 Then
-                                            chargeShade = 255 - (_activeUnits2(unitId).GetChargeLevel() + 1) * 20
+                                        If _activeUnits2(unitId).GetCombo() > 0 Then
+                                            chargeShade = 255 - (_activeUnits2(unitId).GetStreakBonus() + 1) * 20
                                             If chargeShade < 0 Then chargeShade = 0
                                             ' The charge arc is coloured by the current charge
                                             ' level, on the same 20-per-level scale as the ring
                                             ' beneath it.
-                                            chargeShade = 255 - _activeUnits2(unitId).GetChargeLevel() * 20
+                                            chargeShade = 255 - _activeUnits2(unitId).GetStreakBonus() * 20
                                             If chargeShade < 0 Then chargeShade = 0
-                                            If _activeUnits2(unitId).HasFlag(1) Then
+                                            If _activeUnits2(unitId).HasBuff(1) Then
                                                 ' The charge arc is drawn over the level ring, so
                                                 ' its sweep of chargeCount/maxShots shows on top.
-                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetCellX() * 32 - 8, _activeUnits2(unitId).GetCellY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetChargeCount() / _activeUnits2(unitId).GetMaxShots(_activeTemplates(_activeUnits2(unitId).GetTemplateId())) * 360), Color.FromArgb(GameSettings.MaxPercent, chargeShade, 0, chargeShade))
+                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetCombo() / _activeUnits2(unitId).ComputeHitChance(_activeTemplates(_activeUnits2(unitId).GetCooldown())) * 360), Color.FromArgb(GameSettings.MaxPercent, chargeShade, 0, chargeShade))
                                             Else
-                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetCellX() * 32 - 8, _activeUnits2(unitId).GetCellY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetChargeCount() / _activeUnits2(unitId).GetMaxShots(_activeTemplates(_activeUnits2(unitId).GetTemplateId())) * 360), Color.FromArgb(GameSettings.MaxPercent, 255, chargeShade, chargeShade))
+                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetCombo() / _activeUnits2(unitId).ComputeHitChance(_activeTemplates(_activeUnits2(unitId).GetCooldown())) * 360), Color.FromArgb(GameSettings.MaxPercent, 255, chargeShade, chargeShade))
                                             End If
                                         End If
                                     Else
-                                        TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetCellX() * 32 - 8, _activeUnits2(unitId).GetCellY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetShotCount() / _activeUnits2(unitId).GetMaxShots(_activeTemplates(_activeUnits2(unitId).GetTemplateId())) * 360), Color.FromArgb(GameSettings.MaxPercent, mainBrush.Color))
+                                        TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetTimer() / _activeUnits2(unitId).ComputeHitChance(_activeTemplates(_activeUnits2(unitId).GetCooldown())) * 360), Color.FromArgb(GameSettings.MaxPercent, mainBrush.Color))
                                     End If
                                 End If
 
@@ -352,11 +352,11 @@ Partial Public Class BattleForm
                                 ' Each flag picks a column of _mapTiles: flag 3 uses 3, flag 4
                                 ' uses 2, flag 1 uses 1 and flag 0 uses 0. The row is the
                                 ' unit's grade, so GetGrade must be a valid row.
-                                If _activeUnits2(unitId).HasFlag(3) Then
-                                    TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetGrade(), 3), New Point(drawX - 2, drawY - 7))
+                                If _activeUnits2(unitId).HasBuff(3) Then
+                                    TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetHits(), 3), New Point(drawX - 2, drawY - 7))
                                 End If
 
-                                If _activeUnits2(unitId).HasFlag(4) Then
+                                If _activeUnits2(unitId).HasBuff(4) Then
                                     sealFont = New Font("ＭＳ ゴシック", 16, FontStyle.Bold)
 
                                     ' The seal icon is cached under a key that includes
@@ -366,7 +366,7 @@ Partial Public Class BattleForm
                                     ' into the key.
                                     If Not TextEffects.DrawCachedImage(g, "封技:" & _cursorX.ToString(), New Rectangle(drawX - 10, drawY, 52, 52)) Then
                                         cacheGraphics = TextEffects.BeginCachedImage()
-                                        TextEffects.FillRoundRect(cacheGraphics, New Rectangle(10, 16, 32, 32), 10, Color.FromArgb(_cursorX, 255, 0, 0))
+                                        TextEffects.FillRoundedRect(cacheGraphics, New Rectangle(10, 16, 32, 32), 10, Color.FromArgb(_cursorX, 255, 0, 0))
                                         ' Drawn in order: a black copy offset by 1 px as a
                                         ' shadow, then red, then the highlight colour at the
                                         ' same spot over the red.
@@ -377,10 +377,10 @@ Partial Public Class BattleForm
                                         TextEffects.DrawCachedImage(g, "封技:" & _cursorX.ToString(), New Rectangle(drawX - 10, drawY, 52, 52))
                                     End If
 
-                                    TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetGrade(), 2), New Point(drawX - 2, drawY))
+                                    TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetHits(), 2), New Point(drawX - 2, drawY))
                                 End If
 
-                                If _activeUnits2(unitId).HasFlag(2) Then
+                                If _activeUnits2(unitId).HasBuff(2) Then
                                     ' The row cycles 0, 1, 2 as (unitId + StartTicks) mod 24
                                     ' runs through 0-7, 8-15 and 16-23. Adding unitId staggers
                                     ' units against each other. For example, unitId 5 and
@@ -388,25 +388,25 @@ Partial Public Class BattleForm
                                     TextEffects.DrawTexture(g, _mapTiles(CInt(((unitId + GlobalData.StartTicks) Mod 24) \ 8), 4), New Point(drawX - 2, drawY))
                                 End If
 
-                                If _activeUnits2(unitId).HasFlag(1) Then
-                                    TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetGrade(), 1), New Point(drawX - 2, drawY))
+                                If _activeUnits2(unitId).HasBuff(1) Then
+                                    TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetHits(), 1), New Point(drawX - 2, drawY))
                                 End If
 
-                                If _activeUnits2(unitId).HasFlag(0) Then
-                                    TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetGrade(), 0), New Point(drawX - 2, drawY - 7))
+                                If _activeUnits2(unitId).HasBuff(0) Then
+                                    TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetHits(), 0), New Point(drawX - 2, drawY - 7))
 
                                     ' The countdown is ceiling(timer/300). Above 9 it shows
                                     ' light red, 4 to 9 light yellow, and 3 or less pale blue.
                                     ' For example, 2701 gives 10 (red) and 900 gives 3 (blue).
                                     ' Digits are widened and padded to two characters, so 3
                                     ' becomes " ３".
-                                    timerValue = CInt(Math.Ceiling(_activeUnits2(unitId).GetTimer(0) / 300))
+                                    timerValue = CInt(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300))
                                     If timerValue > 9 Then
-                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), New Font("ＭＳ ゴシック", 9, FontStyle.Bold), GameSettings.LightRedColor, drawX + 1, drawY + 13)
+                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), New Font("ＭＳ ゴシック", 9, FontStyle.Bold), GameSettings.LightRedColor, drawX + 1, drawY + 13)
                                     ElseIf timerValue > 3 Then
-                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), New Font("ＭＳ ゴシック", 9, FontStyle.Bold), GameSettings.LightYellowColor, drawX + 1, drawY + 13)
+                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), New Font("ＭＳ ゴシック", 9, FontStyle.Bold), GameSettings.LightYellowColor, drawX + 1, drawY + 13)
                                     Else
-                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), New Font("ＭＳ ゴシック", 9, FontStyle.Bold), GameSettings.PaleBlueColor, drawX + 1, drawY + 13)
+                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), New Font("ＭＳ ゴシック", 9, FontStyle.Bold), GameSettings.PaleBlueColor, drawX + 1, drawY + 13)
                                     End If
 
                                 End If
@@ -417,10 +417,10 @@ Partial Public Class BattleForm
 
                                 TextEffects.FillRect(g, Color.FromArgb(80, 0, 0, 0), New Rectangle(drawX, drawY + 40, 32, 12))
 
-                                TextEffects.DrawTexture(g, GlobalData.UnitRecords(_activeUnits2(unitId).GetTemplateId()), New Point(drawX, drawY - 5))
+                                TextEffects.DrawTexture(g, GlobalData.UnitRecords(_activeUnits2(unitId).GetCooldown()), New Point(drawX, drawY - 5))
                                 ' Rank is shown as (rank mod 5) + 1, so it cycles 1 to 5. For
                                 ' example, rank 7 shows 3.
-                                TextEffects.DrawText(g, (_activeUnits2(unitId).GetRank() Mod 5 + 1).ToString(), smallFont, mainBrush.Color, drawX + 12, drawY - 5)
+                                TextEffects.DrawText(g, (_activeUnits2(unitId).GetRange() Mod 5 + 1).ToString(), smallFont, mainBrush.Color, drawX + 12, drawY - 5)
 
                                 ' Only the exact text "MAX" gets the "LvMAX" form, shifted 1
                                 ' px right. Other values are padded to two characters, as in
@@ -438,12 +438,12 @@ Partial Public Class BattleForm
                                 gaugeBrush = New SolidBrush(GameSettings.RedColor)
 
                                 gaugeX = drawX + CInt((GlobalData.MapCellRecords(kind, dir, frame).Width - 22) / 2)
-                                gaugeWidth = CInt(_activeUnits2(unitId).GetExp() / _activeUnits2(unitId).GetNextExp() * 22)
+                                gaugeWidth = CInt(_activeUnits2(unitId).GetStep() / _activeUnits2(unitId).GetAttack() * 22)
                                 TextEffects.FillRect(g, Color.Black, New Rectangle(gaugeX - 1, drawY + GlobalData.MapCellRecords(kind, dir, frame).Height + 3 - 1, 24, 7))
 
                                 TextEffects.FillRect(g, gaugeBrush.Color, New Rectangle(gaugeX, drawY + GlobalData.MapCellRecords(kind, dir, frame).Height + 3, 22, 5))
 
-                                If _activeUnits2(unitId).HasFlag(1) Then
+                                If _activeUnits2(unitId).HasBuff(1) Then
                                     TextEffects.FillRect(g, GameSettings.DarkPurpleColor, New Rectangle(gaugeX, drawY + GlobalData.MapCellRecords(kind, dir, frame).Height + 3, gaugeWidth, 5))
                                 Else
                                     TextEffects.FillRect(g, GameSettings.BlueColor, New Rectangle(gaugeX, drawY + GlobalData.MapCellRecords(kind, dir, frame).Height + 3, gaugeWidth, 5))
@@ -452,9 +452,9 @@ Partial Public Class BattleForm
                                 ' Selection kind 2 means the selected id indexes
                                 ' _activeUnits2, and kind 3 means it indexes _activeUnits. The
                                 ' three rings are drawn with widths 2, 10 and 1.
-                                If _controller.GetSelectionKind() = 2 AndAlso _controller.GetSelectedId() = unitId Then
+                                If _controller.GetPhase() = 2 AndAlso _controller.GetSelectedIndex() = unitId Then
                                     ringRect = New Rectangle(drawX - 8, drawY + 2, 48, 48)
-                                    TextEffects.DrawRings(g, {ringRect, ringRect, ringRect}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(_cursorX, 0, 0, 255), GameSettings.HighlightColor})
+                                    TextEffects.DrawEllipses(g, {ringRect, ringRect, ringRect}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(_cursorX, 0, 0, 255), GameSettings.HighlightColor})
                                 End If
 
                             End If
@@ -478,11 +478,11 @@ Partial Public Class BattleForm
 
                                 If _activeUnits(enemyId).IsAlive() Then
 
-                                    enemyFrame = _activeUnits(enemyId).GetFrame()
-                                    enemyDir = _activeUnits(enemyId).GetDirection()
-                                    enemyKind = _activeUnits(enemyId).GetKind()
+                                    enemyFrame = _activeUnits(enemyId).GetAnimFrame()
+                                    enemyDir = _activeUnits(enemyId).ActionType
+                                    enemyKind = _activeUnits(enemyId).GetImageKind()
 
-                                    TextEffects.DrawTexture(g, _layerTiles(enemyKind, enemyDir, enemyFrame), New Point(_activeUnits(enemyId).PosX, _activeUnits(enemyId).PosY + _activeUnits(enemyId).GetBobOffset(enemyDir)))
+                                    TextEffects.DrawTexture(g, _layerTiles(enemyKind, enemyDir, enemyFrame), New Point(_activeUnits(enemyId).PosX, _activeUnits(enemyId).PosY + _activeUnits(enemyId).GetActionCost(enemyDir)))
 
                                     If _activeUnits(enemyId).ShowGauge Then
                                         TextEffects.FillRect(g, Color.Black, New Rectangle(_activeUnits(enemyId).PosX + CInt((_layerTiles(enemyKind, enemyDir, enemyFrame).Width - 22) / 2) - 1, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3 - 1, 24, 7))
@@ -491,7 +491,7 @@ Partial Public Class BattleForm
                                         ' HP fill is hp/maxHp*22 px. For example, 50/100 gives
                                         ' 11. GetMaxHp must not return 0.
                                         hpWidth = CInt(_activeUnits(enemyId).GetHp() / _activeUnits(enemyId).GetMaxHp() * 22)
-                                        If _activeUnits(enemyId).HasFlag(1) Then
+                                        If _activeUnits(enemyId).HasStatus(1) Then
                                             TextEffects.FillRect(g, purpleBrush.Color, New Rectangle(hpX, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3, hpWidth, 5))
                                         Else
                                             TextEffects.FillRect(g, greenBrush.Color, New Rectangle(hpX, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3, hpWidth, 5))
@@ -504,15 +504,15 @@ Partial Public Class BattleForm
                                 ' -30. The alive test ensures the kind, direction and frame
                                 ' used below were set for this enemy. A selected enemy shows
                                 ' its HP gauge even when ShowGauge is off.
-                                If _controller.GetSelectionKind() = 3 AndAlso _controller.GetSelectedId() = enemyId AndAlso _activeUnits(enemyId).IsAlive() Then
-                                    enemyRing = New Rectangle(_activeUnits(enemyId).GetCenter().X - 16 - 8, _activeUnits(enemyId).GetCenter().Y - 32 + 2, 48, 48)
-                                    TextEffects.DrawRings(g, {enemyRing, enemyRing, enemyRing}, {2, 10, 1}, {GameSettings.LightRedColor, Color.FromArgb(_cursorX, 255, 0, 0), GameSettings.HighlightColor})
+                                If _controller.GetPhase() = 3 AndAlso _controller.GetSelectedIndex() = enemyId AndAlso _activeUnits(enemyId).IsAlive() Then
+                                    enemyRing = New Rectangle(_activeUnits(enemyId).GetAimPoint().X - 16 - 8, _activeUnits(enemyId).GetAimPoint().Y - 32 + 2, 48, 48)
+                                    TextEffects.DrawEllipses(g, {enemyRing, enemyRing, enemyRing}, {2, 10, 1}, {GameSettings.LightRedColor, Color.FromArgb(_cursorX, 255, 0, 0), GameSettings.HighlightColor})
                                     If Not _activeUnits(enemyId).ShowGauge Then
                                         TextEffects.FillRect(g, Color.Black, New Rectangle(_activeUnits(enemyId).PosX + CInt((_layerTiles(enemyKind, enemyDir, enemyFrame).Width - 22) / 2) - 1, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3 - 1, 24, 7))
                                         TextEffects.FillRect(g, redBrush.Color, New Rectangle(_activeUnits(enemyId).PosX + CInt((_layerTiles(enemyKind, enemyDir, enemyFrame).Width - 22) / 2), _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3, 22, 5))
                                         hpX2 = _activeUnits(enemyId).PosX + CInt((_layerTiles(enemyKind, enemyDir, enemyFrame).Width - 22) / 2)
                                         hpWidth2 = CInt(_activeUnits(enemyId).GetHp() / _activeUnits(enemyId).GetMaxHp() * 22)
-                                        If _activeUnits(enemyId).HasFlag(1) Then
+                                        If _activeUnits(enemyId).HasStatus(1) Then
                                             TextEffects.FillRect(g, purpleBrush.Color, New Rectangle(hpX2, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3, hpWidth2, 5))
                                         Else
                                             TextEffects.FillRect(g, greenBrush.Color, New Rectangle(hpX2, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3, hpWidth2, 5))
@@ -533,12 +533,12 @@ Partial Public Class BattleForm
 
         textFont = New Font("ＭＳ ゴシック", 12, FontStyle.Bold)
         TextEffects.FillRect(g, GameSettings.ShadowColor, New Rectangle(0, 0, 245, 17))
-        ' The header reads END once _waveIndex reaches the number of pending lines. The score
+        ' The header reads END once _spawnCounter reaches the number of pending lines. The score
         ' is padded to seven characters.
-        If _waveIndex = _pendingLines.Length Then
-            TextEffects.DrawText(g, "敵群:    END　 SCORE:" & _controller.GetScore().ToString().PadLeft(7, " "c), textFont, Color.White, 2, 1)
+        If _spawnCounter = _pendingLines.Length Then
+            TextEffects.DrawText(g, "敵群:    END　 SCORE:" & _controller.GetAp().ToString().PadLeft(7, " "c), textFont, Color.White, 2, 1)
         Else
-            TextEffects.DrawText(g, "敵群: " & _waveIndex.ToString().PadLeft(2, " "c) & "/ " & _pendingLines.Length.ToString().PadLeft(2, " "c) & "　 SCORE:" & _controller.GetScore().ToString().PadLeft(7, " "c), textFont, Color.White, 2, 1)
+            TextEffects.DrawText(g, "敵群: " & _spawnCounter.ToString().PadLeft(2, " "c) & "/ " & _pendingLines.Length.ToString().PadLeft(2, " "c) & "　 SCORE:" & _controller.GetAp().ToString().PadLeft(7, " "c), textFont, Color.White, 2, 1)
         End If
 
         ' The banner is right-aligned and 32 px per character. For example, _coins 2 gives
@@ -550,13 +550,13 @@ Partial Public Class BattleForm
             TextEffects.DrawText(g, speedText, textFont, Color.White, _gameWindow.Bounds.Width - speedText.Length * 32 + 16, 2)
         End If
 
-        _controller.DrawCommand(g, 2)
+        _controller.DrawUnitEffects(g, 2)
 
         ' Cells are marked only if they are revealed and not locked. With flag 0 set, cells
         ' use the reach colour only once the countdown is 3 or less, the same
         ' ceiling(timer/300) threshold that turns the badge pale blue; otherwise they are
         ' drawn black.
-        If _controller.GetSelectionKind() = 2 AndAlso _activeUnits2(_controller.GetSelectedId()).IsAlive() Then
+        If _controller.GetPhase() = 2 AndAlso _activeUnits2(_controller.GetSelectedIndex()).IsDeployed() Then
             reachBrush = New SolidBrush(Color.FromArgb(_cursorX, 80, 80, 255))
             blockedBrush = New SolidBrush(Color.FromArgb(_cursorX, 0, 0, 0))
 
@@ -565,8 +565,8 @@ Partial Public Class BattleForm
                 For col = 0 To _cellGrid.GetLength(0) - 1
 
                     If _cellGrid(col, row).Revealed AndAlso Not _cellGrid(col, row).IsLocked() Then
-                        If _activeUnits2(_controller.GetSelectedId()).HasFlag(0) Then
-                            remaining = CInt(Math.Ceiling(_activeUnits2(_controller.GetSelectedId()).GetTimer(0) / 300))
+                        If _activeUnits2(_controller.GetSelectedIndex()).HasBuff(0) Then
+                            remaining = CInt(Math.Ceiling(_activeUnits2(_controller.GetSelectedIndex()).GetBuffTimer(0) / 300))
                             If remaining <= 3 Then
                                 TextEffects.FillRect(g, reachBrush.Color, New Rectangle(col * 32 + 5, row * 32 + 5, 22, 22))
                             Else
@@ -583,18 +583,18 @@ Partial Public Class BattleForm
 
         End If
 
-        If _controller.IsDragging() Then
+        If _controller.IsLocked2() Then
             dragBrush = New SolidBrush(Color.FromArgb(_cursorX, GameSettings.HighlightColor))
-            If _controller.GetSelectionKind() = 2 Then
-                dragUnitId = _controller.GetSelectedId()
-                If _activeUnits2(dragUnitId).IsAlive() Then
+            If _controller.GetPhase() = 2 Then
+                dragUnitId = _controller.GetSelectedIndex()
+                If _activeUnits2(dragUnitId).IsDeployed() Then
                     ' The hover cell counts if it is revealed, or if it has terrain 6 owned by
                     ' the dragged unit. It must also be unlocked or locked by the selected
-                    ' unit. GetHoverCell must lie inside _cellGrid.
-                    If _cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).Revealed OrElse (_cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).GetTerrain() = 6 AndAlso _cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).GetSourceId() = dragUnitId) Then
-                        If Not _cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).IsLocked() OrElse _cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).GetSourceId() = _controller.GetSelectedId() Then
-                            TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetHoverCell().X * 32 + 5, _controller.GetHoverCell().Y * 32 + 5, 22, 22))
-                            For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_controller.GetHoverCell())
+                    ' unit. GetAnchor must lie inside _cellGrid.
+                    If _cellGrid(_controller.GetAnchor().X, _controller.GetAnchor().Y).Revealed OrElse (_cellGrid(_controller.GetAnchor().X, _controller.GetAnchor().Y).GetTerrain() = 6 AndAlso _cellGrid(_controller.GetAnchor().X, _controller.GetAnchor().Y).GetSourceId() = dragUnitId) Then
+                        If Not _cellGrid(_controller.GetAnchor().X, _controller.GetAnchor().Y).IsLocked() OrElse _cellGrid(_controller.GetAnchor().X, _controller.GetAnchor().Y).GetSourceId() = _controller.GetSelectedIndex() Then
+                            TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetAnchor().X * 32 + 5, _controller.GetAnchor().Y * 32 + 5, 22, 22))
+                            For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_controller.GetAnchor())
                                 TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
                             Next cell
                             ' Skips the fallback below, which would otherwise draw move cells
@@ -604,35 +604,35 @@ Partial Public Class BattleForm
                     End If
                     ' When the hover cell is refused, the preview falls back to the unit's
                     ' current cell.
-                    TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetHoverCell().X * 32 + 5, _controller.GetHoverCell().Y * 32 + 5, 22, 22))
-                    For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_activeUnits2(dragUnitId).GetCell())
+                    TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetAnchor().X * 32 + 5, _controller.GetAnchor().Y * 32 + 5, 22, 22))
+                    For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_activeUnits2(dragUnitId).GetPosition())
                         TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
                     Next cell
 fin:
                 End If
 
-            ElseIf _controller.GetSelectionKind() = 3 Then
+            ElseIf _controller.GetPhase() = 3 Then
 
-                dragEnemyId = _controller.GetSelectedId()
+                dragEnemyId = _controller.GetSelectedIndex()
                 ' Enemies show a drag preview only while alive and with moves left.
-                If _activeUnits(dragEnemyId).IsAlive() AndAlso _activeUnits(dragEnemyId).GetMoveCount() > 0 Then
-                    TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetHoverCell().X * 32 + 5, _controller.GetHoverCell().Y * 32 + 5, 22, 22))
-                    For Each cell As Point In _activeUnits(dragEnemyId).GetMoveCells()
+                If _activeUnits(dragEnemyId).IsAlive() AndAlso _activeUnits(dragEnemyId).GetAttackRange() > 0 Then
+                    TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetAnchor().X * 32 + 5, _controller.GetAnchor().Y * 32 + 5, 22, 22))
+                    For Each cell As Point In _activeUnits(dragEnemyId).GetNearbyTiles()
                         TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
                     Next cell
                 End If
 
             Else
-                TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetHoverCell().X * 32 + 5, _controller.GetHoverCell().Y * 32 + 5, 22, 22))
+                TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetAnchor().X * 32 + 5, _controller.GetAnchor().Y * 32 + 5, 22, 22))
             End If
 
         Else
-            If _controller.GetSelectionKind() = 2 Then
+            If _controller.GetPhase() = 2 Then
                 idleBrush = New SolidBrush(Color.FromArgb(_cursorX, GameSettings.HighlightColor))
 
-                idleUnitId = _controller.GetSelectedId()
-                If _activeUnits2(idleUnitId).IsAlive() Then
-                    For Each cell As Point In _activeUnits2(idleUnitId).GetMoveCells(_activeUnits2(idleUnitId).GetCell())
+                idleUnitId = _controller.GetSelectedIndex()
+                If _activeUnits2(idleUnitId).IsDeployed() Then
+                    For Each cell As Point In _activeUnits2(idleUnitId).GetMoveCells(_activeUnits2(idleUnitId).GetPosition())
                         TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
                     Next cell
                 End If
@@ -642,9 +642,9 @@ fin:
 
         ' A selected unit that has died keeps its ring, placed at the stored selected cell
         ' instead of at a sprite.
-        If _controller.GetSelectionKind() = 2 AndAlso Not _activeUnits2(_controller.GetSelectedId()).IsAlive() Then
-            deadRing = New Rectangle(_controller.GetSelectedCell().X * 32 - 8, _controller.GetSelectedCell().Y * 32 - 15, 48, 48)
-            TextEffects.DrawRings(g, {deadRing, deadRing, deadRing}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(_cursorX, 0, 0, 255), GameSettings.HighlightColor})
+        If _controller.GetPhase() = 2 AndAlso Not _activeUnits2(_controller.GetSelectedIndex()).IsDeployed() Then
+            deadRing = New Rectangle(_controller.GetPosition().X * 32 - 8, _controller.GetPosition().Y * 32 - 15, 48, 48)
+            TextEffects.DrawEllipses(g, {deadRing, deadRing, deadRing}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(_cursorX, 0, 0, 255), GameSettings.HighlightColor})
         End If
 
         If _isFadingOut OrElse _isFadingIn Then
@@ -683,7 +683,7 @@ fin:
                 End If
 
                 ' _bobPhase is used as the sprite kind index for both figures.
-                If GlobalData.ActiveSession.Units.Length > 0 Then
+                If GlobalData.ActiveSession.UsedUnitNumbers.Length > 0 Then
                     TextEffects.DrawTexture(g, GlobalData.MapCellRecords(_bobPhase, leftDir, _idleCounterA), New Point(_origin.X, _origin.Y))
                     TextEffects.DrawTexture(g, GlobalData.MapCellRecords(_bobPhase, rightDir, _idleCounterB), New Point(_dragStart.X, _dragStart.Y))
                 End If
@@ -691,22 +691,22 @@ fin:
                 ' The ready and back commands appear only at a fade level of exactly 127.
                 ' Markers appear at 127 or below.
                 If _fadeLevel = 127 Then
-                    _controller.DrawCommand(g, 27, "準備ＯＫ？")
-                    _controller.DrawCommand(g, 28, "戻　る")
+                    _controller.DrawWidget(g, 27, "準備ＯＫ？")
+                    _controller.DrawWidget(g, 28, "戻　る")
                 End If
 
                 If _fadeLevel <= 127 Then
                     overlayFont = New Font("ＭＳ ゴシック", 10, FontStyle.Bold)
-                    For Each overlayMarker As StatusCode In _controller.Markers
+                    For Each overlayMarker As StatusCode In _controller.Effects
                         If overlayMarker.Tertiary <> 0 Then
                             If overlayMarker.Tertiary = 4 Then
-                                TextEffects.DrawTwoToneOutlinedText(g, "護衛", overlayFont, Color.White, Color.FromArgb(_controller.GetBlinkAlpha(), 255, 0, 0), overlayMarker.Primary * 32 - 1, overlayMarker.Secondary * 32 + 1)
-                                TextEffects.DrawTwoToneOutlinedText(g, "対象", overlayFont, Color.White, Color.FromArgb(_controller.GetBlinkAlpha(), 255, 0, 0), overlayMarker.Primary * 32 - 1, overlayMarker.Secondary * 32 + 17)
+                                TextEffects.DrawTwoToneOutlinedText(g, "護衛", overlayFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), overlayMarker.Primary * 32 - 1, overlayMarker.Secondary * 32 + 1)
+                                TextEffects.DrawTwoToneOutlinedText(g, "対象", overlayFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), overlayMarker.Primary * 32 - 1, overlayMarker.Secondary * 32 + 17)
 
                                 escortRect = New Rectangle(overlayMarker.Primary * 32 - 8, overlayMarker.Secondary * 32 - 8, 48, 48)
                                 ' Overlay rings use MaxPercent for alpha, so they do not blink
                                 ' as the labels do.
-                                TextEffects.DrawRings(g, {escortRect, escortRect, escortRect}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(GameSettings.MaxPercent, 0, 0, 255), GameSettings.HighlightColor})
+                                TextEffects.DrawEllipses(g, {escortRect, escortRect, escortRect}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(GameSettings.MaxPercent, 0, 0, 255), GameSettings.HighlightColor})
                             Else
                                 If overlayMarker.Tertiary = 1 Then
                                     overlayLabel = "拠点"
@@ -715,11 +715,11 @@ fin:
                                 Else
                                     overlayLabel = "対象"
                                 End If
-                                TextEffects.DrawTwoToneOutlinedText(g, "防衛", overlayFont, Color.White, Color.FromArgb(_controller.GetBlinkAlpha(), 255, 0, 0), overlayMarker.Primary * 32 - 1, overlayMarker.Secondary * 32 + 1)
-                                TextEffects.DrawTwoToneOutlinedText(g, overlayLabel, overlayFont, Color.White, Color.FromArgb(_controller.GetBlinkAlpha(), 255, 0, 0), overlayMarker.Primary * 32 - 1, overlayMarker.Secondary * 32 + 17)
+                                TextEffects.DrawTwoToneOutlinedText(g, "防衛", overlayFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), overlayMarker.Primary * 32 - 1, overlayMarker.Secondary * 32 + 1)
+                                TextEffects.DrawTwoToneOutlinedText(g, overlayLabel, overlayFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), overlayMarker.Primary * 32 - 1, overlayMarker.Secondary * 32 + 17)
 
                                 defendRect = New Rectangle(overlayMarker.Primary * 32 - 8, overlayMarker.Secondary * 32 - 8, 48, 48)
-                                TextEffects.DrawRings(g, {defendRect, defendRect, defendRect}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(GameSettings.MaxPercent, 0, 0, 255), GameSettings.HighlightColor})
+                                TextEffects.DrawEllipses(g, {defendRect, defendRect, defendRect}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(GameSettings.MaxPercent, 0, 0, 255), GameSettings.HighlightColor})
                             End If
                         End If
                     Next overlayMarker
@@ -752,12 +752,12 @@ fin:
 
                 For Each slot As Integer In New Integer() {5, 6, 7}
 
-                    If bestKills < _activeTemplates(_controller.GetUnitIndex(slot)).GetKills() Then
-                        bestId = _controller.GetUnitIndex(slot)
-                        bestKills = _activeTemplates(_controller.GetUnitIndex(slot)).GetKills()
+                    If bestKills < _activeTemplates(_controller.GetSlotValue(slot)).GetKills() Then
+                        bestId = _controller.GetSlotValue(slot)
+                        bestKills = _activeTemplates(_controller.GetSlotValue(slot)).GetKills()
                     End If
 
-                    totalKills += _activeTemplates(_controller.GetUnitIndex(slot)).GetKills()
+                    totalKills += _activeTemplates(_controller.GetSlotValue(slot)).GetKills()
 
                 Next slot
 
@@ -766,23 +766,23 @@ fin:
                 If _isDebugMode Then
 
                     TextEffects.DrawTexture(g, GlobalData.TileOverlayRecords(0, bestId), New Point(_panelWindow.Bounds.Right - GlobalData.TileOverlayRecords(0, bestId).Width - 30, _gameWindow.Bounds.Height - GlobalData.TileOverlayRecords(0, bestId).Height))
-                    TextEffects.DrawText(g, "STAGE CLEAR!", textFont, Color.White, 199, _controller.GetCommandBounds(25).Y - 125)
+                    TextEffects.DrawText(g, "STAGE CLEAR!", textFont, Color.White, 199, _controller.GetWidgetRect(25).Y - 125)
 
                 Else
                     TextEffects.DrawTexture(g, GlobalData.TileOverlayRecords(1, bestId), New Point(_panelWindow.Bounds.Right - GlobalData.TileOverlayRecords(0, bestId).Width - 30, _gameWindow.Bounds.Height - GlobalData.TileOverlayRecords(0, bestId).Height))
-                    TextEffects.DrawText(g, "STAGE FAILED", textFont, Color.White, 199, _controller.GetCommandBounds(25).Y - 125)
+                    TextEffects.DrawText(g, "STAGE FAILED", textFont, Color.White, 199, _controller.GetWidgetRect(25).Y - 125)
                 End If
 
                 textFont = New Font("ＭＳ ゴシック", 20, FontStyle.Bold)
                 If _isBoss Then
                     If _isRankUp Then
-                        TextEffects.DrawText(g, "ハイスコア更新：" & StrConv(_controller.GetScore().ToString().PadLeft(7, " "c), VbStrConv.Wide) & "点", textFont, Color.White, 30, _controller.GetCommandBounds(25).Y - 80)
+                        TextEffects.DrawText(g, "ハイスコア更新：" & StrConv(_controller.GetAp().ToString().PadLeft(7, " "c), VbStrConv.Wide) & "点", textFont, Color.White, 30, _controller.GetWidgetRect(25).Y - 80)
                     Else
-                        TextEffects.DrawText(g, "  今回のスコア：" & StrConv(_controller.GetScore().ToString().PadLeft(7, " "c), VbStrConv.Wide) & "点", textFont, Color.White, 30, _controller.GetCommandBounds(25).Y - 80)
+                        TextEffects.DrawText(g, "  今回のスコア：" & StrConv(_controller.GetAp().ToString().PadLeft(7, " "c), VbStrConv.Wide) & "点", textFont, Color.White, 30, _controller.GetWidgetRect(25).Y - 80)
                     End If
 
                     leftMargin = 20
-                    topY = _controller.GetCommandBounds(25).Y + 80
+                    topY = _controller.GetWidgetRect(25).Y + 80
                     colWidth = 100
                     lineHeight = 30
                     col = 0
@@ -810,16 +810,16 @@ fin:
                     ' otherwise.
                     If _canShowRanking Then
                         If _isRankUp Then
-                            _controller.DrawCommand(g, 26, "スコア送信")
+                            _controller.DrawWidget(g, 26, "スコア送信")
                         ElseIf _browser Is Nothing Then
-                            _controller.DrawCommand(g, 26, "ネットランキング")
+                            _controller.DrawWidget(g, 26, "ネットランキング")
                         Else
-                            _controller.DrawCommand(g, 26, "ローカルランキング")
+                            _controller.DrawWidget(g, 26, "ローカルランキング")
                         End If
                     End If
 
-                    _controller.DrawCommand(g, 24, "再 挑 戦")
-                    _controller.DrawCommand(g, 25, "ステージ選択 ")
+                    _controller.DrawWidget(g, 24, "再 挑 戦")
+                    _controller.DrawWidget(g, 25, "ステージ選択 ")
 
                 ElseIf _hasSubMenu Then
 
@@ -849,23 +849,23 @@ fin:
                     TextEffects.DrawText(g, "　" & _helpText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_helpText), " "c) & "＋" & StrConv((totalKills * 2).ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
 
                     row += 1
-                    TextEffects.DrawText(g, "　" & _nameInput & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_nameInput), " "c) & "＋" & StrConv((_controller.GetKillCount() * 2).ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    TextEffects.DrawText(g, "　" & _nameInput & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_nameInput), " "c) & "＋" & StrConv((_controller.GetDisplayHp() * 2).ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
 
                     If _isDebugMode Then
                         row += 1
-                        TextEffects.DrawText(g, "　" & _playerName & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_playerName), " "c) & "＋" & StrConv(_controller.GetAreaScore().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                        TextEffects.DrawText(g, "　" & _playerName & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_playerName), " "c) & "＋" & StrConv(_controller.GetHp().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
 
                         row += 1
-                        If _controller.GetCapturedArea() = _controller.GetTotalArea() Then
+                        If _controller.GetGauge() = _controller.GetGaugeMax() Then
                             rateLabel = _modeText & " x 1000"
                             ' The rate score is floor(captured/total*100) times 1000 when
                             ' everything is captured, else times 500. For example, 37/50 gives
-                            ' 74*500 = 37000, and full capture gives 100000. GetTotalArea must
+                            ' 74*500 = 37000, and full capture gives 100000. GetGaugeMax must
                             ' not return 0.
-                            rateScore = CInt(Math.Floor(_controller.GetCapturedArea() / _controller.GetTotalArea() * 100) * 1000)
+                            rateScore = CInt(Math.Floor(_controller.GetGauge() / _controller.GetGaugeMax() * 100) * 1000)
                         Else
                             rateLabel = _modeText & " x 500"
-                            rateScore = CInt(Math.Floor(_controller.GetCapturedArea() / _controller.GetTotalArea() * 100) * 500)
+                            rateScore = CInt(Math.Floor(_controller.GetGauge() / _controller.GetGaugeMax() * 100) * 500)
                         End If
 
                         TextEffects.DrawText(g, "　" & rateLabel & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(rateLabel), " "c) & "＋" & StrConv(rateScore.ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
@@ -876,14 +876,14 @@ fin:
                     End If
 
                     row += 1
-                    TextEffects.DrawText(g, "　" & _footerText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_footerText), " "c) & "＝" & StrConv(_controller.GetSubtotal().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    TextEffects.DrawText(g, "　" & _footerText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_footerText), " "c) & "＝" & StrConv(_controller.GetApSpent().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
                     row += 1
                     ' The combo multiplier is shown only with no penalty and a positive score;
                     ' otherwise the penalty is shown.
-                    If _controller.GetPenalty() = 0 AndAlso _controller.GetScore() > 0 Then
+                    If _controller.GetDamageDealt() = 0 AndAlso _controller.GetAp() > 0 Then
                         TextEffects.DrawText(g, "　" & _goldText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_goldText), " "c) & "×" & StrConv(_comboRate.ToString().PadLeft(12, " "c), VbStrConv.Wide) & "倍", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
                     Else
-                        TextEffects.DrawText(g, "　" & _scoreText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_scoreText), " "c) & "－" & StrConv(_controller.GetPenalty().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                        TextEffects.DrawText(g, "　" & _scoreText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_scoreText), " "c) & "－" & StrConv(_controller.GetDamageDealt().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
                     End If
 
                     ' The row advances even when the multiplier line is hidden, so the total
@@ -894,18 +894,18 @@ fin:
                     End If
 
                     row += 1
-                    TextEffects.DrawText(g, "　" & _waveText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_waveText), " "c) & "＝" & StrConv(_controller.GetScore().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    TextEffects.DrawText(g, "　" & _waveText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_waveText), " "c) & "＝" & StrConv(_controller.GetAp().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
 
-                    _controller.DrawCommand(g, 26, "次 へ")
+                    _controller.DrawWidget(g, 26, "次 へ")
 
                 End If
 
             Else
-                TextEffects.DrawText(g, "Ｐａｕｓｅ", textFont, Color.White, 199, _controller.GetCommandBounds(25).Y - 80)
+                TextEffects.DrawText(g, "Ｐａｕｓｅ", textFont, Color.White, 199, _controller.GetWidgetRect(25).Y - 80)
 
                 If _browser Is Nothing Then
                     leftMargin3 = 20
-                    topY3 = _controller.GetCommandBounds(25).Y + 80
+                    topY3 = _controller.GetWidgetRect(25).Y + 80
                     colWidth3 = 100
                     lineHeight3 = 30
                     col = 0
@@ -929,9 +929,9 @@ fin:
                     End If
                 End If
 
-                _controller.DrawCommand(g, 24, "ポーズ解除")
-                _controller.DrawCommand(g, 25, "ステージ選択 ")
-                _controller.DrawCommand(g, 26, "最初から挑戦")
+                _controller.DrawWidget(g, 24, "ポーズ解除")
+                _controller.DrawWidget(g, 25, "ステージ選択 ")
+                _controller.DrawWidget(g, 26, "最初から挑戦")
 
             End If
         End If

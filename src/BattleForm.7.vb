@@ -7,19 +7,19 @@ Partial Public Class BattleForm
     Public Sub DrawBattleScreen(ByRef as橋 As System.Drawing.Graphics)
 
         ' Every phase starts from a black panel. Phase 1 draws nothing more.
-        TextEffects.FillRect(as橋, Color.Black, New Rectangle(0, 0, _panelMessage.Image.Width, _panelMessage.Image.Height))
+        TextEffects.FillRect(as橋, Color.Black, New Rectangle(0, 0, _panelMessage.Bounds.Width, _panelMessage.Bounds.Height))
         Select Case _controller.GetPhase()
             Case 1
             Case 2
                 Dim ar_i選択色 As Integer = _controller.GetSelectedIndex()
                 ' This branch runs for a live unit when IsWaiting2 is false. A dead unit falls to
                 ' the candidate list in summon mode, and IsWaiting2 shows the class-up list.
-                If _activeUnits2(ar_i選択色).IsAlive() = True AndAlso _controller.IsWaiting2() = False Then
+                If _activeUnits2(ar_i選択色).IsDeployed() = True AndAlso _controller.IsWaiting2() = False Then
 
                     Dim ar_textBrash As Drawing.SolidBrush
                     Dim ar_textBackBrash As Drawing.SolidBrush
 
-                    If _activeUnits2(ar_i選択色).HasStatus(1) = True Then
+                    If _activeUnits2(ar_i選択色).HasBuff(1) = True Then
                         ar_textBrash = New Drawing.SolidBrush(GameSettings.PinkColor)
                         ' _cursorX is used as an alpha value, and Color.FromArgb throws unless it
                         ' is between 0 and 255. The same rule applies to the badge colours below.
@@ -41,63 +41,63 @@ Partial Public Class BattleForm
                     Dim drive As Integer = CInt(64 / _cursorTile.Width)
 
                     ''顔描写
-                    TextEffects.DrawTexture(as橋, GlobalData.MapLayerRecords(_activeUnits2(ar_i選択色).GetPortraitKind(), _activeUnits2(ar_i選択色).GetColorVariant(), _activeUnits2(ar_i選択色).GetTypeId()), _
+                    TextEffects.DrawTexture(as橋, GlobalData.MapLayerRecords(_activeUnits2(ar_i選択色).GetHits(), _activeUnits2(ar_i選択色).GetTempo(), _activeUnits2(ar_i選択色).GetIndex()), _
                                         New Drawing.Point(6, 40))
                     ''クラス描写
-                    TextEffects.DrawTexture(as橋, GlobalData.UnitRecords(_activeUnits2(ar_i選択色).GetTemplateIndex()), New Drawing.Point(37 + status_x, status_y + width_space * w行数))
+                    TextEffects.DrawTexture(as橋, GlobalData.UnitRecords(_activeUnits2(ar_i選択色).GetCooldown()), New Drawing.Point(37 + status_x, status_y + width_space * w行数))
                     Dim statusCount As Integer = 0
-                    If _activeUnits2(ar_i選択色).HasStatus(3) = True Then
+                    If _activeUnits2(ar_i選択色).HasBuff(3) = True Then
                         ' All ailment icons share one position, so later ones cover earlier ones,
                         ' and the stun icon, drawn last, ends on top.
-                        TextEffects.DrawTexture(as橋, _mapTilesBackup(_activeUnits2(ar_i選択色).GetAnimFrame(), 3), New Drawing.Point(6 - 2 * drive, 40 - 7 * drive))
+                        TextEffects.DrawTexture(as橋, _mapTilesBackup(_activeUnits2(ar_i選択色).GetHits(), 3), New Drawing.Point(6 - 2 * drive, 40 - 7 * drive))
                         statusCount += 1
                     End If
-                    If _activeUnits2(ar_i選択色).HasStatus(4) = True Then
+                    If _activeUnits2(ar_i選択色).HasBuff(4) = True Then
                         Dim tmpFont As Font = New Font("ＭＳ ゴシック", 16 * drive, FontStyle.Bold)
                         ' The cached badge key holds both _cursorX and drive because the badge's
                         ' alpha and size depend on them. Anything else that changes its look must
                         ' also go into the key, or a stale image is drawn. On a miss, the badge is
                         ' rendered into the cache under the same key and then drawn.
-                        If Not TextEffects.DrawCached(as橋, "封技:" & _cursorX.ToString & "," & drive, New Rectangle(-4, 62, 32 * drive + 20, 32 * drive + 20)) Then
-                            Dim cacheGraphics As Graphics = TextEffects.BeginCache()
+                        If Not TextEffects.DrawCachedImage(as橋, "封技:" & _cursorX.ToString & "," & drive, New Rectangle(-4, 62, 32 * drive + 20, 32 * drive + 20)) Then
+                            Dim cacheGraphics As Graphics = TextEffects.BeginCachedImage()
                             TextEffects.FillRoundedRect(cacheGraphics, New Rectangle(10, 10, 32 * drive, 32 * drive), 10, Color.FromArgb(_cursorX, 255, 0, 0))
                             ' This black copy is offset by 2 px to act as a shadow under the two
                             ' glyphs drawn at (13, 21).
                             Call TextEffects.DrawText(cacheGraphics, "封", tmpFont, Color.FromArgb(_cursorX, 0, 0, 0), 15, 23)
                             Call TextEffects.DrawText(cacheGraphics, "封", tmpFont, Color.FromArgb(_cursorX, 255, 0, 0), 13, 21)
                             Call TextEffects.DrawText(cacheGraphics, "封", tmpFont, Color.FromArgb(_cursorX, GameSettings.HighlightColor), 13, 21)
-                            TextEffects.EndCache("封技:" & _cursorX.ToString & "," & drive)
-                            TextEffects.DrawCached(as橋, "封技:" & _cursorX.ToString & "," & drive, New Rectangle(-4, 62, 32 * drive + 20, 32 * drive + 20))
+                            TextEffects.StoreCachedImage("封技:" & _cursorX.ToString & "," & drive)
+                            TextEffects.DrawCachedImage(as橋, "封技:" & _cursorX.ToString & "," & drive, New Rectangle(-4, 62, 32 * drive + 20, 32 * drive + 20))
                         End If
-                        TextEffects.DrawTexture(as橋, _mapTilesBackup(_activeUnits2(ar_i選択色).GetAnimFrame(), 2), New Drawing.Point(6 - 2 * drive, 40 - 7 * drive))
+                        TextEffects.DrawTexture(as橋, _mapTilesBackup(_activeUnits2(ar_i選択色).GetHits(), 2), New Drawing.Point(6 - 2 * drive, 40 - 7 * drive))
                         statusCount += 1
                     End If
-                    If _activeUnits2(ar_i選択色).HasStatus(2) = True Then
+                    If _activeUnits2(ar_i選択色).HasBuff(2) = True Then
                         ' This icon's frame comes from the tick count, not GetAnimFrame. It steps
                         ' through frames 0 to 2, 8 ticks each, and the unit index offsets the
                         ' phase. Index 5 at StartTicks 100 gives 105 Mod 24 = 9, and 9 \ 8 = 1.
                         TextEffects.DrawTexture(as橋, _mapTilesBackup(Convert.ToInt32(((ar_i選択色 + GlobalData.StartTicks) Mod 24) \ 8), 4), New Drawing.Point(6 - 2 * drive, 40 - 7 * drive))
                         statusCount += 1
                     End If
-                    If _activeUnits2(ar_i選択色).HasStatus(1) = True Then
-                        TextEffects.DrawTexture(as橋, _mapTilesBackup(_activeUnits2(ar_i選択色).GetAnimFrame(), 1), New Drawing.Point(6 - 2 * drive, 40 - 7 * drive))
+                    If _activeUnits2(ar_i選択色).HasBuff(1) = True Then
+                        TextEffects.DrawTexture(as橋, _mapTilesBackup(_activeUnits2(ar_i選択色).GetHits(), 1), New Drawing.Point(6 - 2 * drive, 40 - 7 * drive))
                         statusCount += 1
                     End If
-                    If _activeUnits2(ar_i選択色).HasStatus(0) = True Then
-                        TextEffects.DrawTexture(as橋, _mapTilesBackup(_activeUnits2(ar_i選択色).GetAnimFrame(), 0), New Drawing.Point(6 - 2 * drive, 40 - 7 * drive))
+                    If _activeUnits2(ar_i選択色).HasBuff(0) = True Then
+                        TextEffects.DrawTexture(as橋, _mapTilesBackup(_activeUnits2(ar_i選択色).GetHits(), 0), New Drawing.Point(6 - 2 * drive, 40 - 7 * drive))
 
                         Dim sai_f As Integer
                         ' Remaining stun time in steps of 300, rounded up: 301 gives 2 and 300
                         ' gives 1. Above 9 is red, 4 to 9 is yellow, 3 or less is pale blue. The
                         ' digits are made full-width, and a single digit is padded to two
                         ' characters.
-                        sai_f = Convert.ToInt32(Math.Ceiling(_activeUnits2(ar_i選択色).GetStatusTime(0) / 300))
+                        sai_f = Convert.ToInt32(Math.Ceiling(_activeUnits2(ar_i選択色).GetBuffTimer(0) / 300))
                         If sai_f > 9 Then
-                            Call TextEffects.DrawOutlinedText(as橋, StrConv(Math.Ceiling(_activeUnits2(ar_i選択色).GetStatusTime(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), New Drawing.Font("ＭＳ ゴシック", 18, FontStyle.Bold), GameSettings.LightRedColor, 9, 38)
+                            Call TextEffects.DrawOutlinedText(as橋, StrConv(Math.Ceiling(_activeUnits2(ar_i選択色).GetBuffTimer(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), New Drawing.Font("ＭＳ ゴシック", 18, FontStyle.Bold), GameSettings.LightRedColor, 9, 38)
                         ElseIf sai_f > 3 Then
-                            Call TextEffects.DrawOutlinedText(as橋, StrConv(Math.Ceiling(_activeUnits2(ar_i選択色).GetStatusTime(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), New Drawing.Font("ＭＳ ゴシック", 18, FontStyle.Bold), GameSettings.LightYellowColor, 9, 38)
+                            Call TextEffects.DrawOutlinedText(as橋, StrConv(Math.Ceiling(_activeUnits2(ar_i選択色).GetBuffTimer(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), New Drawing.Font("ＭＳ ゴシック", 18, FontStyle.Bold), GameSettings.LightYellowColor, 9, 38)
                         Else
-                            Call TextEffects.DrawOutlinedText(as橋, StrConv(Math.Ceiling(_activeUnits2(ar_i選択色).GetStatusTime(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), New Drawing.Font("ＭＳ ゴシック", 18, FontStyle.Bold), GameSettings.PaleBlueColor, 9, 38)
+                            Call TextEffects.DrawOutlinedText(as橋, StrConv(Math.Ceiling(_activeUnits2(ar_i選択色).GetBuffTimer(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), New Drawing.Font("ＭＳ ゴシック", 18, FontStyle.Bold), GameSettings.PaleBlueColor, 9, 38)
                         End If
                         statusCount += 1
                     End If
@@ -114,24 +114,24 @@ Partial Public Class BattleForm
                         statusCount = 0
                         Call TextEffects.DrawOutlinedText(as橋, " 状態異常 ", ax_font, ar_textBrash.Color, status_x, ai + statusCount * width_space)
                         statusCount += 1
-                        If _activeUnits2(ar_i選択色).HasStatus(1) = True Then
-                            Call TextEffects.DrawOutlinedText(as橋, " 毒  Lv:" & _activeUnits2(ar_i選択色).GetStatusLevel(1).ToString.PadLeft(2, " "), ax_font, ar_textBrash.Color, status_x, ai + statusCount * width_space)
+                        If _activeUnits2(ar_i選択色).HasBuff(1) = True Then
+                            Call TextEffects.DrawOutlinedText(as橋, " 毒  Lv:" & _activeUnits2(ar_i選択色).GetBuffLevel(1).ToString.PadLeft(2, " "), ax_font, ar_textBrash.Color, status_x, ai + statusCount * width_space)
                             statusCount += 1
                         End If
-                        If _activeUnits2(ar_i選択色).HasStatus(2) = True Then
-                            Call TextEffects.DrawOutlinedText(as橋, "脆化 Lv:" & _activeUnits2(ar_i選択色).GetStatusLevel(2).ToString.PadLeft(2, " "), ax_font, ar_textBrash.Color, status_x, ai + statusCount * width_space)
+                        If _activeUnits2(ar_i選択色).HasBuff(2) = True Then
+                            Call TextEffects.DrawOutlinedText(as橋, "脆化 Lv:" & _activeUnits2(ar_i選択色).GetBuffLevel(2).ToString.PadLeft(2, " "), ax_font, ar_textBrash.Color, status_x, ai + statusCount * width_space)
                             statusCount += 1
                         End If
-                        If _activeUnits2(ar_i選択色).HasStatus(3) = True Then
-                            Call TextEffects.DrawOutlinedText(as橋, "鈍足 Lv:" & _activeUnits2(ar_i選択色).GetStatusLevel(3).ToString.PadLeft(2, " "), ax_font, ar_textBrash.Color, status_x, ai + statusCount * width_space)
+                        If _activeUnits2(ar_i選択色).HasBuff(3) = True Then
+                            Call TextEffects.DrawOutlinedText(as橋, "鈍足 Lv:" & _activeUnits2(ar_i選択色).GetBuffLevel(3).ToString.PadLeft(2, " "), ax_font, ar_textBrash.Color, status_x, ai + statusCount * width_space)
                             statusCount += 1
                         End If
-                        If _activeUnits2(ar_i選択色).HasStatus(4) = True Then
-                            Call TextEffects.DrawOutlinedText(as橋, "封技 Lv:" & _activeUnits2(ar_i選択色).GetStatusLevel(4).ToString.PadLeft(2, " "), ax_font, ar_textBrash.Color, status_x, ai + statusCount * width_space)
+                        If _activeUnits2(ar_i選択色).HasBuff(4) = True Then
+                            Call TextEffects.DrawOutlinedText(as橋, "封技 Lv:" & _activeUnits2(ar_i選択色).GetBuffLevel(4).ToString.PadLeft(2, " "), ax_font, ar_textBrash.Color, status_x, ai + statusCount * width_space)
                             statusCount += 1
                         End If
-                        If _activeUnits2(ar_i選択色).HasStatus(0) = True Then
-                            Call TextEffects.DrawOutlinedText(as橋, "気絶 Lv:" & _activeUnits2(ar_i選択色).GetStatusLevel(0).ToString.PadLeft(2, " "), ax_font, ar_textBrash.Color, status_x, ai + statusCount * width_space)
+                        If _activeUnits2(ar_i選択色).HasBuff(0) = True Then
+                            Call TextEffects.DrawOutlinedText(as橋, "気絶 Lv:" & _activeUnits2(ar_i選択色).GetBuffLevel(0).ToString.PadLeft(2, " "), ax_font, ar_textBrash.Color, status_x, ai + statusCount * width_space)
                             statusCount += 1
                         End If
                     End If
@@ -139,7 +139,7 @@ Partial Public Class BattleForm
 
                     ' Arithmetic binds tighter than &, so the slot shows as (slot Mod 5) + 1: slot
                     ' 7 shows "No: 3". This text shares row 0 with the class image drawn above.
-                    Call TextEffects.DrawText(as橋, "所属:　 " & _activeTemplates(_activeUnits2(ar_i選択色).GetTemplateIndex()).GetName() & "部隊  No: " & _activeUnits2(ar_i選択色).GetSlotNumber() Mod 5 + 1, ax_font, ar_textBrash.Color, status_x, status_y + width_space * w行数)
+                    Call TextEffects.DrawText(as橋, "所属:　 " & _activeTemplates(_activeUnits2(ar_i選択色).GetCooldown()).GetName() & "部隊  No: " & _activeUnits2(ar_i選択色).GetRange() Mod 5 + 1, ax_font, ar_textBrash.Color, status_x, status_y + width_space * w行数)
                     w行数 += 1
 
                     ' Medal icons are placed right to left from x 183, 13 px apart, with entry 2
@@ -159,40 +159,40 @@ Partial Public Class BattleForm
                         i += 1
                     End If
 
-                    Call TextEffects.DrawText(as橋, "クラス: " & _activeUnits2(ar_i選択色).GetClassName(), ax_font, ar_textBrash.Color, status_x, status_y + width_space * w行数)
+                    Call TextEffects.DrawText(as橋, "クラス: " & _activeUnits2(ar_i選択色).GetName(), ax_font, ar_textBrash.Color, status_x, status_y + width_space * w行数)
                     w行数 += 1
                     ' With "MAX" there is no next value, so EXP is padded to 9 to fill the same
                     ' width as "nnnn/nnnn". "MAX" has three characters, so the Lv field keeps its
                     ' width.
                     If _activeUnits2(ar_i選択色).GetLevelText().CompareTo("MAX") <> 0 Then
-                        Call TextEffects.DrawText(as橋, "Lv:" & _activeUnits2(ar_i選択色).GetLevelText().PadLeft(3) & "  EXP:" & _activeUnits2(ar_i選択色).GetExp().ToString.PadLeft(4) & "/" & _activeUnits2(ar_i選択色).GetNextExp().ToString.PadLeft(4), ax_font, ar_textBrash.Color, status_x + lead_size, status_y + width_space * w行数)
+                        Call TextEffects.DrawText(as橋, "Lv:" & _activeUnits2(ar_i選択色).GetLevelText().PadLeft(3) & "  EXP:" & _activeUnits2(ar_i選択色).GetStep().ToString.PadLeft(4) & "/" & _activeUnits2(ar_i選択色).GetAttack().ToString.PadLeft(4), ax_font, ar_textBrash.Color, status_x + lead_size, status_y + width_space * w行数)
                     Else
-                        Call TextEffects.DrawText(as橋, "Lv:" & _activeUnits2(ar_i選択色).GetLevelText() & "  EXP:" & _activeUnits2(ar_i選択色).GetExp().ToString.PadLeft(9), ax_font, ar_textBrash.Color, status_x + lead_size, status_y + width_space * w行数)
+                        Call TextEffects.DrawText(as橋, "Lv:" & _activeUnits2(ar_i選択色).GetLevelText() & "  EXP:" & _activeUnits2(ar_i選択色).GetStep().ToString.PadLeft(9), ax_font, ar_textBrash.Color, status_x + lead_size, status_y + width_space * w行数)
                     End If
                     w行数 += 1
-                    Call TextEffects.DrawText(as橋, "HP: " & _activeUnits2(ar_i選択色).GetHp().ToString.PadLeft(5) & "/" & _activeUnits2(ar_i選択色).GetMaxHp().ToString.PadLeft(5), ax_font, ar_textBrash.Color, status_x + lead_size, status_y + width_space * w行数)
+                    Call TextEffects.DrawText(as橋, "HP: " & _activeUnits2(ar_i選択色).GetHealth().ToString.PadLeft(5) & "/" & _activeUnits2(ar_i選択色).GetMaxHealth().ToString.PadLeft(5), ax_font, ar_textBrash.Color, status_x + lead_size, status_y + width_space * w行数)
                     w行数 += 1
-                    Dim sub_c As Integer = GlobalData.LimitStat(_activeUnits2(ar_i選択色).GetAttack(_activeTemplates(_activeUnits2(ar_i選択色).GetTemplateIndex())))
+                    Dim sub_c As Integer = GlobalData.LimitStat(_activeUnits2(ar_i選択色).GetAttack(_activeTemplates(_activeUnits2(ar_i選択色).GetCooldown())))
                     ' LimitStat results of six or more characters are shown as 99999 to keep the
                     ' field at five columns. The length includes a minus sign.
                     If sub_c.ToString.Length >= 6 Then
                         ' The attack multiplier adds the template rate minus 1 to the unit's
                         ' bonus: rate 2.0 and bonus 0.5 show "x1.5".
-                        Call TextEffects.DrawText(as橋, "ATP:99999" & ("(" & _activeUnits2(ar_i選択色).GetBaseAttack().ToString.PadLeft(4)).PadLeft(6) & ("x" & (_activeTemplates(_activeUnits2(ar_i選択色).GetTemplateIndex()).GetAttackRate() - 1 + _activeUnits2(ar_i選択色).GetAttackBonus()).ToString("0.0")).PadLeft(5) & ")", ax_font, ar_textBrash.Color, status_x + lead_size, status_y + width_space * w行数)
+                        Call TextEffects.DrawText(as橋, "ATP:99999" & ("(" & _activeUnits2(ar_i選択色).GetAttackPower().ToString.PadLeft(4)).PadLeft(6) & ("x" & (_activeTemplates(_activeUnits2(ar_i選択色).GetCooldown()).GetTotalScore() - 1 + _activeUnits2(ar_i選択色).GetAttackMultiplier()).ToString("0.0")).PadLeft(5) & ")", ax_font, ar_textBrash.Color, status_x + lead_size, status_y + width_space * w行数)
                     Else
-                        Call TextEffects.DrawText(as橋, "ATP:" & sub_c.ToString.PadLeft(5) & ("(" & _activeUnits2(ar_i選択色).GetBaseAttack().ToString.PadLeft(4)).PadLeft(6) & ("x" & (_activeTemplates(_activeUnits2(ar_i選択色).GetTemplateIndex()).GetAttackRate() - 1 + _activeUnits2(ar_i選択色).GetAttackBonus()).ToString("0.0")).PadLeft(5) & ")", ax_font, ar_textBrash.Color, status_x + lead_size, status_y + width_space * w行数)
+                        Call TextEffects.DrawText(as橋, "ATP:" & sub_c.ToString.PadLeft(5) & ("(" & _activeUnits2(ar_i選択色).GetAttackPower().ToString.PadLeft(4)).PadLeft(6) & ("x" & (_activeTemplates(_activeUnits2(ar_i選択色).GetCooldown()).GetTotalScore() - 1 + _activeUnits2(ar_i選択色).GetAttackMultiplier()).ToString("0.0")).PadLeft(5) & ")", ax_font, ar_textBrash.Color, status_x + lead_size, status_y + width_space * w行数)
                     End If
                     w行数 += 1
                     ' Unlike attack, the interval multiplier is the product of the template rate
                     ' and the unit rate: 1.2 and 0.5 show "x0.6".
-                    Call TextEffects.DrawText(as橋, "ATI: " & _activeUnits2(ar_i選択色).GetInterval(_activeTemplates(_activeUnits2(ar_i選択色).GetTemplateIndex())).ToString.PadLeft(4) & " (" & _activeUnits2(ar_i選択色).GetBaseInterval().ToString.PadLeft(4) & ("x" & (_activeTemplates(_activeUnits2(ar_i選択色).GetTemplateIndex()).GetIntervalRate() * _activeUnits2(ar_i選択色).GetIntervalRate()).ToString("0.0")).PadLeft(5) & ")", ax_font, ar_textBrash.Color, status_x + lead_size, status_y + width_space * w行数)
+                    Call TextEffects.DrawText(as橋, "ATI: " & _activeUnits2(ar_i選択色).ComputeHitChance(_activeTemplates(_activeUnits2(ar_i選択色).GetCooldown())).ToString.PadLeft(4) & " (" & _activeUnits2(ar_i選択色).GetHitChance().ToString.PadLeft(4) & ("x" & (_activeTemplates(_activeUnits2(ar_i選択色).GetCooldown()).GetIntervalRate() * _activeUnits2(ar_i選択色).GetIntervalRate()).ToString("0.0")).PadLeft(5) & ")", ax_font, ar_textBrash.Color, status_x + lead_size, status_y + width_space * w行数)
                     w行数 += 1
 
                     Dim as_選択色 As Drawing.Color
                     ' Skill text is grey while status 4 is set, or purple if status 1 is also set.
                     ' Otherwise it uses the row colour, which is already pink under status 1.
-                    If _activeUnits2(ar_i選択色).HasStatus(4) = True Then
-                        If _activeUnits2(ar_i選択色).HasStatus(1) = True Then as_選択色 = GameSettings.PurpleColor Else as_選択色 = Drawing.Color.DarkGray
+                    If _activeUnits2(ar_i選択色).HasBuff(4) = True Then
+                        If _activeUnits2(ar_i選択色).HasBuff(1) = True Then as_選択色 = GameSettings.PurpleColor Else as_選択色 = Drawing.Color.DarkGray
                     Else
                         as_選択色 = ar_textBrash.Color
                     End If
@@ -242,8 +242,8 @@ Partial Public Class BattleForm
                         Next
                     End If
 
-                    If _activeUnits2(ar_i選択色).GetNextExp() > 0 Then   '次LevelUPまでの経験値
-                        Dim lv_posi As Integer = _activeUnits2(ar_i選択色).GetNextExp() - _activeUnits2(ar_i選択色).GetExp()
+                    If _activeUnits2(ar_i選択色).GetAttack() > 0 Then   '次LevelUPまでの経験値
+                        Dim lv_posi As Integer = _activeUnits2(ar_i選択色).GetAttack() - _activeUnits2(ar_i選択色).GetStep()
                         ' The LvUP button appears only when the experience still needed is no more
                         ' than _controller.GetHp(). Next 500 with EXP 380 shows "LvUP: 120". A
                         ' next value of 0 or less never shows it.
@@ -256,8 +256,8 @@ Partial Public Class BattleForm
                     ' The OrElse order matters: an empty target array already passes the length
                     ' test, so the (0) index is never read on it. Only a one-entry array holding
                     ' -1 hides the CLASS UP button.
-                    If _activeUnits2(ar_i選択色).GetClassUpTargets().Length <> 1 OrElse _activeUnits2(ar_i選択色).GetClassUpTargets()(0) <> -1 Then
-                        If _activeUnits2(ar_i選択色).GetLevel() >= 19 Then
+                    If _activeUnits2(ar_i選択色).GetTiers().Length <> 1 OrElse _activeUnits2(ar_i選択色).GetTiers()(0) <> -1 Then
+                        If _activeUnits2(ar_i選択色).GetState() >= 19 Then
                             Call _controller.DrawWidget(as橋, 23, "CLASS UP")
                         End If
                     End If
@@ -272,10 +272,10 @@ Partial Public Class BattleForm
                     ' HP and ATP are added to its own values, ATI is its base interval minus the
                     ' candidate's, and its skill bonuses go to GetSkillNames.
                     If tempflag Then
-                        itemA蝋 = _activeUnits2(selectUnitIndexTemp味).GetMaxHp()
-                        itemA理 = _activeUnits2(selectUnitIndexTemp味).GetBaseAttack()
-                        itemA速 = _activeUnits2(selectUnitIndexTemp味).GetBaseInterval()
-                        item蝋 = _activeUnits2(selectUnitIndexTemp味).GetSkillBonuses()
+                        itemA蝋 = _activeUnits2(selectUnitIndexTemp味).GetMaxHealth()
+                        itemA理 = _activeUnits2(selectUnitIndexTemp味).GetAttackPower()
+                        itemA速 = _activeUnits2(selectUnitIndexTemp味).GetHitChance()
+                        item蝋 = _activeUnits2(selectUnitIndexTemp味).GetTotals()
                     Else
                         itemA蝋 = 0
                         itemA理 = 0
@@ -312,15 +312,15 @@ Partial Public Class BattleForm
                             ' (rc 4) lands at x 70, y 80. Nothing here limits the number of rows.
                             i右 = 8 + 62 * (rc Mod 3)
                             i示標Y = 22 + 58 * wc
-                            TextEffects.DrawTexture(as橋, GlobalData.StageRecords(_unitPool(i値Begin).GetTypeId()), New Drawing.Point(i右, i示標Y))
-                            Call TextEffects.DrawText(as橋, _unitPool(i値Begin).GetClassName(), ax_font, Color.White, i右 + 0, i示標Y - 8)
-                            Call TextEffects.DrawText(as橋, "HP: " & (_unitPool(i値Begin).GetMaxHp() + itemA蝋).ToString.PadLeft(4), ax_font, Color.White, i右 + 28, i示標Y + 0)
-                            Call TextEffects.DrawText(as橋, "ATP:" & (_unitPool(i値Begin).GetBaseAttack() + itemA理).ToString.PadLeft(4), ax_font, Color.White, i右 + 28, i示標Y + 7)
+                            TextEffects.DrawTexture(as橋, GlobalData.StageRecords(_unitPool(i値Begin).GetIndex()), New Drawing.Point(i右, i示標Y))
+                            Call TextEffects.DrawText(as橋, _unitPool(i値Begin).GetName(), ax_font, Color.White, i右 + 0, i示標Y - 8)
+                            Call TextEffects.DrawText(as橋, "HP: " & (_unitPool(i値Begin).GetMaxHealth() + itemA蝋).ToString.PadLeft(4), ax_font, Color.White, i右 + 28, i示標Y + 0)
+                            Call TextEffects.DrawText(as橋, "ATP:" & (_unitPool(i値Begin).GetAttackPower() + itemA理).ToString.PadLeft(4), ax_font, Color.White, i右 + 28, i示標Y + 7)
                             If tempflag Then
                                 ' Current base interval 60 against a candidate's 45 shows ATI 15.
-                                Call TextEffects.DrawText(as橋, "ATI:" & (itemA速 - _unitPool(i値Begin).GetBaseInterval()).ToString().PadLeft(4), ax_font, Color.White, i右 + 28, i示標Y + 14)
+                                Call TextEffects.DrawText(as橋, "ATI:" & (itemA速 - _unitPool(i値Begin).GetHitChance()).ToString().PadLeft(4), ax_font, Color.White, i右 + 28, i示標Y + 14)
                             Else
-                                Call TextEffects.DrawText(as橋, "ATI:" & _unitPool(i値Begin).GetBaseInterval().ToString().PadLeft(4), ax_font, Color.White, i右 + 28, i示標Y + 14)
+                                Call TextEffects.DrawText(as橋, "ATI:" & _unitPool(i値Begin).GetHitChance().ToString().PadLeft(4), ax_font, Color.White, i右 + 28, i示標Y + 14)
                             End If
                             ''skill Begin
                             Dim i行 As Integer = 1
@@ -360,7 +360,7 @@ Partial Public Class BattleForm
                                 Next
                             End If
                             ''skill End
-                            If _controller.IsWaiting2() = False Then Call TextEffects.DrawText(as橋, "Cost:" & _unitPool(i値Begin).GetNextExp().ToString.PadLeft(4) & " " & _pathKey, ax_font, Color.White, i右 + 0, i示標Y + 40)
+                            If _controller.IsWaiting2() = False Then Call TextEffects.DrawText(as橋, "Cost:" & _unitPool(i値Begin).GetAttack().ToString.PadLeft(4) & " " & _pathKey, ax_font, Color.White, i右 + 0, i示標Y + 40)
                             rc += 1
                             If rc Mod 3 = 0 Then wc += 1
                         Next
@@ -382,16 +382,16 @@ Partial Public Class BattleForm
                         If _controller.IsWaiting2() = False Then
                             ' The summon button appears only when the cost is no more than
                             ' _controller.GetHp(). The class-up confirm button is always shown.
-                            If _unitPool(uNumTemp).GetNextExp() <= _controller.GetHp() Then Call _controller.DrawWidget(as橋, 20, "召喚")
+                            If _unitPool(uNumTemp).GetAttack() <= _controller.GetHp() Then Call _controller.DrawWidget(as橋, 20, "召喚")
                         Else
                             Call _controller.DrawWidget(as橋, 20, "決定")
                         End If
                         Call _controller.DrawWidget(as橋, 21, "戻る")
 
-                        TextEffects.DrawTexture(as橋, GlobalData.MapLayerRecords(1, _unitPool(uNumTemp).GetColorVariant(), _unitPool(uNumTemp).GetTypeId()), New Drawing.Point(20, 30))
+                        TextEffects.DrawTexture(as橋, GlobalData.MapLayerRecords(1, _unitPool(uNumTemp).GetTempo(), _unitPool(uNumTemp).GetIndex()), New Drawing.Point(20, 30))
 
                         Dim ax_font As Drawing.Font = New Drawing.Font("ＭＳ ゴシック", 8.5)
-                        Call TextEffects.DrawText(as橋, "クラス: " & _unitPool(uNumTemp).GetClassName(), ax_font, Color.White, i右 + 10, i示標Y + stes_setu * i不能_標記)
+                        Call TextEffects.DrawText(as橋, "クラス: " & _unitPool(uNumTemp).GetName(), ax_font, Color.White, i右 + 10, i示標Y + stes_setu * i不能_標記)
                         ' The counter is 1-based: index 0 of 7 reads " 1/ 7".
                         Call TextEffects.DrawText(as橋, (_controller.GetSubIndex() + 1).ToString.PadLeft(2) & "/" & _controller.GetRowsB().Length.ToString.PadLeft(2), ax_font, Color.White, i右 + 140, i示標Y + stes_setu * i不能_標記) '現在表示中ユニット数Printout
                         i不能_標記 += 1
@@ -412,21 +412,21 @@ Partial Public Class BattleForm
                         End If
 
                         If _unitPool(uNumTemp).GetLevelText().CompareTo("MAX") <> 0 Then
-                            Call TextEffects.DrawText(as橋, "Lv:" & _unitPool(uNumTemp).GetLevelText().PadLeft(3) & "  NextEXP:" & _unitPool(uNumTemp).GetNextExp().ToString.PadLeft(4), ax_font, Color.White, i右 + 10, i示標Y + stes_setu * i不能_標記)
+                            Call TextEffects.DrawText(as橋, "Lv:" & _unitPool(uNumTemp).GetLevelText().PadLeft(3) & "  NextEXP:" & _unitPool(uNumTemp).GetAttack().ToString.PadLeft(4), ax_font, Color.White, i右 + 10, i示標Y + stes_setu * i不能_標記)
                         Else
-                            Call TextEffects.DrawText(as橋, "Lv: " & _unitPool(uNumTemp).GetLevelText().PadLeft(3) & "  EXP:" & _unitPool(uNumTemp).GetExp().ToString.PadLeft(5), ax_font, Color.White, i右 + 10, i示標Y + stes_setu * i不能_標記)
+                            Call TextEffects.DrawText(as橋, "Lv: " & _unitPool(uNumTemp).GetLevelText().PadLeft(3) & "  EXP:" & _unitPool(uNumTemp).GetStep().ToString.PadLeft(5), ax_font, Color.White, i右 + 10, i示標Y + stes_setu * i不能_標記)
                         End If
                         i不能_標記 += 1
-                        Call TextEffects.DrawText(as橋, "HP: " & (_unitPool(uNumTemp).GetMaxHp() + itemA蝋).ToString.PadLeft(4), ax_font, Color.White, i右 + i値方部隊, i示標Y + stes_setu * i不能_標記)
+                        Call TextEffects.DrawText(as橋, "HP: " & (_unitPool(uNumTemp).GetMaxHealth() + itemA蝋).ToString.PadLeft(4), ax_font, Color.White, i右 + i値方部隊, i示標Y + stes_setu * i不能_標記)
                         i不能_標記 += 1
 
                         ' A dark strip, 100 px wide and two 13 px rows high, sits behind the
                         ' ATP/ATI row.
                         TextEffects.FillRect(as橋, GameSettings.DarkOverlayColor, New Rectangle(i右 + i値方部隊, i示標Y + stes_setu * i不能_標記, 100, stes_setu * 2))
                         If tempflag Then
-                            Call TextEffects.DrawText(as橋, "ATP:" & (_unitPool(uNumTemp).GetBaseAttack() + itemA理).ToString.PadLeft(4) & " ATI:" & (itemA速 - _unitPool(uNumTemp).GetBaseInterval()).ToString().PadLeft(4), ax_font, Color.White, i右 + i値方部隊, i示標Y + stes_setu * i不能_標記)
+                            Call TextEffects.DrawText(as橋, "ATP:" & (_unitPool(uNumTemp).GetAttackPower() + itemA理).ToString.PadLeft(4) & " ATI:" & (itemA速 - _unitPool(uNumTemp).GetHitChance()).ToString().PadLeft(4), ax_font, Color.White, i右 + i値方部隊, i示標Y + stes_setu * i不能_標記)
                         Else
-                            Call TextEffects.DrawText(as橋, "ATP:" & (_unitPool(uNumTemp).GetBaseAttack() + itemA理).ToString.PadLeft(4) & " ATI:" & _unitPool(uNumTemp).GetBaseInterval().ToString().PadLeft(4), ax_font, Color.White, i右 + i値方部隊, i示標Y + stes_setu * i不能_標記)
+                            Call TextEffects.DrawText(as橋, "ATP:" & (_unitPool(uNumTemp).GetAttackPower() + itemA理).ToString.PadLeft(4) & " ATI:" & _unitPool(uNumTemp).GetHitChance().ToString().PadLeft(4), ax_font, Color.White, i右 + i値方部隊, i示標Y + stes_setu * i不能_標記)
                         End If
                         i不能_標記 += 1
 
@@ -470,7 +470,7 @@ Partial Public Class BattleForm
                             ax_font = New Drawing.Font("ＭＳ ゴシック", 10, FontStyle.Bold)
                             ' The cost is placed 15 px above button 20, so it follows that
                             ' button's position.
-                            Call TextEffects.DrawText(as橋, "Cost:" & _unitPool(uNumTemp).GetNextExp().ToString.PadLeft(4) & " " & _pathKey, ax_font, Color.White, i右 + i値方部隊, _controller.GetWidgetRect(20).Y - 15)
+                            Call TextEffects.DrawText(as橋, "Cost:" & _unitPool(uNumTemp).GetAttack().ToString.PadLeft(4) & " " & _pathKey, ax_font, Color.White, i右 + i値方部隊, _controller.GetWidgetRect(20).Y - 15)
                         End If
 
                     End If
@@ -485,8 +485,8 @@ Partial Public Class BattleForm
                     Dim i不能_標記 As Integer = 0
                     Dim fontNormal As Font = New Drawing.Font("ＭＳ ゴシック", 8.5)
                     Dim fontSmall As Font = New Drawing.Font("ＭＳ ゴシック", 7.5)
-                    Dim drive As Double = 64 / _layerTiles(_activeUnits(temp_j地点).GetImageKind(), _activeUnits(temp_j地点).GetDirection(), _activeUnits(temp_j地点).GetFrame()).Width
-                    TextEffects.DrawTexture(as橋, _snapshotTiles(_activeUnits(temp_j地点).GetImageKind(), _activeUnits(temp_j地点).GetDirection(), _activeUnits(temp_j地点).GetFrame()), _
+                    Dim drive As Double = 64 / _layerTiles(_activeUnits(temp_j地点).GetImageKind(), _activeUnits(temp_j地点).ActionType, _activeUnits(temp_j地点).GetAnimFrame()).Width
+                    TextEffects.DrawTexture(as橋, _snapshotTiles(_activeUnits(temp_j地点).GetImageKind(), _activeUnits(temp_j地点).ActionType, _activeUnits(temp_j地点).GetAnimFrame()), _
                                         New Drawing.Point(6, 40))
                     Call TextEffects.DrawText(as橋, "Name: " & _activeUnits(temp_j地点).GetName(), fontNormal, Color.White, hx_width上限, hx_height上限 + w行数 * i不能_標記)
                     i不能_標記 += 1
@@ -500,7 +500,7 @@ Partial Public Class BattleForm
 
                     ' Attack and "(Rn)" are padded to 11 columns before the interval: 350 at range
                     ' 2 gives "   350(R2) " followed by "    40".
-                    Call TextEffects.DrawOutlinedText(as橋, "ATP:" & (_activeUnits(temp_j地点).GetAttack().ToString.PadLeft(6) & "(R" & _activeUnits(temp_j地点).GetRange().ToString & ")").PadRight(11) & _activeUnits(temp_j地点).GetAttackInterval().ToString.PadLeft(6), fontNormal, Color.White, hx_width上限 + i示標X, hx_height上限 + w行数 * i不能_標記)
+                    Call TextEffects.DrawOutlinedText(as橋, "ATP:" & (_activeUnits(temp_j地点).GetBaseAttack().ToString.PadLeft(6) & "(R" & _activeUnits(temp_j地点).GetAttackRange().ToString & ")").PadRight(11) & _activeUnits(temp_j地点).GetAttackInterval().ToString.PadLeft(6), fontNormal, Color.White, hx_width上限 + i示標X, hx_height上限 + w行数 * i不能_標記)
                     i不能_標記 += 1
 
                     Call TextEffects.DrawText(as橋, "DF:", fontNormal, Color.White, hx_width上限 + i示標X, hx_height上限 + w行数 * i不能_標記)
@@ -510,7 +510,7 @@ Partial Public Class BattleForm
                     ' shown as their absolute value in green. -1000 and below are shown as -value
                     ' - 1000 in pink, so -25 shows green 25 and -1030 shows pink 30. GetDefenses
                     ' must hold at least three entries.
-                    Dim x防御力差引値 As Integer = _activeUnits(temp_j地点).GetDefenses()(0)
+                    Dim x防御力差引値 As Integer = _activeUnits(temp_j地点).GetElementRates()(0)
                     Dim as_色 As Drawing.SolidBrush
                     If x防御力差引値 >= 0 Then
                         as_色 = New Drawing.SolidBrush(GameSettings.HighlightColor)
@@ -524,7 +524,7 @@ Partial Public Class BattleForm
                     TextEffects.DrawOutlinedText(as橋, x防御力差引値.ToString.PadLeft(3), fontSmall, as_色.Color, hx_width上限 + i示標X + width_space - 4, hx_height上限 + w行数 * i不能_標記)
                     width_space += 18
                     TextEffects.DrawTexture(as橋, _nextTile, New Drawing.Point(hx_width上限 + i示標X + width_space, hx_height上限 + w行数 * i不能_標記 - 1))
-                    x防御力差引値 = _activeUnits(temp_j地点).GetDefenses()(1)
+                    x防御力差引値 = _activeUnits(temp_j地点).GetElementRates()(1)
                     If x防御力差引値 >= 0 Then
                         as_色 = New Drawing.SolidBrush(GameSettings.HighlightColor)
                     ElseIf x防御力差引値 >= -999 Then
@@ -538,7 +538,7 @@ Partial Public Class BattleForm
 
                     width_space += 18
                     TextEffects.DrawTexture(as橋, _targetTile, New Drawing.Point(hx_width上限 + i示標X + width_space, hx_height上限 + w行数 * i不能_標記 - 1))
-                    x防御力差引値 = _activeUnits(temp_j地点).GetDefenses()(2)
+                    x防御力差引値 = _activeUnits(temp_j地点).GetElementRates()(2)
                     If x防御力差引値 >= 0 Then
                         as_色 = New Drawing.SolidBrush(GameSettings.HighlightColor)
                     ElseIf x防御力差引値 >= -999 Then
@@ -552,18 +552,18 @@ Partial Public Class BattleForm
                     width_space += 24
 
                     ' Move speeds of 1000 or more are shown as 999 to keep three columns.
-                    If _activeUnits(temp_j地点).GetMoveSpeed() < 1000 Then
-                        Call TextEffects.DrawText(as橋, "MI:" & _activeUnits(temp_j地点).GetMoveSpeed().ToString.PadLeft(3), fontNormal, Color.White, hx_width上限 + i示標X + width_space, hx_height上限 + w行数 * i不能_標記)
+                    If _activeUnits(temp_j地点).GetMaxGaugeRounded() < 1000 Then
+                        Call TextEffects.DrawText(as橋, "MI:" & _activeUnits(temp_j地点).GetMaxGaugeRounded().ToString.PadLeft(3), fontNormal, Color.White, hx_width上限 + i示標X + width_space, hx_height上限 + w行数 * i不能_標記)
                     Else
                         Call TextEffects.DrawText(as橋, "MI:999", fontNormal, Color.White, hx_width上限 + i示標X + width_space, hx_height上限 + w行数 * i不能_標記)
                     End If
 
                     i不能_標記 += 1
-                    Call TextEffects.DrawText(as橋, "EXP:" & _activeUnits(temp_j地点).GetExp().ToString.PadLeft(6) & " " & _pathKey & ":" & _activeUnits(temp_j地点).GetReward().ToString.PadLeft(5), fontNormal, Color.White, hx_width上限 + i示標X, hx_height上限 + w行数 * i不能_標記)
+                    Call TextEffects.DrawText(as橋, "EXP:" & _activeUnits(temp_j地点).GetShield().ToString.PadLeft(6) & " " & _pathKey & ":" & _activeUnits(temp_j地点).GetBarrier().ToString.PadLeft(5), fontNormal, Color.White, hx_width上限 + i示標X, hx_height上限 + w行数 * i不能_標記)
                     i不能_標記 += 1
 
                     Dim font_list As Font = fontNormal
-                    Dim skinum As Integer = _activeUnits(temp_j地点).GetSkillCount()
+                    Dim skinum As Integer = _activeUnits(temp_j地点).CountAbilities()
                     If skinum > 0 Then
                         Dim tempS1, s2, tempS3 As String
                         tempS1 = "SKL:"
@@ -574,7 +574,7 @@ Partial Public Class BattleForm
                         Dim xline, tempi As Integer
                         Dim ct As Integer = 0
                         s2 = ""
-                        For Each tempString As String In _activeUnits(temp_j地点).GetSkillNames(_leftovers, _controller.Base36Digits, False)
+                        For Each tempString As String In _activeUnits(temp_j地点).BuildAbilityLabels(_leftovers, _controller.Base36Digits, False)
                             ct += 1
                             If ct >= 7 Then
                                 s2 &= tempString
@@ -618,7 +618,7 @@ Partial Public Class BattleForm
                             s2 = ""
                             ct = 0
 
-                            For Each tempString As String In _activeUnits(temp_j地点).GetSkillNames( _
+                            For Each tempString As String In _activeUnits(temp_j地点).BuildAbilityLabels( _
                                     _leftovers, _
                                     _controller.Base36Digits, _
                                      True)
@@ -642,8 +642,8 @@ Partial Public Class BattleForm
                     End If
                     ' The header is skipped when four ailments are listed, keeping the list to
                     ' four rows. Only statuses 1, 2, 0 and 3 are listed here.
-                    If _activeUnits(temp_j地点).GetStatusCount() > 0 Then
-                        If _activeUnits(temp_j地点).GetStatusCount() < 4 Then
+                    If _activeUnits(temp_j地点).CountStatuses() > 0 Then
+                        If _activeUnits(temp_j地点).CountStatuses() < 4 Then
                             i不能_標記 += 1
                             Call TextEffects.DrawText(as橋, "状態異常一覧 ", fontNormal, Color.White, hx_width上限 + i示標X, hx_height上限 + w行数 * i不能_標記)
                         End If

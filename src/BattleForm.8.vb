@@ -24,8 +24,8 @@ Partial Public Class BattleForm
                 _browser.Size = New Size(_gameWindow.Bounds.Width, 360)
                 ' Webブラウザコントロールの位置を設定
                 _browser.Location = New Point(
-                                            asm.Location.X + _gameWindow.Bounds.Location.X,
-                                            asm.Location.Y + _gameWindow.Bounds.Location.Y + _gameWindow.Bounds.Height - _browser.Size.Height
+                                            P_Base.Location.X + _gameWindow.Bounds.Location.X,
+                                            P_Base.Location.Y + _gameWindow.Bounds.Location.Y + _gameWindow.Bounds.Height - _browser.Size.Height
                                             )
                 ' スクリプトエラーを表示しない
                 _browser.ScriptErrorsSuppressed = True
@@ -47,8 +47,8 @@ Partial Public Class BattleForm
                     Else
                         sc = "(敗北)"
                     End If
-                    If GlobalData.ActiveSession.vw Is Nothing Then GlobalData.ActiveSession.vw = ""
-                    Dim name As String = GlobalData.ActiveSession.vw
+                    If GlobalData.ActiveSession.RankingName Is Nothing Then GlobalData.ActiveSession.RankingName = ""
+                    Dim name As String = GlobalData.ActiveSession.RankingName
                     Dim i As Integer = 0
                     ' i counts failed submissions, so the player gets at most five tries.
                     ' Declining the cancel prompt asks again without using up a try.
@@ -70,7 +70,7 @@ Partial Public Class BattleForm
                             ' The score is padded to ten digits, so 1234 is sent as "0000001234".
                             data.Add("Score", _controller.GetAp().ToString.PadLeft(10, "0"))
                             data.Add("Name", name)
-                            data.Add("KeyCode", GlobalData.ActiveSession.wd)
+                            data.Add("KeyCode", GlobalData.ActiveSession.RankingKeyCode)
                             If _isDebugMode Then
                                 data.Add("Win", "99")
                             Else
@@ -148,14 +148,14 @@ Partial Public Class BattleForm
                     Loop
                     ' Keeps the last entered name as the default for the next prompt, even after
                     ' five failures.
-                    GlobalData.ActiveSession.vw = name
+                    GlobalData.ActiveSession.RankingName = name
                 End If
 
             End If
         Else
             ' Without a sub-menu, the fixed page is shown only when both session checks pass.
             If _hasSubMenu = False Then
-                If Not GlobalData.ActiveSession.vq Then Return
+                If Not GlobalData.ActiveSession.EnableExtra Then Return
                 If GlobalData.hz() = False Then Return
                 ' 「空」オブジェクトを作成
                 _browser = New WebBrowser
@@ -168,8 +168,8 @@ Partial Public Class BattleForm
                 _browser.Size = New Size(_gameWindow.Bounds.Width, 360)
                 ' Webブラウザコントロールの位置を設定
                 _browser.Location = New Point(
-                                            asm.Location.X + _gameWindow.Bounds.Location.X,
-                                            asm.Location.Y + _gameWindow.Bounds.Location.Y + _gameWindow.Bounds.Height - _browser.Size.Height
+                                            P_Base.Location.X + _gameWindow.Bounds.Location.X,
+                                            P_Base.Location.Y + _gameWindow.Bounds.Location.Y + _gameWindow.Bounds.Height - _browser.Size.Height
                                             )
                 ' スクリプトエラーを表示しない
                 _browser.ScriptErrorsSuppressed = True
@@ -182,6 +182,14 @@ Partial Public Class BattleForm
         End If
 
     End Sub
+    ''' <summary>
+    ''' The Info field of the score upload: the player's system, as the OS version and the .NET
+    ''' runtime version joined by "/".
+    ''' </summary>
+    Private Function awa() As String
+        Return Environment.OSVersion.VersionString & "/" & Environment.Version.ToString()
+    End Function
+
     ''' <summary>
     ''' Can be called when no browser is shown. The control is removed from Controls before it is
     ''' disposed.
@@ -198,7 +206,7 @@ Partial Public Class BattleForm
     ''' The first tick starts the stopwatch and zeroes the counters. After at least 1000 ms, the
     ''' counts become the last-second values and counting starts again.
     ''' </summary>
-    Private Sub FrameTimerTick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles aso.Tick
+    Private Sub FrameTimerTick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SpsCheckTimer.Tick
         If _fpsStopwatch.IsRunning = False Then
             _fpsStopwatch.Start()
             _currentFrames = 0
@@ -245,7 +253,7 @@ Partial Public Class BattleForm
                         End If
                     End If
                     If p Then RecordCache.SaveEncryptedIni(GameSettings.RankingFilePath)
-                    GlobalData.ActiveSession.we(_isForcedClose, Location)
+                    GlobalData.ActiveSession.SaveSettings(_isForcedClose, Location)
 
                     Call Thread.Sleep(1000)
                     ' Exit ends the process here, so the close message never reaches

@@ -137,9 +137,9 @@ Partial Public Class BattleForm
             _controller.SetAp(Math.Floor(_controller.GetAp * _multiplier))
 
             ' Only keys not already unlocked are added, so repeated wins add no duplicates.
-            For Each stageKey As String In GlobalData.ActiveSession.NewUnlocks
-                If GlobalData.ActiveSession.Unlocks.IndexOf(stageKey) = -1 Then
-                    GlobalData.ActiveSession.Unlocks.Add(stageKey)
+            For Each stageKey As String In GlobalData.ActiveSession.ExtraStrings
+                If GlobalData.ActiveSession.UnlockedStages.IndexOf(stageKey) = -1 Then
+                    GlobalData.ActiveSession.UnlockedStages.Add(stageKey)
                 End If
             Next
         Else
@@ -149,8 +149,8 @@ Partial Public Class BattleForm
             _multiplier = 1
 
         End If
-        For i As Integer = 0 To GlobalData.ActiveSession.TeamIds.Length - 1
-            Dim teamId As Integer = GlobalData.ActiveSession.TeamIds(i)
+        For i As Integer = 0 To GlobalData.ActiveSession.TeamComrades.Length - 1
+            Dim teamId As Integer = GlobalData.ActiveSession.TeamComrades(i)
             For id As Integer = 0 To 4
                 ' This assumes _activeUnits2 holds five slots for each entry of TeamIds.
                 Dim unitSlot As Integer = i * 5 + id
@@ -159,22 +159,22 @@ Partial Public Class BattleForm
                     ' A win adds one use per deployed unit, capped at 1000. A loss removes one,
                     ' floored at 0.
                     If _isDebugMode Then
-                        GlobalData.ActiveSession.UnitUsage(teamId)(unitIndex) += 1
-                        If GlobalData.ActiveSession.UnitUsage(teamId)(unitIndex) > 1000 Then
-                            GlobalData.ActiveSession.UnitUsage(teamId)(unitIndex) = 1000
+                        GlobalData.ActiveSession.UnitFidelity(teamId)(unitIndex) += 1
+                        If GlobalData.ActiveSession.UnitFidelity(teamId)(unitIndex) > 1000 Then
+                            GlobalData.ActiveSession.UnitFidelity(teamId)(unitIndex) = 1000
                         End If
-                        If Array.IndexOf(Of Integer)(GlobalData.ActiveSession.UsedUnits, unitIndex) = -1 Then
+                        If Array.IndexOf(Of Integer)(GlobalData.ActiveSession.UsedUnitNumbers, unitIndex) = -1 Then
                             ' The new upper bound equals the old length, which adds one element.
                             ' The index is stored at the end and the array is re-sorted ascending.
-                            ReDim Preserve GlobalData.ActiveSession.UsedUnits(GlobalData.ActiveSession.UsedUnits.Length)
+                            ReDim Preserve GlobalData.ActiveSession.UsedUnitNumbers(GlobalData.ActiveSession.UsedUnitNumbers.Length)
 
-                            GlobalData.ActiveSession.UsedUnits(GlobalData.ActiveSession.UsedUnits.Length - 1) = unitIndex
-                            Array.Sort(Of Integer)(GlobalData.ActiveSession.UsedUnits)
+                            GlobalData.ActiveSession.UsedUnitNumbers(GlobalData.ActiveSession.UsedUnitNumbers.Length - 1) = unitIndex
+                            Array.Sort(Of Integer)(GlobalData.ActiveSession.UsedUnitNumbers)
                         End If
                     Else
-                        GlobalData.ActiveSession.UnitUsage(teamId)(unitIndex) -= 1
-                        If GlobalData.ActiveSession.UnitUsage(teamId)(unitIndex) < 0 Then
-                            GlobalData.ActiveSession.UnitUsage(teamId)(unitIndex) = 0
+                        GlobalData.ActiveSession.UnitFidelity(teamId)(unitIndex) -= 1
+                        If GlobalData.ActiveSession.UnitFidelity(teamId)(unitIndex) < 0 Then
+                            GlobalData.ActiveSession.UnitFidelity(teamId)(unitIndex) = 0
                         End If
                     End If
                 End If
@@ -217,7 +217,7 @@ Partial Public Class BattleForm
                 _isRankUp = False
             End If
         End If
-        If GlobalData.ActiveSession.IsRankingEnabled Then
+        If GlobalData.ActiveSession.EnableExtra Then
             _canShowRanking = GlobalData.CanSubmitRanking()
         Else
             _canShowRanking = False
@@ -331,7 +331,7 @@ Partial Public Class BattleForm
                                 ' Experience per tick is (state + 11) \ 10. For example, state 0
                                 ' gives 1, state 9 gives 2 and state 98 gives 10. There is no gain
                                 ' once state reaches 99.
-                                If _activeUnits2(neko).GainExperience((_activeUnits2(neko).GetState + 11) \ 10) Then
+                                If _activeUnits2(neko).AddExperience((_activeUnits2(neko).GetState + 11) \ 10) Then
                                     _controller.ShowLevelUpUnit(_activeUnits2(neko))
                                     _activeUnits2(neko).UpdateStatus(_activeTemplates(_activeUnits2(neko).GetCooldown), _cellGrid)
 

@@ -35,6 +35,144 @@ Structure BattleState
     Private reserved As Integer
     '作成レベル
     Private createLevel As Integer
+    '倒した数
+    Private kills As Integer
+
+    ''' <summary>
+    ''' Fills the commander from its Commander.sgf section. id is the squad slot it starts in (0 =
+    ''' none). atp, ati, exp and gold hold one rate per level and lvup is the deploy cost followed
+    ''' by the experience each next level needs. skill lists "id:value" entries joined by ",", id
+    ''' 0 to 19 and one value per level separated by "/" (the last value holds for higher levels):
+    ''' "14:1/2,8:1" gives skill 14 level 1 at level 1 and 2 from level 2 on, and skill 8 level 1.
+    ''' Entries that do not parse are skipped.
+    ''' </summary>
+    Public Sub ft(ByVal id As Integer, ByVal name As String, ByVal atp() As Double, ByVal ati() As Double, ByVal exp() As Double, ByVal gold() As Double, ByVal skill As String, ByVal lvup() As Integer)
+        level = id
+        levelName = name
+        baseScores = atp
+        baseRatings = ati
+        baseWeights = exp
+        baseCosts = gold
+        sequenceValues = lvup
+        index = 0
+        turnCount = 0
+        kills = 0
+
+        ' One slot per skill id for the bonus arrays; rating factors multiply, so they start at 1.
+        scoreBonuses = New Double(19) {}
+        weightBonuses = New Double(19) {}
+        costBonuses = New Double(19) {}
+        ratingFactors = New Double(19) {}
+        For i As Integer = 0 To ratingFactors.Length - 1
+            ratingFactors(i) = 1.0
+        Next
+        bonusValues = New Integer() {}
+
+        '各レベルのスキル
+        nestedValues = New Integer(sequenceValues.Length - 1)() {}
+        For row As Integer = 0 To nestedValues.Length - 1
+            nestedValues(row) = New Integer(19) {}
+        Next
+        Dim skillId As Integer
+        Dim skillLevel As Integer
+        For Each entry As String In Split(skill, ",")
+            Dim parts() As String = Split(entry, ":")
+            If parts.Length <> 2 OrElse Integer.TryParse(parts(0), skillId) = False OrElse skillId < 0 OrElse skillId > 19 Then
+                Continue For
+            End If
+            Dim values() As String = Split(parts(1), "/")
+            For row As Integer = 0 To nestedValues.Length - 1
+                If Integer.TryParse(values(Math.Min(row, values.Length - 1)), skillLevel) Then
+                    nestedValues(row)(skillId) = skillLevel
+                End If
+            Next
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' The 20 skill levels of the current level.
+    ''' </summary>
+    Public Function atm() As Integer()
+        Return nestedValues(index)
+    End Function
+
+    ''' <summary>
+    ''' Labels of the skills above 0 as "label(level)"; levels of 10 or more are written with digits
+    ''' (base 36: 10 is "A").
+    ''' </summary>
+    Public Function ft(ByVal labels() As String, ByVal digits() As String) As String()
+        Dim result As New ArrayList
+        Dim skills() As Integer = atm()
+        Dim text As String
+        For i As Integer = 0 To skills.Length - 1
+            If skills(i) > 0 Then
+                If skills(i) >= 10 Then
+                    text = GlobalData.FormatDigits(skills(i), digits)
+                Else
+                    text = skills(i).ToString
+                End If
+                result.Add(labels(i) & "(" & text & ")")
+            End If
+        Next
+        Return CType(result.ToArray(GetType(String)), String())
+    End Function
+
+    ''' <summary>
+    ''' Level number (1 for the first level), or "MAX" when there is no next level.
+    ''' </summary>
+    Public Function atn() As String
+        If sequenceValues.Length > (index + 1) Then
+            Return (index + 1).ToString
+        End If
+        Return "MAX"
+    End Function
+
+    ''' <summary>
+    ''' The interval multiplier: the rating factors times the level's ATI rate, the same product
+    ''' GetRating starts from.
+    ''' </summary>
+    Public Function GetIntervalRate() As Double
+        Dim product As Double = 1.0
+        For Each value As Double In ratingFactors
+            product *= value
+        Next
+        Return product * baseRatings(index)
+    End Function
+
+    ''' <summary>
+    ''' One defeated enemy: counts the kill and adds its experience. Each time the experience
+    ''' reaches the next level's need it is spent and the level rises; at the top it just adds up.
+    ''' True when at least one level was gained.
+    ''' </summary>
+    Public Function GainExperience(ByVal amount As Integer) As Boolean
+        Dim levelUp As Boolean = False
+        kills += 1
+        turnCount += amount
+        Do While sequenceValues.Length > (index + 1) AndAlso turnCount >= sequenceValues(index + 1)
+            turnCount -= sequenceValues(index + 1)
+            index += 1
+            levelUp = True
+        Loop
+        Return levelUp
+    End Function
+
+    ''' <summary>
+    ''' Deployed in a squad slot (GetLevel 5 to 7).
+    ''' </summary>
+    Public Function IsActive() As Boolean
+        Return level <> 0
+    End Function
+
+    ''' <summary>
+    ''' Puts the commander in squad slot tag (5 to 7); GetLevel then returns it.
+    ''' </summary>
+    Public Sub ConsumeItem(ByVal tag As Integer)
+        level = tag
+    End Sub
+
+    Public Function GetKills() As Integer
+        Return kills
+    End Function
     ' レベル取得
     Public Function GetLevel() As Integer
         Return level

@@ -884,7 +884,7 @@ Friend Structure BattleState2
 
                 Dim amount As Integer
                 For member As Integer = 5 * group To 5 * group + 4
-                    If characters(member).IsActive() AndAlso characters(member).IsFinished() = False AndAlso characters(member).GetHealth() < characters(member).GetMaxHealth() Then
+                    If characters(member).IsDeployed() AndAlso characters(member).IsFinished() = False AndAlso characters(member).GetHealth() < characters(member).GetMaxHealth() Then
 
                         ' The heal per member is (max HP / 100 × t + t) ×
                         ' GetAttackMultiplier() × GetTotalScore(), where t = GetTotal(8). The
@@ -1894,6 +1894,36 @@ Friend Structure BattleState2
 
     End Sub
 
+    ''' <summary>
+    ''' Sends a placed unit to cell (x, y). The cell must be open to it as the drag preview
+    ''' shows: revealed, or terrain 6 left by this unit, and not locked. The new cell is locked,
+    ''' the old one released and the walk started. A unit still walking, or a cell that cannot
+    ''' take it (its own cell too), gives False.
+    ''' </summary>
+    Public Function TryTargetCell(ByRef unit As Unit, ByRef state As BattleState, ByRef tiles As Tile2(,), ByVal x As Integer, ByVal y As Integer) As Boolean
+
+        If unit.IsFinished() Then
+            Return False
+        End If
+
+        If Not (tiles(x, y).Revealed OrElse (tiles(x, y).GetTerrain() = 6 AndAlso tiles(x, y).GetSourceId() = unit.GetRange())) Then
+            Return False
+        End If
+
+        ' A unit that is not walking holds the lock of its own cell only, so a locked cell is
+        ' either taken by another unit or the one it stands on.
+        If tiles(x, y).IsLocked() Then
+            Return False
+        End If
+
+        tiles(unit.GetPosX(), unit.GetPosY()).Unlock()
+        tiles(x, y).TryLock(unit)
+        unit.StartMove(New Point(x, y), tiles)
+
+        Return True
+
+    End Function
+
     Public Sub MoveUnit(ByRef tiles As Tile2(,), ByRef unit As Unit, ByVal target As Unit, ByRef state As BattleState)
 
         ' The step value is read before MoveTo so the experience below uses the value from
@@ -1914,13 +1944,13 @@ Friend Structure BattleState2
         End If
 
         '見つかればいらないが見つからない場合は登録
-        If Array.IndexOf(GlobalData.ActiveSession.VisitedIds, unit.GetIndex()) = -1 Then
+        If Array.IndexOf(GlobalData.ActiveSession.UsedUnitNumbers, unit.GetIndex()) = -1 Then
 
             ' VisitedIds holds each id once and stays sorted, because an id is appended only
             ' when absent and the whole array is then re-sorted.
-            ReDim Preserve GlobalData.ActiveSession.VisitedIds(GlobalData.ActiveSession.VisitedIds.Length)
-            GlobalData.ActiveSession.VisitedIds(GlobalData.ActiveSession.VisitedIds.Length - 1) = unit.GetIndex()
-            Array.Sort(GlobalData.ActiveSession.VisitedIds)
+            ReDim Preserve GlobalData.ActiveSession.UsedUnitNumbers(GlobalData.ActiveSession.UsedUnitNumbers.Length)
+            GlobalData.ActiveSession.UsedUnitNumbers(GlobalData.ActiveSession.UsedUnitNumbers.Length - 1) = unit.GetIndex()
+            Array.Sort(GlobalData.ActiveSession.UsedUnitNumbers)
 
         End If
     End Sub
@@ -2607,7 +2637,7 @@ Friend Structure BattleState2
                         ' For 991 the position's X is an index into Characters. The label
                         ' follows the character while it is not finished. Otherwise it is
                         ' placed from the grid position, GetRatio(), GetScale() and GetMana().
-                        If Characters(_effectSlots(slot).GetPosition().X).IsActive() Then
+                        If Characters(_effectSlots(slot).GetPosition().X).IsDeployed() Then
                             If Characters(_effectSlots(slot).GetPosition().X).IsFinished() = False Then
 
                                 screenPoint = Characters(_effectSlots(slot).GetPosition().X).GetScreenLocation()
@@ -2688,8 +2718,8 @@ Friend Structure BattleState2
 
             ' The For bound is evaluated once on entry and the walk goes upward, so only the
             ' top slot can be trimmed per call. A run of three free slots at the top takes
-            ' three calls to remove. A still-valid slot that is not persistent is trimmed too,
-            ' and it then falls outside the range DrawUnitEffects walks.
+            ' three calls to remove. IsPersistent steps each live effect by one frame; one whose
+            ' last frame has passed is unused from then on, and trimmed too if it is the top slot.
             For slot = _queueStart(queue) To _queueEnd(queue) - 1
                 If _effectSlots(slot).IsValid() Then
                     If _effectSlots(slot).IsPersistent() = False Then

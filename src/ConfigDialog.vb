@@ -32,10 +32,10 @@ Partial Public Class ConfigDialog
         Initialize()
 
         ' コントロールにフォーカスが入った場合の処理を設定します
-        AddHandler RankingNameTextBox.KeyPress, AddressOf Me.TB_Enter
+        AddHandler RankingNameTextBox.KeyPress, AddressOf TB_Next_KeyPress
         AddHandler RankingNameTextBox.Enter, AddressOf Me.TB_Enter
         AddHandler RankingNameTextBox.Leave, AddressOf Me.TB_Leave
-        AddHandler RankingKeyCodeTextBox.KeyPress, AddressOf Me.TB_Enter
+        AddHandler RankingKeyCodeTextBox.KeyPress, AddressOf TB_Next_KeyPress
         AddHandler RankingKeyCodeTextBox.Enter, AddressOf Me.TB_Enter
         AddHandler RankingKeyCodeTextBox.Leave, AddressOf Me.TB_Leave
 
@@ -63,19 +63,19 @@ Partial Public Class ConfigDialog
         AddHandler ShowEventCheckBox.Enter, AddressOf Me.TB_Enter
         AddHandler ShowEventCheckBox.Leave, AddressOf TB_Next_KeyPress
 
-        AddHandler XSpeed1TextBox.KeyPress, AddressOf Me.TB_Enter
+        AddHandler XSpeed1TextBox.KeyPress, AddressOf TB_Next_KeyPress
         AddHandler XSpeed1TextBox.Enter, AddressOf Me.TB_Enter
         AddHandler XSpeed1TextBox.Leave, AddressOf Me.TB_Leave
-        AddHandler XSpeed2TextBox.KeyPress, AddressOf Me.TB_Enter
+        AddHandler XSpeed2TextBox.KeyPress, AddressOf TB_Next_KeyPress
         AddHandler XSpeed2TextBox.Enter, AddressOf Me.TB_Enter
         AddHandler XSpeed2TextBox.Leave, AddressOf Me.TB_Leave
-        AddHandler XSpeed3TextBox.KeyPress, AddressOf Me.TB_Enter
+        AddHandler XSpeed3TextBox.KeyPress, AddressOf TB_Next_KeyPress
         AddHandler XSpeed3TextBox.Enter, AddressOf Me.TB_Enter
         AddHandler XSpeed3TextBox.Leave, AddressOf Me.TB_Leave
-        AddHandler XSpeed4TextBox.KeyPress, AddressOf Me.TB_Enter
+        AddHandler XSpeed4TextBox.KeyPress, AddressOf TB_Next_KeyPress
         AddHandler XSpeed4TextBox.Enter, AddressOf Me.TB_Enter
         AddHandler XSpeed4TextBox.Leave, AddressOf Me.TB_Leave
-        AddHandler XSpeed5TextBox.KeyPress, AddressOf Me.TB_Enter
+        AddHandler XSpeed5TextBox.KeyPress, AddressOf TB_Next_KeyPress
         AddHandler XSpeed5TextBox.Enter, AddressOf Me.TB_Enter
         AddHandler XSpeed5TextBox.Leave, AddressOf Me.TB_Leave
     End Sub
@@ -134,6 +134,72 @@ Partial Public Class ConfigDialog
         Dim ctrl As Control = DirectCast(s, Control)
 
         ctrl.BackColor = SystemColors.Control
+
+    End Sub
+
+    ''' <summary>
+    ''' コントロールにフォーカスが入った場合の処理
+    ''' </summary>
+    ''' <param name="s">送信元オブジェクト</param>
+    ''' <param name="e">送信元オブジェクトで発生した元となるイベントデータ</param>
+    ''' <remarks>TB_Leave と TB_Next_KeyPress が元の色に戻します</remarks>
+    Private Sub TB_Enter(ByVal s As Object, ByVal e As System.EventArgs)
+
+        Dim ctrl As Control = DirectCast(s, Control)
+
+        ctrl.BackColor = Color.Wheat
+        ' The ranking boxes have no border of their own, so their backing label is highlighted too.
+        If ctrl.Name.CompareTo("TB_RankingName") = 0 Then
+            RankingNameBackLabel.BackColor = Color.Wheat
+        ElseIf ctrl.Name.CompareTo("TB_RankingKeyCode") = 0 Then
+            RankingKeyCodeBackLabel.BackColor = Color.Wheat
+        End If
+
+    End Sub
+
+    ''' <summary>
+    ''' コントロールの値を設定に保存する
+    ''' </summary>
+    ''' <param name="closeDialog">True なら OK で閉じる</param>
+    ''' <remarks></remarks>
+    Private Sub TB_Enter(ByVal closeDialog As Boolean)
+
+        ' テキストボックスの入力値を TB_Leave の規則で整える
+        For Each tb As TextBox In New TextBox() {RankingNameTextBox, RankingKeyCodeTextBox, _
+                                                 XSpeed1TextBox, XSpeed2TextBox, XSpeed3TextBox, XSpeed4TextBox, XSpeed5TextBox}
+            TB_Leave(tb, EventArgs.Empty)
+        Next
+
+        'ランキング情報
+        conf.RankingName = RankingNameTextBox.Text
+        conf.RankingKeyCode = RankingKeyCodeTextBox.Text
+
+        'ゲーム速度リスト
+        conf.SpawnRates(1) = Integer.Parse(XSpeed1TextBox.Text)
+        conf.SpawnRates(2) = Integer.Parse(XSpeed2TextBox.Text)
+        conf.SpawnRates(3) = Integer.Parse(XSpeed3TextBox.Text)
+        conf.SpawnRates(4) = Integer.Parse(XSpeed4TextBox.Text)
+        conf.SpawnRates(5) = Integer.Parse(XSpeed5TextBox.Text)
+
+        'フレームレート
+        conf.TimeLimit = FpsTrackBar.Value
+
+        'BGM音量・SE音量
+        conf.BgmVolume = BgmVolumeTrackBar.Value
+        conf.SeVolume = SeVolumeTrackBar.Value
+
+        'ネット接続・FPS表示・全画面表示・イベント表示
+        conf.EnableExtra = NetConnectCheckBox.Checked
+        conf.EnableBonus = ShowFpsCheckBox.Checked
+        conf.UseSavedPosition = FullWindowCheckBox.Checked
+        conf.EnableRanking = ShowEventCheckBox.Checked
+
+        GlobalData.ActiveSession = conf
+
+        If closeDialog Then
+            Me.DialogResult = System.Windows.Forms.DialogResult.OK
+            Me.Close()
+        End If
 
     End Sub
 
@@ -351,12 +417,21 @@ Partial Public Class ConfigDialog
 
     End Sub
 
+    ''' <summary>
+    ''' 決定以外で閉じた場合、試聴で変えた BGM 音量を元に戻す
+    ''' </summary>
+    Private Sub DialogConfigSetting_FormClosed(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosedEventArgs) Handles Me.FormClosed
+        If Me.DialogResult <> System.Windows.Forms.DialogResult.OK Then
+            GlobalData.ActiveSession.BgmVolume = orgBgmVolume
+        End If
+    End Sub
+
     Private Sub Tr_FPS_Scroll(ByVal sender As Object, ByVal e As System.EventArgs) Handles FpsTrackBar.Scroll
         FpsMaxLabel.Text = FpsTrackBar.Value.ToString
 
     End Sub
 
-    Private Sub Tr_BGMVolume_Scroll(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub Tr_BGMVolume_Scroll(ByVal sender As Object, ByVal e As System.EventArgs) Handles BgmVolumeTrackBar.Scroll
 
         If BgmVolumeTrackBar.Value = 0 Then
             BgmValueLabel.Text = "Mute"

@@ -194,7 +194,7 @@ Friend Structure EventScript
                             ' One-field markers are accepted as they are. Any other count of
                             ' fields is skipped.
                             If 文字(0).CompareTo("↑TeamBUnit") = 0 Then
-                                _eventType = "↑TeamBUnit"""
+                                _eventType = "↑TeamBUnit"
                                 Exit Do
                             ElseIf 文字(0).CompareTo("↓Base") = 0 Then
                                 _eventType = "↓Base"
@@ -246,11 +246,12 @@ Friend Structure EventScript
         Me._statements = Nothing
     End Sub
     ''' <summary>
-    ''' Lines are stored in order and later chosen by index in LoadLine.
+    ''' Lines are stored in order and later chosen by index in LoadLine. The first line also sets the
+    ''' player to idle, so the repeat check starts from an empty command.
     ''' </summary>
     Public Sub AddLine(ByVal 追加 As String)
         If Me.行動 Is Nothing Then
-            Me.行動 = New ArrayList
+            Me.描画終了()
         End If
         Me.行動.Add(追加)
     End Sub

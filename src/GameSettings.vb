@@ -425,7 +425,7 @@ Module GameSettings
     Public DarkGrayColor As Color = Color.FromArgb(255, 39, 39, 39)
     Public LightGrayColor As Color = Color.FromArgb(255, 200, 200, 200)
     Public PaleGrayColor As Color = Color.FromArgb(255, 220, 220, 220)
-    Public VersionText As String = App.Config.Common.AppInfo.Info.Version.ToString().Substring(0, 5)
+    Public VersionText As String = My.Application.Info.Version.ToString().Substring(0, 5)
 #End Region
 
 End Module

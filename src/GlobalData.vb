@@ -53,4 +53,85 @@ Module GlobalData
 
 
     Public IsFullscreen As Boolean = False
+
+    ''' <summary>ゲームのサイト(ネット接続で開くページ)</summary>
+    Private Const SiteUrl As String = "http://www.game-site.example/Game01.html"
+    ''' <summary>最後の hz() の結果(起動時のネット接続で True)。CanSubmitRanking が返す。</summary>
+    Private IsSiteReachable As Boolean = False
+
+    ''' <summary>
+    ''' Requests the game's site through the default proxy of the program's .config. True only when
+    ''' the site answers with a success status; no answer, an error status or a timeout gives False.
+    ''' The result is kept for CanSubmitRanking.
+    ''' </summary>
+    Public Function hz() As Boolean
+        Dim request As System.Net.HttpWebRequest
+        Dim response As System.Net.HttpWebResponse = Nothing
+        Try
+            request = CType(System.Net.WebRequest.Create(SiteUrl), System.Net.HttpWebRequest)
+            request.Proxy = System.Net.WebRequest.DefaultWebProxy
+            request.Timeout = 5000
+            response = CType(request.GetResponse(), System.Net.HttpWebResponse)
+            IsSiteReachable = (response.StatusCode = System.Net.HttpStatusCode.OK)
+        Catch ex As Exception
+            IsSiteReachable = False
+        Finally
+            If response IsNot Nothing Then response.Close()
+        End Try
+        Return IsSiteReachable
+    End Function
+
+    ''' <summary>
+    ''' The network setting was on at start-up: the site counts as reachable until a check (the
+    ''' config dialog, the help or ranking page) finds otherwise. No request is made here.
+    ''' </summary>
+    Public Sub EnableExtraMode()
+        IsSiteReachable = True
+    End Sub
+
+    ''' <summary>
+    ''' Whether the online ranking may be offered: the result of the last site check, without a
+    ''' new request.
+    ''' </summary>
+    Public Function CanSubmitRanking() As Boolean
+        Return IsSiteReachable
+    End Function
+
+    ''' <summary>
+    ''' A hit-chance (interval) text such as "2.5" as hundredths, 250. A text that is not a number
+    ''' gives 0.
+    ''' </summary>
+    Public Function hz(ByVal text As String) As Integer
+        Dim value As Double
+        If Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, value) = False Then
+            Return 0
+        End If
+        Return CInt(Math.Round(value * 100))
+    End Function
+
+    ''' <summary>
+    ''' Writes value with one digit string per place, base digits.Length: with the 36 digits 0-9,
+    ''' A-Z, 10 gives "A" and 36 gives "10".
+    ''' </summary>
+    Public Function FormatDigits(ByVal value As Integer, ByVal digits() As String) As String
+        Dim text As String = ""
+        Do
+            text = digits(value Mod digits.Length) & text
+            value \= digits.Length
+        Loop While value > 0
+        Return text
+    End Function
+
+    ''' <summary>
+    ''' A stat rounded into the Integer range, so an overflowing value shows as Integer.MaxValue
+    ''' (or MinValue) instead of throwing.
+    ''' </summary>
+    Public Function LimitStat(ByVal value As Double) As Integer
+        If value >= Integer.MaxValue Then
+            Return Integer.MaxValue
+        ElseIf value <= Integer.MinValue Then
+            Return Integer.MinValue
+        End If
+        Return CInt(value)
+    End Function
 End Module

@@ -79,7 +79,7 @@ Public Class MenuForm
 
     Private Sub FormMenu_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Shown
         GlobalData.ActiveBattle.apq(Me)
-        GlobalData.ActiveBattle.apq(Me, Me.BasePanel)
+        GlobalData.ActiveBattle.ApplyLayout(Me, Me.BasePanel)
 
         AddHandler Me.Canvas.Paint, AddressOf Canvas_Paint
         AddHandler Me.Canvas.MouseUp, AddressOf Canvas_MouseUp
@@ -183,7 +183,7 @@ Public Class MenuForm
         RefreshCanvas()
 
         If Me.b_EndNowClick OrElse Me.b_PlayNowClick Then
-            AudioPlayer.wn(-3)
+            AudioPlayer.PlayBgm(-3)
         End If
     End Sub
 
@@ -355,9 +355,9 @@ Public Class MenuForm
                         If Me.nn_FadeColor > 255 Then
                             Me.nn_FadeColor = 255
                             ' The screen stays black, and this is checked again each step until
-                            ' AudioPlayer.atu() returns 0. Only then does the map screen open or
+                            ' AudioPlayer.GetPlayingCount() returns 0. Only then does the map screen open or
                             ' the form close.
-                            If Me.b_PlayNowClick AndAlso AudioPlayer.atu() = 0 Then
+                            If Me.b_PlayNowClick AndAlso AudioPlayer.GetPlayingCount() = 0 Then
                                 Me.Canvas.Visible = False
                                 Me.b_PlayNowClick = False
 
@@ -392,7 +392,7 @@ Public Class MenuForm
                                     Me.obj_SPSStopwatch.Start()
                                 End Try
 
-                            ElseIf Me.b_EndNowClick AndAlso AudioPlayer.atu() = 0 Then
+                            ElseIf Me.b_EndNowClick AndAlso AudioPlayer.GetPlayingCount() = 0 Then
                                 Me.b_FadeIn = False
 
                                 Threading.Thread.Sleep(300)
@@ -497,7 +497,7 @@ Public Class MenuForm
                         formConfigResult = formConfig.ShowDialog()
 
                         If formConfigResult = Windows.Forms.DialogResult.OK Then
-                            GlobalData.ActiveBattle.apq(Me, Me.BasePanel)
+                            GlobalData.ActiveBattle.ApplyLayout(Me, Me.BasePanel)
 
                             ' Rebuilds the slot tables so Flags matches a TimeLimit changed in the
                             ' dialog, and restarts all timing.
@@ -557,14 +557,14 @@ Public Class MenuForm
         End If
 
         Dim wgr_End As Graphics = e.Graphics
-        TextEffects.akt(wgr_End)
+        TextEffects.SetQualityHints(wgr_End)
 
         Dim wpnl_Canvas As PictureBox = CType(sender, PictureBox)
         Dim wnn_Tag As Integer = Integer.Parse(wpnl_Canvas.Tag.ToString)
 
         Select Case wnn_Tag
             Case 1
-                TextEffects.akt(wgr_End, Me.s_os_MenuBase, New Point(0, 0))
+                TextEffects.DrawTexture(wgr_End, Me.s_os_MenuBase, New Point(0, 0))
 
                 If Me.SpsCheckTimer.Enabled AndAlso Me.obj_FPSStopwatch.IsRunning Then
                     Dim wobj_Font As New Font("ＭＳ ゴシック", 8.5, FontStyle.Bold)
@@ -677,10 +677,10 @@ Public Class MenuForm
                         End If
                     End If
 
-                    TextEffects.akt(wgr_End, Me.gs_RI_ShadowEffect(Me.nn_BtlKubiInterval, wnn_Pose, 0), New Point(130, Me.nn_PNM_y + wnn_MoveArm))
+                    TextEffects.DrawTexture(wgr_End, Me.gs_RI_ShadowEffect(Me.nn_BtlKubiInterval, wnn_Pose, 0), New Point(130, Me.nn_PNM_y + wnn_MoveArm))
                     ' The second sprite sits 290 px from the right edge, at 510 on the 800 px
                     ' canvas.
-                    TextEffects.akt(wgr_End, Me.gs_RI_ShadowEffect(Me.nn_BtlKubiInterval, wnn_Pose, 1), New Point(Me.Canvas.Width - 290, Me.nn_PNM_y + wnn_MoveArm))
+                    TextEffects.DrawTexture(wgr_End, Me.gs_RI_ShadowEffect(Me.nn_BtlKubiInterval, wnn_Pose, 1), New Point(Me.Canvas.Width - 290, Me.nn_PNM_y + wnn_MoveArm))
                 End If
 
 
@@ -715,7 +715,7 @@ Public Class MenuForm
                 If Me.b_FadeOut OrElse Me.b_FadeIn Then
                     Dim wClearColor As Color = Color.FromArgb(Me.nn_FadeColor, 0, 0, 0)
                     Dim rct_All As New Rectangle(0, 0, wpnl_Canvas.Width, wpnl_Canvas.Height)
-                    TextEffects.akt(wgr_End, wClearColor, rct_All)
+                    TextEffects.FillRect(wgr_End, wClearColor, rct_All)
                 End If
         End Select
     End Sub
@@ -796,7 +796,7 @@ Public Class MenuForm
             Try
                 Dim wstr_TitlePath As String = System.IO.Path.Combine(GameSettings.ImageFolder, "Title.sgi")
                 Dim wbmp_Title As Bitmap = RecordCache.LoadBitmap(wstr_TitlePath)
-                ImgBase = TextEffects.akt(wbmp_Title, New Rectangle(0, 0, 800, 600))
+                ImgBase = TextEffects.CropBitmap(wbmp_Title, New Rectangle(0, 0, 800, 600))
                 Me.s_os_MenuBase.BuildTexture(ImgBase)
             Catch ex As FileIO.MalformedLineException
                 MessageBox.Show("Title" & ex.ToString())
@@ -882,13 +882,13 @@ Public Class MenuForm
 
                                 Dim rct_ImgSrc As New Rectangle(point_ImgBase_1.X + x * size_os_ImgBase_1.Width, point_ImgBase_1.Y + wnn_Y_i, size_os_ImgBase_1.Width, size_os_ImgBase_1.Height)
 
-                                Dim wP As Bitmap = TextEffects.akt(ImgBase, rct_ImgSrc)
+                                Dim wP As Bitmap = TextEffects.CropBitmap(ImgBase, rct_ImgSrc)
                                 GlobalData.MapCellRecords(x, y, ii).BuildTexture(wP)
 
                                 ' Each cell is also kept at 64x96, twice the default size.
                                 Dim wB As New Bitmap(64, 96, Imaging.PixelFormat.Format32bppArgb)
                                 Dim gr_ImgBase_1 As Graphics = Graphics.FromImage(wB)
-                                TextEffects.akt(gr_ImgBase_1)
+                                TextEffects.SetQualityHints(gr_ImgBase_1)
                                 gr_ImgBase_1.DrawImage(wP, 0, 0, 64, 96)
                                 GlobalData.MapLayerRecords(x, y, ii).BuildTexture(wB)
 
@@ -896,7 +896,7 @@ Public Class MenuForm
                                 If y = 3 AndAlso x = 1 Then
                                     wB = New Bitmap(26, 40, Imaging.PixelFormat.Format32bppArgb)
                                     gr_ImgBase_1 = Graphics.FromImage(wB)
-                                    TextEffects.akt(gr_ImgBase_1)
+                                    TextEffects.SetQualityHints(gr_ImgBase_1)
                                     gr_ImgBase_1.DrawImage(wP, 0, 0, 26, 40)
                                     GlobalData.StageRecords(ii).BuildTexture(wB)
                                 End If
@@ -934,14 +934,14 @@ Public Class MenuForm
 
                     Dim wB As New Bitmap(32, 48, Imaging.PixelFormat.Format32bppArgb)
                     Dim gr_ImgBase_1 As Graphics = Graphics.FromImage(wB)
-                    TextEffects.akt(gr_ImgBase_1)
-                    TextEffects.akt(gr_ImgBase_1, GlobalData.MapCellRecords(x, y, Me.nn_BattlerCS), New Point(0, 0))
+                    TextEffects.SetQualityHints(gr_ImgBase_1)
+                    TextEffects.DrawTexture(gr_ImgBase_1, GlobalData.MapCellRecords(x, y, Me.nn_BattlerCS), New Point(0, 0))
                     Me.gs_RI_ShadowEffect(x, y, 0).BuildTexture(TextEffects.akt(wB, New Rectangle(0, 0, wB.Width, wB.Height), 5))
 
                     ' The bitmap is cleared before the second unit is drawn, so the two sprites do
                     ' not overlap.
                     TextEffects.akt(wB, Color.FromArgb(0, 0, 0, 0))
-                    TextEffects.akt(gr_ImgBase_1, GlobalData.MapCellRecords(x, y, Me.nn_AllyCS), New Point(0, 0))
+                    TextEffects.DrawTexture(gr_ImgBase_1, GlobalData.MapCellRecords(x, y, Me.nn_AllyCS), New Point(0, 0))
                     Me.gs_RI_ShadowEffect(x, y, 1).BuildTexture(TextEffects.akt(wB, New Rectangle(0, 0, wB.Width, wB.Height), 5))
                 Next
             Next
@@ -998,7 +998,7 @@ Public Class MenuForm
 
         AudioPlayer.BgmTracks = CType(wAL_BackMusic.ToArray(GetType(Integer)), Integer())
 
-        AudioPlayer.wn(0)
+        AudioPlayer.PlayBgm(0)
 
         Me.InitFrameTiming(False)
 

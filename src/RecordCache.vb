@@ -35,7 +35,7 @@ Friend Module RecordCache
             Dim sgftxt As String = Path.GetFileNameWithoutExtension(fileName)
             If fileName.CompareTo(GameSettings.FileListPath) = 0 Then
                 Dim trypwstr6aa As String = ComputeFileHash(GameSettings.FileListPath)
-                If trypwstr6aa.CompareTo("6a89f62afb1f8fb72c16da69d7639c9e1056fb9252c8e4173ac43700d029aaf2c385a801381ae60a9b0ba978044d25d6b078ec1d8914e82577ea1b5359b2d115") <> 0 Then
+                If trypwstr6aa.CompareTo("b23117b65514d1597e2507fa2f021d2a1b144e9e7a8e9e20a1e49be88036734177590324e9dfcd431b95d0a6cb1428a593b2586a3d6654eebe6a41762dae16d0") <> 0 Then
                     Environment.Exit(0)
                 End If
             ElseIf sgftxt.CompareTo(Path.GetFileNameWithoutExtension(GameSettings.SettingFilePath)) = 0 Then

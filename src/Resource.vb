@@ -58,6 +58,42 @@ Structure TargetInfo
 	Private manner As Integer			'Manner
 	Private storePosition As Point		'Resource_image保存座標
 	Private displayPosition As Point	'Window_image表示座標
+	Private velocity As Point			'1フレームの移動量(×100)
+
+	''' <summary>
+	''' Starts a sprite effect: argument counts the frames left from duration down, and
+	''' manner keeps duration. Velocity is in hundredths of a pixel per frame, so (0, -200)
+	''' moves 2 pixels up each frame. Id -1 with duration 0 leaves the slot unused.
+	''' </summary>
+	Public Sub Start(ByVal id As Integer, ByVal category As Integer, ByVal duration As Integer, ByVal origin As Point, ByVal velocity As Point)
+		shareId = id
+		resourceId = category
+		fileName = ""
+		argument = duration
+		manner = duration
+		storePosition = origin
+		displayPosition = origin
+		Me.velocity = velocity
+	End Sub
+
+	''' <summary>
+	''' Starts a text effect, a number or a balloon, with the same countdown and movement.
+	''' </summary>
+	Public Sub Start(ByVal id As Integer, ByVal text As String, ByVal duration As Integer, ByVal origin As Point, ByVal velocity As Point)
+		shareId = id
+		resourceId = 0
+		fileName = text
+		argument = duration
+		manner = duration
+		storePosition = origin
+		displayPosition = origin
+		Me.velocity = velocity
+	End Sub
+
+	Public Sub Clear()
+		shareId = -1
+		argument = 0
+	End Sub
 
 	Public Function GetIndex() As Integer
 		Return shareId
@@ -73,6 +109,29 @@ Structure TargetInfo
 
 	Public Function GetPosition() As Point
 		Return displayPosition
+	End Function
+
+	''' <summary>
+	''' Frames left; it equals GetCount() on the first frame and is 1 on the last.
+	''' </summary>
+	Public Function GetFrame() As Integer
+		Return argument
+	End Function
+
+	Public Function GetText() As String
+		Return fileName
+	End Function
+
+	''' <summary>
+	''' One frame of the effect: the frames left drop by one and the position is set to the
+	''' origin plus velocity / 100 for every frame passed. Returns False once no frame is left,
+	''' and the slot is then unused (IsValid False).
+	''' </summary>
+	Public Function IsPersistent() As Boolean
+		argument -= 1
+		Dim passed As Integer = manner - argument
+		displayPosition = New Point(storePosition.X + velocity.X * passed \ 100, storePosition.Y + velocity.Y * passed \ 100)
+		Return argument > 0
 	End Function
 
 	''' <summary>

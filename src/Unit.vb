@@ -63,6 +63,12 @@ Partial Friend Structure Unit
     ''' The arrays passed in are stored by reference, apart from damageSplit when it is resized.
     ''' Health starts full at maxHealths(0). _trails is not set here, but CopyFrom reads it from its
     ''' source.
+    ''' maxHealths, attackPowers, hitChanceNames (intervals in steps, as text) and attacks (the
+    ''' summon cost, which is also the first level's cost) hold the level 1 value, then optionally
+    ''' what each level-up adds. grid is the range pattern with the unit on its middle cell, baseRate
+    ''' the move speed in pixels per step, scriptName the skill text (see ans), tiers the pool
+    ''' indexes it can change class into ({-1} for none), speed what a down costs the team beyond 1,
+    ''' and reviveTime the down level (at least 1).
     ''' </summary>
     Public Sub Initialize(ByVal range As Integer, ByVal index As Integer, ByVal name As String, ByVal maxHealths() As Integer, ByVal attackPowers() As Integer, ByVal damageSplit() As Integer, ByVal hitChanceNames() As String, ByVal grid(,) As Integer, ByVal baseRate As Double, ByVal scriptName As String, ByVal attacks() As Integer, ByVal tiers() As Integer, ByVal speed As Integer, ByVal reviveTime As Integer, ByVal weaponType As String)
         _flag = False
@@ -414,9 +420,9 @@ Partial Friend Structure Unit
     ''' </summary>
     Public Function ComputeHitChance(ByVal state As BattleState) As Integer
         If _buffLevels(3) > 0 Then
-            _hitChance = CInt(Math.Ceiling(_hitChances(0) * state.atk() * (1 + _buffLevels(3) * 0.2)) / 100)
+            _hitChance = CInt(Math.Ceiling(_hitChances(0) * state.GetIntervalRate() * (1 + _buffLevels(3) * 0.2)) / 100)
         Else
-            _hitChance = CInt(Math.Ceiling(_hitChances(0) * state.atk()) / 100)
+            _hitChance = CInt(Math.Ceiling(_hitChances(0) * state.GetIntervalRate()) / 100)
         End If
         If _hitChance <= 0 Then
             Return 1
@@ -657,5 +663,429 @@ Partial Friend Structure Unit
             End If
         Next
     End Sub
+
+    ''' <summary>
+    ''' Builds the skill rows from the skill text: entries joined by ",", each "id:level" or
+    ''' "id:level:gain" with id 0 to 19. Row 0 holds the levels and row 1 the level each level-up
+    ''' adds, both in hundredths, so "3:1:0.25" gives skill 3 100 and 25. Entries without a
+    ''' numeric id are skipped, and an empty text gives no skills.
+    ''' </summary>
+    Private Sub ans(ByVal scriptName As String)
+        _trails = New Integer(1)() {}
+        _trails(0) = New Integer(19) {}
+        _trails(1) = New Integer(19) {}
+        Dim id As Integer
+        For Each entry As String In Split(scriptName, ",")
+            Dim parts() As String = Split(entry, ":")
+            If parts.Length < 2 OrElse Integer.TryParse(parts(0), id) = False Then
+                Continue For
+            End If
+            _trails(0)(id) += GlobalData.hz(parts(1))
+            If parts.Length >= 3 Then
+                _trails(1)(id) += GlobalData.hz(parts(2))
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' A slot holds a unit from CopyFrom on. An empty slot reports False.
+    ''' </summary>
+    Public Function IsDeployed() As Boolean
+        Return _active
+    End Function
+
+    ''' <summary>
+    ''' Places the unit on cell facing dir (1 up, 2 right, 3 down, 4 left), with no move.
+    ''' </summary>
+    Public Sub SetLocation(ByVal cell As Point, ByVal dir As Integer)
+        _posX = cell.X
+        _posY = cell.Y
+        _position = cell
+        _tempo = dir
+    End Sub
+
+    ''' <summary>
+    ''' The centre of the unit's cell in pixels (32 px cells): cell (3, 2) gives (112, 80).
+    ''' </summary>
+    Public Function GetScreenLocation() As Point
+        Return New Point(_posX * 32 + 16, _posY * 32 + 16)
+    End Function
+
+    ''' <summary>
+    ''' The cells of the range pattern _grid laid with its middle cell on center, row by row from
+    ''' the top. A pattern value other than 0 marks a cell, and cells off the 18 x 18 map are left
+    ''' out.
+    ''' </summary>
+    Public Function GetMoveCells(ByVal center As Point) As Point()
+        Dim cells As New List(Of Point)
+        Dim midX As Integer = _grid.GetLength(0) \ 2
+        Dim midY As Integer = _grid.GetLength(1) \ 2
+        For y As Integer = 0 To _grid.GetLength(1) - 1
+            For x As Integer = 0 To _grid.GetLength(0) - 1
+                If _grid(x, y) <> 0 Then
+                    Dim cell As New Point(center.X + x - midX, center.Y + y - midY)
+                    If cell.X >= 0 AndAlso cell.X < 18 AndAlso cell.Y >= 0 AndAlso cell.Y < 18 Then
+                        cells.Add(cell)
+                    End If
+                End If
+            Next
+        Next
+        Return cells.ToArray()
+    End Function
+
+    ''' <summary>
+    ''' The cells the unit attacks, as UpdateState last found them.
+    ''' </summary>
+    Public Function GetTargetTiles() As Point()
+        Return _waypoints
+    End Function
+
+    ''' <summary>
+    ''' Recomputes the skill totals with the commander's bonuses, the move rate (skill 13 adds
+    ''' 20% per point) and the target tiles: the range cells around the unit that are road or exit
+    ''' (terrain 1 to 5), in GetMoveCells order.
+    ''' </summary>
+    Public Sub UpdateState(ByVal state As BattleState, ByVal tiles As Tile2(,))
+        RecomputeTotals(state)
+        _rateScale = 1 + GetTotal(13) * 0.2
+        Dim targets As New List(Of Point)
+        For Each cell As Point In GetMoveCells(GetPosition())
+            If cell.X < tiles.GetLength(0) AndAlso cell.Y < tiles.GetLength(1) Then
+                Select Case tiles(cell.X, cell.Y).GetTerrain()
+                    Case 1, 2, 3, 4, 5
+                        targets.Add(cell)
+                End Select
+            End If
+        Next
+        _waypoints = targets.ToArray()
+    End Sub
+
+    ''' <summary>
+    ''' Starts a move to cell. The unit keeps its cell (GetPosX/GetPosY) and is drawn from there
+    ''' at GetRatio/GetScale (the direction) x GetMana (pixels gone) while IsFinished; it is listed
+    ''' as a target of that cell (_position) so the map draws it, and it faces along the longer
+    ''' axis of the move.
+    ''' </summary>
+    Public Sub StartMove(ByVal cell As Point, ByVal tiles As Tile2(,))
+        Dim dx As Integer = (cell.X - _posX) * 32
+        Dim dy As Integer = (cell.Y - _posY) * 32
+        Dim distance As Double = Math.Sqrt(dx * dx + dy * dy)
+        _target = cell
+        _position = GetPosition()
+        tiles(_posX, _posY).AddTarget(_range)
+        _ratio = 0
+        _scale = 0
+        If distance > 0 Then
+            _ratio = dx / distance
+            _scale = dy / distance
+        End If
+        If Math.Abs(dx) >= Math.Abs(dy) Then
+            If dx > 0 Then _tempo = 2 Else _tempo = 4
+        Else
+            If dy > 0 Then _tempo = 3 Else _tempo = 1
+        End If
+        _mana = 0
+        _finished = True
+    End Sub
+
+    ''' <summary>
+    ''' For a moving unit, one step of the move: _baseRate x _rateScale pixels, rounded up. On
+    ''' reaching the target cell the unit stands there and True is returned, while _position still
+    ''' names the cell it was listed at, for the caller to clear. A unit that is not moving gets
+    ''' UpdateState and False.
+    ''' </summary>
+    Public Function UpdateStatus(ByVal state As BattleState, ByVal tiles As Tile2(,)) As Boolean
+        If _finished Then
+            _mana += CInt(Math.Ceiling(_baseRate * _rateScale))
+            Dim dx As Integer = (_target.X - _posX) * 32
+            Dim dy As Integer = (_target.Y - _posY) * 32
+            If _mana >= Math.Sqrt(dx * dx + dy * dy) Then
+                _posX = _target.X
+                _posY = _target.Y
+                _mana = 0
+                _finished = False
+                Return True
+            End If
+            Return False
+        End If
+        UpdateState(state, tiles)
+        Return False
+    End Function
+
+    ''' <summary>
+    ''' Starts pose 1 (a hop) or 2 (a turn) for frames steps; UpdateTimers counts them down
+    ''' (GetStage) and then returns to pose 0.
+    ''' </summary>
+    Public Sub SetAnimation(ByVal pose As Integer, ByVal frames As Integer)
+        _kind = pose
+        _stage = frames
+    End Sub
+
+    ''' <summary>
+    ''' Runs every step for a deployed unit. The walking frame (GetHits) steps 1, 2, 1, 0, 1, ...
+    ''' every _hitLimit steps, a pose counts down its frames, and the buff timers drop by 10, so
+    ''' 300 is one second at 30 steps. A buff that runs out is cleared; when the down (slot 0)
+    ''' runs out at 0 health the unit gets up with 5% of max health and poison cleared, as in
+    ''' TakeDamage.
+    ''' </summary>
+    Public Sub UpdateTimers()
+        _hitCount += 1
+        If _hitCount >= _hitLimit Then
+            _hitCount = 0
+            If _ready Then
+                _hits += 1
+                If _hits >= 3 Then
+                    _ready = False
+                    _hits = 1
+                End If
+            Else
+                _hits -= 1
+                If _hits < 0 Then
+                    _ready = True
+                    _hits = 1
+                End If
+            End If
+        End If
+        If _stage > 0 Then
+            _stage -= 1
+            If _stage = 0 Then
+                _kind = 0
+            End If
+        End If
+        For i As Integer = 0 To 4
+            If _buffLevels(i) > 0 Then
+                _buffTimers(i) -= 10
+                If _buffTimers(i) <= 0 Then
+                    _buffLevels(i) = 0
+                    _buffTimers(i) = 0
+                    If i = 0 AndAlso _health = 0 Then
+                        _health += _maxHealths(0) \ 20
+                        TryApplyHaste(0)
+                    End If
+                End If
+            End If
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' One step of the attack timer, True once it has reached the interval (ComputeHitChance);
+    ''' ResolveAttacks resets it after a hit. A downed unit (buff 0) neither counts nor attacks.
+    ''' With skill 2 a unit waiting at a full timer charges: _combo counts to the interval, then
+    ''' the streak rises by one, up to the skill 2 total, and each streak adds 1 to the attack
+    ''' multiplier (GetStreakBonus).
+    ''' </summary>
+    Public Function Advance(ByVal state As BattleState) As Boolean
+        If HasBuff(0) Then
+            Return False
+        End If
+        Dim interval As Integer = ComputeHitChance(state)
+        If _timer < interval Then
+            _timer += 1
+        ElseIf CanUseSkill(2) AndAlso _streak < GetTotal(2) Then
+            _combo += 1
+            If _combo >= interval Then
+                _combo = 0
+                _streak += 1
+            End If
+        End If
+        Return _timer >= interval
+    End Function
+
+    ''' <summary>
+    ''' The attack the panel shows: ComputeDamage's total before the split.
+    ''' </summary>
+    Public Function GetAttack(ByVal state As BattleState) As Integer
+        ComputeDamage(state)
+        Return _damage
+    End Function
+
+    ''' <summary>
+    ''' The unit's own interval factor: 20% more per slow level (buff 3), as ComputeHitChance.
+    ''' </summary>
+    Public Function GetIntervalRate() As Double
+        If _buffLevels(3) > 0 Then
+            Return 1 + _buffLevels(3) * 0.2
+        End If
+        Return 1
+    End Function
+
+    Public Sub SetCounters(ByVal counters() As Integer)
+        _counters = counters
+    End Sub
+
+    ''' <summary>
+    ''' Health 0 and the down (buff 0) at the unit's revive level plus bonus.
+    ''' </summary>
+    Private Sub KnockDown(ByVal bonus As Integer)
+        _health = 0
+        TryApplyEnhancement(_reviveTime + bonus)
+    End Sub
+
+    ''' <summary>
+    ''' A hit of power (a trap cell passes its level), scaled by ScaleByBuffs and taken from
+    ''' health; returns the damage. At 0 health the unit is downed, bonus (the enemy's ability 6)
+    ''' raising the down level.
+    ''' </summary>
+    Public Function ApplyDamage(ByVal power As Integer, Optional ByVal bonus As Integer = 0) As Integer
+        Dim amount As Integer = ScaleByBuffs(power)
+        _health -= amount
+        If _health <= 0 Then
+            KnockDown(bonus)
+        End If
+        Return amount
+    End Function
+
+    ''' <summary>
+    ''' One tick of poison: 1% of max health per poison level (buff 1), through
+    ''' ScaleByBuffsMinimumOne, so at least 1. Returns the damage; at 0 health the unit is downed.
+    ''' </summary>
+    Public Function ApplyPoison() As Integer
+        Dim amount As Integer = ScaleByBuffsMinimumOne(_maxHealths(0) * _buffLevels(1) \ 100)
+        _health -= amount
+        If _health <= 0 Then
+            KnockDown(0)
+        End If
+        Return amount
+    End Function
+
+    ''' <summary>
+    ''' Damage taken as it is (reflected damage): TakeDamage with the amount negated, so the buff
+    ''' timers drop by ticks x 150 first. At 0 health the unit is downed.
+    ''' </summary>
+    Public Sub ReceiveDamage(ByVal amount As Integer, ByVal ticks As Integer)
+        TakeDamage(-amount, ticks)
+        If _health <= 0 Then
+            KnockDown(0)
+        End If
+    End Sub
+
+    ''' <summary>
+    ''' Level 1 is state 0; state 99 is the cap and shows "MAX".
+    ''' </summary>
+    Public Function GetLevelText() As String
+        If _state = 99 Then
+            Return "MAX"
+        End If
+        Return (_state + 1).ToString
+    End Function
+
+    ''' <summary>
+    ''' Adds experience and levels up each time it reaches the next-level cost (GetAttack), which
+    ''' is spent: at cost 100 growing by 20, 250 gives two levels and leaves 30. True when a level
+    ''' was gained. At the cap experience only adds up.
+    ''' </summary>
+    Public Function AddExperience(ByVal amount As Integer) As Boolean
+        Dim levelUp As Boolean = False
+        _step += amount
+        Do While _state < 99 AndAlso _step >= _attacks(0)
+            _step -= _attacks(0)
+            _state += 1
+            ' Element 1 of each stat array and row 1 of the skill rows are the growth per level.
+            If _maxHealths.Length > 1 Then
+                _maxHealths(0) += _maxHealths(1)
+                _health += _maxHealths(1)
+            End If
+            If _attackPowers.Length > 1 Then
+                _attackPowers(0) += _attackPowers(1)
+            End If
+            If _hitChances.Length > 1 Then
+                _hitChances(0) += _hitChances(1)
+            End If
+            If _attacks.Length > 1 Then
+                _attacks(0) += _attacks(1)
+            End If
+            For j As Integer = 0 To 19
+                _trails(0)(j) += _trails(1)(j)
+            Next
+            levelUp = True
+        Loop
+        Return levelUp
+    End Function
+
+    ''' <summary>
+    ''' The class change to target, a pool entry from GetTiers. The unit takes the target's
+    ''' class, image, range, weapon, class-up targets and growth, adds the target's max health,
+    ''' attack, skill levels and next-level cost to its own and shortens its interval by the
+    ''' target's, as the class-up list shows them. Level and experience restart at 0.
+    ''' </summary>
+    Public Sub MoveTo(ByVal target As Unit)
+        _index = target._index
+        _name = target._name
+        _tiers = target._tiers
+        _grid = target._grid
+        _weaponKind = target._weaponKind
+        _cost = target._cost
+        _damageSplit = target._damageSplit
+        _speed = target._speed
+        _reviveTime = target._reviveTime
+        _health += target._maxHealths(0)
+        _maxHealths = WithFirst(_maxHealths(0) + target._maxHealths(0), target._maxHealths)
+        _attackPowers = WithFirst(_attackPowers(0) + target._attackPowers(0), target._attackPowers)
+        _hitChances = WithFirst(_hitChances(0) - target._hitChances(0), target._hitChances)
+        _attacks = WithFirst(_attacks(0) + target._attacks(0), target._attacks)
+        For j As Integer = 0 To 19
+            _trails(0)(j) += target._trails(0)(j)
+            _trails(1)(j) = target._trails(1)(j)
+        Next
+        _state = 0
+        _step = 0
+    End Sub
+
+    ''' <summary>
+    ''' A copy of source with element 0 replaced by first.
+    ''' </summary>
+    Private Shared Function WithFirst(ByVal first As Integer, ByVal source() As Integer) As Integer()
+        Dim result() As Integer = CType(source.Clone(), Integer())
+        result(0) = first
+        Return result
+    End Function
+
+    ''' <summary>
+    ''' The unit's fidelity (0 to 1000) with each of the three commanders; the panel shows a medal
+    ''' for each one above 0.
+    ''' </summary>
+    Public Function GetMedals() As Integer()
+        Dim medals(2) As Integer
+        For i As Integer = 0 To 2
+            medals(i) = GlobalData.ActiveSession.UnitFidelity(i)(_index)
+        Next
+        Return medals
+    End Function
+
+    ''' <summary>
+    ''' "label(level)" for each skill total above 0, in id order; levels of 10 or more are
+    ''' written with digits (base 36: 10 is "A").
+    ''' </summary>
+    Public Function GetSkillNames(ByVal names() As String, ByVal digits() As String) As String()
+        Return FormatSkillNames(names, digits, _totals)
+    End Function
+
+    ''' <summary>
+    ''' The same for a pool entry, which has no totals: its own levels (row 0, whole levels) plus
+    ''' bonus, such as the skill totals of a unit about to change class.
+    ''' </summary>
+    Public Function GetSkillNames(ByVal names() As String, ByVal digits() As String, ByVal bonus() As Integer) As String()
+        Dim levels(19) As Integer
+        For i As Integer = 0 To 19
+            levels(i) = _trails(0)(i) \ 100 + bonus(i)
+        Next
+        Return FormatSkillNames(names, digits, levels)
+    End Function
+
+    Private Shared Function FormatSkillNames(ByVal names() As String, ByVal digits() As String, ByVal levels() As Integer) As String()
+        Dim labels As New ArrayList
+        Dim text As String
+        For i As Integer = 0 To 19
+            If levels(i) > 0 Then
+                If levels(i) >= 10 Then
+                    text = GlobalData.FormatDigits(levels(i), digits)
+                Else
+                    text = levels(i).ToString
+                End If
+                labels.Add(names(i) & "(" & text & ")")
+            End If
+        Next
+        Return CType(labels.ToArray(GetType(String)), String())
+    End Function
 
 End Structure

@@ -56,6 +56,7 @@ Friend Partial Structure Unit2
     Private _animRising As Boolean
     Private _actionCosts() As Integer
     Friend ReflectedDamage As Integer
+    Private _imageKind As Integer
     ''' <summary>
     ''' Runs once per tick. It advances the flash frame, the action gauge and the turn gauge, and
     ''' counts down statuses 0, 2 and 3. Status 1 is counted down in ApplyTickDamage instead.
@@ -305,20 +306,26 @@ Friend Partial Structure Unit2
             Return False
         End If
     End Function
+    ''' <summary>
+    ''' EnemyReborn: a live enemy with a partner template turns into it in place, keeping its cell,
+    ''' its direction and its gauge fraction, as the defeat branch of BattleState2 does.
+    ''' </summary>
     Public Function ResolveAction(ByVal state As BattleState2, ByRef tiles As Tile2(,), ByVal units() As Unit2) As Boolean
         Dim result As Boolean
-        Dim direction As Integer
+        Dim direction As Integer = ActionType
         If _partnerIndex >= 0 Then
             state.QueueEffect(123, 0, 10, GetAimPoint(), New Point(0, 0), 2)
             Dim pos As Point = GetPosition()
             Dim ratio As Double = GetGauge() / GetMaxGauge()
-            SyncWithPartner(units(_partnerIndex))
+            ' Still listed in its cell, so it leaves before being added again below.
+            tiles(pos.X, pos.Y).RemoveOccupant(Me)
+            CopyFrom(units(_partnerIndex))
             Dim key As String = direction & tiles(pos.X, pos.Y).GetTerrain()
             PlaceAt(pos, key)
             If ratio >= 0.5 Then
-                direction = Integer.Parse(key.Substring(1, 1))
+                ActionType = Integer.Parse(key.Substring(1, 1))
             Else
-                direction = Integer.Parse(key.Substring(0, 1))
+                ActionType = Integer.Parse(key.Substring(0, 1))
             End If
             _gauge = GetMaxGauge() * ratio
             tiles(pos.X, pos.Y).AddOccupant(Me)
@@ -787,5 +794,161 @@ Friend Partial Structure Unit2
             End If
         Next
         Return labels.ToArray(GetType(String))
+    End Function
+    ''' <summary>
+    ''' Fills a template (_baseTemplates, the same array as Partners) from one enemy entry of a
+    ''' stage section; live enemies are made from it by CopyFrom. Parameters: name (info panel),
+    ''' maxHp, attack (power shared by the targets in range), baseDamage (what the base loses when
+    ''' the enemy reaches the exit), range (attack range in cells), moveInterval (ticks per cell, the
+    ''' gauge maximum; 0 never moves), extraActions (actions without moving per cell, MaxCharges),
+    ''' elementRates (three damage rates in %: negative heals, -1000 and lower reflect), abilityText
+    ''' (as ParseAbilities reads it, "防3:再"), imageKind (sprite sheet, first index of the enemy
+    ''' tiles), spriteSize (frame size in px), spriteOffsets (vertical sprite shift per direction,
+    ''' indexed by ActionType), animInterval (ticks per animation frame), experience and reward (paid
+    ''' on defeat), waveNo (the number the Enemy/EnemyReborn/EnemyKillAll events address it by),
+    ''' deathEvent (event line run on defeat, -1 none), partnerIndex (template it turns into on
+    ''' defeat or EnemyReborn, -1 none), summonInterval (ticks between summons, ability 産),
+    ''' summonRank (0 always, 1 and 2 at HP up to 1/2 and 1/4, 3 and 4 at HP from 1/2 and 1/4) and
+    ''' summonTemplates (template indexes summoned in turn).
+    ''' </summary>
+    Public Sub Initialize(ByVal name As String, ByVal maxHp As Integer, ByVal attack As Integer, ByVal baseDamage As Integer, ByVal range As Integer, ByVal moveInterval As Integer, ByVal extraActions As Integer, ByVal elementRates() As Integer, ByVal abilityText As String, ByVal imageKind As Integer, ByVal spriteSize As Size, ByVal spriteOffsets() As Integer, ByVal animInterval As Integer, ByVal experience As Integer, ByVal reward As Integer, ByVal waveNo As Integer, ByVal deathEvent As Integer, ByVal partnerIndex As Integer, ByVal summonInterval As Integer, ByVal summonRank As Integer, ByVal summonTemplates() As Integer)
+        _alive = False
+        _name = name
+        _maxHp = maxHp
+        _hp = maxHp
+        _baseStats = New Integer() {attack, baseDamage}
+        _attackRange = range
+        _maxGauge = moveInterval
+        MaxCharges = extraActions
+        _elementRates = elementRates
+        ParseAbilities(abilityText)
+        _imageKind = imageKind
+        Footprint = spriteSize
+        _actionCosts = spriteOffsets
+        _animInterval = animInterval
+        _shield = experience
+        _barrier = reward
+        _rewardValue = waveNo
+        Priority = deathEvent
+        _partnerIndex = partnerIndex
+        _maxTurnGauge = summonInterval
+        Rank = summonRank
+        Scores = summonTemplates
+        _statusLevels = New Integer(3) {}
+        _statusTurns = New Integer(3) {}
+    End Sub
+    ''' <summary>
+    ''' Makes this slot a fresh live copy of a template: arrays are cloned, HP is full, gauges,
+    ''' statuses and the summon turn start at zero, and it counts as ready for the win check. The
+    ''' slot keeps its own index (GetDeathCause, given by Kill when the slots are made), which the
+    ''' cells list it under. Cell, placement key and ActionType are left to PlaceAt. Scores is only
+    ''' read, so it stays shared.
+    ''' </summary>
+    Public Sub CopyFrom(ByVal source As Unit2)
+        _alive = True
+        _marked = True
+        IsReady = True
+        HasActed = False
+        HasExtraTurn = False
+        _name = source._name
+        _rewardValue = source._rewardValue
+        Footprint = source.Footprint
+        _imageKind = source._imageKind
+        _actionCosts = CType(source._actionCosts.Clone(), Integer())
+        _animInterval = source._animInterval
+        _animTimer = 0
+        _animFrame = 1
+        _animRising = True
+        _maxHp = source._maxHp
+        _hp = _maxHp
+        _baseStats = CType(source._baseStats.Clone(), Integer())
+        _elementRates = CType(source._elementRates.Clone(), Integer())
+        _abilities = CType(source._abilities.Clone(), Integer())
+        _attackRange = source._attackRange
+        ' GetNearbyTiles caches by cell only, so a new range on the same cell must rebuild it.
+        _cachedPosition = New Point(-1, -1)
+        _maxGauge = source._maxGauge
+        _savedMaxGauge = _maxGauge
+        _gauge = 0
+        _maxTurnGauge = source._maxTurnGauge
+        _savedMaxTurnGauge = _maxTurnGauge
+        _turnGauge = 0
+        MaxCharges = source.MaxCharges
+        Charges = MaxCharges
+        _statusLevels = New Integer(source._statusLevels.Length - 1) {}
+        _statusTurns = New Integer(source._statusTurns.Length - 1) {}
+        _chargeCount = 0
+        _shield = source._shield
+        _barrier = source._barrier
+        Priority = source.Priority
+        _partnerIndex = source._partnerIndex
+        Rank = source.Rank
+        Scores = source.Scores
+        Tier = 0
+        Group = source.Group
+        Initiative = source.Initiative
+        ReflectedDamage = 0
+        _pendingHeal = 0
+        _pendingDamage = 0
+    End Sub
+    ''' <summary>
+    ''' Refreshes the aim point, the pixel point that the sprite, effects and labels use, from the
+    ''' cell (32 px), the placement key and the gauge. Over the first half of the gauge the enemy
+    ''' comes in along the first digit and over the second half it heads out along the second, half
+    ''' a cell at each end, so it crosses one cell per gauge. Column 2, row 1, key "23", gauge 1 of
+    ''' 4 gives (72, 48), 8 px short of the centre (80, 48). A unit without a gauge, or whose mark
+    ''' was cleared because the road ahead is blocked, stays at the centre.
+    ''' </summary>
+    Private Sub RecalculateStats()
+        _aimPoint = New Point(_column * 32 + 16, _row * 32 + 16)
+        If _maxGauge <= 0 OrElse Not _marked Then
+            Exit Sub
+        End If
+        Dim progress As Double = _gauge / _maxGauge - 0.5
+        Dim digit As Integer
+        If progress < 0 Then
+            digit = Integer.Parse(_placementKey.Substring(0, 1))
+        Else
+            digit = Integer.Parse(_placementKey.Substring(1, 1))
+        End If
+        Dim shift As Integer = CInt(progress * 32)
+        Select Case digit
+            Case 1
+                _aimPoint.Y -= shift
+            Case 2
+                _aimPoint.X += shift
+            Case 3
+                _aimPoint.Y += shift
+            Case 4
+                _aimPoint.X -= shift
+        End Select
+    End Sub
+    ''' <summary>
+    ''' Left edge of the sprite, centred on the aim point.
+    ''' </summary>
+    Public Function PosX() As Integer
+        Return _aimPoint.X - Footprint.Width \ 2
+    End Function
+    ''' <summary>
+    ''' Top edge of the sprite, centred on the aim point.
+    ''' </summary>
+    Public Function PosY() As Integer
+        Return _aimPoint.Y - Footprint.Height \ 2
+    End Function
+    Public Function GetImageKind() As Integer
+        Return _imageKind
+    End Function
+    ''' <summary>
+    ''' The HP bar shows once the enemy has lost HP. A selected enemy shows it anyway.
+    ''' </summary>
+    Public Function ShowGauge() As Boolean
+        Return _hp < _maxHp
+    End Function
+    ''' <summary>
+    ''' Ticks between actions: one gauge shared by the move and the MaxCharges extra actions. Max 90
+    ''' with MaxCharges 2 acts every 30 ticks.
+    ''' </summary>
+    Public Function GetAttackInterval() As Integer
+        Return CInt(_maxGauge / (MaxCharges + 1))
     End Function
 End Structure

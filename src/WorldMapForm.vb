@@ -120,13 +120,14 @@ Public Class WorldMapForm
                     'The image is tiled over the stage screen
                     Dim tiled As New Bitmap(screenRect.Bounds.Width, screenRect.Bounds.Height)
                     Dim tiledGraphics As Graphics = Graphics.FromImage(tiled)
-                    GlobalData.CommanderRecord.BuildTextureWithWrap(TextEffects.akt(image, New Rectangle(srcX, srcY, srcWidth, srcHeight)), System.Drawing.Drawing2D.WrapMode.Tile)
-                    TextEffects.akt(tiledGraphics, GlobalData.CommanderRecord, screenRect.Bounds)
+                    GlobalData.CommanderRecord.BuildTextureWithWrap(TextEffects.CropBitmap(image, New Rectangle(srcX, srcY, srcWidth, srcHeight)), System.Drawing.Drawing2D.WrapMode.Tile)
+                    TextEffects.FillTexturedRect(tiledGraphics, GlobalData.CommanderRecord, screenRect.Bounds)
                     GlobalData.CommanderRecord.BuildTexture(tiled)
                 End If
 
             Catch ex As Exception
                 FailAndExit()
+                Exit Sub
             End Try
 
             '===========================================================================================================================
@@ -179,7 +180,8 @@ Public Class WorldMapForm
                 MessageBox.Show("マップの初期化に失敗しました", "エラー：項目の値に誤りがあります", _
                                 MessageBoxButtons.OK, MessageBoxIcon.Error)
                 hasError = True
-                Me.Close()
+                ReturnToTitle()
+                Exit Sub
             End Try
             '===========================================================================================================================
             ReDim stages(maxStageNo)
@@ -187,6 +189,7 @@ Public Class WorldMapForm
 
             'Initialize the stage information
             Call LoadStageEntries()
+            If hasError Then Exit Sub
 
             'World map image
             ReDim backgrounds(0)
@@ -200,7 +203,7 @@ Public Class WorldMapForm
             End If
 
             image = RecordCache.LoadBitmap(imagePath)
-            backgrounds(0).BuildTexture(TextEffects.akt(image, New Rectangle(0, 0, 768, 576)))
+            backgrounds(0).BuildTexture(TextEffects.CropBitmap(image, New Rectangle(0, 0, 768, 576)))
 
             '===========================================================================================================================
             'Count the commanders
@@ -214,7 +217,7 @@ Public Class WorldMapForm
                 End If
             Next
 
-            If lastCommander < 0 Then FailAndExit()
+            If lastCommander < 0 Then FailAndExit() : Exit Sub
             ReDim commanders(lastCommander)
             ' Seven face cells and two full-body parts are kept per commander.
             ReDim GlobalData.TileRecords(6, lastCommander)
@@ -242,7 +245,7 @@ Public Class WorldMapForm
 
                     ' IMG needs five fields: the file, the x and y of the face cells, and the
                     ' x and y of the full-body parts.
-                    If imageInfo.Length <> 5 Then FailAndExit()
+                    If imageInfo.Length <> 5 Then FailAndExit() : Exit Sub
 
                     ' Only the previous commander's file is remembered, so a bitmap is reused
                     ' only when neighbouring sections name the same file.
@@ -267,7 +270,7 @@ Public Class WorldMapForm
                         smallGraphics = Graphics.FromImage(smallImage)
                         TextEffects.SetQualityHints(smallGraphics)
                         ' The first 64x64 face cell is scaled down to 10x10 for the map.
-                        smallGraphics.DrawImage(TextEffects.akt(image, New Rectangle(srcPos.X, srcPos.Y, cellSize.Width, cellSize.Height)), 0, 0, 10, 10)
+                        smallGraphics.DrawImage(TextEffects.CropBitmap(image, New Rectangle(srcPos.X, srcPos.Y, cellSize.Width, cellSize.Height)), 0, 0, 10, 10)
 
                         GlobalData.UnitRecords(unitNo).BuildTexture(smallImage)
                         '=====================================================================================
@@ -275,7 +278,7 @@ Public Class WorldMapForm
                         For direction As Integer = 0 To GlobalData.TileRecords.GetLength(0) - 1
                             ' Face cells are stacked downward 64 px apart, so direction 3
                             ' starts at srcY + 192.
-                            GlobalData.TileRecords(direction, unitNo).BuildTexture(TextEffects.akt(image, New Rectangle(srcPos.X, srcPos.Y + (cellSize.Height * direction), cellSize.Width, cellSize.Height)))
+                            GlobalData.TileRecords(direction, unitNo).BuildTexture(TextEffects.CropBitmap(image, New Rectangle(srcPos.X, srcPos.Y + (cellSize.Height * direction), cellSize.Width, cellSize.Height)))
                         Next
 
 
@@ -287,11 +290,12 @@ Public Class WorldMapForm
                         For part As Integer = 0 To GlobalData.TileOverlayRecords.GetLength(0) - 1
                             ' The two 220x450 body parts are stacked the same way, so part 1
                             ' starts at y + 450.
-                            GlobalData.TileOverlayRecords(part, unitNo).BuildTexture(TextEffects.akt(image, New Rectangle(srcPos.X, srcPos.Y + (cellSize.Height * part), cellSize.Width, cellSize.Height)))
+                            GlobalData.TileOverlayRecords(part, unitNo).BuildTexture(TextEffects.CropBitmap(image, New Rectangle(srcPos.X, srcPos.Y + (cellSize.Height * part), cellSize.Width, cellSize.Height)))
                         Next
 
                     Catch ex As Exception
                         FailAndExit()
+                        Exit Sub
 
                     End Try
 
@@ -302,9 +306,27 @@ Public Class WorldMapForm
         End If
 
 
-        ch(False)
+        InitFrameTiming()
         selector.SetLocked(True)
-        awe()
+        RefreshDisplay()
+    End Sub
+
+    'Frame timing set-up: slot tables and stopwatches
+    Private Sub InitFrameTiming()
+        ' 30 frame slots of 33.3 ms each per second, whatever the fps setting.
+        ReDim GlobalData.ActiveSession.OtherFlags(30 - 1)
+        frameMilliseconds = 1000 / 30
+
+        ' One redraw slot per configured frame; the constructor keeps TimeLimit within 1..30.
+        ReDim GlobalData.ActiveSession.Flags(GlobalData.ActiveSession.TimeLimit - 1)
+        fpsFrameMilliseconds = 1000 / GlobalData.ActiveSession.TimeLimit
+
+        frameWatch.Reset()
+        frameWatch.Start()
+        fpsWatch.Reset()
+        fpsWatch.Start()
+        ' Stopped, not reset; CheckTimer_Tick restarts it and zeros the counters.
+        counterWatch.Stop()
     End Sub
 
     Private Sub SpsTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles SpsTimer.Tick
@@ -315,8 +337,8 @@ Public Class WorldMapForm
         ' Once a full second has passed, every wc slot is cleared and the stopwatch restarts,
         ' so slot numbers always count from the start of the current second.
         If frameWatch.ElapsedMilliseconds >= 1000 Then
-            For i As Integer = 0 To GlobalData.ActiveSession.wc.Length - 1
-                GlobalData.ActiveSession.wc(i) = False
+            For i As Integer = 0 To GlobalData.ActiveSession.OtherFlags.Length - 1
+                GlobalData.ActiveSession.OtherFlags(i) = False
             Next
             frameWatch.Reset()
             frameWatch.Start()
@@ -327,20 +349,20 @@ Public Class WorldMapForm
             Dim frame As Integer = Convert.ToInt32(frameWatch.ElapsedMilliseconds / frameMilliseconds)
             ' Only slots 0 to 29 are processed. A frame index of 30 or more late in the second
             ' is dropped until the reset.
-            If frame < 30 AndAlso GlobalData.ActiveSession.wc(frame) = False Then
+            If frame < 30 AndAlso GlobalData.ActiveSession.OtherFlags(frame) = False Then
                 redrawForFrame = True
                 If Me.P_Base.Visible = False Then Me.P_Base.Visible = True
 
                 'Catch up on up to four skipped frames
                 Dim skipped As Integer = 0
-                If frame > 0 AndAlso GlobalData.ActiveSession.wc(frame - 1) = False Then
-                    skipped += 1 : GlobalData.ActiveSession.wc(frame - 1) = True
-                    If frame > 1 AndAlso GlobalData.ActiveSession.wc(frame - 2) = False Then
-                        skipped += 1 : GlobalData.ActiveSession.wc(frame - 2) = True
-                        If frame > 2 AndAlso GlobalData.ActiveSession.wc(frame - 3) = False Then
-                            skipped += 1 : GlobalData.ActiveSession.wc(frame - 3) = True
-                            If frame > 3 AndAlso GlobalData.ActiveSession.wc(frame - 4) = False Then
-                                skipped += 1 : GlobalData.ActiveSession.wc(frame - 4) = True
+                If frame > 0 AndAlso GlobalData.ActiveSession.OtherFlags(frame - 1) = False Then
+                    skipped += 1 : GlobalData.ActiveSession.OtherFlags(frame - 1) = True
+                    If frame > 1 AndAlso GlobalData.ActiveSession.OtherFlags(frame - 2) = False Then
+                        skipped += 1 : GlobalData.ActiveSession.OtherFlags(frame - 2) = True
+                        If frame > 2 AndAlso GlobalData.ActiveSession.OtherFlags(frame - 3) = False Then
+                            skipped += 1 : GlobalData.ActiveSession.OtherFlags(frame - 3) = True
+                            If frame > 3 AndAlso GlobalData.ActiveSession.OtherFlags(frame - 4) = False Then
+                                skipped += 1 : GlobalData.ActiveSession.OtherFlags(frame - 4) = True
                             End If
                         End If
                     End If
@@ -364,11 +386,11 @@ Public Class WorldMapForm
                     ElseIf fadingToBlack Then
                         fadeAlpha += 8
                         ' Clamped at 255. The screen stays fully black, and this check repeats
-                        ' every frame until AudioPlayer.atu() returns 0, so the screen switch
+                        ' every frame until AudioPlayer.GetPlayingCount() returns 0, so the screen switch
                         ' waits on that value.
                         If fadeAlpha > 255 Then
                             fadeAlpha = 255
-                            If fadingToBattle AndAlso AudioPlayer.atu() = 0 Then
+                            If fadingToBattle AndAlso AudioPlayer.GetPlayingCount() = 0 Then
                                 'Open the battle screen
                                 PB_Canvas.Visible = False
                                 fadingToBattle = False
@@ -376,7 +398,7 @@ Public Class WorldMapForm
                                 Try
                                     ' The window position is kept in the session unless vr is
                                     ' set, the same rule used when returning to the title.
-                                    If GlobalData.ActiveSession.vr = False Then GlobalData.ActiveSession.vs = Me.Location
+                                    If GlobalData.ActiveSession.UseSavedPosition = False Then GlobalData.ActiveSession.WindowLocation = Me.Location
                                     ' Stopping both stopwatches halts this form's frame
                                     ' stepping while the battle form is shown, because
                                     ' SpsTimer_Tick exits at once while frameWatch is stopped.
@@ -386,20 +408,20 @@ Public Class WorldMapForm
                                     battle.Show()
                                 Catch ex As Exception
                                     ' If the battle form could not be built, input is turned
-                                    ' back on, awe() runs again and both stopwatches restart
+                                    ' back on, RefreshDisplay() runs again and both stopwatches restart
                                     ' so the map keeps animating. The fade flags were already
                                     ' cleared above, so no new fade starts.
                                     Me.Enabled = True
                                     MessageBox.Show("ファイルが破損しています", "エラー：ステージファイル取得失敗", _
                                                     MessageBoxButtons.OK, MessageBoxIcon.Error)
-                                    awe()
+                                    RefreshDisplay()
                                     frameWatch.Reset()
                                     frameWatch.Start()
                                     fpsWatch.Reset()
                                     fpsWatch.Start()
                                 End Try
-                            ElseIf fadingToTitle AndAlso AudioPlayer.atu() = 0 Then
-                                ' Leaving for the title waits on AudioPlayer.atu() in the same
+                            ElseIf fadingToTitle AndAlso AudioPlayer.GetPlayingCount() = 0 Then
+                                ' Leaving for the title waits on AudioPlayer.GetPlayingCount() in the same
                                 ' way as the battle.
                                 fadingToBlack = False
                                 ReturnToTitle()
@@ -408,18 +430,18 @@ Public Class WorldMapForm
                     End If
 
                     frameCount += 1
-                    GlobalData.ActiveSession.wc(frame) = True
+                    GlobalData.ActiveSession.OtherFlags(frame) = True
                 Next
             End If
             redrawForFrame = False
         End If
     End Sub
 
-    Private Sub TimerFPS_Tick(ByVal sender As Object, ByVal e As EventArgs)
+    Private Sub TimerFPS_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles TimerFPS.Tick
         'Redraw at the configured fps
         If fpsWatch.ElapsedMilliseconds >= 1000 Then
-            For i As Integer = 0 To GlobalData.ActiveSession.wb.Length - 1
-                GlobalData.ActiveSession.wb(i) = False
+            For i As Integer = 0 To GlobalData.ActiveSession.Flags.Length - 1
+                GlobalData.ActiveSession.Flags(i) = False
             Next
             fpsWatch.Reset()
             fpsWatch.Start()
@@ -430,7 +452,7 @@ Public Class WorldMapForm
             Dim frame As Integer = Convert.ToInt32(fpsWatch.ElapsedMilliseconds / fpsFrameMilliseconds)
 
             '今時点の値が未処理なら
-            If frame < GlobalData.ActiveSession.vl AndAlso GlobalData.ActiveSession.wb(frame) = False Then
+            If frame < GlobalData.ActiveSession.TimeLimit AndAlso GlobalData.ActiveSession.Flags(frame) = False Then
                 ' redrawForFps is true only during this refresh, so DrawMap can tell a timed
                 ' redraw, which may apply the shake offset, from any other Paint.
                 redrawForFps = True
@@ -439,7 +461,7 @@ Public Class WorldMapForm
                 AudioPlayer.UpdateBgm()
 
                 fpsCount += 1
-                GlobalData.ActiveSession.wb(frame) = True
+                GlobalData.ActiveSession.Flags(frame) = True
 
                 System.Threading.Thread.Sleep(1)
             End If
@@ -452,7 +474,7 @@ Public Class WorldMapForm
         If hasError Then
             ReturnToTitle()
         Else
-            Me.Location = GlobalData.ActiveSession.vs
+            Me.Location = GlobalData.ActiveSession.WindowLocation
             ' The canvas stays hidden until BeginFadeOut shows it. P_Base is made visible on
             ' the first processed frame.
             PB_Canvas.Visible = False
@@ -460,15 +482,14 @@ Public Class WorldMapForm
     End Sub
 
     Private Sub WorldMapForm_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Shown
-        GlobalData.ActiveBattle.apq(Me, P_Base)
+        GlobalData.ActiveBattle.ApplyLayout(Me, P_Base)
 
         'Set the mouse and keyboard events
-        AddHandler PB_Canvas.Paint, AddressOf Me.ch
-        ' Paint, MouseMove and KeyUp all go to ch. The handlers are attached only after the
-        ' form is shown.
+        AddHandler PB_Canvas.Paint, AddressOf Me.Canvas_Paint
+        ' The handlers are attached only after the form is shown.
         AddHandler PB_Canvas.MouseUp, AddressOf Me.Canvas_MouseUp
-        AddHandler PB_Canvas.MouseMove, AddressOf Me.ch
-        AddHandler Me.KeyUp, AddressOf Me.ch
+        AddHandler PB_Canvas.MouseMove, AddressOf Me.Canvas_MouseMove
+        AddHandler Me.KeyUp, AddressOf Me.WorldMapForm_KeyUp
         PB_Canvas.Tag = 1
 
         'Start the timers
@@ -477,7 +498,7 @@ Public Class WorldMapForm
         TimerFPS.Enabled = True
         ' CheckTimer, which keeps the per-second frame and redraw counts, runs only when vm is
         ' set.
-        If GlobalData.ActiveSession.vm Then
+        If GlobalData.ActiveSession.EnableBonus Then
             CheckTimer.Enabled = True
         Else
             CheckTimer.Enabled = False
@@ -505,7 +526,7 @@ Public Class WorldMapForm
         ' TopMost passes from this form to the title form with short pauses in between, so the
         ' title is on top before this form closes.
         Me.TopMost = True
-        If GlobalData.ActiveSession.vr = False Then GlobalData.ActiveSession.vs = Me.Location
+        If GlobalData.ActiveSession.UseSavedPosition = False Then GlobalData.ActiveSession.WindowLocation = Me.Location
 
         'Returns to the title screen
         titleForm.StartGame()
@@ -554,9 +575,9 @@ Public Class WorldMapForm
         Dim list As New ArrayList
 
         'Opened stages
-        If GlobalData.ActiveSession.vt.Count > 0 Then '何らかのステージを開くことが可能になってるなら
+        If GlobalData.ActiveSession.UnlockedStages.Count > 0 Then '何らかのステージを開くことが可能になってるなら
             Dim openKey As String
-            For Each openKey In GlobalData.ActiveSession.vt
+            For Each openKey In GlobalData.ActiveSession.UnlockedStages
                 ' Keys are three characters: the area number followed by a two-digit stage
                 ' number. For area 1, key 105 gives stage 5.
                 If openKey.Length = 3 AndAlso openKey.StartsWith(stageFileNo.ToString) Then
@@ -577,9 +598,9 @@ Public Class WorldMapForm
 
         'Stages cleared with ☆
         list.Clear()
-        If GlobalData.ActiveSession.vu.Count > 0 Then
+        If GlobalData.ActiveSession.ClearedStages.Count > 0 Then
             Dim clearKey As String
-            For Each clearKey In GlobalData.ActiveSession.vu
+            For Each clearKey In GlobalData.ActiveSession.ClearedStages
                 If clearKey.Length = 3 AndAlso clearKey.StartsWith(stageFileNo.ToString) Then
                     list.Add(clearKey.Substring(1, 2))
                 End If
@@ -596,7 +617,7 @@ Public Class WorldMapForm
 
 #Region "Initialization"
     Public Sub LoadStageEntries()
-        If GlobalData.ActiveSession.vr = False Then Me.Location = GlobalData.ActiveSession.vs
+        If GlobalData.ActiveSession.UseSavedPosition = False Then Me.Location = GlobalData.ActiveSession.WindowLocation
         selector.SetTarget(New Point(0, 0), 1)
 
         '===============================================================================================================================
@@ -654,8 +675,8 @@ Public Class WorldMapForm
 
                                 '☆は倒せた事を意味してるので記録する
                                 If parts(2).CompareTo("☆") = 0 AndAlso _
-                                GlobalData.ActiveSession.vu.IndexOf(stageKey) = -1 Then
-                                    GlobalData.ActiveSession.vu.Add(stageKey)
+                                GlobalData.ActiveSession.ClearedStages.IndexOf(stageKey) = -1 Then
+                                    GlobalData.ActiveSession.ClearedStages.Add(stageKey)
                                 End If
 
                             Catch ex As Exception
@@ -665,12 +686,12 @@ Public Class WorldMapForm
                     Next
 
                     'クリア済みなら、そこから新しく開かれるステージを開く
-                    If GlobalData.ActiveSession.vu.IndexOf(stageKey) > -1 Then
+                    If GlobalData.ActiveSession.ClearedStages.IndexOf(stageKey) > -1 Then
                         ' A clear found now, or one recorded earlier, opens every stage listed
                         ' in StageUnLock. The IndexOf checks keep vt free of duplicates.
                         For Each unlockKey As String In stages(stageNo).Sections
-                            If GlobalData.ActiveSession.vt.IndexOf(unlockKey) = -1 Then
-                                GlobalData.ActiveSession.vt.Add(unlockKey)
+                            If GlobalData.ActiveSession.UnlockedStages.IndexOf(unlockKey) = -1 Then
+                                GlobalData.ActiveSession.UnlockedStages.Add(unlockKey)
                             End If
                         Next
                     End If
@@ -705,14 +726,14 @@ Public Class WorldMapForm
             Dim bgmNo As Integer
             If Integer.TryParse(value, bgmNo) Then
                 Dim bgmFile As String = IO.Path.Combine(GameSettings.SoundFolder, "BGM_" & bgmNo.ToString.PadLeft(2, "0"c) & ".sgs")
-                AudioPlayer.wn(IO.Path.GetFileNameWithoutExtension(bgmFile), bgmFile, GlobalData.ActiveSession.vo)
+                AudioPlayer.wn(IO.Path.GetFileNameWithoutExtension(bgmFile), bgmFile, GlobalData.ActiveSession.BgmVolume)
 
                 bgmList.Add(bgmNo)
             End If
         Next
 
         ' At least one track is required.
-        If bgmList.Count < 1 Then FailAndExit()
+        If bgmList.Count < 1 Then FailAndExit() : Exit Sub
 
         AudioPlayer.BgmTracks = DirectCast(bgmList.ToArray(GetType(Integer)), Integer())
         '-----------------------------------------------------------------------------------------------------------
@@ -725,13 +746,24 @@ Public Class WorldMapForm
         fpsWatch.Start()
 
 
-        AudioPlayer.wn(0)
+        AudioPlayer.PlayBgm(0)
         ' Turns input back on after it was turned off when a fade began.
         Me.Enabled = True
     End Sub
 #End Region
 
 #Region "Fade processing"
+    'Show the canvas and fade in from black (also the return from a battle)
+    Public Sub RefreshDisplay()
+        If PB_Canvas.Visible = False Then PB_Canvas.Visible = True
+
+        ' SpsTimer_Tick lowers it by 8 per frame, so the map is clear after 32 frames.
+        fadeAlpha = 255
+        fadingFromBlack = True
+        fadingToBlack = False
+        RefreshCanvas()
+    End Sub
+
     'Start fading the screen to black
     Public Sub BeginFadeOut()
         If PB_Canvas.Visible = False Then PB_Canvas.Visible = True
@@ -748,7 +780,7 @@ Public Class WorldMapForm
         If fadingToTitle OrElse fadingToBattle Then
             ' This BGM call is made only when leaving the map, whether for the title or for a
             ' battle.
-            AudioPlayer.wn(-3)
+            AudioPlayer.PlayBgm(-3)
         End If
     End Sub
 #End Region
@@ -769,8 +801,8 @@ Public Class WorldMapForm
         mapRect = New RectHolder
         ' The screen is the whole 800x600 client. The 768x576 map sits centred inside it:
         ' (800-768)/2 = 16 and (600-576)/2 = 12.
-        screenRect.akl(0, 0, 800, 600)
-        mapRect.akl(16, 12, 768, 576)
+        screenRect.SetBounds(0, 0, 800, 600)
+        mapRect.SetBounds(16, 12, 768, 576)
 
         ' A missing stage file only sets hasError here. The Load handler then sends the player
         ' back to the title.
@@ -778,17 +810,57 @@ Public Class WorldMapForm
 
         ' Values of 30 or more, and 0 or less, become 30, so vl stays in 1..30 and an FPS slot
         ' lasts between 33.3 and 1000 ms.
-        If GlobalData.ActiveSession.vl >= 30 OrElse GlobalData.ActiveSession.vl <= 0 OrElse GlobalData.ActiveSession.vl.ToString.Length = 0 Then
-            GlobalData.ActiveSession.vl = 30
+        If GlobalData.ActiveSession.TimeLimit >= 30 OrElse GlobalData.ActiveSession.TimeLimit <= 0 OrElse GlobalData.ActiveSession.TimeLimit.ToString.Length = 0 Then
+            GlobalData.ActiveSession.TimeLimit = 30
             fpsFrameMilliseconds = 1000 / 30
         Else
-            GlobalData.ActiveSession.vl = GlobalData.ActiveSession.vl
-            fpsFrameMilliseconds = 1000 / GlobalData.ActiveSession.vl
+            GlobalData.ActiveSession.TimeLimit = GlobalData.ActiveSession.TimeLimit
+            fpsFrameMilliseconds = 1000 / GlobalData.ActiveSession.TimeLimit
         End If
     End Sub
 
     Private Sub RefreshCanvas()
         PB_Canvas.Refresh()
+    End Sub
+
+    Private Sub Canvas_Paint(ByVal sender As Object, ByVal e As PaintEventArgs)
+        Dim g As Graphics = e.Graphics
+        TextEffects.SetQualityHints(g)
+
+        'Tiled background over the whole screen (not built when IMGBackground is unusable)
+        If GlobalData.CommanderRecord.Brush IsNot Nothing Then
+            TextEffects.FillTexturedRect(g, GlobalData.CommanderRecord, screenRect.Bounds)
+        End If
+
+        If CheckTimer.Enabled AndAlso counterWatch.IsRunning Then
+            Dim fpsFont As New Font("ＭＳ ゴシック", 8.5, FontStyle.Bold)
+            TextEffects.DrawOutlinedText(g, "フレームレート：" & StrConv(lastFpsCount.ToString.PadLeft(3, " "c), VbStrConv.Wide, 0) & "　システムレート：" & StrConv(lastFrameCount.ToString.PadLeft(3, " "c), VbStrConv.Wide, 0), fpsFont, Color.White, 0, 0)
+        End If
+
+        'The map is drawn in its own coordinates, offset by the map's corner
+        g.TranslateTransform(mapRect.Bounds.X, mapRect.Bounds.Y)
+        DrawMap(g)
+        g.TranslateTransform(-(mapRect.Bounds.X), -(mapRect.Bounds.Y))
+    End Sub
+
+    Private Sub Canvas_MouseMove(ByVal sender As Object, ByVal e As MouseEventArgs)
+        Dim tag As Integer = Integer.Parse(CType(sender, PictureBox).Tag.ToString)
+
+        If fadingFromBlack OrElse fadingToBlack Then Exit Sub
+
+        ' Widgets are laid out in map coordinates, as in Canvas_MouseUp.
+        selector.SetTarget(New Point(e.X - mapRect.Bounds.X, e.Y - mapRect.Bounds.Y), tag)
+    End Sub
+
+    Private Sub WorldMapForm_KeyUp(ByVal sender As Object, ByVal e As KeyEventArgs)
+        If Not fadingToBlack Then
+            If Not fadingFromBlack Then
+                Select Case e.KeyCode
+                    Case Keys.Escape, Keys.Space
+
+                End Select
+            End If
+        End If
     End Sub
 
     Private Sub Canvas_MouseUp(ByVal sender As Object, ByVal e As MouseEventArgs)
@@ -848,7 +920,7 @@ Public Class WorldMapForm
                             fadingToBattle = True
                             ' The stage's StageUnLock list is handed to the session before the
                             ' fade. The battle form itself is created once the fade ends.
-                            GlobalData.ActiveSession.vv = stages(selector.GetSelectedIndex()).Sections
+                            GlobalData.ActiveSession.ExtraStrings = stages(selector.GetSelectedIndex()).Sections
                             BeginFadeOut()
                             ' Input stays off until the fade ends in a new screen or in a
                             ' failed battle start.
@@ -857,7 +929,7 @@ Public Class WorldMapForm
                             selector.SetPhase(0)
                             selector.SetSelectedIndex(-1)
                             CloseRankingBrowser()
-                        ElseIf GlobalData.ActiveSession.vq AndAlso selector.TestWidgetHit(3, pt) Then
+                        ElseIf GlobalData.ActiveSession.EnableExtra AndAlso selector.TestWidgetHit(3, pt) Then
                             OpenRankingBrowser()
                         ElseIf selector.TestWidgetHit(0, pt) Then
                             If rankingBrowser Is Nothing Then
@@ -910,14 +982,14 @@ Public Class WorldMapForm
                                 If picked > -1 AndAlso picked < 3 Then
                                     'Swap with the squad that had this commander
                                     Dim slot As Integer = selector.GetSubPhase() - 5
-                                    Dim previous As Integer = GlobalData.ActiveSession.vy(slot)
+                                    Dim previous As Integer = GlobalData.ActiveSession.TeamComrades(slot)
                                     For k As Integer = 0 To 2
-                                        If picked = GlobalData.ActiveSession.vy(k) Then
-                                            GlobalData.ActiveSession.vy(k) = previous
+                                        If picked = GlobalData.ActiveSession.TeamComrades(k) Then
+                                            GlobalData.ActiveSession.TeamComrades(k) = previous
                                             Exit For
                                         End If
                                     Next
-                                    GlobalData.ActiveSession.vy(slot) = picked
+                                    GlobalData.ActiveSession.TeamComrades(slot) = picked
                                     selector.SetSubPhase(0)
                                 End If
                             End If
@@ -938,7 +1010,7 @@ Public Class WorldMapForm
                         ' An opened stage tile selects that stage (phase 11), the ◎ tile opens
                         ' commander assignment (phase 6), and any other tile clears the
                         ' selection.
-                        If GlobalData.ActiveSession.vt.IndexOf(stageFileNo.ToString & tiles(col, row).GetTerrain().ToString.PadLeft(2, "0"c)) > -1 Then
+                        If GlobalData.ActiveSession.UnlockedStages.IndexOf(stageFileNo.ToString & tiles(col, row).GetTerrain().ToString.PadLeft(2, "0"c)) > -1 Then
                             selector.SetPhase(11)
                             selector.SetSelectedIndex(tiles(col, row).GetTerrain())
                             CloseRankingBrowser()
@@ -968,12 +1040,12 @@ Public Class WorldMapForm
         'Background
         If redrawForFps AndAlso selector.IsSoundPending() Then
             If selector.GetPhase() <> 0 Then
-                TextEffects.akt(g, backgrounds(0), selector.GetShakeOffset())
+                TextEffects.DrawTexture(g, backgrounds(0), selector.GetShakeOffset())
             Else
-                TextEffects.akt(g, backgrounds(0), New Point(0, 0))
+                TextEffects.DrawTexture(g, backgrounds(0), New Point(0, 0))
             End If
         Else
-            TextEffects.akt(g, backgrounds(0), New Point(0, 0))
+            TextEffects.DrawTexture(g, backgrounds(0), New Point(0, 0))
         End If
 
         ' blinkAlpha, taken from the selector each frame, drives every blinking mark and
@@ -986,7 +1058,7 @@ Public Class WorldMapForm
 
                 ' A tile is drawn as a stage only when its area-plus-stage key is in the open
                 ' list. Other tiles draw nothing unless they are the ◎ tile.
-                If GlobalData.ActiveSession.vt.IndexOf(stageFileNo.ToString & tiles(col, row).GetTerrain().ToString.PadLeft(2, "0"c)) > -1 Then
+                If GlobalData.ActiveSession.UnlockedStages.IndexOf(stageFileNo.ToString & tiles(col, row).GetTerrain().ToString.PadLeft(2, "0"c)) > -1 Then
                     'Opened stage
                     Dim posX As Integer = col * 32
                     Dim posY As Integer = row * 32
@@ -994,14 +1066,14 @@ Public Class WorldMapForm
                     If selector.GetPhase() = 11 Then
                         If selector.GetSelectedIndex() = tiles(col, row).GetTerrain() Then
                             'White mark
-                            TextEffects.akt(g, brush.Color, New Rectangle(posX + 6, posY + 6, 22, 22))
+                            TextEffects.FillRect(g, brush.Color, New Rectangle(posX + 6, posY + 6, 22, 22))
 
                             ' A 48 px frame centred on the 32 px tile, 8 px wider on each
                             ' side.
                             Dim marker As Rectangle = New Rectangle(posX - 8, posY - 8, 48, 48)
 
                             'Selection frame
-                            TextEffects.akt(g, _
+                            TextEffects.DrawEllipses(g, _
                                   New Rectangle() {marker, marker, marker}, _
                                   New Integer() {2, 10, 1}, _
                                   New Color() {Color.FromArgb(255, 120, 120, 255), _
@@ -1012,15 +1084,15 @@ Public Class WorldMapForm
 
                             selector.DrawWidget(g, 1, "は" & "　" & "い")
                             selector.DrawWidget(g, 2, "いいえ")
-                            If GlobalData.ActiveSession.vq Then selector.DrawWidget(g, 3, "ネット")
+                            If GlobalData.ActiveSession.EnableExtra Then selector.DrawWidget(g, 3, "ネット")
 
                         End If
 
                     Else
                         'White mark
-                        TextEffects.akt(g, brush.Color, New Rectangle(posX + 6, posY + 6, 22, 22))
+                        TextEffects.FillRect(g, brush.Color, New Rectangle(posX + 6, posY + 6, 22, 22))
 
-                        If GlobalData.ActiveSession.vt.Count > 0 Then
+                        If GlobalData.ActiveSession.UnlockedStages.Count > 0 Then
                             Dim labelFont As Font = New Font("ＭＳ ゴシック", 18, System.Drawing.FontStyle.Bold)
                             Dim label As String = tiles(col, row).GetTerrain().ToString
                             ' One-digit numbers are turned full width so they are closer in
@@ -1028,7 +1100,7 @@ Public Class WorldMapForm
                             If label.ToString.Length = 1 Then
                                 label = StrConv(label, VbStrConv.Wide)
                             End If
-                            If GlobalData.ActiveSession.vu.IndexOf(stageFileNo.ToString & tiles(col, row).GetTerrain().ToString.PadLeft(2, "0"c)) = -1 Then
+                            If GlobalData.ActiveSession.ClearedStages.IndexOf(stageFileNo.ToString & tiles(col, row).GetTerrain().ToString.PadLeft(2, "0"c)) = -1 Then
                                 'Not cleared: red
                                 TextEffects.DrawTwoToneOutlinedText(g, label, labelFont, Color.White, Color.FromArgb(blinkAlpha, 255, 0, 0), posX, posY + 4)
                             Else
@@ -1047,12 +1119,12 @@ Public Class WorldMapForm
                     If selector.GetPhase() = 6 Then
                         If selector.GetSelectedIndex() = tiles(col, row).GetTerrain() Then
                             'White mark
-                            TextEffects.akt(g, brush.Color, New Rectangle(eventX + 6, eventY + 6, 22, 22))
+                            TextEffects.FillRect(g, brush.Color, New Rectangle(eventX + 6, eventY + 6, 22, 22))
 
                             Dim marker As Rectangle = New Rectangle(eventX - 8, eventY - 8, 48, 48)
 
                             'Selection frame
-                            TextEffects.akt(g, _
+                            TextEffects.DrawEllipses(g, _
                                   New Rectangle() {marker, marker, marker}, _
                                   New Integer() {2, 10, 1}, _
                                   New Color() {Color.FromArgb(255, 120, 120, 255), _
@@ -1065,7 +1137,7 @@ Public Class WorldMapForm
 
                     Else
                         'White mark
-                        TextEffects.akt(g, brush.Color, New Rectangle(eventX + 6, eventY + 6, 22, 22))
+                        TextEffects.FillRect(g, brush.Color, New Rectangle(eventX + 6, eventY + 6, 22, 22))
 
                     End If
                 End If
@@ -1090,7 +1162,7 @@ Public Class WorldMapForm
             ' The Graphics is shifted back by the map offset so the black overlay covers
             ' screenRect over the whole 800x600 screen. The offset is then restored.
             g.TranslateTransform(-(mapRect.Bounds.X), -(mapRect.Bounds.Y))
-            TextEffects.akt(g, _
+            TextEffects.FillRect(g, _
                  Color.FromArgb(fadeAlpha, 0, 0, 0), _
                  screenRect.Bounds)
             g.TranslateTransform(mapRect.Bounds.X, mapRect.Bounds.Y)
@@ -1144,7 +1216,7 @@ Public Class WorldMapForm
         Dim lineHeight As Integer = 30
 
         'Stage number and title
-        TextEffects.akt(g, _
+        TextEffects.DrawText(g, _
               "Stage:" & stages(selector.GetSelectedIndex()).Number.ToString.PadLeft(2, "0"c) & "　" & _
                 stages(selector.GetSelectedIndex()).Title, _
               textFont, _
@@ -1154,7 +1226,7 @@ Public Class WorldMapForm
 
         'Comments of the stage
         For Each comment As String In stages(selector.GetSelectedIndex()).Keys
-            TextEffects.akt(g, _
+            TextEffects.DrawText(g, _
                   comment, _
                   textFont, _
                   Color.White, _
@@ -1167,7 +1239,7 @@ Public Class WorldMapForm
         textX = questionArea.X + 30
         textY = questionArea.Y + 30
         line = 0
-        TextEffects.akt(g, _
+        TextEffects.DrawText(g, _
               "依頼を引き受けますか？", _
               textFont, _
               Color.White, _
@@ -1179,7 +1251,7 @@ Public Class WorldMapForm
         textX = rankingArea.X + 15
         textY = rankingArea.Y + 30
         line = 0
-        TextEffects.akt(g, _
+        TextEffects.DrawText(g, _
               "ランキング(ローカル)", _
               textFont, _
               Color.White, _
@@ -1190,7 +1262,7 @@ Public Class WorldMapForm
         lineHeight = 25
         textFont = New Font("ＭＳ ゴシック", 10, System.Drawing.FontStyle.Bold)
         For Each entry As String In stages(selector.GetSelectedIndex()).Values
-            TextEffects.akt(g, _
+            TextEffects.DrawText(g, _
                   entry, _
                   textFont, _
                   Color.White, _
@@ -1232,7 +1304,7 @@ Public Class WorldMapForm
                   New Color() {Color.FromArgb(150, 0, 0, 0), Color.White, Color.White})
 
             '----------------------------------------------------------------------------------------------
-            Dim unitNo As Integer = GlobalData.ActiveSession.vy(squad)
+            Dim unitNo As Integer = GlobalData.ActiveSession.TeamComrades(squad)
 
             ' unitNo, taken from vy, indexes both commanders and TileRecords, so every vy
             ' entry has to stay below the commander count.
@@ -1248,35 +1320,35 @@ Public Class WorldMapForm
             line += 2
             textFont = New Font("ＭＳ ゴシック", 8.5!)
             'Icon
-            TextEffects.akt(g, GlobalData.TileRecords(0, unitNo), New Point(baseX, baseY + 5 + (lineHeight * line)))
+            TextEffects.DrawTexture(g, GlobalData.TileRecords(0, unitNo), New Point(baseX, baseY + 5 + (lineHeight * line)))
 
             'Name
-            TextEffects.akt(g, "Name: " & commanders(unitNo).GetName(), textFont, Color.White, baseX + indent, baseY + (lineHeight * line))
+            TextEffects.DrawText(g, "Name: " & commanders(unitNo).GetName(), textFont, Color.White, baseX + indent, baseY + (lineHeight * line))
             'Lv exp
             line += 1
 
             If commanders(unitNo).atn().CompareTo("MAX") <> 0 Then
-                TextEffects.akt(g, "Lv:" & commanders(unitNo).atn().PadLeft(3, " "c) & _
+                TextEffects.DrawText(g, "Lv:" & commanders(unitNo).atn().PadLeft(3, " "c) & _
                             " EXP:" & _
                             commanders(unitNo).GetTurnCount().ToString.PadLeft(4, " "c) & "/" & _
                             commanders(unitNo).GetNextSequenceValue().ToString.PadLeft(4, " "c), textFont, Color.White, baseX + indent, baseY + (lineHeight * line))
             Else
                 ' "Lv:MAX EXP:" has the same 11 characters as "Lv:nnn EXP:", and padding to 9
                 ' matches the 4 + "/" + 4 of the normal line, so both rows line up.
-                TextEffects.akt(g, "Lv:MAX EXP:" & _
+                TextEffects.DrawText(g, "Lv:MAX EXP:" & _
                             commanders(unitNo).GetTurnCount().ToString.PadLeft(9, " "c), textFont, Color.White, baseX + indent, baseY + (lineHeight * line))
             End If
 
             line += 1
             'ATP / ATI
-            TextEffects.akt(g, _
+            TextEffects.DrawText(g, _
                   "ATP:" & ("x" & Format(commanders(unitNo).GetTotalScore(), "0.0")).ToString.PadLeft(5, " "c) & _
                   "  " & _
-                  "ATI:" & ("x" & commanders(unitNo).atk().ToString("0.0")).PadLeft(5, " "c), _
+                  "ATI:" & ("x" & commanders(unitNo).GetIntervalRate().ToString("0.0")).PadLeft(5, " "c), _
                   textFont, Color.White, baseX + indent, baseY + (lineHeight * line))
             line += 1
             'EXP / Gold
-            TextEffects.akt(g, _
+            TextEffects.DrawText(g, _
                   "EXP:" & ("x" & Format(commanders(unitNo).GetTotalWeight(), "0.0")).ToString.PadLeft(5, " "c) & _
                   " " & _
                   goldName & ":" & ("x" & commanders(unitNo).GetTotalCost().ToString("0.0")).PadLeft(5, " "c), _
@@ -1301,7 +1373,7 @@ Public Class WorldMapForm
                 End If
 
                 If newLine Then
-                    TextEffects.akt(g, prefix & lineText, textFont, Color.White, baseX + indent, baseY + (lineHeight * line))
+                    TextEffects.DrawText(g, prefix & lineText, textFont, Color.White, baseX + indent, baseY + (lineHeight * line))
                     prefix = "    "
                     lineText = ""
                     line += 1
@@ -1318,7 +1390,7 @@ Public Class WorldMapForm
             'Flashing border
             Dim highlight As Rectangle = New Rectangle(panel.X - 16, panel.Y - ((panel.Width - panel.Height) \ 2 + 16), _
                                                        panel.Width + 32, panel.Width + 32)
-            TextEffects.akt(g, _
+            TextEffects.DrawEllipses(g, _
                   New Rectangle() {highlight, highlight, highlight}, _
                   New Integer() {2, 10, 1}, _
                   New Color() {Color.FromArgb(255, 120, 120, 255), _
@@ -1354,8 +1426,8 @@ Public Class WorldMapForm
                 If k Mod 5 = 0 Then iconRow += 1
                 iconCol += 1
 
-                TextEffects.akt(g, GlobalData.TileRecords(0, k), New Point(selector.GetWidgetRect(k + 7).X, selector.GetWidgetRect(k + 7).Y))
-                TextEffects.akt(g, brush.Color, New Rectangle(selector.GetWidgetRect(k + 7).X, selector.GetWidgetRect(k + 7).Y, 64, 64))
+                TextEffects.DrawTexture(g, GlobalData.TileRecords(0, k), New Point(selector.GetWidgetRect(k + 7).X, selector.GetWidgetRect(k + 7).Y))
+                TextEffects.FillRect(g, brush.Color, New Rectangle(selector.GetWidgetRect(k + 7).X, selector.GetWidgetRect(k + 7).Y, 64, 64))
             Next
         End If
 
@@ -1397,7 +1469,7 @@ Public Class WorldMapForm
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub OpenRankingBrowser()
-        If GlobalData.ActiveSession.vq = False Then Exit Sub
+        If GlobalData.ActiveSession.EnableExtra = False Then Exit Sub
 
         Try
             If rankingBrowser Is Nothing Then
@@ -1469,7 +1541,7 @@ Public Class WorldMapForm
                     CloseRankingBrowser()
                     AudioPlayer.CloseAllEffects()
                     AudioPlayer.wn()
-                    GlobalData.ActiveSession.we(hasError, Me.Location)
+                    GlobalData.ActiveSession.SaveSettings(hasError, Me.Location)
 
                     'Wait for the music to stop
                     System.Threading.Thread.Sleep(1000)

@@ -4,6 +4,9 @@ Friend Structure RectHolder
     Public Sub SetBounds(ByVal rect As Rectangle)
         Me.Bounds = rect
     End Sub
+    Public Sub SetBounds(ByVal x As Integer, ByVal y As Integer, ByVal width As Integer, ByVal height As Integer)
+        Me.Bounds = New Rectangle(x, y, width, height)
+    End Sub
 End Structure
 
 Module TextEffects
@@ -116,6 +119,245 @@ Module TextEffects
                           ByRef 点 As Rectangle)
         画面.FillRectangle(文字素材.Brush, _
                           点.X, 点.Y, 点.Width, 点.Height)
+    End Sub
+
+    ''' <summary>
+    ''' Plain text in one colour, drawn straight onto 画面 without a cache or an outline.
+    ''' </summary>
+    Public Sub DrawText(ByRef 画面 As System.Drawing.Graphics, _
+                          ByVal 文章 As String, _
+                          ByVal フォント As Font, _
+                          ByVal 色 As Color, ByVal X As Integer, ByVal Y As Integer)
+        Using 塗色 As New SolidBrush(色)
+            画面.DrawString(文章, フォント, 塗色, X, Y)
+        End Using
+    End Sub
+    ''' <summary>
+    ''' Draws the image stored under 鍵 (CreateCache, then StoreCachedImage) at 点, at its own size.
+    ''' A key with no image draws nothing.
+    ''' </summary>
+    Public Sub DrawText(ByRef 画面 As System.Drawing.Graphics, ByVal 鍵 As String, ByVal 点 As Point)
+        If 文字参照.ContainsKey(鍵) = False Then Exit Sub
+        文字表示(鍵) = GlobalData.StartTicks
+        DrawTexture(画面, CType(文字参照(鍵), CachedTexture), 点)
+    End Sub
+    ''' <summary>
+    ''' Draws 文字文庫 with its top-left corner at 点, the way the text methods draw theirs. A texture
+    ''' that was never built draws nothing.
+    ''' </summary>
+    Public Sub DrawTexture(ByRef 画面 As System.Drawing.Graphics, ByVal 文字文庫 As CachedTexture, ByVal 点 As Point)
+        If 文字文庫.Brush Is Nothing Then Exit Sub
+        画面.TranslateTransform(点.X, 点.Y)
+        画面.FillRectangle(文字文庫.Brush, New Rectangle(0, 0, 文字文庫.Width, 文字文庫.Height))
+        画面.TranslateTransform(-点.X, -点.Y)
+    End Sub
+
+    Public Sub FillRect(ByRef 画面 As System.Drawing.Graphics, ByVal 色 As Color, ByVal 枠 As Rectangle)
+        Using 塗色 As New SolidBrush(色)
+            画面.FillRectangle(塗色, 枠)
+        End Using
+    End Sub
+    ''' <summary>
+    ''' Fills 枠 with corners of radius 半径. A radius of 0 fills a plain rectangle.
+    ''' </summary>
+    Public Sub FillRoundedRect(ByRef 画面 As System.Drawing.Graphics, ByVal 枠 As Rectangle, ByVal 半径 As Integer, ByVal 色 As Color)
+        If 半径 = 0 Then
+            FillRect(画面, 色, 枠)
+            Exit Sub
+        End If
+        Using 塗色 As New SolidBrush(色), 経路 As GraphicsPath = 角丸(枠, 半径)
+            画面.FillPath(塗色, 経路)
+        End Using
+    End Sub
+    ''' <summary>
+    ''' Outlines 枠 with corners of radius 半径 and a pen 太さ wide. A width of 0 fills it instead.
+    ''' </summary>
+    Public Sub DrawRoundRect(ByRef 画面 As System.Drawing.Graphics, ByVal 枠 As Rectangle, ByVal 半径 As Integer, ByVal 太さ As Integer, ByVal 色 As Color)
+        If 太さ = 0 Then
+            FillRoundedRect(画面, 枠, 半径, 色)
+            Exit Sub
+        End If
+        Using 線 As New Pen(色, 太さ), 経路 As GraphicsPath = 角丸(枠, 半径)
+            画面.DrawPath(線, 経路)
+        End Using
+    End Sub
+    Private Function 角丸(ByVal 枠 As Rectangle, ByVal 半径 As Integer) As GraphicsPath
+        Dim 径 As Integer = 半径 * 2
+        Dim 経路 As New GraphicsPath
+        経路.AddArc(枠.X, 枠.Y, 径, 径, 180, 90)
+        経路.AddArc(枠.Right - 径, 枠.Y, 径, 径, 270, 90)
+        経路.AddArc(枠.Right - 径, 枠.Bottom - 径, 径, 径, 0, 90)
+        経路.AddArc(枠.X, 枠.Bottom - 径, 径, 径, 90, 90)
+        経路.CloseFigure()
+        Return 経路
+    End Function
+    ''' <summary>
+    ''' Outlines the ellipse in 枠 with a pen 太さ wide. A width of 0 fills it instead.
+    ''' </summary>
+    Public Sub DrawEllipse(ByRef 画面 As System.Drawing.Graphics, ByVal 枠 As Rectangle, ByVal 太さ As Integer, ByVal 色 As Color)
+        If 太さ = 0 Then
+            Using 塗色 As New SolidBrush(色)
+                画面.FillEllipse(塗色, 枠)
+            End Using
+        Else
+            Using 線 As New Pen(色, 太さ)
+                画面.DrawEllipse(線, 枠)
+            End Using
+        End If
+    End Sub
+    ''' <summary>
+    ''' DrawEllipse for each element in turn, so later ones are drawn over earlier ones.
+    ''' </summary>
+    Public Sub DrawEllipses(ByRef 画面 As System.Drawing.Graphics, ByVal 枠() As Rectangle, ByVal 太さ() As Integer, ByVal 色() As Color)
+        For i As Integer = 0 To 枠.Length - 1
+            DrawEllipse(画面, 枠(i), 太さ(i), 色(i))
+        Next
+    End Sub
+    ''' <summary>
+    ''' An arc 10 pixels wide, as thick as the middle band of the selection rings, from 開始 degrees
+    ''' (0 is three o'clock, -90 the top) sweeping 角度 degrees clockwise.
+    ''' </summary>
+    Public Sub DrawArc(ByRef 画面 As System.Drawing.Graphics, ByVal 枠 As Rectangle, ByVal 開始 As Integer, ByVal 角度 As Integer, ByVal 色 As Color)
+        Using 線 As New Pen(色, 10)
+            画面.DrawArc(線, 枠, 開始, 角度)
+        End Using
+    End Sub
+    ''' <summary>
+    ''' One line from each 始点(i) to 終点(i), all with the same pen.
+    ''' </summary>
+    Public Sub DrawLines(ByRef 画面 As System.Drawing.Graphics, ByVal 始点() As Point, ByVal 終点() As Point, ByVal 太さ As Integer, ByVal 色 As Color)
+        Using 線 As New Pen(色, 太さ)
+            For i As Integer = 0 To 始点.Length - 1
+                画面.DrawLine(線, 始点(i), 終点(i))
+            Next
+        End Using
+    End Sub
+    ''' <summary>
+    ''' A new 32-bit bitmap holding the pixels of 元 inside 枠, copied as they are.
+    ''' </summary>
+    Public Function CropBitmap(ByVal 元 As Bitmap, ByVal 枠 As Rectangle) As Bitmap
+        Dim 切 As New Bitmap(枠.Width, 枠.Height, Imaging.PixelFormat.Format32bppArgb)
+        Using 画切 As Graphics = Graphics.FromImage(切)
+            画切.CompositingMode = CompositingMode.SourceCopy
+            画切.DrawImage(元, New Rectangle(0, 0, 枠.Width, 枠.Height), 枠, GraphicsUnit.Pixel)
+        End Using
+        Return 切
+    End Function
+    ''' <summary>
+    ''' CropBitmap with a drop shadow: the crop's outline in GameSettings.ShadowColor, 影 pixels
+    ''' right and down, under the crop itself. The result is 影 pixels wider and taller than 枠.
+    ''' </summary>
+    Public Function akt(ByVal 元 As Bitmap, ByVal 枠 As Rectangle, ByVal 影 As Integer) As Bitmap
+        Dim 切 As Bitmap = CropBitmap(元, 枠)
+        Dim 結 As New Bitmap(枠.Width + 影, 枠.Height + 影, Imaging.PixelFormat.Format32bppArgb)
+        ' Every pixel takes the shadow colour, and its alpha is scaled by the shadow's alpha.
+        Dim 行列 As New Imaging.ColorMatrix(New Single()() { _
+            New Single() {0, 0, 0, 0, 0}, _
+            New Single() {0, 0, 0, 0, 0}, _
+            New Single() {0, 0, 0, 0, 0}, _
+            New Single() {0, 0, 0, CSng(ShadowColor.A / 255), 0}, _
+            New Single() {CSng(ShadowColor.R / 255), CSng(ShadowColor.G / 255), CSng(ShadowColor.B / 255), 0, 1}})
+        Using 属性 As New Imaging.ImageAttributes, 画結 As Graphics = Graphics.FromImage(結)
+            属性.SetColorMatrix(行列)
+            画結.DrawImage(切, New Rectangle(影, 影, 枠.Width, 枠.Height), 0, 0, 枠.Width, 枠.Height, GraphicsUnit.Pixel, 属性)
+            画結.DrawImage(切, New Rectangle(0, 0, 枠.Width, 枠.Height), 0, 0, 枠.Width, 枠.Height, GraphicsUnit.Pixel)
+        End Using
+        Return 結
+    End Function
+    ''' <summary>
+    ''' Sets every pixel of 表 to 色, alpha included.
+    ''' </summary>
+    Public Sub akt(ByVal 表 As Bitmap, ByVal 色 As Color)
+        Using 画表 As Graphics = Graphics.FromImage(表)
+            画表.Clear(色)
+        End Using
+    End Sub
+    ''' <summary>
+    ''' A caption: 枠 filled with 色表, and 文章 in 色 centred in it, in the 14-point bold gothic of
+    ''' the map screen's text.
+    ''' </summary>
+    Public Sub akt(ByRef 画面 As System.Drawing.Graphics, ByVal 文章 As String, ByVal 色 As Color, ByVal 色表 As Color, ByVal 枠 As Rectangle)
+        FillRect(画面, 色表, 枠)
+        Using フォント As New Font("ＭＳ ゴシック", 14, FontStyle.Bold), 塗色 As New SolidBrush(色), 配置 As New StringFormat
+            配置.Alignment = StringAlignment.Center
+            配置.LineAlignment = StringAlignment.Center
+            画面.DrawString(文章, フォント, 塗色, 枠, 配置)
+        End Using
+    End Sub
+    ''' <summary>
+    ''' DrawRoundRect for each element in turn: 枠(i), 半径(i), 太さ(i) (0 fills), 色(i).
+    ''' </summary>
+    Public Sub akt(ByRef 画面 As System.Drawing.Graphics, ByVal 枠() As Rectangle, ByVal 半径() As Integer, ByVal 太さ() As Integer, ByVal 色() As Color)
+        For i As Integer = 0 To 枠.Length - 1
+            DrawRoundRect(画面, 枠(i), 半径(i), 太さ(i), 色(i))
+        Next
+    End Sub
+
+    ''' <summary>
+    ''' Starts a cache image the size of 枠 in 雫 and returns its Graphics. The image is kept only
+    ''' once StoreCachedImage is called with its key.
+    ''' </summary>
+    Public Function CreateCache(ByVal 枠 As Rectangle) As Graphics
+        雫 = New Bitmap(枠.Width, 枠.Height, Imaging.PixelFormat.Format32bppArgb)
+        Dim 画雫 As Graphics = Graphics.FromImage(雫)
+        SetQualityHints(画雫)
+        Return 画雫
+    End Function
+    ''' <summary>
+    ''' CreateCache with a square twice BaseTextureSize across, room for a 64-pixel badge with its
+    ''' 10-pixel margins.
+    ''' </summary>
+    Public Function BeginCachedImage() As Graphics
+        Return CreateCache(New Rectangle(0, 0, BaseTextureSize * 2, BaseTextureSize * 2))
+    End Function
+    ''' <summary>
+    ''' Keeps the image in 雫 under 鍵, replacing whatever the key held.
+    ''' </summary>
+    Public Sub StoreCachedImage(ByVal 鍵 As String)
+        Dim 文字文庫 As CachedTexture = Nothing
+        文字文庫.BuildTexture(雫)
+        文字参照(鍵) = 文字文庫
+        文字表示(鍵) = GlobalData.StartTicks
+    End Sub
+    Public Function HasCache(ByVal 鍵 As String) As Boolean
+        Return 文字参照.ContainsKey(鍵)
+    End Function
+    ''' <summary>
+    ''' Draws the image under 鍵 at 枠's corner, unscaled and cut to 枠's size. Returns False, drawing
+    ''' nothing, when the key holds no image.
+    ''' </summary>
+    Public Function DrawCachedImage(ByRef 画面 As System.Drawing.Graphics, ByVal 鍵 As String, ByVal 枠 As Rectangle) As Boolean
+        If 文字参照.ContainsKey(鍵) = False Then Return False
+        Dim 文字文庫 As CachedTexture = CType(文字参照(鍵), CachedTexture)
+        文字表示(鍵) = GlobalData.StartTicks
+        画面.TranslateTransform(枠.X, 枠.Y)
+        画面.FillRectangle(文字文庫.Brush, New Rectangle(0, 0, Math.Min(枠.Width, 文字文庫.Width), Math.Min(枠.Height, 文字文庫.Height)))
+        画面.TranslateTransform(-枠.X, -枠.Y)
+        Return True
+    End Function
+    ''' <summary>
+    ''' Drops every cached image and text texture.
+    ''' </summary>
+    Public Sub Clear()
+        文字参照.Clear()
+        文字表示.Clear()
+    End Sub
+    ''' <summary>
+    ''' Called once per frame. Every 寿命 ticks (録終 holds the tick of the last sweep) each entry
+    ''' not used for more than 寿命 ticks is dropped; 文字予備 collects their keys, since a Hashtable
+    ''' cannot be changed while it is being walked.
+    ''' </summary>
+    Public Sub AdvanceAnimation()
+        If GlobalData.StartTicks - 録終 < 寿命 Then Exit Sub
+        録終 = GlobalData.StartTicks
+        For Each 鍵 As Object In 文字表示.Keys
+            If 録終 - CLng(文字表示(鍵)) > 寿命 Then 文字予備(鍵) = 鍵
+        Next
+        For Each 鍵 As Object In 文字予備.Keys
+            文字参照.Remove(鍵)
+            文字表示.Remove(鍵)
+        Next
+        文字予備.Clear()
     End Sub
 
     Public Structure CachedTexture

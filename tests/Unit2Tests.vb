@@ -1,0 +1,135 @@
+Imports System.Reflection
+Imports System.Runtime.Serialization
+
+''' <summary>
+''' The enemy (Unit2) as the battle runs it: a wave line spawns it from its template through
+''' BattleForm.AdvanceWave, and BattleForm.UpdateUnits walks it one tick per call. Both are Private,
+''' so they are reached by reflection on a bare BattleForm holding only the map, the slots, the
+''' templates and the wave state they read. Slot i is made with Kill(i), which gives it the index
+''' the cells list it under.
+''' </summary>
+Public Class Unit2Tests
+
+    Private Const Hidden As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+
+    Private ReadOnly battle As BattleForm = CType(FormatterServices.GetUninitializedObject(GetType(BattleForm)), BattleForm)
+    Private ReadOnly units(1) As Unit2
+    Private ReadOnly templates(0) As Unit2
+    Private grid(,) As Tile2
+
+    Public Sub New()
+        ' Never constructed, so there is nothing for the form's finalizer to dispose.
+        GC.SuppressFinalize(battle)
+        ' HP 100, attack 10 in range 1, base damage 0, 4 ticks per cell, half damage from channel 0,
+        ' experience 7 and reward 30.
+        templates(0).Initialize("Slime", 100, 10, 0, 1, 4, 0, New Integer() {50, 100, 100}, "", 0, New Size(32, 32), New Integer() {0, 0, 0, 0, 0, 0}, 5, 7, 30, 1, -1, -1, 0, 0, New Integer() {})
+        For i As Integer = 0 To units.Length - 1
+            units(i).Kill(i)
+        Next
+        SetField("_activeUnits", units)
+        SetField("_baseTemplates", templates)
+        SetField("_activeUnits2", New Unit() {})
+        SetField("_clickPoints", New Point() {})
+    End Sub
+
+    Private Sub SetField(ByVal name As String, ByVal value As Object)
+        GetType(BattleForm).GetField(name, Hidden).SetValue(battle, value)
+    End Sub
+
+    ''' <summary>rows(y) holds the terrain digits of row y.</summary>
+    Private Sub MakeMap(ByVal ParamArray rows() As String)
+        grid = New Tile2(rows(0).Length - 1, rows.Length - 1) {}
+        For y As Integer = 0 To rows.Length - 1
+            For x As Integer = 0 To rows(0).Length - 1
+                grid(x, y).Reset(Integer.Parse(rows(y).Substring(x, 1)))
+            Next
+        Next
+        SetField("_cellGrid", grid)
+    End Sub
+
+    ''' <summary>One wave whose only line "0:1" spawns one enemy of template 0 at spawn.</summary>
+    Private Sub SpawnWave(ByVal spawn As Point)
+        SetField("_pathPoints", New Point() {spawn})
+        SetField("_savedLines", New String() {"0:1"})
+        SetField("_pendingLines", New String() {"0:1"})
+        SetField("_entryIndex", -1)
+        SetField("_gridWidth", 0)
+        SetField("_turnCount", 0)
+        SetField("_comboCount", -1)
+        SetField("_deaths", 0)
+        SetField("_maxCombo", 0)
+        GetType(BattleForm).GetMethod("AdvanceWave", Hidden).Invoke(battle, Nothing)
+    End Sub
+
+    Private Sub Tick()
+        GetType(BattleForm).GetMethod("UpdateUnits", Hidden).Invoke(battle, New Object() {-1})
+    End Sub
+
+    <Fact>
+    Public Sub SpawnedEnemyWalksTheRoadCellByCellAndLeavesAtTheExit()
+        MakeMap("230",
+                "025")
+        SpawnWave(New Point(0, 0))
+        Assert.True(units(0).IsAlive() AndAlso units(0).IsReady)
+        Dim cells As New List(Of String)
+        Dim aim As Point = units(0).GetAimPoint()
+        For n As Integer = 1 To 15
+            Tick()
+            If units(0).IsAlive() Then
+                cells.Add(units(0).GetColumn() & "," & units(0).GetRow())
+                Assert.True(grid(units(0).GetColumn(), units(0).GetRow()).IsOccupied())
+                ' The sprite glides 32 px per 4-tick cell, round the corner too.
+                Dim p As Point = units(0).GetAimPoint()
+                Assert.InRange(Math.Abs(p.X - aim.X) + Math.Abs(p.Y - aim.Y), 0, 8)
+                aim = p
+            Else
+                cells.Add("gone")
+            End If
+        Next
+        Assert.Equal("0,0 0,0 1,0 1,0 1,0 1,0 1,1 1,1 1,1 1,1 2,1 2,1 2,1 2,1 gone", String.Join(" ", cells))
+        ' It waited at the centre of the exit, and the exit no longer lists it.
+        Assert.Equal(New Point(80, 48), aim)
+        Assert.False(grid(2, 1).IsOccupied())
+    End Sub
+
+    <Fact>
+    Public Sub EnemyHitOnTheRoadDiesWithItsRewardsAndItsSlotRespawnsAFreshCopy()
+        MakeMap("2225")
+        SpawnWave(New Point(0, 0))
+        Tick()
+        ' Channel 0 at a 50% rate: 40 becomes 20.
+        Assert.False(units(0).TakeDamage(New Integer() {40, 0, 0}, New Point(3, 0)))
+        Assert.Equal(80, units(0).GetHp())
+        Assert.True(units(0).ShowGauge())
+        ' Weakened (status 2, +20%) and hit on its own cell (x1.5): 100 becomes 180, halved to 90.
+        units(0).ApplyPowerBuff(2)
+        Assert.True(units(0).TakeDamage(New Integer() {100, 0, 0}, units(0).GetPosition()))
+        Assert.False(units(0).IsAlive())
+        Assert.Equal(7, units(0).GetShield())
+        Assert.Equal(30, units(0).GetBarrier())
+        grid(0, 0).RemoveOccupant(units(0))
+        Tick()
+        Assert.Equal(New Point(0, 0), units(0).GetPosition())
+
+        SpawnWave(New Point(0, 0))
+        Assert.True(units(0).IsAlive())
+        Assert.False(units(1).IsAlive())
+        Assert.Equal(100, units(0).GetHp())
+        Assert.Equal(0, units(0).CountStatuses())
+        Assert.False(units(0).ShowGauge())
+        Assert.Equal(New Object() {0}, grid(0, 0).GetOccupants().ToArray())
+    End Sub
+
+    <Fact>
+    Public Sub EnemyStopsCentredWhereTheRoadEnds()
+        MakeMap("220")
+        SpawnWave(New Point(0, 0))
+        For n As Integer = 1 To 20
+            Tick()
+        Next
+        Assert.True(units(0).IsAlive())
+        Assert.Equal(New Point(1, 0), units(0).GetPosition())
+        Assert.Equal(New Point(48, 16), units(0).GetAimPoint())
+    End Sub
+
+End Class

@@ -1,0 +1,208 @@
+Imports System.Reflection
+Imports System.Runtime.Serialization
+
+''' <summary>
+''' The player's unit (Unit) as the battle runs it: summoned from a pool entry and changed in class
+''' by the controller's PlaceUnit and MoveUnit, stepped by BattleForm.UpdateUnits and hit by a trap
+''' cell through BattleForm.ApplyPlacementEffects. Those two are Private, so they are reached by
+''' reflection on a bare BattleForm holding only what they read. The map is one row: the
+''' deployment cells (0, 0) and (2, 0), each followed by a road cell; an enemy that never moves is
+''' placed at (1, 0).
+''' </summary>
+Public Class UnitTests
+    Implements IDisposable
+
+    Private Const Hidden As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+
+    Private ReadOnly battle As BattleForm = CType(FormatterServices.GetUninitializedObject(GetType(BattleForm)), BattleForm)
+    Private ReadOnly savedSession As GameSettings2 = GlobalData.ActiveSession
+    Private ReadOnly grid(3, 0) As Tile2
+    Private ReadOnly slots(4) As Unit
+    Private ReadOnly pool(1) As Unit
+    Private ReadOnly commanders(0) As BattleState
+    Private ReadOnly enemies(0) As Unit2
+
+    Public Sub New()
+        GC.SuppressFinalize(battle)
+        GlobalData.ActiveSession.UnitFidelity = New Integer()() {New Integer(24) {}, New Integer(24) {}, New Integer(24) {}}
+        GlobalData.ActiveSession.UsedUnitNumbers = New Integer() {}
+        ' Marks the effect sheet as loaded, so Initialize(2) does not read images/Effect.sgi.
+        If GlobalData.AllyRecords Is Nothing Then GlobalData.AllyRecords = New TextEffects.CachedTexture(0) {}
+        Dim c As BattleState2
+        c.Initialize(2)
+        c.SetAnchor(0, 0)
+        c.SetSubPhase(5)
+        c.SetSlotValue(5, 0)
+        SetField("_controller", c)
+        grid(0, 0).Reset(6)
+        grid(1, 0).Reset(1)
+        grid(2, 0).Reset(6)
+        grid(3, 0).Reset(1)
+        ' Every rate 1, and a first level that needs 1000 experience.
+        commanders(0).ft(5, "隊長", New Double() {1.0}, New Double() {1.0}, New Double() {1.0}, New Double() {1.0}, "", New Integer() {0, 1000})
+        Dim square(,) As Integer = {{1, 1, 1}, {1, 1, 1}, {1, 1, 1}}
+        ' Pool 0: HP 100 (+10 a level), attack 20 (+5), interval 5, cost 5 (+5), skill 14 at level 1
+        ' (+1), range the 3 x 3 square, down level 1; it changes class into pool 1.
+        pool(0).Initialize(0, 0, "剣士", New Integer() {100, 10}, New Integer() {20, 5}, New Integer() {100, 0, 0}, New String() {"5"}, square, 4, "14:1:1", New Integer() {5, 5}, New Integer() {1}, 1, 1, "剣１")
+        ' Pool 1, a class-up target: +50 HP, +10 attack, 1 step faster, +8 cost, skill 14 +2.
+        pool(1).Initialize(0, 1, "騎士", New Integer() {50, 20}, New Integer() {10, 8}, New Integer() {100, 0, 0}, New String() {"1"}, square, 4, "14:2:1", New Integer() {8, 6}, New Integer() {-1}, 2, 2, "弓")
+        For i As Integer = 0 To slots.Length - 1
+            slots(i).SetRange(i)
+            slots(i).SetPower(5)
+        Next
+        enemies(0).Kill(0)
+        SetField("_cellGrid", grid)
+        SetField("_activeUnits2", slots)
+        SetField("_activeTemplates", commanders)
+        SetField("_activeUnits", enemies)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        GlobalData.ActiveSession = savedSession
+    End Sub
+
+    Private Sub SetField(ByVal name As String, ByVal value As Object)
+        GetType(BattleForm).GetField(name, Hidden).SetValue(battle, value)
+    End Sub
+
+    Private Function Controller() As BattleState2
+        Return CType(GetType(BattleForm).GetField("_controller", Hidden).GetValue(battle), BattleState2)
+    End Function
+
+    ''' <summary>Summons pool 0 into slot 1 the way the 召喚 button does.</summary>
+    Private Sub Summon()
+        Dim c As BattleState2 = Controller()
+        c.PlaceUnit(grid, slots(1), pool(0), commanders(0))
+        SetField("_controller", c)
+    End Sub
+
+    ''' <summary>A live enemy with hp on the road cell, listed there as the cell's occupant.</summary>
+    Private Sub PlaceEnemy(ByVal hp As Integer)
+        Dim template As Unit2
+        template.Initialize("Slime", hp, 0, 0, 0, 0, 0, New Integer() {100, 100, 100}, "", 0, New Size(32, 32), New Integer() {0, 0, 0, 0, 0, 0}, 5, 7, 0, 1, -1, -1, 0, 0, New Integer() {})
+        enemies(0).CopyFrom(template)
+        enemies(0).PlaceAt(New Point(1, 0), "11")
+        grid(1, 0).AddOccupant(enemies(0))
+    End Sub
+
+    ''' <summary>One step of the player's units.</summary>
+    Private Sub Tick(Optional ByVal count As Integer = 1)
+        For n As Integer = 1 To count
+            GetType(BattleForm).GetMethod("UpdateUnits", Hidden, Nothing, Type.EmptyTypes, Nothing).Invoke(battle, Nothing)
+        Next
+    End Sub
+
+    <Fact>
+    Public Sub SummonedUnitStandsOnTheAnchorAndAimsAtTheRoadInRange()
+        Summon()
+        Assert.True(slots(1).IsDeployed())
+        Assert.False(slots(2).IsDeployed())
+        Assert.Equal(New Point(0, 0), slots(1).GetPosition())
+        Assert.Equal(New Point(16, 16), slots(1).GetScreenLocation())
+        Assert.True(grid(0, 0).IsLocked())
+        Assert.Equal(1, grid(0, 0).GetSourceId())
+        ' Of the square around (0, 0) on the map, only the road cell is a target.
+        Assert.Equal(New Point() {New Point(1, 0)}, slots(1).GetTargetTiles())
+        Dim labels(19) As String
+        labels(14) = "攻UP"
+        Assert.Equal(New String() {"攻UP(1)"}, slots(1).GetSkillNames(labels, Controller().Base36Digits))
+        Assert.Equal("1", slots(1).GetLevelText())
+        Assert.Equal(5, slots(1).GetAttack())
+    End Sub
+
+    <Fact>
+    Public Sub UnitAttacksEveryIntervalAndOnlyThen()
+        Summon()
+        PlaceEnemy(1000)
+        Tick(4)
+        Assert.Equal(1000, enemies(0).GetHp())
+        Tick()
+        Dim hit As Integer = 1000 - enemies(0).GetHp()
+        Assert.Equal(20, hit)
+        Assert.Equal(0, slots(1).GetTimer())
+        Tick(4)
+        Assert.Equal(980, enemies(0).GetHp())
+        Tick()
+        Assert.Equal(960, enemies(0).GetHp())
+    End Sub
+
+    <Fact>
+    Public Sub TrapDownsTheUnitWhichThenNeitherAttacksNorHealsUntilItGetsUp()
+        Summon()
+        PlaceEnemy(1000)
+        Dim c As BattleState2 = Controller()
+        c.SlotGroup4 = New ChargeCounter() {New ChargeCounter("0,0,150,1")}
+        SetField("_controller", c)
+        GetType(BattleForm).GetMethod("ApplyPlacementEffects", Hidden).Invoke(battle, Nothing)
+        Assert.Equal(0, slots(1).GetHealth())
+        Assert.True(slots(1).HasBuff(0))
+        ' A down costs the team 1 plus the unit's speed.
+        Assert.Equal(2, Controller().DefeatCount)
+        ' Down level 1 lasts 3000, 10 a step.
+        Tick(299)
+        Assert.True(slots(1).HasBuff(0))
+        Assert.Equal(1000, enemies(0).GetHp())
+        Assert.Equal(0, slots(1).GetHealth())
+        Tick()
+        Assert.False(slots(1).HasBuff(0))
+        Assert.Equal(5, slots(1).GetHealth())
+        Tick(5)
+        Assert.True(enemies(0).GetHp() < 1000)
+    End Sub
+
+    ''' <summary>
+    ''' StartMove is what the controller's TryTargetCell (not written yet) is to call.
+    ''' </summary>
+    <Fact>
+    Public Sub MovingUnitIsListedOnItsCellUntilItArrivesAndThenAimsFromTheNewCell()
+        Summon()
+        slots(1).StartMove(New Point(2, 0), grid)
+        Assert.True(slots(1).IsFinished())
+        Assert.Equal(New Integer() {1}, grid(0, 0).GetTargets())
+        ' 64 px at 4 px a step.
+        Tick(15)
+        Assert.True(slots(1).IsFinished())
+        Assert.Equal(60.0, slots(1).GetRatio() * slots(1).GetMana())
+        Tick()
+        Assert.False(slots(1).IsFinished())
+        Assert.Equal(New Point(2, 0), slots(1).GetPosition())
+        Assert.False(grid(0, 0).HasTargets())
+        Assert.Equal(New Point() {New Point(1, 0), New Point(3, 0)}, slots(1).GetTargetTiles())
+    End Sub
+
+    <Fact>
+    Public Sub KillExperienceLevelsTheUnitUp()
+        Summon()
+        PlaceEnemy(20)
+        Tick(5)
+        Assert.False(enemies(0).IsAlive())
+        ' 7 experience against a cost of 5: level 2 with 2 left, and the level's growth added.
+        Assert.Equal("2", slots(1).GetLevelText())
+        Assert.Equal(2, slots(1).GetStep())
+        Assert.Equal(10, slots(1).GetAttack())
+        Assert.Equal(110, slots(1).GetMaxHealth())
+        Assert.Equal(25, slots(1).GetAttackPower())
+        Assert.Equal(2, slots(1).GetTotal(14))
+    End Sub
+
+    <Fact>
+    Public Sub ClassChangeAddsTheTargetAndRestartsTheLevelKeepingExperience()
+        Summon()
+        slots(1).AddExperience(3)
+        Dim c As BattleState2 = Controller()
+        c.MoveUnit(grid, slots(1), pool(1), commanders(0))
+        Assert.Equal("騎士", slots(1).GetName())
+        Assert.Equal(1, slots(1).GetIndex())
+        Assert.Equal(150, slots(1).GetMaxHealth())
+        Assert.Equal(30, slots(1).GetAttackPower())
+        Assert.Equal(4, slots(1).GetHitChance())
+        Assert.Equal(13, slots(1).GetAttack())
+        Assert.Equal(New Integer() {-1}, slots(1).GetTiers())
+        Assert.Equal(20, slots(1).GetWeaponKind())
+        Assert.Equal("1", slots(1).GetLevelText())
+        Assert.Equal(3, slots(1).GetStep())
+        Assert.Equal(3, slots(1).GetTotal(14))
+        Assert.Equal(New Integer() {1}, GlobalData.ActiveSession.UsedUnitNumbers)
+    End Sub
+
+End Class
