@@ -1267,6 +1267,13 @@ Partial Public Class BattleForm
 
         Me._controller.SetTarget(cmdPoint, tag)
 
+        ' Over the game window the cell under the mouse, mapped as a click maps it, is the hover
+        ' cell DrawStage previews; elsewhere there is no preview.
+        If tag = 2 Then
+            Me._controller.SetOrigin(New Point(CType(Math.Abs((cmdPoint.X - 16) / 32), Integer), CType(Math.Abs((cmdPoint.Y - 16) / 32), Integer)))
+        End If
+        Me._controller.SetLocked(tag = 2)
+
     End Sub
 
     ''' <summary>

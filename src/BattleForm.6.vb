@@ -434,11 +434,11 @@ Partial Public Class BattleForm
                                 ' The experience gauge is 22 px wide, centred on the sprite,
                                 ' inside a 24x7 black border, with red as the empty part. The
                                 ' fill is exp/nextExp*22. For example, 30/120 gives 5.5, which
-                                ' CInt rounds to 6. A NextExp of 0 makes CInt throw.
+                                ' CInt rounds to 6. At MAX (no next value) the gauge is full.
                                 gaugeBrush = New SolidBrush(GameSettings.RedColor)
 
                                 gaugeX = drawX + CInt((GlobalData.MapCellRecords(kind, dir, frame).Width - 22) / 2)
-                                gaugeWidth = CInt(_activeUnits2(unitId).GetStep() / _activeUnits2(unitId).GetAttack() * 22)
+                                gaugeWidth = If(_activeUnits2(unitId).GetAttack() > 0, CInt(_activeUnits2(unitId).GetStep() / _activeUnits2(unitId).GetAttack() * 22), 22)
                                 TextEffects.FillRect(g, Color.Black, New Rectangle(gaugeX - 1, drawY + GlobalData.MapCellRecords(kind, dir, frame).Height + 3 - 1, 24, 7))
 
                                 TextEffects.FillRect(g, gaugeBrush.Color, New Rectangle(gaugeX, drawY + GlobalData.MapCellRecords(kind, dir, frame).Height + 3, 22, 5))
@@ -590,11 +590,11 @@ Partial Public Class BattleForm
                 If _activeUnits2(dragUnitId).IsDeployed() Then
                     ' The hover cell counts if it is revealed, or if it has terrain 6 owned by
                     ' the dragged unit. It must also be unlocked or locked by the selected
-                    ' unit. GetAnchor must lie inside _cellGrid.
-                    If _cellGrid(_controller.GetAnchor().X, _controller.GetAnchor().Y).Revealed OrElse (_cellGrid(_controller.GetAnchor().X, _controller.GetAnchor().Y).GetTerrain() = 6 AndAlso _cellGrid(_controller.GetAnchor().X, _controller.GetAnchor().Y).GetSourceId() = dragUnitId) Then
-                        If Not _cellGrid(_controller.GetAnchor().X, _controller.GetAnchor().Y).IsLocked() OrElse _cellGrid(_controller.GetAnchor().X, _controller.GetAnchor().Y).GetSourceId() = _controller.GetSelectedIndex() Then
-                            TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetAnchor().X * 32 + 5, _controller.GetAnchor().Y * 32 + 5, 22, 22))
-                            For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_controller.GetAnchor())
+                    ' unit. GetOrigin must lie inside _cellGrid.
+                    If _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).Revealed OrElse (_cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).GetTerrain() = 6 AndAlso _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).GetSourceId() = dragUnitId) Then
+                        If Not _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).IsLocked() OrElse _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).GetSourceId() = _controller.GetSelectedIndex() Then
+                            TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetOrigin().X * 32 + 5, _controller.GetOrigin().Y * 32 + 5, 22, 22))
+                            For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_controller.GetOrigin())
                                 TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
                             Next cell
                             ' Skips the fallback below, which would otherwise draw move cells
@@ -604,7 +604,7 @@ Partial Public Class BattleForm
                     End If
                     ' When the hover cell is refused, the preview falls back to the unit's
                     ' current cell.
-                    TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetAnchor().X * 32 + 5, _controller.GetAnchor().Y * 32 + 5, 22, 22))
+                    TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetOrigin().X * 32 + 5, _controller.GetOrigin().Y * 32 + 5, 22, 22))
                     For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_activeUnits2(dragUnitId).GetPosition())
                         TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
                     Next cell
@@ -616,14 +616,14 @@ fin:
                 dragEnemyId = _controller.GetSelectedIndex()
                 ' Enemies show a drag preview only while alive and with moves left.
                 If _activeUnits(dragEnemyId).IsAlive() AndAlso _activeUnits(dragEnemyId).GetAttackRange() > 0 Then
-                    TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetAnchor().X * 32 + 5, _controller.GetAnchor().Y * 32 + 5, 22, 22))
+                    TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetOrigin().X * 32 + 5, _controller.GetOrigin().Y * 32 + 5, 22, 22))
                     For Each cell As Point In _activeUnits(dragEnemyId).GetNearbyTiles()
                         TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
                     Next cell
                 End If
 
             Else
-                TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetAnchor().X * 32 + 5, _controller.GetAnchor().Y * 32 + 5, 22, 22))
+                TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetOrigin().X * 32 + 5, _controller.GetOrigin().Y * 32 + 5, 22, 22))
             End If
 
         Else

@@ -35,7 +35,7 @@ Structure BattleState
     Private reserved As Integer
     '作成レベル
     Private createLevel As Integer
-    '倒した数
+    '倒した敵から得た経験値の累計 (撃破ボーナスの元)
     Private kills As Integer
 
     ''' <summary>
@@ -140,13 +140,14 @@ Structure BattleState
     End Function
 
     ''' <summary>
-    ''' One defeated enemy: counts the kill and adds its experience. Each time the experience
-    ''' reaches the next level's need it is spent and the level rises; at the top it just adds up.
-    ''' True when at least one level was gained.
+    ''' One defeated enemy: adds its experience, both to the running total GetKills returns (the
+    ''' result screen's 撃破ボーナス is twice that total, the AP the kills gave) and to the level
+    ''' count. Each time the experience reaches the next level's need it is spent and the level
+    ''' rises; at the top it just adds up. True when at least one level was gained.
     ''' </summary>
     Public Function GainExperience(ByVal amount As Integer) As Boolean
         Dim levelUp As Boolean = False
-        kills += 1
+        kills += amount
         turnCount += amount
         Do While sequenceValues.Length > (index + 1) AndAlso turnCount >= sequenceValues(index + 1)
             turnCount -= sequenceValues(index + 1)

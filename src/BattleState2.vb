@@ -1822,6 +1822,11 @@ Friend Structure BattleState2
         Return _origin
     End Function
 
+    ''' <summary>The map cell under the mouse, which the battle's hover preview draws.</summary>
+    Public Sub SetOrigin(ByVal cell As Point)
+        _origin = cell
+    End Sub
+
     Public Function GetTargetPosition() As Point
         Return _targetPosition
     End Function

@@ -56,7 +56,7 @@ Module GlobalData
 
     ''' <summary>ゲームのサイト(ネット接続で開くページ)</summary>
     Private Const SiteUrl As String = "http://www.game-site.example/Game01.html"
-    ''' <summary>最後の hz() の結果(起動時のネット接続で True)。CanSubmitRanking が返す。</summary>
+    ''' <summary>最後の hz() の結果。CanSubmitRanking が返す。</summary>
     Private IsSiteReachable As Boolean = False
 
     ''' <summary>
@@ -82,11 +82,11 @@ Module GlobalData
     End Function
 
     ''' <summary>
-    ''' The network setting was on at start-up: the site counts as reachable until a check (the
-    ''' config dialog, the help or ranking page) finds otherwise. No request is made here.
+    ''' The network setting was on at start-up: the site is checked (hz), so CanSubmitRanking
+    ''' answers from a real request until the next check (the config dialog, the help or ranking page).
     ''' </summary>
     Public Sub EnableExtraMode()
-        IsSiteReachable = True
+        hz()
     End Sub
 
     ''' <summary>

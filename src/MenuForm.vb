@@ -397,6 +397,8 @@ Public Class MenuForm
 
                                 Threading.Thread.Sleep(300)
 
+                                ' Input went off when the fade began; Mono ignores Close on a disabled form.
+                                Me.Enabled = True
                                 Me.Close()
                             End If
                         End If

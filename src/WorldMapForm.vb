@@ -844,12 +844,15 @@ Public Class WorldMapForm
     End Sub
 
     Private Sub Canvas_MouseMove(ByVal sender As Object, ByVal e As MouseEventArgs)
-        Dim tag As Integer = Integer.Parse(CType(sender, PictureBox).Tag.ToString)
-
         If fadingFromBlack OrElse fadingToBlack Then Exit Sub
 
-        ' Widgets are laid out in map coordinates, as in Canvas_MouseUp.
-        selector.SetTarget(New Point(e.X - mapRect.Bounds.X, e.Y - mapRect.Bounds.Y), tag)
+        ' The areas of Canvas_MouseUp: a point inside the map is made relative to its (16,12)
+        ' corner and reported as area 2, the one the map's widgets answer to.
+        If mapRect.Bounds.Contains(e.Location) Then
+            selector.SetTarget(New Point(e.X - mapRect.Bounds.X, e.Y - mapRect.Bounds.Y), 2)
+        Else
+            selector.SetTarget(e.Location, 1)
+        End If
     End Sub
 
     Private Sub WorldMapForm_KeyUp(ByVal sender As Object, ByVal e As KeyEventArgs)

@@ -89,10 +89,16 @@ Public Class BattleFormTests
 
     <Fact>
     Public Sub MouseMoveHoversInRegionCoordinatesExceptDuringFades()
-        ' Panel 2 starts at (594, 148).
+        ' Over the game window (12, 12) the cell under the mouse is the map preview's hover cell.
+        Raise("OnCanvasMouseMove", New MouseEventArgs(MouseButtons.None, 0, 12 + 3 * 32 + 20, 12 + 5 * 32 + 2, 0))
+        Assert.True(Field(Of BattleState2)("_controller").IsLocked2())
+        Assert.Equal(New Point(3, 5), Field(Of BattleState2)("_controller").GetOrigin())
+
+        ' Panel 2 starts at (594, 148); off the map there is no preview.
         Raise("OnCanvasMouseMove", New MouseEventArgs(MouseButtons.None, 0, 624, 238, 0))
         Assert.Equal(6, Field(Of BattleState2)("_controller").GetTargetValue())
         Assert.Equal(New Point(30, 90), Field(Of BattleState2)("_controller").GetTargetPosition())
+        Assert.False(Field(Of BattleState2)("_controller").IsLocked2())
 
         SetField("_isFadingOut", True)
         Raise("OnCanvasMouseMove", New MouseEventArgs(MouseButtons.None, 0, 100, 100, 0))

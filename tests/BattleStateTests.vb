@@ -36,7 +36,7 @@ Public Class BattleStateTests
         Assert.Equal(0, commander.GetNextSequenceValue())
         Assert.Equal(330, commander.GetTurnCount())
         Assert.False(commander.GainExperience(1000))
-        Assert.Equal(4, commander.GetKills())
+        Assert.Equal(60 + 70 + 500 + 1000, commander.GetKills())
     End Sub
 
     <Fact>

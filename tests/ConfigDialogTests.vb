@@ -13,6 +13,7 @@ Public Class ConfigDialogTests
     Private ReadOnly savedSession As GameSettings2 = GlobalData.ActiveSession
     Private ReadOnly savedDataFolder As String = GameSettings.DataFolder
     Private ReadOnly savedRankingFile As String = GameSettings.RankingFilePath
+    Private ReadOnly savedTracks() As Integer = AudioPlayer.BgmTracks
 
     Public Sub New()
         Dim s As GameSettings2
@@ -27,12 +28,16 @@ Public Class ConfigDialogTests
         s.RankingName = "もとの名前"
         s.RankingKeyCode = "1234"
         GlobalData.ActiveSession = s
+        ' the title's music, as MenuForm.InitializeMenu leaves it before the dialog can open
+        AudioPlayer.BgmTracks = New Integer() {0}
+        AudioPlayer.PlayBgm(0)
     End Sub
 
     Public Sub Dispose() Implements IDisposable.Dispose
         GlobalData.ActiveSession = savedSession
         GameSettings.DataFolder = savedDataFolder
         GameSettings.RankingFilePath = savedRankingFile
+        AudioPlayer.BgmTracks = savedTracks
     End Sub
 
     Private Shared Function RunDialog(ByVal player As Action(Of ConfigDialog), ByVal ParamArray answers() As DialogResult) As DialogResult

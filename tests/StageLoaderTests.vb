@@ -102,6 +102,27 @@ Public Class StageLoaderTests
         Assert.Contains("002", GlobalData.ActiveSession.UnlockedStages.ToArray())
     End Sub
 
+    ''' <summary>
+    ''' A move: the summoned unit stays selected, and a click on the open cell (11, 4) sends it
+    ''' there; it walks over and stands on that cell, which it now holds instead of the anchor.
+    ''' </summary>
+    <Fact>
+    Public Sub CellClickSendsTheSelectedUnitThere()
+        StartPlaying()
+        Click(620, 115)
+        Click(631, 485)
+        Click(684, 579)
+
+        Click(12 + 11 * 32 + 16, 12 + 4 * 32 + 16)
+        Dim sword As Func(Of Unit) = Function() Field(Of Unit())("_activeUnits2")(0)
+        Assert.True(sword().IsFinished(), "walking")
+        TickUntil(Function() Not sword().IsFinished())
+
+        Assert.Equal(New Point(11, 4), New Point(sword().GetPosX(), sword().GetPosY()))
+        Assert.True(Field(Of Tile2(,))("_cellGrid")(11, 4).IsLocked())
+        Assert.False(Field(Of Tile2(,))("_cellGrid")(9, 5).IsLocked())
+    End Sub
+
     <Fact>
     Public Sub OpenRoadLosesTheStageAndRetryStartsAfresh()
         StartPlaying()

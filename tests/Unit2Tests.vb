@@ -62,7 +62,7 @@ Public Class Unit2Tests
     End Sub
 
     Private Sub Tick()
-        GetType(BattleForm).GetMethod("UpdateUnits", Hidden).Invoke(battle, New Object() {-1})
+        GetType(BattleForm).GetMethod("UpdateUnits", Hidden, Nothing, New Type() {GetType(Integer)}, Nothing).Invoke(battle, New Object() {-1})
     End Sub
 
     <Fact>

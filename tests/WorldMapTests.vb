@@ -12,6 +12,7 @@ Public Class WorldMapTests
     Private ReadOnly savedSettingFile As String = GameSettings.SettingFilePath
     Private ReadOnly savedRankingFile As String = GameSettings.RankingFilePath
     Private ReadOnly savedWorldMap As String = GameSettings.WorldMapPath
+    Private ReadOnly savedTracks() As Integer = AudioPlayer.BgmTracks
 
     Public Sub Dispose() Implements IDisposable.Dispose
         GlobalData.ActiveSession = savedSession
@@ -19,6 +20,7 @@ Public Class WorldMapTests
         GameSettings.SettingFilePath = savedSettingFile
         GameSettings.RankingFilePath = savedRankingFile
         GameSettings.WorldMapPath = savedWorldMap
+        AudioPlayer.BgmTracks = savedTracks
     End Sub
 
     ''' <summary>
