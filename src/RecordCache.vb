@@ -35,7 +35,7 @@ Friend Module RecordCache
             Dim sgftxt As String = Path.GetFileNameWithoutExtension(fileName)
             If fileName.CompareTo(GameSettings.FileListPath) = 0 Then
                 Dim trypwstr6aa As String = ComputeFileHash(GameSettings.FileListPath)
-                If trypwstr6aa.CompareTo("b23117b65514d1597e2507fa2f021d2a1b144e9e7a8e9e20a1e49be88036734177590324e9dfcd431b95d0a6cb1428a593b2586a3d6654eebe6a41762dae16d0") <> 0 Then
+                If trypwstr6aa.CompareTo("3ac411bc864a7c5c13085e34204ccae54614126d4b0e1445823fbb4f3d8e35a7ec3706b2e557d5b0e791ec26bedc5d5e8195518fdaa463d8e99fc3fbc72e6ff6") <> 0 Then
                     Environment.Exit(0)
                 End If
             ElseIf sgftxt.CompareTo(Path.GetFileNameWithoutExtension(GameSettings.SettingFilePath)) = 0 Then

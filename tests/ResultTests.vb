@@ -1,0 +1,168 @@
+Imports System.IO
+Imports System.Linq
+Imports System.Reflection
+
+''' <summary>
+''' The end of a battle: SaveRecord (Private, reached by reflection) on a form built over empty
+''' stage, commander and unit files, with the stage's saved ranking (Ranking.sgf, read by the
+''' constructor) and the run's controller and squads set by hand.
+''' </summary>
+Public Class ResultTests
+    Implements IDisposable
+
+    Private Const Hidden As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
+
+    Private ReadOnly savedPaths() As String = {GameSettings.DataFolder, GameSettings.CommanderFilePath, GameSettings.UnitFilePath, GameSettings.RankingFilePath}
+    Private ReadOnly savedSession As GameSettings2 = GlobalData.ActiveSession
+    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "ResultTests_" & Guid.NewGuid().ToString("N"))
+    Private form As BattleForm
+
+    Public Sub New()
+        Directory.CreateDirectory(folder)
+        GameSettings.DataFolder = folder
+        GameSettings.CommanderFilePath = Path.Combine(folder, "Commander.sgf")
+        GameSettings.UnitFilePath = Path.Combine(folder, "Unit.sgf")
+        GameSettings.RankingFilePath = Path.Combine(folder, "Ranking.sgf")
+        For Each name As String In New String() {"Stage101.sgf", "Commander.sgf", "Unit.sgf"}
+            File.WriteAllText(Path.Combine(folder, name), "")
+        Next
+        With GlobalData.ActiveSession
+            .TeamComrades = New Integer() {2, 0, 1}
+            .UnitFidelity = New Integer()() {New Integer(24) {}, New Integer(24) {}, New Integer(24) {}}
+            .UsedUnitNumbers = New Integer() {}
+            .UnlockedStages = New ArrayList From {"101"}
+            .ExtraStrings = New String() {"102"}
+            .EnableExtra = False
+            .SeVolume = 0
+        End With
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        If form IsNot Nothing Then form.Dispose()
+        GlobalData.ActiveSession = savedSession
+        GameSettings.DataFolder = savedPaths(0)
+        GameSettings.CommanderFilePath = savedPaths(1)
+        GameSettings.UnitFilePath = savedPaths(2)
+        GameSettings.RankingFilePath = savedPaths(3)
+    End Sub
+
+    Private Function Field(Of T)(ByVal name As String) As T
+        Return CType(GetType(BattleForm).GetField(name, Hidden).GetValue(form), T)
+    End Function
+
+    ''' <summary>
+    ''' Stage 101 with the saved ranking given (Ranking.sgf, section 1, key 01), then a battle
+    ''' ended with the gauge at gauge of gaugeMax, hp gold left, ap points and damage lost, and
+    ''' sword units (pool index 4) deployed in the slots given; SaveRecord runs on that.
+    ''' </summary>
+    Private Sub EndBattle(ByVal ranking As String, ByVal gauge As Integer, ByVal gaugeMax As Integer, ByVal hp As Integer, ByVal ap As Integer, ByVal damage As Boolean, ByVal ParamArray slots() As Integer)
+        RecordCache.SetValue("1", "01", ranking, GameSettings.RankingFilePath, False)
+        form = New BattleForm(Nothing, 1, 1)
+
+        Dim controller As BattleState2 = Field(Of BattleState2)("_controller")
+        controller.SetGauge(gaugeMax)
+        If damage Then
+            ' An enemy through drains points, which count as damage; then the gauge is refilled.
+            controller.SetAp(ap)
+            controller.AdvanceGauge(1)
+            ap = controller.GetAp()
+            controller.SetGauge(gaugeMax)
+        End If
+        ' With no points the enemies through drain nothing.
+        controller.SetAp(0)
+        controller.AdvanceGauge(gaugeMax - gauge)
+        controller.SetAp(ap)
+        controller.SetMaxHp(hp)
+        GetType(BattleForm).GetField("_controller", Hidden).SetValue(form, controller)
+
+        Dim units() As Unit = New Unit(14) {}
+        For Each slot As Integer In slots
+            units(slot).Initialize(slot, 4, "剣士", New Integer() {100}, New Integer() {10}, New Integer() {100, 0, 0}, New String() {"30"}, New Integer(0, 0) {}, 1, "", New Integer() {50}, New Integer() {-1}, 0, 1, "剣１")
+        Next
+        GetType(BattleForm).GetField("_activeUnits2", Hidden).SetValue(form, units)
+
+        GetType(BattleForm).GetMethod("SaveRecord", Hidden).Invoke(form, Nothing)
+    End Sub
+
+    ''' <summary>
+    ''' A win with 30 of 40 gauge left, no damage and one squad used: (320 + 130 gold + 75 % × 500)
+    ''' × 1.5 × 1.5. It is the stage's first entry (a rank-up), the unit's use counts, and the
+    ''' stages the win opens are open.
+    ''' </summary>
+    <Fact>
+    Public Sub WinScoresTheGaugeWithTheNoDamageAndSquadBonuses()
+        EndBattle("", 30, 40, 130, 320, False, 1, 3)
+
+        Dim score As Integer = CInt(Math.Floor(Math.Floor((320 + 130 + 75 * 500) * 1.5) * 1.5))
+        Assert.Equal(score, Field(Of BattleState2)("_controller").GetAp())
+        Assert.True(Field(Of Boolean)("_isDebugMode"), "STAGE CLEAR")
+        Assert.True(Field(Of Boolean)("_isRankUp"))
+
+        Dim entries() As String = Field(Of String())("_commandArgs")
+        Assert.Equal(2, entries.Length)
+        Assert.Equal("", entries(0))
+        Assert.Matches("^" & score.ToString.PadLeft(10, "0"c) & "/\d{14}/☆$", entries(1))
+        Assert.StartsWith("　１位　", Field(Of String())("_rankingLines")(0))
+
+        ' Squad 0's commander is TeamComrades(0) = 2; two units of the same kind count twice.
+        Assert.Equal(2, GlobalData.ActiveSession.UnitFidelity(2)(4))
+        Assert.Equal(New Integer() {4}, GlobalData.ActiveSession.UsedUnitNumbers)
+        Assert.Equal(New Object() {"101", "102"}, GlobalData.ActiveSession.UnlockedStages.ToArray())
+    End Sub
+
+    ''' <summary>
+    ''' A full gauge gives 100 % × 1000; damage taken drops the ×1.5, and units in all three squads
+    ''' give no squad bonus.
+    ''' </summary>
+    <Fact>
+    Public Sub FullGaugeCountsDoubleAndDamageOrThreeSquadsGiveNoBonus()
+        EndBattle("", 10, 10, 50, 2000, True, 0, 5, 10)
+
+        Dim controller As BattleState2 = Field(Of BattleState2)("_controller")
+        Assert.True(controller.GetDamageDealt() > 0)
+        Assert.Equal(2000 - controller.GetDamageDealt() + 50 + 100000, controller.GetAp())
+    End Sub
+
+    ''' <summary>
+    ''' A loss adds no bonus, records its score with a blank mark instead of ☆, opens nothing, and
+    ''' the units used lose a use (never below 0).
+    ''' </summary>
+    <Fact>
+    Public Sub LossRecordsABlankEntryAndOpensNothing()
+        GlobalData.ActiveSession.UnitFidelity(2)(4) = 1
+        EndBattle("", 0, 10, 80, 0, False, 0, 1)
+
+        Assert.False(Field(Of Boolean)("_isDebugMode"), "STAGE FAILED")
+        Assert.Equal(0, Field(Of BattleState2)("_controller").GetAp())
+        Assert.Matches("^0000000000/\d{14}/　$", Field(Of String())("_commandArgs")(1))
+        ' A score of 0 is kept but not listed.
+        Assert.Empty(Field(Of String())("_rankingLines"))
+        Assert.Equal(0, GlobalData.ActiveSession.UnitFidelity(2)(4))
+        Assert.Empty(GlobalData.ActiveSession.UsedUnitNumbers)
+        Assert.Equal(New Object() {"101"}, GlobalData.ActiveSession.UnlockedStages.ToArray())
+    End Sub
+
+    ''' <summary>
+    ''' The new score is sorted into a full saved list of ten: of equal scores only the newest is
+    ''' kept, the list stops at the tenth entry, and a score below the best is no rank-up.
+    ''' </summary>
+    <Fact>
+    Public Sub NewScoreIsSortedIntoTheTopTen()
+        Dim saved As New List(Of String)
+        For Each points As Integer In New Integer() {9000, 8000, 7000, 6000, 5000, 4000, 3000, 2000, 1000, 500}
+            saved.Add(points.ToString.PadLeft(10, "0"c) & "/20200101" & (points \ 100).ToString.PadLeft(6, "0"c) & "/☆")
+        Next
+        ' 3000 of points, no gold and no gauge left: a loss scoring 3000.
+        EndBattle(String.Join(",", saved), 0, 10, 0, 3000, False)
+
+        Assert.False(Field(Of Boolean)("_isRankUp"))
+        Dim entries() As String = Field(Of String())("_commandArgs")
+        Assert.Equal("", entries(0))
+        Assert.Equal(New String() {"0000009000", "0000008000", "0000007000", "0000006000", "0000005000", "0000004000", "0000003000", "0000002000", "0000001000"},
+                     entries.Skip(1).Select(Function(e) e.Substring(0, 10)).ToArray())
+        ' The 3000 kept is this run's (blank mark), not the saved ☆ one.
+        Assert.EndsWith("/　", entries(7))
+        Assert.Equal(9, Field(Of String())("_rankingLines").Length)
+        Assert.StartsWith("　７位　", Field(Of String())("_rankingLines")(6))
+    End Sub
+End Class
