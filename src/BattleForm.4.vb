@@ -690,11 +690,12 @@ Partial Public Class BattleForm
 
     End Sub
 
-    Private Sub OnBoardMouseUp(ByVal first As Object, ByVal mea As System.Windows.Forms.MouseEventArgs)
-
-        'クリック位置を調べる
+    ''' <summary>
+    ''' The region tag of a canvas point and the point in that region's coordinates, for clicks
+    ''' and hover alike.
+    ''' </summary>
+    Private Function MapToRegion(ByVal mea As System.Windows.Forms.MouseEventArgs, ByRef tag As Integer) As Point
         Dim cmdPoint As Point
-        Dim tag As Integer
 
         If Me._gameWindow.Bounds.Contains(mea.Location) Then
             cmdPoint = New Point(mea.X - Me._gameWindow.Bounds.X, mea.Y - Me._gameWindow.Bounds.Y)
@@ -719,6 +720,14 @@ Partial Public Class BattleForm
             cmdPoint = New Point(cmdPoint.X, cmdPoint.Y)
             tag = 1
         End If
+        Return cmdPoint
+    End Function
+
+    Private Sub OnBoardMouseUp(ByVal first As Object, ByVal mea As System.Windows.Forms.MouseEventArgs)
+
+        'クリック位置を調べる
+        Dim tag As Integer
+        Dim cmdPoint As Point = Me.MapToRegion(mea, tag)
 
         ' While a fade runs, only widgets 27 and 28 respond, and only before the battle starts.
         ' Every other click is swallowed.
@@ -1231,7 +1240,7 @@ Partial Public Class BattleForm
     End Sub
 
     ''' <summary>
-    ''' Hover: passes the point and region tag, mapped as OnBoardMouseUp maps a click, to the
+    ''' Hover: passes the point and region tag, mapped by MapToRegion as a click is, to the
     ''' controller, whose widgets and panels show the hover from them. Nothing happens during a
     ''' fade.
     ''' </summary>
@@ -1239,31 +1248,8 @@ Partial Public Class BattleForm
 
         If Me._isFadingOut OrElse Me._isFadingIn Then Exit Sub
 
-        Dim cmdPoint As Point
         Dim tag As Integer
-
-        If Me._gameWindow.Bounds.Contains(mea.Location) Then
-            cmdPoint = New Point(mea.X - Me._gameWindow.Bounds.X, mea.Y - Me._gameWindow.Bounds.Y)
-            tag = 2
-        ElseIf Me._panelSlot1.Bounds.Contains(mea.Location) Then
-            cmdPoint = New Point(mea.X - Me._panelSlot1.Bounds.X, mea.Y - Me._panelSlot1.Bounds.Y)
-            tag = 5
-        ElseIf Me._panelSlot2.Bounds.Contains(mea.Location) Then
-            cmdPoint = New Point(mea.X - Me._panelSlot2.Bounds.X, mea.Y - Me._panelSlot2.Bounds.Y)
-            tag = 6
-        ElseIf Me._panelSlot3.Bounds.Contains(mea.Location) Then
-            cmdPoint = New Point(mea.X - Me._panelSlot3.Bounds.X, mea.Y - Me._panelSlot3.Bounds.Y)
-            tag = 7
-        ElseIf Me._host.Bounds.Contains(mea.Location) Then
-            cmdPoint = New Point(mea.X - Me._host.Bounds.X, mea.Y - Me._host.Bounds.Y)
-            tag = 4
-        ElseIf Me._panelMessage.Bounds.Contains(mea.Location) Then
-            cmdPoint = New Point(mea.X - Me._panelMessage.Bounds.X, mea.Y - Me._panelMessage.Bounds.Y)
-            tag = 3
-        Else
-            cmdPoint = New Point(0, 0)
-            tag = 1
-        End If
+        Dim cmdPoint As Point = Me.MapToRegion(mea, tag)
 
         Me._controller.SetTarget(cmdPoint, tag)
 

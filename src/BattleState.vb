@@ -101,20 +101,7 @@ Structure BattleState
     ''' (base 36: 10 is "A").
     ''' </summary>
     Public Function ft(ByVal labels() As String, ByVal digits() As String) As String()
-        Dim result As New ArrayList
-        Dim skills() As Integer = atm()
-        Dim text As String
-        For i As Integer = 0 To skills.Length - 1
-            If skills(i) > 0 Then
-                If skills(i) >= 10 Then
-                    text = GlobalData.FormatDigits(skills(i), digits)
-                Else
-                    text = skills(i).ToString
-                End If
-                result.Add(labels(i) & "(" & text & ")")
-            End If
-        Next
-        Return CType(result.ToArray(GetType(String)), String())
+        Return Unit.FormatSkillNames(labels, digits, atm())
     End Function
 
     ''' <summary>

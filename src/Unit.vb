@@ -1072,7 +1072,7 @@ Partial Friend Structure Unit
         Return FormatSkillNames(names, digits, levels)
     End Function
 
-    Private Shared Function FormatSkillNames(ByVal names() As String, ByVal digits() As String, ByVal levels() As Integer) As String()
+    Friend Shared Function FormatSkillNames(ByVal names() As String, ByVal digits() As String, ByVal levels() As Integer) As String()
         Dim labels As New ArrayList
         Dim text As String
         For i As Integer = 0 To 19
