@@ -4,25 +4,22 @@ Imports System.IO
 ''' AudioPlayer through the winmm stand-in (stubs/winmm, mapped by Battle.exe.config under Mono).
 ''' The stand-in logs each MCI command to the file named by WINMM_LOG, and its alias state
 ''' (playing for the WAV's length) answers GetPlayingCount.
-''' Runs alone: other tests (the config dialog's BGM preview) also drive the module's fade state.
 ''' </summary>
-<Collection("AudioPlayer")>
 Public Class AudioPlayerTests
-    Implements IDisposable
+    Inherits GameStateTest
 
-    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "AudioPlayerTests_" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly logPath As String
+    Private ReadOnly folder As String = NewFolder()
+    Private ReadOnly logPath As String = Path.Combine(folder, "mci.log")
 
     Public Sub New()
-        Directory.CreateDirectory(folder)
-        logPath = Path.Combine(folder, "mci.log")
         Environment.SetEnvironmentVariable("WINMM_LOG", logPath)
         GlobalData.ActiveSession.BgmVolume = 60
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         Environment.SetEnvironmentVariable("WINMM_LOG", Nothing)
         Directory.Delete(folder, True)
+        MyBase.Dispose()
     End Sub
 
     ''' <summary>8 kHz 8-bit mono WAV of the given length, as the placeholder sounds are.</summary>
@@ -86,6 +83,13 @@ Public Class AudioPlayerTests
         Frames(1)
         Assert.Contains("stop BGM_07 => 0", LogLines())
         Assert.Equal(0, AudioPlayer.GetPlayingCount())
+
+        ' The map fades out with -3 before a battle, which then asks for -2: silence stays silent.
+        File.Delete(logPath)
+        AudioPlayer.PlayBgm(-2)
+        Frames(3)
+        Assert.Empty(LogLines())
+        Assert.Equal(0, AudioPlayer.GetPlayingCount())
     End Sub
 
     <Fact>
@@ -109,19 +113,6 @@ Public Class AudioPlayerTests
         Frames(1)
         Assert.Equal(1, AudioPlayer.GetPlayingCount())
         Assert.Equal(2, Array.FindAll(LogLines(), Function(l) l = "play BGM_05 from 0 => 0").Length)
-    End Sub
-
-    <Fact>
-    Public Sub SilenceAskedForAfterSilenceStaysSilent()
-        ' The map fades out with -3 before a battle, which then asks for -2 when it starts.
-        StartScreen(5000, 1)
-        AudioPlayer.PlayBgm(-3)
-        Frames(61)
-        File.Delete(logPath)
-        AudioPlayer.PlayBgm(-2)
-        Frames(3)
-        Assert.Empty(LogLines())
-        Assert.Equal(0, AudioPlayer.GetPlayingCount())
     End Sub
 
     <Fact>
@@ -157,8 +148,4 @@ Public Class AudioPlayerTests
         Assert.DoesNotContain(LogLines(), Function(l) l.StartsWith("open") OrElse l.StartsWith("play BGM_09"))
         Assert.Equal(0, AudioPlayer.GetPlayingCount())
     End Sub
-End Class
-
-<CollectionDefinition("AudioPlayer", DisableParallelization:=True)>
-Public Class AudioPlayerCollection
 End Class

@@ -55,9 +55,9 @@ Public Class BattleStateTests
 
     <Fact>
     Public Sub EventLineIsDequeuedInTimeOrder()
-        Dim settings As GameSettings2
+        Dim settings As GameSettings2 = Nothing
         settings.TeamComrades = New Integer() {2, 0, 1}
-        Dim script As EventScript
+        Dim script As EventScript = Nothing
         script.AddLine("Quake:1")
         script.AddLine("W:10,D:20,Com:9:1:x,Com:0:3:やあ+またね,Quake:4,↑TeamBUnit")
         script.LoadLine(1)
@@ -84,9 +84,9 @@ Public Class BattleStateTests
 
     <Fact>
     Public Sub RepeatedCommandWaitsForThePreviousOne()
-        Dim settings As GameSettings2
+        Dim settings As GameSettings2 = Nothing
         settings.TeamComrades = New Integer() {0, 1, 2}
-        Dim script As EventScript
+        Dim script As EventScript = Nothing
         script.AddLine("Unit:3:a+b,Unit:3:c")
         script.LoadLine(0)
 
@@ -102,9 +102,9 @@ Public Class BattleStateTests
     Public Sub CellOccupantsAreAddedAndRemoved()
         Dim cell As Tile2
         cell.Reset(3)
-        Dim first As Unit2
+        Dim first As Unit2 = Nothing
         first.Kill(4)
-        Dim second As Unit2
+        Dim second As Unit2 = Nothing
         second.Kill(7)
 
         Assert.Equal(3, cell.AddOccupant(first))

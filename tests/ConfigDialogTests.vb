@@ -1,22 +1,15 @@
 Imports System.IO
-Imports System.Reflection
 Imports System.Text.RegularExpressions
 
 ''' <summary>
 ''' The config dialog opened modally as MenuForm opens it, the player's actions run once it is shown
-''' (under Xvfb). Mono's MessageBox is a Form listed in Application.OpenForms, so a timer answers each
-''' box in turn.
+''' (under Xvfb), and its message boxes answered in turn.
 ''' </summary>
 Public Class ConfigDialogTests
-    Implements IDisposable
-
-    Private ReadOnly savedSession As GameSettings2 = GlobalData.ActiveSession
-    Private ReadOnly savedDataFolder As String = GameSettings.DataFolder
-    Private ReadOnly savedRankingFile As String = GameSettings.RankingFilePath
-    Private ReadOnly savedTracks() As Integer = AudioPlayer.BgmTracks
+    Inherits GameStateTest
 
     Public Sub New()
-        Dim s As GameSettings2
+        Dim s As GameSettings2 = Nothing
         s.TimeLimit = 20
         s.SpawnRates = New Integer() {1, 2, 4, 8, 16, 0}
         s.BgmVolume = 40
@@ -33,31 +26,18 @@ Public Class ConfigDialogTests
         AudioPlayer.PlayBgm(0)
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
-        GlobalData.ActiveSession = savedSession
-        GameSettings.DataFolder = savedDataFolder
-        GameSettings.RankingFilePath = savedRankingFile
-        AudioPlayer.BgmTracks = savedTracks
-    End Sub
-
     Private Shared Function RunDialog(ByVal player As Action(Of ConfigDialog), ByVal ParamArray answers() As DialogResult) As DialogResult
         Dim pending As New Queue(Of DialogResult)(answers)
         Dim failure As Exception = Nothing
         Dim result As DialogResult
-        Using dlg As New ConfigDialog, boxWatcher As New Timer
-            boxWatcher.Interval = 50
-            AddHandler boxWatcher.Tick,
-                Sub()
-                    For Each f As Form In Application.OpenForms
-                        If f.GetType().Name = "MessageBoxForm" Then
-                            f.DialogResult = If(pending.Count > 0, pending.Dequeue(), DialogResult.Cancel)
-                            Exit For
-                        End If
-                    Next
-                End Sub
+        Using dlg As New ConfigDialog, boxWatcher As Timer = AnswerBoxes(
+            Function(f)
+                If Not IsMessageBox(f) Then Return False
+                f.DialogResult = If(pending.Count > 0, pending.Dequeue(), DialogResult.Cancel)
+                Return True
+            End Function)
             AddHandler dlg.Shown,
                 Sub()
-                    boxWatcher.Start()
                     Try
                         player(dlg)
                     Catch ex As Exception
@@ -70,25 +50,6 @@ Public Class ConfigDialogTests
         If failure IsNot Nothing Then Throw New Exception("while the dialog was open", failure)
         Assert.Empty(pending)
         Return result
-    End Function
-
-    ''' <summary>Ranking.sgf written encrypted, then copied to a fresh folder so it is read from the file.</summary>
-    Private Shared Function WriteRankingFile(ByVal ParamArray sectionKeyValues() As String) As String
-        Dim source As String = Path.Combine(NewFolder(), "Ranking.sgf")
-        For i As Integer = 0 To sectionKeyValues.Length - 1 Step 3
-            RecordCache.SetValue(sectionKeyValues(i), sectionKeyValues(i + 1), sectionKeyValues(i + 2), source, False)
-        Next
-        RecordCache.SaveEncryptedIni(source)
-        GameSettings.RankingFilePath = Path.Combine(NewFolder(), "Ranking.sgf")
-        File.Copy(source, GameSettings.RankingFilePath)
-        Return GameSettings.RankingFilePath
-    End Function
-
-    Private Shared Function NewFolder() As String
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "config-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        GameSettings.DataFolder = folder
-        Return folder
     End Function
 
     <Fact>
@@ -137,7 +98,7 @@ Public Class ConfigDialogTests
                 dlg.ShowFpsCheckBox.Checked = False
                 dlg.BgmVolumeTrackBar.Value = 90
                 ' the Scroll event a drag of the slider raises
-                GetType(TrackBar).GetMethod("OnScroll", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(dlg.BgmVolumeTrackBar, New Object() {EventArgs.Empty})
+                Invoke(dlg.BgmVolumeTrackBar, "OnScroll", EventArgs.Empty)
                 Assert.Equal("90", dlg.BgmValueLabel.Text)
                 Assert.Equal(90, GlobalData.ActiveSession.BgmVolume)
                 dlg.CancelDialogButton.PerformClick()
@@ -151,9 +112,10 @@ Public Class ConfigDialogTests
 
     <Fact>
     Public Sub InitResetsSettingsAndZeroesRankingScoresKeepingTheClearMark()
-        Dim ranking As String = WriteRankingFile(
+        Dim ranking As String = WriteSgf("Ranking.sgf", True,
             "0", "01", "0000001200/20240102030405/☆,0000000300/20240101000000/　",
             "1", "02", "0000000500/20240101000000/　")
+        GameSettings.RankingFilePath = ranking
 
         Dim result As DialogResult = RunDialog(
             Sub(dlg)
@@ -180,7 +142,8 @@ Public Class ConfigDialogTests
 
     <Fact>
     Public Sub InitDeclinedKeepsSettingsAndRanking()
-        Dim ranking As String = WriteRankingFile("0", "01", "0000001200/20240102030405/☆")
+        Dim ranking As String = WriteSgf("Ranking.sgf", True, "0", "01", "0000001200/20240102030405/☆")
+        GameSettings.RankingFilePath = ranking
         Dim before() As Byte = File.ReadAllBytes(ranking)
 
         ' No to the settings reset; Yes to the ranking reset, then No to its second confirmation.

@@ -1,7 +1,6 @@
 Imports System.IO
 Imports System.Linq
 Imports System.Net
-Imports System.Reflection
 
 ''' <summary>
 ''' The online ranking against the site stand-in (stubs/ranking), started here on a free loopback
@@ -10,19 +9,13 @@ Imports System.Reflection
 ''' are answered by a timer while they are open (under Xvfb).
 ''' </summary>
 Public Class RankingTests
-    Implements IDisposable
+    Inherits GameStateTest
 
-    Private Const Hidden As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
-
-    Private ReadOnly savedPaths() As String = {GameSettings.DataFolder, GameSettings.CommanderFilePath, GameSettings.UnitFilePath, GameSettings.RankingFilePath}
-    Private ReadOnly savedSession As GameSettings2 = GlobalData.ActiveSession
     Private ReadOnly savedProxy As IWebProxy = WebRequest.DefaultWebProxy
-    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "RankingTests_" & Guid.NewGuid().ToString("N"))
-    Private ReadOnly store As String = Path.Combine(folder, "scores.txt")
+    Private ReadOnly store As String = Path.Combine(NewFolder(), "scores.txt")
     Private ReadOnly site As RankingStub.RankingServer
 
     Public Sub New()
-        Directory.CreateDirectory(folder)
         Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
         probe.Start()
         Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
@@ -32,60 +25,46 @@ Public Class RankingTests
         WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & port & "/")
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         site.Stop()
         WebRequest.DefaultWebProxy = savedProxy
-        GlobalData.ActiveSession = savedSession
-        GameSettings.DataFolder = savedPaths(0)
-        GameSettings.CommanderFilePath = savedPaths(1)
-        GameSettings.UnitFilePath = savedPaths(2)
-        GameSettings.RankingFilePath = savedPaths(3)
+        MyBase.Dispose()
     End Sub
 
     ''' <summary>A won boss stage's result screen: the ranking button's name prompt and the posts.</summary>
     <Fact>
     Public Sub WonScoreIsPostedFromTheResultScreen()
-        GameSettings.DataFolder = folder
-        GameSettings.CommanderFilePath = Path.Combine(folder, "Commander.sgf")
-        GameSettings.UnitFilePath = Path.Combine(folder, "Unit.sgf")
-        GameSettings.RankingFilePath = Path.Combine(folder, "Ranking.sgf")
-        For Each name As String In New String() {"Stage101.sgf", "Commander.sgf", "Unit.sgf"}
-            File.WriteAllText(Path.Combine(folder, name), "")
-        Next
+        UseEmptyBattleFiles()
         GlobalData.ActiveSession.RankingName = ""
         GlobalData.ActiveSession.RankingKeyCode = "0042"
         Dim boxes As Integer = 0
-        Using form As New BattleForm(Nothing, 1, 1), answerer As New Timer
+        Using form As New BattleForm(Nothing, 1, 1)
             For Each flag As String In New String() {"_hasSubMenu", "_isBoss", "_canShowRanking", "_isRankUp", "_isDebugMode"}
-                GetType(BattleForm).GetField(flag, Hidden).SetValue(form, True)
+                SetField(form, flag, True)
             Next
-            Dim controller As FieldInfo = GetType(BattleForm).GetField("_controller", Hidden)
-            Dim state As BattleState2 = CType(controller.GetValue(form), BattleState2)
+            Dim state As BattleState2 = ControllerOf(form)
             state.SetAp(12345)
-            controller.SetValue(form, state)
-            answerer.Interval = 50
-            AddHandler answerer.Tick,
-                Sub()
-                    For Each f As Form In Application.OpenForms
-                        If f.Text = "ランキングに参加する" Then
-                            ' twelve characters; ten are sent
-                            f.Controls.OfType(Of TextBox)().First().Text = "ランキング参加テスト一二"
-                            f.AcceptButton.PerformClick()
-                            Exit For
-                        ElseIf f.GetType().Name = "MessageBoxForm" Then
-                            boxes += 1
-                            f.DialogResult = DialogResult.OK
-                            Exit For
-                        End If
-                    Next
-                End Sub
-            answerer.Start()
-            form.ShowRankingBrowser()
-            answerer.Stop()
+            SetField(form, "_controller", state)
+            Using answerer As Timer = AnswerBoxes(
+                Function(f)
+                    If f.Text = "ランキングに参加する" Then
+                        ' twelve characters; ten are sent
+                        f.Controls.OfType(Of TextBox)().First().Text = "ランキング参加テスト一二"
+                        f.AcceptButton.PerformClick()
+                        Return True
+                    ElseIf IsMessageBox(f) Then
+                        boxes += 1
+                        f.DialogResult = DialogResult.OK
+                        Return True
+                    End If
+                    Return False
+                End Function)
+                form.ShowRankingBrowser()
+            End Using
 
             ' one box (送信完了！), and the entry loop left as after a sent score
             Assert.Equal(1, boxes)
-            Assert.False(CBool(GetType(BattleForm).GetField("_isRankUp", Hidden).GetValue(form)))
+            Assert.False(Field(Of Boolean)(form, "_isRankUp"))
             Dim lines() As String = File.ReadAllLines(store)
             Assert.Single(lines)
             Dim posted As New Dictionary(Of String, String)
@@ -99,8 +78,8 @@ Public Class RankingTests
             Assert.Equal("ランキング参加テスト", posted("Name"))
             Assert.Equal("0042", posted("KeyCode"))
             Assert.Equal("99", posted("Win"))
-            Assert.Equal(GetType(BattleForm).GetMethod("ComputeSaveHash", Hidden).Invoke(form, Nothing), posted("Option"))
-            Assert.Equal(GetType(BattleForm).GetMethod("awa", Hidden).Invoke(form, Nothing), posted("Info"))
+            Assert.Equal(Invoke(form, "ComputeSaveHash"), posted("Option"))
+            Assert.Equal(Invoke(form, "awa"), posted("Info"))
         End Using
     End Sub
 

@@ -1,6 +1,4 @@
-Imports System.IO
 Imports System.Linq
-Imports System.Reflection
 
 ''' <summary>
 ''' The end of a battle: SaveRecord (Private, reached by reflection) on a form built over empty
@@ -8,47 +6,28 @@ Imports System.Reflection
 ''' constructor) and the run's controller and squads set by hand.
 ''' </summary>
 Public Class ResultTests
-    Implements IDisposable
+    Inherits GameStateTest
 
-    Private Const Hidden As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
-
-    Private ReadOnly savedPaths() As String = {GameSettings.DataFolder, GameSettings.CommanderFilePath, GameSettings.UnitFilePath, GameSettings.RankingFilePath}
-    Private ReadOnly savedSession As GameSettings2 = GlobalData.ActiveSession
-    Private ReadOnly folder As String = Path.Combine(Path.GetTempPath(), "ResultTests_" & Guid.NewGuid().ToString("N"))
     Private form As BattleForm
 
     Public Sub New()
-        Directory.CreateDirectory(folder)
-        GameSettings.DataFolder = folder
-        GameSettings.CommanderFilePath = Path.Combine(folder, "Commander.sgf")
-        GameSettings.UnitFilePath = Path.Combine(folder, "Unit.sgf")
-        GameSettings.RankingFilePath = Path.Combine(folder, "Ranking.sgf")
-        For Each name As String In New String() {"Stage101.sgf", "Commander.sgf", "Unit.sgf"}
-            File.WriteAllText(Path.Combine(folder, name), "")
-        Next
+        UseEmptyBattleFiles()
+        ClearUnitUse()
         With GlobalData.ActiveSession
             .TeamComrades = New Integer() {2, 0, 1}
-            .UnitFidelity = New Integer()() {New Integer(24) {}, New Integer(24) {}, New Integer(24) {}}
-            .UsedUnitNumbers = New Integer() {}
             .UnlockedStages = New ArrayList From {"101"}
             .ExtraStrings = New String() {"102"}
             .EnableExtra = False
             .SeVolume = 0
         End With
+        ' the battle's music, which the result jingle stops
+        AudioPlayer.BgmTracks = New Integer() {0, 1, 2, 3}
     End Sub
 
-    Public Sub Dispose() Implements IDisposable.Dispose
+    Public Overrides Sub Dispose()
         If form IsNot Nothing Then form.Dispose()
-        GlobalData.ActiveSession = savedSession
-        GameSettings.DataFolder = savedPaths(0)
-        GameSettings.CommanderFilePath = savedPaths(1)
-        GameSettings.UnitFilePath = savedPaths(2)
-        GameSettings.RankingFilePath = savedPaths(3)
+        MyBase.Dispose()
     End Sub
-
-    Private Function Field(Of T)(ByVal name As String) As T
-        Return CType(GetType(BattleForm).GetField(name, Hidden).GetValue(form), T)
-    End Function
 
     ''' <summary>
     ''' Stage 101 with the saved ranking given (Ranking.sgf, section 1, key 01), then a battle
@@ -59,7 +38,7 @@ Public Class ResultTests
         RecordCache.SetValue("1", "01", ranking, GameSettings.RankingFilePath, False)
         form = New BattleForm(Nothing, 1, 1)
 
-        Dim controller As BattleState2 = Field(Of BattleState2)("_controller")
+        Dim controller As BattleState2 = ControllerOf(form)
         controller.SetGauge(gaugeMax)
         If damage Then
             ' An enemy through drains points, which count as damage; then the gauge is refilled.
@@ -73,15 +52,15 @@ Public Class ResultTests
         controller.AdvanceGauge(gaugeMax - gauge)
         controller.SetAp(ap)
         controller.SetMaxHp(hp)
-        GetType(BattleForm).GetField("_controller", Hidden).SetValue(form, controller)
+        SetField(form, "_controller", controller)
 
         Dim units() As Unit = New Unit(14) {}
         For Each slot As Integer In slots
             units(slot).Initialize(slot, 4, "剣士", New Integer() {100}, New Integer() {10}, New Integer() {100, 0, 0}, New String() {"30"}, New Integer(0, 0) {}, 1, "", New Integer() {50}, New Integer() {-1}, 0, 1, "剣１")
         Next
-        GetType(BattleForm).GetField("_activeUnits2", Hidden).SetValue(form, units)
+        SetField(form, "_activeUnits2", units)
 
-        GetType(BattleForm).GetMethod("SaveRecord", Hidden).Invoke(form, Nothing)
+        Invoke(form, "SaveRecord")
     End Sub
 
     ''' <summary>
@@ -94,15 +73,15 @@ Public Class ResultTests
         EndBattle("", 30, 40, 130, 320, False, 1, 3)
 
         Dim score As Integer = CInt(Math.Floor(Math.Floor((320 + 130 + 75 * 500) * 1.5) * 1.5))
-        Assert.Equal(score, Field(Of BattleState2)("_controller").GetAp())
-        Assert.True(Field(Of Boolean)("_isDebugMode"), "STAGE CLEAR")
-        Assert.True(Field(Of Boolean)("_isRankUp"))
+        Assert.Equal(score, ControllerOf(form).GetAp())
+        Assert.True(Field(Of Boolean)(form, "_isDebugMode"), "STAGE CLEAR")
+        Assert.True(Field(Of Boolean)(form, "_isRankUp"))
 
-        Dim entries() As String = Field(Of String())("_commandArgs")
+        Dim entries() As String = Field(Of String())(form, "_commandArgs")
         Assert.Equal(2, entries.Length)
         Assert.Equal("", entries(0))
         Assert.Matches("^" & score.ToString.PadLeft(10, "0"c) & "/\d{14}/☆$", entries(1))
-        Assert.StartsWith("　１位　", Field(Of String())("_rankingLines")(0))
+        Assert.StartsWith("　１位　", Field(Of String())(form, "_rankingLines")(0))
 
         ' Squad 0's commander is TeamComrades(0) = 2; two units of the same kind count twice.
         Assert.Equal(2, GlobalData.ActiveSession.UnitFidelity(2)(4))
@@ -118,7 +97,7 @@ Public Class ResultTests
     Public Sub FullGaugeCountsDoubleAndDamageOrThreeSquadsGiveNoBonus()
         EndBattle("", 10, 10, 50, 2000, True, 0, 5, 10)
 
-        Dim controller As BattleState2 = Field(Of BattleState2)("_controller")
+        Dim controller As BattleState2 = ControllerOf(form)
         Assert.True(controller.GetDamageDealt() > 0)
         Assert.Equal(2000 - controller.GetDamageDealt() + 50 + 100000, controller.GetAp())
     End Sub
@@ -132,11 +111,11 @@ Public Class ResultTests
         GlobalData.ActiveSession.UnitFidelity(2)(4) = 1
         EndBattle("", 0, 10, 80, 0, False, 0, 1)
 
-        Assert.False(Field(Of Boolean)("_isDebugMode"), "STAGE FAILED")
-        Assert.Equal(0, Field(Of BattleState2)("_controller").GetAp())
-        Assert.Matches("^0000000000/\d{14}/　$", Field(Of String())("_commandArgs")(1))
+        Assert.False(Field(Of Boolean)(form, "_isDebugMode"), "STAGE FAILED")
+        Assert.Equal(0, ControllerOf(form).GetAp())
+        Assert.Matches("^0000000000/\d{14}/　$", Field(Of String())(form, "_commandArgs")(1))
         ' A score of 0 is kept but not listed.
-        Assert.Empty(Field(Of String())("_rankingLines"))
+        Assert.Empty(Field(Of String())(form, "_rankingLines"))
         Assert.Equal(0, GlobalData.ActiveSession.UnitFidelity(2)(4))
         Assert.Empty(GlobalData.ActiveSession.UsedUnitNumbers)
         Assert.Equal(New Object() {"101"}, GlobalData.ActiveSession.UnlockedStages.ToArray())
@@ -155,14 +134,14 @@ Public Class ResultTests
         ' 3000 of points, no gold and no gauge left: a loss scoring 3000.
         EndBattle(String.Join(",", saved), 0, 10, 0, 3000, False)
 
-        Assert.False(Field(Of Boolean)("_isRankUp"))
-        Dim entries() As String = Field(Of String())("_commandArgs")
+        Assert.False(Field(Of Boolean)(form, "_isRankUp"))
+        Dim entries() As String = Field(Of String())(form, "_commandArgs")
         Assert.Equal("", entries(0))
         Assert.Equal(New String() {"0000009000", "0000008000", "0000007000", "0000006000", "0000005000", "0000004000", "0000003000", "0000002000", "0000001000"},
                      entries.Skip(1).Select(Function(e) e.Substring(0, 10)).ToArray())
         ' The 3000 kept is this run's (blank mark), not the saved ☆ one.
         Assert.EndsWith("/　", entries(7))
-        Assert.Equal(9, Field(Of String())("_rankingLines").Length)
-        Assert.StartsWith("　７位　", Field(Of String())("_rankingLines")(6))
+        Assert.Equal(9, Field(Of String())(form, "_rankingLines").Length)
+        Assert.StartsWith("　７位　", Field(Of String())(form, "_rankingLines")(6))
     End Sub
 End Class

@@ -1,43 +1,20 @@
-Imports System.IO
-
 ''' <summary>
 ''' GameSettings2 over an encrypted Setting.sgf, and WindowLayout on a real Form (run under Xvfb).
 ''' </summary>
 Public Class SettingsTests
-    Implements IDisposable
+    Inherits GameStateTest
 
-    Private ReadOnly savedDataFolder As String = GameSettings.DataFolder
-    Private ReadOnly savedSettingFile As String = GameSettings.SettingFilePath
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        GameSettings.DataFolder = savedDataFolder
-        GameSettings.SettingFilePath = savedSettingFile
-    End Sub
-
-    ''' <summary>
-    ''' Writes the keys into an encrypted Setting.sgf through RecordCache, then copies it to a fresh
-    ''' folder, so the copy is read from the file and not from RecordCache's memory.
-    ''' </summary>
+    ''' <summary>Setting.sgf with the CommonSetting keys and values given, read from disk (WriteSgf).</summary>
     Private Shared Function WriteSettingFile(ByVal ParamArray keyValues() As String) As String
-        Dim source As String = Path.Combine(NewFolder(), "Setting.sgf")
+        Dim triples As New List(Of String)
         For i As Integer = 0 To keyValues.Length - 1 Step 2
-            RecordCache.SetValue("CommonSetting", keyValues(i), keyValues(i + 1), source, False)
+            triples.AddRange({"CommonSetting", keyValues(i), keyValues(i + 1)})
         Next
-        RecordCache.SaveEncryptedIni(source)
-        Dim copy As String = Path.Combine(NewFolder(), "Setting.sgf")
-        File.Copy(source, copy)
-        Return copy
-    End Function
-
-    Private Shared Function NewFolder() As String
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "settings-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        GameSettings.DataFolder = folder
-        Return folder
+        Return WriteSgf("Setting.sgf", True, triples.ToArray())
     End Function
 
     Private Shared Function Load(ByVal file As String, ByVal frm As Form) As GameSettings2
-        Dim settings As GameSettings2
+        Dim settings As GameSettings2 = Nothing
         GameSettings.SettingFilePath = file
         settings.LoadSettings(frm)
         Return settings
@@ -83,8 +60,7 @@ Public Class SettingsTests
             settings.SaveSettings(False, New Point(1, 1))
         End Using
 
-        Dim saved As String = Path.Combine(NewFolder(), "Setting.sgf")
-        IO.File.Copy(file, saved)
+        Dim saved As String = CopyToNewFolder(file)
         Assert.Equal("20,True,1/2/3/4/5/6,55,40,,True,10/20,", RecordCache.GetValue("CommonSetting", "Config", "", saved))
         Assert.Equal("001,002,003,007", RecordCache.GetValue("CommonSetting", "UnLockStages", "", saved))
         Assert.Equal("2,0,1", RecordCache.GetValue("CommonSetting", "TeamComList", "", saved))
@@ -139,7 +115,6 @@ Public Class SettingsTests
 
     <Fact>
     Public Sub LayoutSwitchesBetweenWindowAndFullScreen()
-        Dim saved As GameSettings2 = GlobalData.ActiveSession
         ' Not shown: without a window manager (Xvfb) Mono cannot maximise a shown window.
         Using frm As New Form
             Dim panel As New Panel
@@ -150,25 +125,21 @@ Public Class SettingsTests
 
             Dim layout As WindowLayout
             layout.apq(frm)
-            Try
-                GlobalData.ActiveSession.UseSavedPosition = True
-                layout.ApplyLayout(frm, panel)
-                Assert.Equal(FormBorderStyle.None, frm.FormBorderStyle)
-                Assert.Equal(FormWindowState.Maximized, frm.WindowState)
-                Assert.Equal(New Point((frm.ClientSize.Width - 100) \ 2, (frm.ClientSize.Height - 50) \ 2), panel.Location)
-                Assert.NotEqual(New Point(0, 0), panel.Location)
-                Assert.True(GlobalData.IsFullscreen)
+            GlobalData.ActiveSession.UseSavedPosition = True
+            layout.ApplyLayout(frm, panel)
+            Assert.Equal(FormBorderStyle.None, frm.FormBorderStyle)
+            Assert.Equal(FormWindowState.Maximized, frm.WindowState)
+            Assert.Equal(New Point((frm.ClientSize.Width - 100) \ 2, (frm.ClientSize.Height - 50) \ 2), panel.Location)
+            Assert.NotEqual(New Point(0, 0), panel.Location)
+            Assert.True(GlobalData.IsFullscreen)
 
-                GlobalData.ActiveSession.UseSavedPosition = False
-                layout.ApplyLayout(frm, panel)
-                Assert.Equal(FormBorderStyle.FixedSingle, frm.FormBorderStyle)
-                Assert.Equal(FormWindowState.Normal, frm.WindowState)
-                Assert.Equal(New Size(200, 150), frm.ClientSize)
-                Assert.Equal(New Point(0, 0), panel.Location)
-                Assert.False(GlobalData.IsFullscreen)
-            Finally
-                GlobalData.ActiveSession = saved
-            End Try
+            GlobalData.ActiveSession.UseSavedPosition = False
+            layout.ApplyLayout(frm, panel)
+            Assert.Equal(FormBorderStyle.FixedSingle, frm.FormBorderStyle)
+            Assert.Equal(FormWindowState.Normal, frm.WindowState)
+            Assert.Equal(New Size(200, 150), frm.ClientSize)
+            Assert.Equal(New Point(0, 0), panel.Location)
+            Assert.False(GlobalData.IsFullscreen)
         End Using
     End Sub
 

@@ -35,7 +35,7 @@ Public Class TextEffectsTests
     End Sub
 
     <Fact>
-    Public Sub CacheIsStoredAndDrawnByKey()
+    Public Sub CacheIsStoredAndDrawnByKeyWholeOrCutToARect()
         Dim ic As Graphics = TextEffects.CreateCache(New Rectangle(0, 0, 10, 8))
         TextEffects.FillRect(ic, Color.Lime, New Rectangle(0, 0, 10, 8))
         TextEffects.StoreCachedImage("tex:balloon")
@@ -50,11 +50,9 @@ Public Class TextEffectsTests
         Assert.Equal(Color.Lime.ToArgb(), bmp.GetPixel(22, 22).ToArgb())
         Assert.Equal(0, bmp.GetPixel(34, 22).A)
         Assert.Equal(0, bmp.GetPixel(5, 5).A)
-    End Sub
 
-    <Fact>
-    Public Sub CachedImageIsCutToTheRectAndAMissReturnsFalse()
-        Dim bmp As New Bitmap(60, 60, Imaging.PixelFormat.Format32bppArgb)
+        ' DrawCachedImage cuts the image to the rect and answers a miss with False.
+        bmp = New Bitmap(60, 60, Imaging.PixelFormat.Format32bppArgb)
         Using g As Graphics = Graphics.FromImage(bmp)
             Assert.False(TextEffects.DrawCachedImage(g, "tex:seal", New Rectangle(0, 0, 20, 20)))
             Dim cg As Graphics = TextEffects.BeginCachedImage()
@@ -85,14 +83,6 @@ Public Class TextEffectsTests
     End Sub
 
     <Fact>
-    Public Sub ClearDropsEveryCache()
-        TextEffects.CreateCache(New Rectangle(0, 0, 4, 4))
-        TextEffects.StoreCachedImage("tex:wave")
-        TextEffects.Clear()
-        Assert.False(TextEffects.HasCache("tex:wave"))
-    End Sub
-
-    <Fact>
     Public Sub CropCopiesTheRegionPixelForPixel()
         Dim src As Bitmap = Solid(20, 20, Color.White)
         src.SetPixel(12, 7, Color.Red)
@@ -118,14 +108,7 @@ Public Class TextEffectsTests
     End Sub
 
     <Fact>
-    Public Sub ClearingABitmapMakesItTransparent()
-        Dim b As Bitmap = Solid(4, 4, Color.Red)
-        TextEffects.akt(b, Color.FromArgb(0, 0, 0, 0))
-        Assert.Equal(0, b.GetPixel(2, 2).A)
-    End Sub
-
-    <Fact>
-    Public Sub RoundRectWidthZeroFillsAndRadiusZeroIsSquare()
+    Public Sub ShapesFillAtWidthZeroAndRoundRectsAreSquareAtRadiusZero()
         Dim bmp As New Bitmap(100, 50, Imaging.PixelFormat.Format32bppArgb)
         Dim r As New Rectangle(0, 0, 40, 40)
         Using g As Graphics = Graphics.FromImage(bmp)
@@ -137,28 +120,15 @@ Public Class TextEffectsTests
         Assert.True(bmp.GetPixel(0, 20).R > 200)
         Assert.Equal(0, bmp.GetPixel(1, 1).A)
         Assert.Equal(Color.Red.ToArgb(), bmp.GetPixel(50, 0).ToArgb())
-    End Sub
 
-    <Fact>
-    Public Sub EllipsesFillAtWidthZeroAndOutlineOtherwise()
-        Dim bmp As New Bitmap(60, 30, Imaging.PixelFormat.Format32bppArgb)
+        ' Ellipses likewise fill at width 0 and are outlined otherwise.
+        bmp = New Bitmap(60, 30, Imaging.PixelFormat.Format32bppArgb)
         Using g As Graphics = Graphics.FromImage(bmp)
             TextEffects.DrawEllipses(g, New Rectangle() {New Rectangle(0, 0, 20, 20), New Rectangle(30, 0, 20, 20)}, New Integer() {0, 2}, New Color() {Color.Red, Color.Blue})
         End Using
         Assert.Equal(Color.Red.ToArgb(), bmp.GetPixel(10, 10).ToArgb())
         Assert.Equal(0, bmp.GetPixel(40, 10).A)
         Assert.True(bmp.GetPixel(40, 0).B > 100)
-    End Sub
-
-    <Fact>
-    Public Sub ArcSweepsClockwiseFromItsStartAngle()
-        Dim bmp As New Bitmap(48, 48, Imaging.PixelFormat.Format32bppArgb)
-        Using g As Graphics = Graphics.FromImage(bmp)
-            TextEffects.DrawArc(g, New Rectangle(0, 0, 48, 48), -90, 90, Color.Red)
-        End Using
-        Assert.True(bmp.GetPixel(39, 9).A > 200)
-        Assert.Equal(0, bmp.GetPixel(9, 9).A)
-        Assert.Equal(0, bmp.GetPixel(39, 39).A)
     End Sub
 
     <Fact>

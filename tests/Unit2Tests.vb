@@ -1,6 +1,3 @@
-Imports System.Reflection
-Imports System.Runtime.Serialization
-
 ''' <summary>
 ''' The enemy (Unit2) as the battle runs it: a wave line spawns it from its template through
 ''' BattleForm.AdvanceWave, and BattleForm.UpdateUnits walks it one tick per call. Both are Private,
@@ -10,30 +7,22 @@ Imports System.Runtime.Serialization
 ''' </summary>
 Public Class Unit2Tests
 
-    Private Const Hidden As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
-
-    Private ReadOnly battle As BattleForm = CType(FormatterServices.GetUninitializedObject(GetType(BattleForm)), BattleForm)
+    Private ReadOnly battle As BattleForm = BareBattleForm()
     Private ReadOnly units(1) As Unit2
     Private ReadOnly templates(0) As Unit2
     Private grid(,) As Tile2
 
     Public Sub New()
-        ' Never constructed, so there is nothing for the form's finalizer to dispose.
-        GC.SuppressFinalize(battle)
         ' HP 100, attack 10 in range 1, base damage 0, 4 ticks per cell, half damage from channel 0,
         ' experience 7 and reward 30.
         templates(0).Initialize("Slime", 100, 10, 0, 1, 4, 0, New Integer() {50, 100, 100}, "", 0, New Size(32, 32), New Integer() {0, 0, 0, 0, 0, 0}, 5, 7, 30, 1, -1, -1, 0, 0, New Integer() {})
         For i As Integer = 0 To units.Length - 1
             units(i).Kill(i)
         Next
-        SetField("_activeUnits", units)
-        SetField("_baseTemplates", templates)
-        SetField("_activeUnits2", New Unit() {})
-        SetField("_clickPoints", New Point() {})
-    End Sub
-
-    Private Sub SetField(ByVal name As String, ByVal value As Object)
-        GetType(BattleForm).GetField(name, Hidden).SetValue(battle, value)
+        SetField(battle, "_activeUnits", units)
+        SetField(battle, "_baseTemplates", templates)
+        SetField(battle, "_activeUnits2", New Unit() {})
+        SetField(battle, "_clickPoints", New Point() {})
     End Sub
 
     ''' <summary>rows(y) holds the terrain digits of row y.</summary>
@@ -44,25 +33,25 @@ Public Class Unit2Tests
                 grid(x, y).Reset(Integer.Parse(rows(y).Substring(x, 1)))
             Next
         Next
-        SetField("_cellGrid", grid)
+        SetField(battle, "_cellGrid", grid)
     End Sub
 
     ''' <summary>One wave whose only line "0:1" spawns one enemy of template 0 at spawn.</summary>
     Private Sub SpawnWave(ByVal spawn As Point)
-        SetField("_pathPoints", New Point() {spawn})
-        SetField("_savedLines", New String() {"0:1"})
-        SetField("_pendingLines", New String() {"0:1"})
-        SetField("_entryIndex", -1)
-        SetField("_gridWidth", 0)
-        SetField("_turnCount", 0)
-        SetField("_comboCount", -1)
-        SetField("_deaths", 0)
-        SetField("_maxCombo", 0)
-        GetType(BattleForm).GetMethod("AdvanceWave", Hidden).Invoke(battle, Nothing)
+        SetField(battle, "_pathPoints", New Point() {spawn})
+        SetField(battle, "_savedLines", New String() {"0:1"})
+        SetField(battle, "_pendingLines", New String() {"0:1"})
+        SetField(battle, "_entryIndex", -1)
+        SetField(battle, "_gridWidth", 0)
+        SetField(battle, "_turnCount", 0)
+        SetField(battle, "_comboCount", -1)
+        SetField(battle, "_deaths", 0)
+        SetField(battle, "_maxCombo", 0)
+        Invoke(battle, "AdvanceWave")
     End Sub
 
     Private Sub Tick()
-        GetType(BattleForm).GetMethod("UpdateUnits", Hidden, Nothing, New Type() {GetType(Integer)}, Nothing).Invoke(battle, New Object() {-1})
+        Invoke(battle, "UpdateUnits", -1)
     End Sub
 
     <Fact>

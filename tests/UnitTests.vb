@@ -1,6 +1,3 @@
-Imports System.Reflection
-Imports System.Runtime.Serialization
-
 ''' <summary>
 ''' The player's unit (Unit) as the battle runs it: summoned from a pool entry and changed in class
 ''' by the controller's PlaceUnit and MoveUnit, stepped by BattleForm.UpdateUnits and hit by a trap
@@ -10,12 +7,9 @@ Imports System.Runtime.Serialization
 ''' placed at (1, 0).
 ''' </summary>
 Public Class UnitTests
-    Implements IDisposable
+    Inherits GameStateTest
 
-    Private Const Hidden As BindingFlags = BindingFlags.Instance Or BindingFlags.NonPublic
-
-    Private ReadOnly battle As BattleForm = CType(FormatterServices.GetUninitializedObject(GetType(BattleForm)), BattleForm)
-    Private ReadOnly savedSession As GameSettings2 = GlobalData.ActiveSession
+    Private ReadOnly battle As BattleForm = BareBattleForm()
     Private ReadOnly grid(3, 0) As Tile2
     Private ReadOnly slots(4) As Unit
     Private ReadOnly pool(1) As Unit
@@ -23,17 +17,14 @@ Public Class UnitTests
     Private ReadOnly enemies(0) As Unit2
 
     Public Sub New()
-        GC.SuppressFinalize(battle)
-        GlobalData.ActiveSession.UnitFidelity = New Integer()() {New Integer(24) {}, New Integer(24) {}, New Integer(24) {}}
-        GlobalData.ActiveSession.UsedUnitNumbers = New Integer() {}
-        ' Marks the effect sheet as loaded, so Initialize(2) does not read images/Effect.sgi.
-        If GlobalData.AllyRecords Is Nothing Then GlobalData.AllyRecords = New TextEffects.CachedTexture(0) {}
-        Dim c As BattleState2
+        ClearUnitUse()
+        SkipEffectSheet()
+        Dim c As BattleState2 = Nothing
         c.Initialize(2)
         c.SetAnchor(0, 0)
         c.SetSubPhase(5)
         c.SetSlotValue(5, 0)
-        SetField("_controller", c)
+        SetField(battle, "_controller", c)
         grid(0, 0).Reset(6)
         grid(1, 0).Reset(1)
         grid(2, 0).Reset(6)
@@ -51,34 +42,22 @@ Public Class UnitTests
             slots(i).SetPower(5)
         Next
         enemies(0).Kill(0)
-        SetField("_cellGrid", grid)
-        SetField("_activeUnits2", slots)
-        SetField("_activeTemplates", commanders)
-        SetField("_activeUnits", enemies)
+        SetField(battle, "_cellGrid", grid)
+        SetField(battle, "_activeUnits2", slots)
+        SetField(battle, "_activeTemplates", commanders)
+        SetField(battle, "_activeUnits", enemies)
     End Sub
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        GlobalData.ActiveSession = savedSession
-    End Sub
-
-    Private Sub SetField(ByVal name As String, ByVal value As Object)
-        GetType(BattleForm).GetField(name, Hidden).SetValue(battle, value)
-    End Sub
-
-    Private Function Controller() As BattleState2
-        Return CType(GetType(BattleForm).GetField("_controller", Hidden).GetValue(battle), BattleState2)
-    End Function
 
     ''' <summary>Summons pool 0 into slot 1 the way the 召喚 button does.</summary>
     Private Sub Summon()
-        Dim c As BattleState2 = Controller()
+        Dim c As BattleState2 = ControllerOf(battle)
         c.PlaceUnit(grid, slots(1), pool(0), commanders(0))
-        SetField("_controller", c)
+        SetField(battle, "_controller", c)
     End Sub
 
     ''' <summary>A live enemy with hp on the road cell, listed there as the cell's occupant.</summary>
     Private Sub PlaceEnemy(ByVal hp As Integer)
-        Dim template As Unit2
+        Dim template As Unit2 = Nothing
         template.Initialize("Slime", hp, 0, 0, 0, 0, 0, New Integer() {100, 100, 100}, "", 0, New Size(32, 32), New Integer() {0, 0, 0, 0, 0, 0}, 5, 7, 0, 1, -1, -1, 0, 0, New Integer() {})
         enemies(0).CopyFrom(template)
         enemies(0).PlaceAt(New Point(1, 0), "11")
@@ -88,7 +67,7 @@ Public Class UnitTests
     ''' <summary>One step of the player's units.</summary>
     Private Sub Tick(Optional ByVal count As Integer = 1)
         For n As Integer = 1 To count
-            GetType(BattleForm).GetMethod("UpdateUnits", Hidden, Nothing, Type.EmptyTypes, Nothing).Invoke(battle, Nothing)
+            Invoke(battle, "UpdateUnits")
         Next
     End Sub
 
@@ -105,7 +84,7 @@ Public Class UnitTests
         Assert.Equal(New Point() {New Point(1, 0)}, slots(1).GetTargetTiles())
         Dim labels(19) As String
         labels(14) = "攻UP"
-        Assert.Equal(New String() {"攻UP(1)"}, slots(1).GetSkillNames(labels, Controller().Base36Digits))
+        Assert.Equal(New String() {"攻UP(1)"}, slots(1).GetSkillNames(labels, ControllerOf(battle).Base36Digits))
         Assert.Equal("1", slots(1).GetLevelText())
         Assert.Equal(5, slots(1).GetAttack())
     End Sub
@@ -130,14 +109,14 @@ Public Class UnitTests
     Public Sub TrapDownsTheUnitWhichThenNeitherAttacksNorHealsUntilItGetsUp()
         Summon()
         PlaceEnemy(1000)
-        Dim c As BattleState2 = Controller()
+        Dim c As BattleState2 = ControllerOf(battle)
         c.SlotGroup4 = New ChargeCounter() {New ChargeCounter("0,0,150,1")}
-        SetField("_controller", c)
-        GetType(BattleForm).GetMethod("ApplyPlacementEffects", Hidden).Invoke(battle, Nothing)
+        SetField(battle, "_controller", c)
+        Invoke(battle, "ApplyPlacementEffects")
         Assert.Equal(0, slots(1).GetHealth())
         Assert.True(slots(1).HasBuff(0))
         ' A down costs the team 1 plus the unit's speed.
-        Assert.Equal(2, Controller().DefeatCount)
+        Assert.Equal(2, ControllerOf(battle).DefeatCount)
         ' Down level 1 lasts 3000, 10 a step.
         Tick(299)
         Assert.True(slots(1).HasBuff(0))
@@ -150,9 +129,7 @@ Public Class UnitTests
         Assert.True(enemies(0).GetHp() < 1000)
     End Sub
 
-    ''' <summary>
-    ''' StartMove is what the controller's TryTargetCell (not written yet) is to call.
-    ''' </summary>
+    ''' <summary>StartMove as the controller's TryTargetCell starts it (a click's move is in StageLoaderTests).</summary>
     <Fact>
     Public Sub MovingUnitIsListedOnItsCellUntilItArrivesAndThenAimsFromTheNewCell()
         Summon()
@@ -189,7 +166,7 @@ Public Class UnitTests
     Public Sub ClassChangeAddsTheTargetAndRestartsTheLevelKeepingExperience()
         Summon()
         slots(1).AddExperience(3)
-        Dim c As BattleState2 = Controller()
+        Dim c As BattleState2 = ControllerOf(battle)
         c.MoveUnit(grid, slots(1), pool(1), commanders(0))
         Assert.Equal("騎士", slots(1).GetName())
         Assert.Equal(1, slots(1).GetIndex())

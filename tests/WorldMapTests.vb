@@ -1,51 +1,10 @@
 Imports System.IO
-Imports System.Reflection
 
 ''' <summary>
 ''' WorldMapForm.LoadStageEntries over encrypted Setting.sgf and Ranking.sgf files (under Xvfb).
 ''' </summary>
 Public Class WorldMapTests
-    Implements IDisposable
-
-    Private ReadOnly savedSession As GameSettings2 = GlobalData.ActiveSession
-    Private ReadOnly savedDataFolder As String = GameSettings.DataFolder
-    Private ReadOnly savedSettingFile As String = GameSettings.SettingFilePath
-    Private ReadOnly savedRankingFile As String = GameSettings.RankingFilePath
-    Private ReadOnly savedWorldMap As String = GameSettings.WorldMapPath
-    Private ReadOnly savedTracks() As Integer = AudioPlayer.BgmTracks
-
-    Public Sub Dispose() Implements IDisposable.Dispose
-        GlobalData.ActiveSession = savedSession
-        GameSettings.DataFolder = savedDataFolder
-        GameSettings.SettingFilePath = savedSettingFile
-        GameSettings.RankingFilePath = savedRankingFile
-        GameSettings.WorldMapPath = savedWorldMap
-        AudioPlayer.BgmTracks = savedTracks
-    End Sub
-
-    ''' <summary>
-    ''' Writes section/key/value triples encrypted through RecordCache. With copy, the file is copied to
-    ''' a fresh folder so it is read from disk; the stage file stays in RecordCache's memory instead,
-    ''' since a file read of it would be checked against FileList.sgfx.
-    ''' </summary>
-    Private Shared Function WriteSgf(ByVal name As String, ByVal copy As Boolean, ByVal ParamArray sectionKeyValues() As String) As String
-        Dim file As String = Path.Combine(NewFolder(), name)
-        For i As Integer = 0 To sectionKeyValues.Length - 1 Step 3
-            RecordCache.SetValue(sectionKeyValues(i), sectionKeyValues(i + 1), sectionKeyValues(i + 2), file, False)
-        Next
-        RecordCache.SaveEncryptedIni(file)
-        If Not copy Then Return file
-        Dim fresh As String = Path.Combine(NewFolder(), name)
-        IO.File.Copy(file, fresh)
-        Return fresh
-    End Function
-
-    Private Shared Function NewFolder() As String
-        Dim folder As String = Path.Combine(Path.GetTempPath(), "worldmap-" & Guid.NewGuid().ToString("N"))
-        Directory.CreateDirectory(folder)
-        GameSettings.DataFolder = folder
-        Return folder
-    End Function
+    Inherits GameStateTest
 
     <Fact>
     Public Sub ClearsFromRankingOrSettingOpenTheirStagesOnly()
@@ -70,10 +29,10 @@ Public Class WorldMapTests
         End Using
         Using map As New WorldMapForm(Nothing, 0)
             ' init_World_Map sizes stages from the highest stage number on the map
-            GetType(WorldMapForm).GetField("stages", BindingFlags.NonPublic Or BindingFlags.Instance).SetValue(map, New StageRecord(3) {})
+            SetField(map, "stages", New StageRecord(3) {})
             map.LoadStageEntries()
 
-            Dim stages() As StageRecord = DirectCast(GetType(WorldMapForm).GetField("stages", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(map), StageRecord())
+            Dim stages() As StageRecord = Field(Of StageRecord())(map, "stages")
             ' only entries with a score make a ranking line
             Assert.Equal(2, stages(3).Values.Length)
             Assert.Empty(stages(1).Values)
