@@ -80,14 +80,8 @@ Structure TargetInfo
 	''' Starts a text effect, a number or a balloon, with the same countdown and movement.
 	''' </summary>
 	Public Sub Start(ByVal id As Integer, ByVal text As String, ByVal duration As Integer, ByVal origin As Point, ByVal velocity As Point)
-		shareId = id
-		resourceId = 0
+		Start(id, 0, duration, origin, velocity)
 		fileName = text
-		argument = duration
-		manner = duration
-		storePosition = origin
-		displayPosition = origin
-		Me.velocity = velocity
 	End Sub
 
 	Public Sub Clear()
