@@ -175,11 +175,10 @@ Partial Module AudioPlayer
         ' switches when fadeCount is 0. Counts above 60 leave the volume unchanged.
         If currentBgmIndex <> nextBgmIndex Then
             If fadeCount = 0 Then
-                If nextBgmIndex < 0 OrElse nextBgmIndex >= BgmTracks.Length Then
-                    ' An out-of-range next index, such as -1, stops the current track instead of
-                    ' starting a new one.
-                    StopBgm()
-                Else
+                ' The faded track is stopped whatever comes next, so GetPlayingCount no longer
+                ' counts it. An out-of-range next index, such as -1, starts no new track.
+                StopBgm()
+                If nextBgmIndex >= 0 AndAlso nextBgmIndex < BgmTracks.Length Then
                     SetVolume("BGM_" & BgmTracks(nextBgmIndex).ToString.PadLeft(2, "0"c), GlobalData.ActiveSession.BgmVolume)
                 End If
                 currentBgmIndex = nextBgmIndex

@@ -5,15 +5,15 @@ Partial Public Class BattleForm
 #Region "フレームごとの処理"
 
     ''' <summary>
-    ''' Runs at most one scheduled event per call. Kind is matched exactly with String.CompareTo,
+    ''' Runs at most one scheduled event per call. _eventType is matched exactly with String.CompareTo,
     ''' which compares by the current culture, and an unknown kind does nothing.
     ''' </summary>
     Private Sub ProcessEvent()
         If Me._animator.TryGetNextEvent(GlobalData.StartTicks, GlobalData.ActiveSession) Then
             If Me._animator._eventType.CompareTo("Com") = 0 Then
                 Dim msgAlpha As Integer = 0
-                ' This key includes X, so the same text at different X values is cached
-                ' separately. The same key must be used in CommitCache and QueueTextEffect.
+                ' This key includes _unitId, so the same text at different _unitId values is cached
+                ' separately. The same key must be used in StoreCachedImage and QueueTextEffect.
                 If Not TextEffects.HasCache(Me._animator._unitId & "," & Me._animator._text) Then
                     Dim ic As Graphics = TextEffects.CreateCache(New Rectangle(0, 0, 140, 80))
                     Dim isUsingFace As Boolean
@@ -82,23 +82,23 @@ Partial Public Class BattleForm
                         TextEffects.DrawText(ic, "".PadLeft(20 - ShiftJisText.ByteCountShiftJis(ss(2)), " "c) & ss(2), New Font("ＭＳ ゴシック", 9), GameSettings.DarkGrayColor, 6, 35)
                     End If
                     TextEffects.StoreCachedImage(Me._animator._unitId & "," & Me._animator._text)
-                    ' Display time grows by three quarters of Lng for each extra line. With Lng =
+                    ' Display time grows by three quarters of _delayTime for each extra line. With _delayTime =
                     ' 40 and three lines, 40 + 2*40*0.75 = 100. Convert.ToInt32 rounds halves to
-                    ' even, so Lng = 6 with two lines gives 6 + 4 (from 4.5), not 6 + 5.
+                    ' even, so _delayTime = 6 with two lines gives 6 + 4 (from 4.5), not 6 + 5.
                     msgAlpha = Me._animator._delayTime + Convert.ToInt32((ss.Length - 1) * Me._animator._delayTime * 0.75)
                 Else
-                    ' On a cache hit the line count is taken again from Dsc, so the time matches
+                    ' On a cache hit the line count is taken again from _text, so the time matches
                     ' the first showing. The stripped prefix never changes the count because it
                     ' sits inside the first segment.
                     msgAlpha = Me._animator._delayTime + Convert.ToInt32((Split(Me._animator._text, "+").Length - 1) * Me._animator._delayTime * 0.75)
                 End If
-                ' The balloon is cached even when LogDSC is off. Only the queuing depends on it.
+                ' The balloon is cached even when EnableRanking is off. Only the queuing depends on it.
                 If GlobalData.ActiveSession.EnableRanking Then
                     Me._controller.QueueTextEffect(990, Me._animator._unitId & "," & Me._animator._text, msgAlpha, New Point(64, -10), New Point(0, 0), Me._animator._animationIndex)
                 End If
             ElseIf Me._animator._eventType.CompareTo("Unit") = 0 Then
                 Dim unitMsgAlpha As Integer = 0
-                ' Same layout as the Com branch, but keyed by Kind, so one image serves every X.
+                ' Same layout as the Com branch, but keyed by _eventType, so one image serves every _unitId.
                 If Not TextEffects.HasCache(Me._animator._eventType & "," & Me._animator._text) Then
                     Dim ic As Graphics = TextEffects.CreateCache(New Rectangle(0, 0, 140, 80))
                     Dim isUsingFace As Boolean
@@ -148,7 +148,7 @@ Partial Public Class BattleForm
                     unitMsgAlpha = Me._animator._delayTime + Convert.ToInt32((Split(Me._animator._text, "+").Length - 1) * Me._animator._delayTime * 0.75)
                 End If
                 If GlobalData.ActiveSession.EnableRanking Then
-                    ' X gives the horizontal position of this balloon.
+                    ' _unitId gives the horizontal position of this balloon.
                     Me._controller.QueueTextEffect(991, Me._animator._eventType & "," & Me._animator._text, unitMsgAlpha, New Point(Me._animator._unitId, 0), New Point(0, 0), 2)
                 End If
             ElseIf Me._animator._eventType.CompareTo("Enemy") = 0 Then
@@ -183,7 +183,7 @@ Partial Public Class BattleForm
                 Else
                     eneMsgAlpha = Me._animator._delayTime + Convert.ToInt32((Split(Me._animator._text, "+").Length - 1) * Me._animator._delayTime * 0.75)
                 End If
-                ' The balloon attaches to the first active unit of wave X. If there is none,
+                ' The balloon attaches to the first active unit of wave _unitId. If there is none,
                 ' nothing is queued, although the image stays cached.
                 For i = 0 To Me._activeUnits.Length - 1
                     If Me._activeUnits(i).IsAlive() AndAlso Me._activeUnits(i).GetRewardValue() = Me._animator._unitId Then
@@ -260,12 +260,12 @@ Partial Public Class BattleForm
                     Me._controller.QueueTextEffect(990, Me._animator._eventType & "," & Me._animator._text, msgAlpha, New Point(Me._animator._unitId, Me._animator._amount), New Point(0, 0), 2)
                 End If
             ElseIf Me._animator._eventType.CompareTo("Quake") = 0 Then
-                ' X is passed straight through as the argument for the screen shake and sound.
+                ' _unitId is passed straight through as the argument for the screen shake and sound.
                 Me._controller.PlayHitSound(Me._animator._unitId)
             ElseIf Me._animator._eventType.CompareTo("H") = 0 Then
                 Me.OccurHiddenEvent(Me._animator._unitId)
             ElseIf Me._animator._eventType.CompareTo("EnemyReborn") = 0 Then
-                ' Only the first active unit of wave X is revived.
+                ' Only the first active unit of wave _unitId is revived.
                 For ipp = 0 To Me._activeUnits.Length - 1
                     If Me._activeUnits(ipp).IsAlive() AndAlso Me._activeUnits(ipp).GetRewardValue() = Me._animator._unitId Then
                         Me._activeUnits(ipp).ResolveAction(Me._controller, Me._cellGrid, Me._baseTemplates)
@@ -273,7 +273,7 @@ Partial Public Class BattleForm
                     End If
                 Next ipp
             ElseIf Me._animator._eventType.CompareTo("EnemyRebornAll") = 0 Then
-                ' Every active unit of wave X is revived.
+                ' Every active unit of wave _unitId is revived.
                 For ipp = 0 To Me._activeUnits.Length - 1
                     If Me._activeUnits(ipp).IsAlive() AndAlso Me._activeUnits(ipp).GetRewardValue() = Me._animator._unitId Then
                         Me._activeUnits(ipp).ResolveAction(Me._controller, Me._cellGrid, Me._baseTemplates)
@@ -282,10 +282,10 @@ Partial Public Class BattleForm
             ElseIf Me._animator._eventType.CompareTo("EnemyKillAll") = 0 Then
                 For ipp = 0 To Me._activeUnits.Length - 1
                     If Me._activeUnits(ipp).IsAlive() Then
-                        ' X = -1 targets all active units, and any other value targets one wave
+                        ' _unitId = -1 targets all active units, and any other value targets one wave
                         ' only.
                         If Me._animator._unitId = -1 OrElse Me._animator._unitId = Me._activeUnits(ipp).GetRewardValue() Then
-                            ' The effect size is chosen by MaxHp: below 100000, below 1000000, or
+                            ' The effect size is chosen by GetMaxHp: below 100000, below 1000000, or
                             ' above that.
                             If Me._activeUnits(ipp).GetMaxHp() < 100000 Then
                                 ' The effect is queued at the unit's position before the unit is
@@ -297,7 +297,7 @@ Partial Public Class BattleForm
                                 Me._controller.QueueEffect(105, 0, 7, Me._activeUnits(ipp).GetAimPoint(), New Point(0, 0), 2)
                             End If
                             ' Deals exactly the current HP, so the unit drops to zero regardless
-                            ' of defence rules inside TakeDamage.
+                            ' of defence rules inside TakeFlatDamage.
                             Me._activeUnits(ipp).TakeFlatDamage(Me._activeUnits(ipp).GetHp())
                             Me._cellGrid(Me._activeUnits(ipp).GetColumn(), Me._activeUnits(ipp).GetRow()).RemoveOccupant(Me._activeUnits(ipp))
                         End If
@@ -311,14 +311,14 @@ Partial Public Class BattleForm
                     Me._turnCount = 1
                 End If
             ElseIf Me._animator._eventType.CompareTo("WaveEnd") = 0 Then
-                ' Ends the wave when X matches _gridWidth or is -1. Any other X is ignored.
+                ' Ends the wave when _unitId matches _gridWidth or is -1. Any other _unitId is ignored.
                 If Me._gridWidth = Me._animator._unitId OrElse Me._animator._unitId = -1 Then
                     Me._entryIndex = Me._savedLines.Length - 1
                     Me._deaths = -1
                     Me._turnCount = 1
                 End If
             ElseIf Me._animator._eventType.CompareTo("↑TeamBUnit") = 0 Then
-                ' Cached by Kind alone, so the width of _panelSlot1 at the first draw is kept.
+                ' Cached by _eventType alone, so the width of _panelSlot1 at the first draw is kept.
                 If Not TextEffects.HasCache(Me._animator._eventType) Then
                     Dim ic As Graphics = TextEffects.CreateCache(New Rectangle(0, 0, Me._panelSlot1.Bounds.Width, 50))
                     For i = 0 To 4
@@ -362,11 +362,11 @@ Partial Public Class BattleForm
             ElseIf Me._animator._eventType.CompareTo("↓EnemyRoad") = 0 Then
                 If Not TextEffects.HasCache(Me._animator._eventType) Then
                     Dim ic As Graphics = TextEffects.CreateCache(New Rectangle(0, 0, Me._gameWindow.Bounds.Width, Me._gameWindow.Bounds.Height))
-                    ' Cached once by Kind, so the markers show the road directions at the first
+                    ' Cached once by _eventType, so the markers show the road directions at the first
                     ' draw, not any later changes.
                     For j = 0 To Me._cellGrid.GetLength(1) - 1
                         For i = 0 To Me._cellGrid.GetLength(0) - 1
-                            ' RoadDirection 1 to 4 map to up, right, down and left arrows, and 5
+                            ' GetTerrain 1 to 4 map to up, right, down and left arrows, and 5
                             ' to a ring. Other values draw nothing.
                             If Me._cellGrid(i, j).GetTerrain() = 4 Then
                                 TextEffects.DrawTwoToneOutlinedText(ic, "←", New Font("ＭＳ ゴシック", 20), Color.White, Color.Red, i * 32, j * 32)

@@ -342,16 +342,10 @@ Partial Public Class BattleForm
 
     ''' <summary>
     ''' The battle's controls are the canvas clicks and the speed key, both stopped by
-    ''' _isInputBlocked. Turning them off, when a battle ends, also drops the speed back to the
-    ''' first entry (one step per slot), so the result screen and the closing fade run at normal
-    ''' speed.
+    ''' _isInputBlocked; they are turned off when a battle ends.
     ''' </summary>
     Private Sub SetControlsEnabled(ByVal enabled As Boolean)
         Me._isInputBlocked = Not enabled
-        If Not enabled Then
-            Me._highScore = 0
-            Me._coins = 1
-        End If
     End Sub
 
 #End Region
@@ -1009,7 +1003,7 @@ Partial Public Class BattleForm
                                             Me._controller.PlaceUnit(Me._cellGrid, Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())), Me._activeTemplates(Me._controller.GetSlotValue(7)))
                                     End Select
 
-                                    ' Each unit ID is added to UsedUnitIds only once, and the
+                                    ' Each unit ID is added to UsedUnitNumbers only once, and the
                                     ' array is kept sorted after each addition.
                                     If Array.IndexOf(GlobalData.ActiveSession.UsedUnitNumbers, Me._controller.GetRowsB()(Me._controller.GetSubIndex())) = -1 Then
                                         ReDim Preserve GlobalData.ActiveSession.UsedUnitNumbers(GlobalData.ActiveSession.UsedUnitNumbers.Length)

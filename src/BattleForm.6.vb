@@ -351,7 +351,7 @@ Partial Public Class BattleForm
 
                                 ' Each flag picks a column of _mapTiles: flag 3 uses 3, flag 4
                                 ' uses 2, flag 1 uses 1 and flag 0 uses 0. The row is the
-                                ' unit's grade, so GetGrade must be a valid row.
+                                ' unit's grade, so GetHits must be a valid row.
                                 If _activeUnits2(unitId).HasBuff(3) Then
                                     TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetHits(), 3), New Point(drawX - 2, drawY - 7))
                                 End If
@@ -500,7 +500,7 @@ Partial Public Class BattleForm
 
                                 End If
 
-                                ' The enemy ring is centred on GetCenter, offset by -24 and
+                                ' The enemy ring is centred on GetAimPoint, offset by -24 and
                                 ' -30. The alive test ensures the kind, direction and frame
                                 ' used below were set for this enemy. A selected enemy shows
                                 ' its HP gauge even when ShowGauge is off.

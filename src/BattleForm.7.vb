@@ -508,7 +508,7 @@ Partial Public Class BattleForm
                     TextEffects.DrawTexture(as橋, _startTile, New Drawing.Point(hx_width上限 + i示標X + width_space, hx_height上限 + w行数 * i不能_標記 - 1))
                     ' Defence values use three ranges. 0 and above are shown as is. -1 to -999 are
                     ' shown as their absolute value in green. -1000 and below are shown as -value
-                    ' - 1000 in pink, so -25 shows green 25 and -1030 shows pink 30. GetDefenses
+                    ' - 1000 in pink, so -25 shows green 25 and -1030 shows pink 30. GetElementRates
                     ' must hold at least three entries.
                     Dim x防御力差引値 As Integer = _activeUnits(temp_j地点).GetElementRates()(0)
                     Dim as_色 As Drawing.SolidBrush

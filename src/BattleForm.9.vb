@@ -54,7 +54,7 @@ Partial Public Class BattleForm
         Next
         Me._pathKey = RecordCache.GetValue("ItemName", "StatusGold", "Gold", worldMapFile)
 
-        ' Enemy ability labels, in the slot order of Unit2.ParseAbilities (狩 防 再 回 気 瘴 脆 鈍 封 産).
+        ' Enemy ability labels, in the slot order of Unit2.ParseAbilities (狩 防 瘴 脆 鈍 封 気 再 回 産).
         Me._leftovers = New String() {"狩人", "防御", "瘴気", "脆化", "鈍足", "封技", "気絶", "再生", "回復", "召喚"}
         ' Enemy statuses 1, 2, 0 and 3 in the enemy panel.
         Me._pointText = " 毒  Lv:"

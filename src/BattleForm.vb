@@ -152,7 +152,7 @@ Partial Public Class BattleForm
         For i As Integer = 0 To GlobalData.ActiveSession.TeamComrades.Length - 1
             Dim teamId As Integer = GlobalData.ActiveSession.TeamComrades(i)
             For id As Integer = 0 To 4
-                ' This assumes _activeUnits2 holds five slots for each entry of TeamIds.
+                ' This assumes _activeUnits2 holds five slots for each entry of TeamComrades.
                 Dim unitSlot As Integer = i * 5 + id
                 If _activeUnits2(unitSlot).IsDeployed Then
                     Dim unitIndex As Integer = _activeUnits2(unitSlot).GetIndex

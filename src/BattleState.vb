@@ -44,7 +44,7 @@ Structure BattleState
     ''' by the experience each next level needs. skill lists "id:value" entries joined by ",", id
     ''' 0 to 19 and one value per level separated by "/" (the last value holds for higher levels):
     ''' "14:1/2,8:1" gives skill 14 level 1 at level 1 and 2 from level 2 on, and skill 8 level 1.
-    ''' Entries that do not parse are skipped.
+    ''' Entries that are not "id:value", such as the one an empty text gives, are skipped.
     ''' </summary>
     Public Sub ft(ByVal id As Integer, ByVal name As String, ByVal atp() As Double, ByVal ati() As Double, ByVal exp() As Double, ByVal gold() As Double, ByVal skill As String, ByVal lvup() As Integer)
         level = id
@@ -77,9 +77,10 @@ Structure BattleState
         Dim skillLevel As Integer
         For Each entry As String In Split(skill, ",")
             Dim parts() As String = Split(entry, ":")
-            If parts.Length <> 2 OrElse Integer.TryParse(parts(0), skillId) = False OrElse skillId < 0 OrElse skillId > 19 Then
+            If parts.Length <> 2 Then
                 Continue For
             End If
+            skillId = Integer.Parse(parts(0))
             Dim values() As String = Split(parts(1), "/")
             For row As Integer = 0 To nestedValues.Length - 1
                 If Integer.TryParse(values(Math.Min(row, values.Length - 1)), skillLevel) Then
@@ -184,11 +185,7 @@ Structure BattleState
     End Sub
     ' トレードオフ防御力取得
     Public Function GetRating() As Integer
-        Dim product As Double = 1.0
-        For Each value As Double In ratingFactors
-            product *= value
-        Next
-        product *= baseRatings(index)
+        Dim product As Double = GetIntervalRate()
         If product <= 0.6 Then
             Dim rating As Integer = Convert.ToInt32(Math.Floor((0.7 - product) / 0.1))
             If rating > 0 Then

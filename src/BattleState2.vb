@@ -1951,7 +1951,7 @@ Friend Structure BattleState2
         '見つかればいらないが見つからない場合は登録
         If Array.IndexOf(GlobalData.ActiveSession.UsedUnitNumbers, unit.GetIndex()) = -1 Then
 
-            ' VisitedIds holds each id once and stays sorted, because an id is appended only
+            ' UsedUnitNumbers holds each id once and stays sorted, because an id is appended only
             ' when absent and the whole array is then re-sorted.
             ReDim Preserve GlobalData.ActiveSession.UsedUnitNumbers(GlobalData.ActiveSession.UsedUnitNumbers.Length)
             GlobalData.ActiveSession.UsedUnitNumbers(GlobalData.ActiveSession.UsedUnitNumbers.Length - 1) = unit.GetIndex()

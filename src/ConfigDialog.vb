@@ -158,9 +158,9 @@ Partial Public Class ConfigDialog
     End Sub
 
     ''' <summary>
-    ''' コントロールの値を設定に保存する
+    ''' コントロールの値を設定に保存し、OK で閉じる
     ''' </summary>
-    ''' <param name="closeDialog">True なら OK で閉じる</param>
+    ''' <param name="closeDialog">決定の呼び出し形 TB_Enter(True) のための引数（値によらず閉じる）</param>
     ''' <remarks></remarks>
     Private Sub TB_Enter(ByVal closeDialog As Boolean)
 
@@ -196,10 +196,8 @@ Partial Public Class ConfigDialog
 
         GlobalData.ActiveSession = conf
 
-        If closeDialog Then
-            Me.DialogResult = System.Windows.Forms.DialogResult.OK
-            Me.Close()
-        End If
+        Me.DialogResult = System.Windows.Forms.DialogResult.OK
+        Me.Close()
 
     End Sub
 

@@ -69,7 +69,6 @@ Module GlobalData
         Dim response As System.Net.HttpWebResponse = Nothing
         Try
             request = CType(System.Net.WebRequest.Create(SiteUrl), System.Net.HttpWebRequest)
-            request.Proxy = System.Net.WebRequest.DefaultWebProxy
             request.Timeout = 5000
             response = CType(request.GetResponse(), System.Net.HttpWebResponse)
             IsSiteReachable = (response.StatusCode = System.Net.HttpStatusCode.OK)
@@ -82,14 +81,6 @@ Module GlobalData
     End Function
 
     ''' <summary>
-    ''' The network setting was on at start-up: the site is checked (hz), so CanSubmitRanking
-    ''' answers from a real request until the next check (the config dialog, the help or ranking page).
-    ''' </summary>
-    Public Sub EnableExtraMode()
-        hz()
-    End Sub
-
-    ''' <summary>
     ''' Whether the online ranking may be offered: the result of the last site check, without a
     ''' new request.
     ''' </summary>
@@ -98,14 +89,11 @@ Module GlobalData
     End Function
 
     ''' <summary>
-    ''' A hit-chance (interval) text such as "2.5" as hundredths, 250. A text that is not a number
-    ''' gives 0.
+    ''' A hit-chance (interval) text such as "2.5" as hundredths, 250. The text is read with the
+    ''' invariant culture, so the decimal point is "." whatever the system's culture.
     ''' </summary>
     Public Function hz(ByVal text As String) As Integer
-        Dim value As Double
-        If Double.TryParse(text, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, value) = False Then
-            Return 0
-        End If
+        Dim value As Double = Double.Parse(text, Globalization.CultureInfo.InvariantCulture)
         Return CInt(Math.Round(value * 100))
     End Function
 

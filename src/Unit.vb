@@ -414,16 +414,12 @@ Partial Friend Structure Unit
     End Function
 
     ''' <summary>
-    ''' The hit chance is scaled by atk() and 20% per curse level, rounded up, divided by 100, then
-    ''' rounded by CInt (250 gives 2). The return value is at least 1, while _hitChance keeps the
-    ''' unclamped value.
+    ''' The hit chance is scaled by state.GetIntervalRate() and 20% per curse level (GetIntervalRate),
+    ''' rounded up, divided by 100, then rounded by CInt (250 gives 2). The return value is at least
+    ''' 1, while _hitChance keeps the unclamped value.
     ''' </summary>
     Public Function ComputeHitChance(ByVal state As BattleState) As Integer
-        If _buffLevels(3) > 0 Then
-            _hitChance = CInt(Math.Ceiling(_hitChances(0) * state.GetIntervalRate() * (1 + _buffLevels(3) * 0.2)) / 100)
-        Else
-            _hitChance = CInt(Math.Ceiling(_hitChances(0) * state.GetIntervalRate()) / 100)
-        End If
+        _hitChance = CInt(Math.Ceiling(_hitChances(0) * state.GetIntervalRate() * GetIntervalRate()) / 100)
         If _hitChance <= 0 Then
             Return 1
         End If
@@ -750,12 +746,10 @@ Partial Friend Structure Unit
         _rateScale = 1 + GetTotal(13) * 0.2
         Dim targets As New List(Of Point)
         For Each cell As Point In GetMoveCells(GetPosition())
-            If cell.X < tiles.GetLength(0) AndAlso cell.Y < tiles.GetLength(1) Then
-                Select Case tiles(cell.X, cell.Y).GetTerrain()
-                    Case 1, 2, 3, 4, 5
-                        targets.Add(cell)
-                End Select
-            End If
+            Select Case tiles(cell.X, cell.Y).GetTerrain()
+                Case 1, 2, 3, 4, 5
+                    targets.Add(cell)
+            End Select
         Next
         _waypoints = targets.ToArray()
     End Sub
@@ -900,7 +894,7 @@ Partial Friend Structure Unit
     End Function
 
     ''' <summary>
-    ''' The unit's own interval factor: 20% more per slow level (buff 3), as ComputeHitChance.
+    ''' The unit's own interval factor: 20% more per slow level (buff 3). ComputeHitChance scales by it.
     ''' </summary>
     Public Function GetIntervalRate() As Double
         If _buffLevels(3) > 0 Then

@@ -312,7 +312,6 @@ Friend Partial Structure Unit2
     ''' </summary>
     Public Function ResolveAction(ByVal state As BattleState2, ByRef tiles As Tile2(,), ByVal units() As Unit2) As Boolean
         Dim result As Boolean
-        Dim direction As Integer = ActionType
         If _partnerIndex >= 0 Then
             state.QueueEffect(123, 0, 10, GetAimPoint(), New Point(0, 0), 2)
             Dim pos As Point = GetPosition()
@@ -320,7 +319,7 @@ Friend Partial Structure Unit2
             ' Still listed in its cell, so it leaves before being added again below.
             tiles(pos.X, pos.Y).RemoveOccupant(Me)
             CopyFrom(units(_partnerIndex))
-            Dim key As String = direction & tiles(pos.X, pos.Y).GetTerrain()
+            Dim key As String = ActionType & tiles(pos.X, pos.Y).GetTerrain()
             PlaceAt(pos, key)
             If ratio >= 0.5 Then
                 ActionType = Integer.Parse(key.Substring(1, 1))

@@ -34,7 +34,7 @@ Public Class WorldMapForm
     Private backgrounds() As TextEffects.CachedTexture  'stage backgrounds
     Private stages() As StageRecord            'information of each stage
     ''' <summary>
-    ''' Stage numbers parsed from this area's keys in vt.
+    ''' Stage numbers parsed from this area's keys in UnlockedStages.
     ''' </summary>
     Private openStages() As Integer            'opened stages of this area
     Private clearedStages() As Integer         'stages of this area cleared with ☆
@@ -319,12 +319,7 @@ Public Class WorldMapForm
 
         ' One redraw slot per configured frame; the constructor keeps TimeLimit within 1..30.
         ReDim GlobalData.ActiveSession.Flags(GlobalData.ActiveSession.TimeLimit - 1)
-        fpsFrameMilliseconds = 1000 / GlobalData.ActiveSession.TimeLimit
 
-        frameWatch.Reset()
-        frameWatch.Start()
-        fpsWatch.Reset()
-        fpsWatch.Start()
         ' Stopped, not reset; CheckTimer_Tick restarts it and zeros the counters.
         counterWatch.Stop()
     End Sub
@@ -334,7 +329,7 @@ Public Class WorldMapForm
         'Advance the frame animation
         If frameWatch.IsRunning = False Then Exit Sub
         Dim battle As BattleForm
-        ' Once a full second has passed, every wc slot is cleared and the stopwatch restarts,
+        ' Once a full second has passed, every OtherFlags slot is cleared and the stopwatch restarts,
         ' so slot numbers always count from the start of the current second.
         If frameWatch.ElapsedMilliseconds >= 1000 Then
             For i As Integer = 0 To GlobalData.ActiveSession.OtherFlags.Length - 1
@@ -345,7 +340,7 @@ Public Class WorldMapForm
         Else
             ' Slot index of the current frame within this second: elapsed milliseconds divided
             ' by the frame length, rounded to the nearest slot. Each handled slot is marked in
-            ' wc, so a tick that lands in an already handled slot does nothing.
+            ' OtherFlags, so a tick that lands in an already handled slot does nothing.
             Dim frame As Integer = Convert.ToInt32(frameWatch.ElapsedMilliseconds / frameMilliseconds)
             ' Only slots 0 to 29 are processed. A frame index of 30 or more late in the second
             ' is dropped until the reset.
@@ -396,7 +391,7 @@ Public Class WorldMapForm
                                 fadingToBattle = False
                                 fadingToBlack = False
                                 Try
-                                    ' The window position is kept in the session unless vr is
+                                    ' The window position is kept in the session unless UseSavedPosition is
                                     ' set, the same rule used when returning to the title.
                                     If GlobalData.ActiveSession.UseSavedPosition = False Then GlobalData.ActiveSession.WindowLocation = Me.Location
                                     ' Stopping both stopwatches halts this form's frame
@@ -446,8 +441,8 @@ Public Class WorldMapForm
             fpsWatch.Reset()
             fpsWatch.Start()
         Else
-            ' FPS slots are 1000 / vl ms long. With vl = 20 each slot is 50 ms, so at most 20
-            ' redraws happen per second. wb marks the slots already drawn and is cleared each
+            ' FPS slots are 1000 / TimeLimit ms long. With TimeLimit = 20 each slot is 50 ms, so at most 20
+            ' redraws happen per second. Flags marks the slots already drawn and is cleared each
             ' second.
             Dim frame As Integer = Convert.ToInt32(fpsWatch.ElapsedMilliseconds / fpsFrameMilliseconds)
 
@@ -496,7 +491,7 @@ Public Class WorldMapForm
         System.Threading.Thread.Sleep(600)
         SpsTimer.Enabled = True
         TimerFPS.Enabled = True
-        ' CheckTimer, which keeps the per-second frame and redraw counts, runs only when vm is
+        ' CheckTimer, which keeps the per-second frame and redraw counts, runs only when EnableBonus is
         ' set.
         If GlobalData.ActiveSession.EnableBonus Then
             CheckTimer.Enabled = True
@@ -632,7 +627,7 @@ Public Class WorldMapForm
             'Only if the stage exists
             If stages(stageNo).Title.Length > 0 Then
                 ' StageUnLock lists keys that are added as they are to the open list once this
-                ' stage is cleared. vv also receives this list when the stage is chosen.
+                ' stage is cleared. ExtraStrings also receives this list when the stage is chosen.
                 stages(stageNo).Sections = Split(RecordCache.GetValue(stageNo.ToString.PadLeft(2, "0"c), "StageUnLock", "0", stageFilePath), ",")
                 stages(stageNo).Number = stageNo
 
@@ -688,7 +683,7 @@ Public Class WorldMapForm
                     'クリア済みなら、そこから新しく開かれるステージを開く
                     If GlobalData.ActiveSession.ClearedStages.IndexOf(stageKey) > -1 Then
                         ' A clear found now, or one recorded earlier, opens every stage listed
-                        ' in StageUnLock. The IndexOf checks keep vt free of duplicates.
+                        ' in StageUnLock. The IndexOf checks keep UnlockedStages free of duplicates.
                         For Each unlockKey As String In stages(stageNo).Sections
                             If GlobalData.ActiveSession.UnlockedStages.IndexOf(unlockKey) = -1 Then
                                 GlobalData.ActiveSession.UnlockedStages.Add(unlockKey)
@@ -808,7 +803,7 @@ Public Class WorldMapForm
         ' back to the title.
         LoadStageSettings()
 
-        ' Values of 30 or more, and 0 or less, become 30, so vl stays in 1..30 and an FPS slot
+        ' Values of 30 or more, and 0 or less, become 30, so TimeLimit stays in 1..30 and an FPS slot
         ' lasts between 33.3 and 1000 ms.
         If GlobalData.ActiveSession.TimeLimit >= 30 OrElse GlobalData.ActiveSession.TimeLimit <= 0 OrElse GlobalData.ActiveSession.TimeLimit.ToString.Length = 0 Then
             GlobalData.ActiveSession.TimeLimit = 30
@@ -947,7 +942,7 @@ Public Class WorldMapForm
                         'Commander assignment
                         If selector.TestWidgetHit(4, pt) Then
                             ' Widgets 4 to 6 are squads A to C and set sub-phases 5 to 7, so
-                            ' the sub-phase minus 5 is the squad's slot in vy.
+                            ' the sub-phase minus 5 is the squad's slot in TeamComrades.
                             selector.SetSubPhase(5)
                         ElseIf selector.TestWidgetHit(5, pt) Then
                             selector.SetSubPhase(6)
@@ -1309,7 +1304,7 @@ Public Class WorldMapForm
             '----------------------------------------------------------------------------------------------
             Dim unitNo As Integer = GlobalData.ActiveSession.TeamComrades(squad)
 
-            ' unitNo, taken from vy, indexes both commanders and TileRecords, so every vy
+            ' unitNo, taken from TeamComrades, indexes both commanders and TileRecords, so every TeamComrades
             ' entry has to stay below the commander count.
             Dim baseX As Integer = panel.X + 18
             Dim baseY As Integer = panel.Y + 15

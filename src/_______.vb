@@ -323,16 +323,12 @@ Module TextEffects
         Return 文字参照.ContainsKey(鍵)
     End Function
     ''' <summary>
-    ''' Draws the image under 鍵 at 枠's corner, unscaled and cut to 枠's size. Returns False, drawing
-    ''' nothing, when the key holds no image.
+    ''' Draws the image under 鍵 at 枠's corner, unscaled (DrawText). Returns False, drawing nothing,
+    ''' when the key holds no image.
     ''' </summary>
     Public Function DrawCachedImage(ByRef 画面 As System.Drawing.Graphics, ByVal 鍵 As String, ByVal 枠 As Rectangle) As Boolean
         If 文字参照.ContainsKey(鍵) = False Then Return False
-        Dim 文字文庫 As CachedTexture = CType(文字参照(鍵), CachedTexture)
-        文字表示(鍵) = GlobalData.StartTicks
-        画面.TranslateTransform(枠.X, 枠.Y)
-        画面.FillRectangle(文字文庫.Brush, New Rectangle(0, 0, Math.Min(枠.Width, 文字文庫.Width), Math.Min(枠.Height, 文字文庫.Height)))
-        画面.TranslateTransform(-枠.X, -枠.Y)
+        DrawText(画面, 鍵, 枠.Location)
         Return True
     End Function
     ''' <summary>

@@ -101,8 +101,13 @@ Public Class AudioPlayerTests
         Assert.DoesNotContain(LogLines(), Function(l) l.Contains("BGM_04"))
         Frames(1)
         Dim lines As String() = LogLines()
+        Assert.Contains("stop BGM_03 => 0", lines)
         Assert.Contains("setaudio BGM_04 volume to 600 => 0", lines)
         Assert.Contains("play BGM_04 from 0 => 0", lines)
+        ' The faded track was stopped, so a later fade to silence leaves nothing playing.
+        AudioPlayer.PlayBgm(-1)
+        Frames(61)
+        Assert.Equal(0, AudioPlayer.GetPlayingCount())
     End Sub
 
     <Fact>

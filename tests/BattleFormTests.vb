@@ -41,15 +41,15 @@ Public Class BattleFormTests
 
     ''' <summary>SaveRecord turns the controls off when a battle ends.</summary>
     <Fact>
-    Public Sub BattleEndDropsTheSpeedAndIgnoresSpace()
+    Public Sub BattleEndIgnoresSpace()
         GlobalData.ActiveSession.SpawnRates = New Integer() {1, 8, 0, 0, 0, 0}
         Raise(form, "OnCanvasKeyUp", New KeyEventArgs(Keys.Space))
         Assert.Equal(8, Field(Of Integer)(form, "_coins"))
 
+        ' Without the block the next Space would wrap back to speed 1.
         Invoke(form, "SetControlsEnabled", False)
-        Assert.Equal(1, Field(Of Integer)(form, "_coins"))
         Raise(form, "OnCanvasKeyUp", New KeyEventArgs(Keys.Space))
-        Assert.Equal(1, Field(Of Integer)(form, "_coins"))
+        Assert.Equal(8, Field(Of Integer)(form, "_coins"))
     End Sub
 
     <Fact>

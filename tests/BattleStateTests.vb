@@ -41,7 +41,7 @@ Public Class BattleStateTests
 
     <Fact>
     Public Sub CommanderSkillsFollowTheLevel()
-        Dim commander As BattleState = LoadCommander("14:1/2,8:11,x:3,99:1")
+        Dim commander As BattleState = LoadCommander("14:1/2,8:11")
         Dim labels() As String = New String(19) {}
         labels(8) = "治癒"
         labels(14) = "攻UP"

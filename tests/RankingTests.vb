@@ -22,7 +22,7 @@ Public Class RankingTests
         probe.Stop()
         site = New RankingStub.RankingServer(port, store)
         site.Start()
-        WebRequest.DefaultWebProxy = New WebProxy("http://127.0.0.1:" & port & "/")
+        WebRequest.DefaultWebProxy = New WebProxy(IPAddress.Loopback.ToString(), port)
     End Sub
 
     Public Overrides Sub Dispose()
@@ -88,7 +88,7 @@ Public Class RankingTests
     Public Sub SiteCheckFollowsTheStandIn()
         Assert.True(GlobalData.hz())
         site.Stop()
-        GlobalData.EnableExtraMode()
+        GlobalData.hz()
         Assert.False(GlobalData.CanSubmitRanking())
         Assert.False(GlobalData.hz())
     End Sub

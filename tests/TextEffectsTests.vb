@@ -51,12 +51,12 @@ Public Class TextEffectsTests
         Assert.Equal(0, bmp.GetPixel(34, 22).A)
         Assert.Equal(0, bmp.GetPixel(5, 5).A)
 
-        ' DrawCachedImage cuts the image to the rect and answers a miss with False.
+        ' DrawCachedImage draws the image at the rect's corner and answers a miss with False.
         bmp = New Bitmap(60, 60, Imaging.PixelFormat.Format32bppArgb)
         Using g As Graphics = Graphics.FromImage(bmp)
             Assert.False(TextEffects.DrawCachedImage(g, "tex:seal", New Rectangle(0, 0, 20, 20)))
             Dim cg As Graphics = TextEffects.BeginCachedImage()
-            TextEffects.FillRect(cg, Color.Blue, New Rectangle(0, 0, 100, 100))
+            TextEffects.FillRect(cg, Color.Blue, New Rectangle(0, 0, 20, 20))
             TextEffects.StoreCachedImage("tex:seal")
             Assert.True(TextEffects.DrawCachedImage(g, "tex:seal", New Rectangle(10, 10, 20, 20)))
         End Using

@@ -2,15 +2,15 @@
 ''' The player's unit (Unit) as the battle runs it: summoned from a pool entry and changed in class
 ''' by the controller's PlaceUnit and MoveUnit, stepped by BattleForm.UpdateUnits and hit by a trap
 ''' cell through BattleForm.ApplyPlacementEffects. Those two are Private, so they are reached by
-''' reflection on a bare BattleForm holding only what they read. The map is one row: the
-''' deployment cells (0, 0) and (2, 0), each followed by a road cell; an enemy that never moves is
-''' placed at (1, 0).
+''' reflection on a bare BattleForm holding only what they read. The map has the stages' 18 x 18
+''' cells, all unusable ground but the top row's first four: the deployment cells (0, 0) and (2, 0),
+''' each followed by a road cell; an enemy that never moves is placed at (1, 0).
 ''' </summary>
 Public Class UnitTests
     Inherits GameStateTest
 
     Private ReadOnly battle As BattleForm = BareBattleForm()
-    Private ReadOnly grid(3, 0) As Tile2
+    Private ReadOnly grid(17, 17) As Tile2
     Private ReadOnly slots(4) As Unit
     Private ReadOnly pool(1) As Unit
     Private ReadOnly commanders(0) As BattleState
@@ -25,6 +25,11 @@ Public Class UnitTests
         c.SetSubPhase(5)
         c.SetSlotValue(5, 0)
         SetField(battle, "_controller", c)
+        For y As Integer = 0 To 17
+            For x As Integer = 0 To 17
+                grid(x, y).Reset(-1)
+            Next
+        Next
         grid(0, 0).Reset(6)
         grid(1, 0).Reset(1)
         grid(2, 0).Reset(6)

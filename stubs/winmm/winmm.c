@@ -8,15 +8,17 @@
  * result, to the file named by the environment variable WINMM_LOG (no log when it is unset),
  * so a run shows what the game played.
  *
- * Commands understood (the ones AudioPlayer sends):
- *   open "<path>" type MPEGVideo alias <a>   missing file: 275, not a WAV file: 296
- *   setaudio <a> volume to <n>               n is 0 to 1000
- *   status <a> mode|volume|length            the answer is written into the return buffer
- *   play <a> [from <ms>]                     "playing" for the rest of the file's length,
- *                                            read from its WAV header, then "stopped"
- *   stop <a>                                 "stopped", keeping the position
+ * Commands understood, exactly the ones AudioPlayer sends:
+ *   open "<path>" type MPEGVideo alias <a>   missing file: 275, not a WAV file: 296,
+ *                                            alias already open: 289
+ *   setaudio <a> volume to <n>               n is 0 to 1000 (else 282; not a number: 270)
+ *   status <a> mode                          "playing" or "stopped", written into the return buffer
+ *   play <a> from 0                          "playing" for the file's length, read from its WAV
+ *                                            header, then "stopped"
+ *   stop <a>                                 "stopped"
  *   close <a>                                forgets the alias
- * An alias that is not open gives 263, as winmm does. Backslashes in paths are read as '/'.
+ * Any other verb gives 261 and any other keyword 259. An alias that is not open gives 263, as
+ * winmm does. Backslashes in paths are read as '/'.
  * Mono passes the strings as UTF-8 (CharSet Auto/Ansi), so they are plain char strings here.
  */
 #include <ctype.h>
@@ -45,8 +47,7 @@ typedef struct {
     char alias[128];
     long length_ms;  /* from the WAV header */
     long volume;     /* 0..1000, MCI's scale */
-    int playing;     /* play was sent and no stop since */
-    long position;   /* position in ms while not playing, or where play started */
+    int playing;     /* play was sent, no stop since and the file has not run out */
     long started;    /* clock at play */
 } Device;
 
@@ -67,19 +68,6 @@ static Device *find(const char *alias)
         if (strcasecmp(devices[i].alias, alias) == 0)
             return &devices[i];
     return NULL;
-}
-
-/* Updates a playing device whose file has run out, and gives its position. */
-static long position_of(Device *d)
-{
-    if (d->playing) {
-        long pos = d->position + (now_ms() - d->started);
-        if (pos < d->length_ms)
-            return pos;
-        d->playing = 0;
-        d->position = d->length_ms;
-    }
-    return d->position;
 }
 
 /* Next word of the command; a quoted word loses its quotes. NULL at the end. */
@@ -144,28 +132,28 @@ static long wav_length(FILE *f)
     return -1;
 }
 
+/* open "<path>" type <type> alias <a> */
 static int do_open(char *rest)
 {
     int unclosed = 0;
-    char *path = next_word(&rest, &unclosed), *word, *alias = NULL;
+    char *path = next_word(&rest, &unclosed);
     if (unclosed)
         return MCIERR_NO_CLOSING_QUOTE;
     if (!path)
         return MCIERR_MISSING_PARAMETER;
-    while ((word = next_word(&rest, &unclosed)) != NULL) {
-        if (strcasecmp(word, "alias") == 0) {
-            alias = next_word(&rest, &unclosed);
-            if (!alias)
-                return MCIERR_MISSING_PARAMETER;
-        } else if (strcasecmp(word, "type") == 0) {
-            if (!next_word(&rest, &unclosed))
-                return MCIERR_MISSING_PARAMETER;
-        } else if (strcasecmp(word, "wait") != 0 && strcasecmp(word, "shareable") != 0) {
-            return MCIERR_UNRECOGNIZED_KEYWORD;
-        }
-    }
+    char *word = next_word(&rest, &unclosed);
+    if (!word || strcasecmp(word, "type"))
+        return MCIERR_UNRECOGNIZED_KEYWORD;
+    if (!next_word(&rest, &unclosed))
+        return MCIERR_MISSING_PARAMETER;
+    word = next_word(&rest, &unclosed);
+    if (!word || strcasecmp(word, "alias"))
+        return MCIERR_UNRECOGNIZED_KEYWORD;
+    char *alias = next_word(&rest, &unclosed);
     if (!alias)
-        alias = path;
+        return MCIERR_MISSING_PARAMETER;
+    if (next_word(&rest, &unclosed))
+        return MCIERR_UNRECOGNIZED_KEYWORD;
     if (strlen(alias) >= sizeof devices[0].alias)
         return MCIERR_PARAM_OVERFLOW;
     if (find(alias))
@@ -222,10 +210,10 @@ static int run(char *cmd, char *ret, int ret_len)
     if (!d)
         return MCIERR_INVALID_DEVICE_NAME;
     char *word = next_word(&rest, &unclosed);
-    long n;
 
     if (strcasecmp(verb, "setaudio") == 0) {
         char *to = next_word(&rest, &unclosed), *value = next_word(&rest, &unclosed);
+        long n;
         if (!word || strcasecmp(word, "volume") || !to || strcasecmp(to, "to"))
             return MCIERR_UNRECOGNIZED_KEYWORD;
         if (!parse_long(value, &n))
@@ -236,34 +224,18 @@ static int run(char *cmd, char *ret, int ret_len)
         return 0;
     }
     if (strcasecmp(verb, "status") == 0) {
-        char text[32];
         if (!word)
             return MCIERR_MISSING_PARAMETER;
-        position_of(d);
-        if (strcasecmp(word, "mode") == 0)
-            return answer(ret, ret_len, d->playing ? "playing" : "stopped");
-        if (strcasecmp(word, "volume") == 0)
-            n = d->volume;
-        else if (strcasecmp(word, "length") == 0)
-            n = d->length_ms;
-        else
+        if (strcasecmp(word, "mode"))
             return MCIERR_UNRECOGNIZED_KEYWORD;
-        snprintf(text, sizeof text, "%ld", n);
-        return answer(ret, ret_len, text);
+        if (d->playing && now_ms() - d->started >= d->length_ms)
+            d->playing = 0;
+        return answer(ret, ret_len, d->playing ? "playing" : "stopped");
     }
     if (strcasecmp(verb, "play") == 0) {
-        long from = position_of(d);
-        if (word && strcasecmp(word, "from") == 0) {
-            if (!parse_long(next_word(&rest, &unclosed), &from))
-                return MCIERR_BAD_INTEGER;
-            if (from < 0 || from > d->length_ms)
-                return MCIERR_OUTOFRANGE;
-        } else if (word) {
+        char *from = next_word(&rest, &unclosed);
+        if (!word || strcasecmp(word, "from") || !from || strcmp(from, "0"))
             return MCIERR_UNRECOGNIZED_KEYWORD;
-        }
-        if (from >= d->length_ms)
-            from = 0;
-        d->position = from;
         d->started = now_ms();
         d->playing = d->length_ms > 0;
         return 0;
@@ -271,7 +243,6 @@ static int run(char *cmd, char *ret, int ret_len)
     if (word)
         return MCIERR_UNRECOGNIZED_KEYWORD;
     if (strcasecmp(verb, "stop") == 0) {
-        d->position = position_of(d);
         d->playing = 0;
         return 0;
     }
