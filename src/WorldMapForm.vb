@@ -851,14 +851,7 @@ Public Class WorldMapForm
     End Sub
 
     Private Sub WorldMapForm_KeyUp(ByVal sender As Object, ByVal e As KeyEventArgs)
-        If Not fadingToBlack Then
-            If Not fadingFromBlack Then
-                Select Case e.KeyCode
-                    Case Keys.Escape, Keys.Space
-
-                End Select
-            End If
-        End If
+        ' As on the title screen, no key does anything on the map.
     End Sub
 
     Private Sub Canvas_MouseUp(ByVal sender As Object, ByVal e As MouseEventArgs)
