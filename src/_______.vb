@@ -70,6 +70,7 @@ Module TextEffects
         End If
 
         画面.TranslateTransform(X, Y)
+        文字文庫.Brush.ResetTransform()
         画面.FillRectangle(文字文庫.Brush, New Rectangle(0, 0, 文字文庫.Width, 文字文庫.Height))
         画面.TranslateTransform(-X, -Y)
     End Sub
@@ -107,6 +108,7 @@ Module TextEffects
             文字表示(Index) = GlobalData.StartTicks
         End If
         画面.TranslateTransform(X, Y)
+        文字文庫.Brush.ResetTransform()
         画面.FillRectangle(文字文庫.Brush, New Rectangle(0, 0, 文字文庫.Width, 文字文庫.Height))
         画面.TranslateTransform(-X, -Y)
     End Sub
@@ -148,6 +150,7 @@ Module TextEffects
     Public Sub DrawTexture(ByRef 画面 As System.Drawing.Graphics, ByVal 文字文庫 As CachedTexture, ByVal 点 As Point)
         If 文字文庫.Brush Is Nothing Then Exit Sub
         画面.TranslateTransform(点.X, 点.Y)
+        文字文庫.Brush.ResetTransform()
         画面.FillRectangle(文字文庫.Brush, New Rectangle(0, 0, 文字文庫.Width, 文字文庫.Height))
         画面.TranslateTransform(-点.X, -点.Y)
     End Sub

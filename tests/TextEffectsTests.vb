@@ -27,6 +27,14 @@ Public Class TextEffectsTests
             TextEffects.DrawTexture(g, tex, New Point(50, 10))
             TextEffects.DrawTexture(g, Nothing, New Point(0, 0))
         End Using
+        ' The same cached text drawn twice in a row lands at both points (each draw places the brush).
+        Dim arrows As New Bitmap(120, 40, Imaging.PixelFormat.Format32bppArgb)
+        Using g As Graphics = Graphics.FromImage(arrows)
+            TextEffects.DrawTwoToneOutlinedText(g, "■", New Font(FontFamily.GenericSansSerif, 12), Color.White, Color.Red, 0, 0)
+            TextEffects.DrawTwoToneOutlinedText(g, "■", New Font(FontFamily.GenericSansSerif, 12), Color.White, Color.Red, 80, 0)
+        End Using
+        Assert.True(AnyPixel(arrows, New Rectangle(0, 0, 40, 40), Function(c) c.A > 200))
+        Assert.True(AnyPixel(arrows, New Rectangle(80, 0, 40, 40), Function(c) c.A > 200))
         Assert.True(AnyPixel(bmp, New Rectangle(0, 0, 40, 40), Function(c) c.A > 200 AndAlso c.R > 200 AndAlso c.G < 60 AndAlso c.B < 60))
         Assert.Equal(Color.Blue.ToArgb(), bmp.GetPixel(52, 12).ToArgb())
         ' The texture covers its own size only: not tiled past it, not shifted before 点.
