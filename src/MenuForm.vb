@@ -517,6 +517,7 @@ Public Class MenuForm
                         End If
                         ' Volumes are reapplied whatever the dialog result.
                         AudioPlayer.ApplyVolumes()
+                        formConfig.Dispose()
                         Me.b_ConfigClick = False
                         Exit Sub
                     ElseIf Me.obj_Select.TestWidgetHit(SEL_END, e.Location) Then
