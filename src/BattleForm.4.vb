@@ -1260,7 +1260,8 @@ Partial Public Class BattleForm
     ''' Space switches the game speed (ゲーム速度はSpaceキーで切り替わります): _highScore moves to the next
     ''' positive entry of SpawnRates, trying at most five entries and wrapping to 0, and _coins,
     ''' the logic steps per slot, takes its value; with none found the speed is 1. This is the
-    ''' search MenuForm.InitFrameTiming makes. Keys do nothing during a fade or while input is
+    ''' search MenuForm.InitFrameTiming makes. Escape enters the pause screen, as the "PAUSE"
+    ''' command does. Keys do nothing during a fade (the ready screen included) or while input is
     ''' blocked (pause and result screens).
     ''' </summary>
     Private Sub OnCanvasKeyUp(ByVal first As Object, ByVal kea As System.Windows.Forms.KeyEventArgs)
@@ -1285,6 +1286,8 @@ Partial Public Class BattleForm
                 Else
                     Me._coins = GlobalData.ActiveSession.SpawnRates(Me._highScore)
                 End If
+            Case Keys.Escape
+                Me._isInputBlocked = True
         End Select
 
     End Sub

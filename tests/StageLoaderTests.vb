@@ -96,6 +96,30 @@ Public Class StageLoaderTests
         Assert.False(Field(Of Tile2(,))(form, "_cellGrid")(9, 5).IsLocked())
     End Sub
 
+    ''' <summary>
+    ''' Escape in a running battle opens the pause screen: the enemies stand still through the
+    ''' ticks until ポーズ解除 (widget 24) lets them walk on.
+    ''' </summary>
+    <Fact>
+    Public Sub EscapePausesTheBattleUntilPauseRelease()
+        Dim walk As Func(Of String) = Function() String.Join(";", Array.ConvertAll(Field(Of Unit2())(form, "_activeUnits"), Function(u) u.GetPosition().ToString()))
+        StartPlaying()
+        Dim start As String = walk()
+        TickUntil(Function() walk() <> start)
+
+        Raise(form, "OnCanvasKeyUp", New KeyEventArgs(Keys.Escape))
+        Dim paused As String = walk()
+        For i As Integer = 1 To 50
+            Invoke(form, "OnGameTick", form.SpsTimer, EventArgs.Empty)
+            Thread.Sleep(2)
+        Next
+        Assert.Equal(paused, walk())
+
+        Click(form, 209, 183)
+        TickUntil(Function() walk() <> paused)
+        Assert.NotEqual(paused, walk())
+    End Sub
+
     <Fact>
     Public Sub OpenRoadLosesTheStageAndRetryStartsAfresh()
         StartPlaying()
