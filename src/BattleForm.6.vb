@@ -594,7 +594,7 @@ Partial Public Class BattleForm
                     If _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).Revealed OrElse (_cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).GetTerrain() = 6 AndAlso _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).GetSourceId() = dragUnitId) Then
                         If Not _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).IsLocked() OrElse _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).GetSourceId() = _controller.GetSelectedIndex() Then
                             TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetOrigin().X * 32 + 5, _controller.GetOrigin().Y * 32 + 5, 22, 22))
-                            For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_controller.GetOrigin())
+                            For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_controller.GetOrigin(), _cellGrid)
                                 TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
                             Next cell
                             ' Skips the fallback below, which would otherwise draw move cells
@@ -605,7 +605,7 @@ Partial Public Class BattleForm
                     ' When the hover cell is refused, the preview falls back to the unit's
                     ' current cell.
                     TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetOrigin().X * 32 + 5, _controller.GetOrigin().Y * 32 + 5, 22, 22))
-                    For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_activeUnits2(dragUnitId).GetPosition())
+                    For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_activeUnits2(dragUnitId).GetPosition(), _cellGrid)
                         TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
                     Next cell
 fin:
@@ -632,7 +632,7 @@ fin:
 
                 idleUnitId = _controller.GetSelectedIndex()
                 If _activeUnits2(idleUnitId).IsDeployed() Then
-                    For Each cell As Point In _activeUnits2(idleUnitId).GetMoveCells(_activeUnits2(idleUnitId).GetPosition())
+                    For Each cell As Point In _activeUnits2(idleUnitId).GetMoveCells(_activeUnits2(idleUnitId).GetPosition(), _cellGrid)
                         TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
                     Next cell
                 End If

@@ -709,24 +709,24 @@ Partial Friend Structure Unit
 
     ''' <summary>
     ''' The cells of the range pattern _grid laid with its middle cell on center, row by row from
-    ''' the top. A pattern value other than 0 marks a cell, and cells off the 18 x 18 map are left
+    ''' the top. A pattern value other than 0 marks a cell, and cells off the map tiles are left
     ''' out.
     ''' </summary>
-    Public Function GetMoveCells(ByVal center As Point) As Point()
-        Dim cells As New List(Of Point)
+    Public Function GetMoveCells(ByVal center As Point, ByVal tiles As Tile2(,)) As Point()
+        Dim cells As New ArrayList
         Dim midX As Integer = _grid.GetLength(0) \ 2
         Dim midY As Integer = _grid.GetLength(1) \ 2
         For y As Integer = 0 To _grid.GetLength(1) - 1
             For x As Integer = 0 To _grid.GetLength(0) - 1
                 If _grid(x, y) <> 0 Then
                     Dim cell As New Point(center.X + x - midX, center.Y + y - midY)
-                    If cell.X >= 0 AndAlso cell.X < 18 AndAlso cell.Y >= 0 AndAlso cell.Y < 18 Then
+                    If cell.X >= 0 AndAlso cell.X < tiles.GetLength(0) AndAlso cell.Y >= 0 AndAlso cell.Y < tiles.GetLength(1) Then
                         cells.Add(cell)
                     End If
                 End If
             Next
         Next
-        Return cells.ToArray()
+        Return CType(cells.ToArray(GetType(Point)), Point())
     End Function
 
     ''' <summary>
@@ -744,14 +744,14 @@ Partial Friend Structure Unit
     Public Sub UpdateState(ByVal state As BattleState, ByVal tiles As Tile2(,))
         RecomputeTotals(state)
         _rateScale = 1 + GetTotal(13) * 0.2
-        Dim targets As New List(Of Point)
-        For Each cell As Point In GetMoveCells(GetPosition())
+        Dim targets As New ArrayList
+        For Each cell As Point In GetMoveCells(GetPosition(), tiles)
             Select Case tiles(cell.X, cell.Y).GetTerrain()
                 Case 1, 2, 3, 4, 5
                     targets.Add(cell)
             End Select
         Next
-        _waypoints = targets.ToArray()
+        _waypoints = CType(targets.ToArray(GetType(Point)), Point())
     End Sub
 
     ''' <summary>

@@ -130,9 +130,7 @@ Module TextEffects
                           ByVal 文章 As String, _
                           ByVal フォント As Font, _
                           ByVal 色 As Color, ByVal X As Integer, ByVal Y As Integer)
-        Using 塗色 As New SolidBrush(色)
-            画面.DrawString(文章, フォント, 塗色, X, Y)
-        End Using
+        画面.DrawString(文章, フォント, New SolidBrush(色), X, Y)
     End Sub
     ''' <summary>
     ''' Draws the image stored under 鍵 (CreateCache, then StoreCachedImage) at 点, at its own size.
@@ -156,9 +154,7 @@ Module TextEffects
     End Sub
 
     Public Sub FillRect(ByRef 画面 As System.Drawing.Graphics, ByVal 色 As Color, ByVal 枠 As Rectangle)
-        Using 塗色 As New SolidBrush(色)
-            画面.FillRectangle(塗色, 枠)
-        End Using
+        画面.FillRectangle(New SolidBrush(色), 枠)
     End Sub
     ''' <summary>
     ''' Fills 枠 with corners of radius 半径. A radius of 0 fills a plain rectangle.
@@ -168,9 +164,7 @@ Module TextEffects
             FillRect(画面, 色, 枠)
             Exit Sub
         End If
-        Using 塗色 As New SolidBrush(色), 経路 As GraphicsPath = 角丸(枠, 半径)
-            画面.FillPath(塗色, 経路)
-        End Using
+        画面.FillPath(New SolidBrush(色), 角丸(枠, 半径))
     End Sub
     ''' <summary>
     ''' Outlines 枠 with corners of radius 半径 and a pen 太さ wide. A width of 0 fills it instead.
@@ -180,9 +174,7 @@ Module TextEffects
             FillRoundedRect(画面, 枠, 半径, 色)
             Exit Sub
         End If
-        Using 線 As New Pen(色, 太さ), 経路 As GraphicsPath = 角丸(枠, 半径)
-            画面.DrawPath(線, 経路)
-        End Using
+        画面.DrawPath(New Pen(色, 太さ), 角丸(枠, 半径))
     End Sub
     Private Function 角丸(ByVal 枠 As Rectangle, ByVal 半径 As Integer) As GraphicsPath
         Dim 径 As Integer = 半径 * 2
@@ -199,13 +191,9 @@ Module TextEffects
     ''' </summary>
     Public Sub DrawEllipse(ByRef 画面 As System.Drawing.Graphics, ByVal 枠 As Rectangle, ByVal 太さ As Integer, ByVal 色 As Color)
         If 太さ = 0 Then
-            Using 塗色 As New SolidBrush(色)
-                画面.FillEllipse(塗色, 枠)
-            End Using
+            画面.FillEllipse(New SolidBrush(色), 枠)
         Else
-            Using 線 As New Pen(色, 太さ)
-                画面.DrawEllipse(線, 枠)
-            End Using
+            画面.DrawEllipse(New Pen(色, 太さ), 枠)
         End If
     End Sub
     ''' <summary>
@@ -221,29 +209,25 @@ Module TextEffects
     ''' (0 is three o'clock, -90 the top) sweeping 角度 degrees clockwise.
     ''' </summary>
     Public Sub DrawArc(ByRef 画面 As System.Drawing.Graphics, ByVal 枠 As Rectangle, ByVal 開始 As Integer, ByVal 角度 As Integer, ByVal 色 As Color)
-        Using 線 As New Pen(色, 10)
-            画面.DrawArc(線, 枠, 開始, 角度)
-        End Using
+        画面.DrawArc(New Pen(色, 10), 枠, 開始, 角度)
     End Sub
     ''' <summary>
     ''' One line from each 始点(i) to 終点(i), all with the same pen.
     ''' </summary>
     Public Sub DrawLines(ByRef 画面 As System.Drawing.Graphics, ByVal 始点() As Point, ByVal 終点() As Point, ByVal 太さ As Integer, ByVal 色 As Color)
-        Using 線 As New Pen(色, 太さ)
-            For i As Integer = 0 To 始点.Length - 1
-                画面.DrawLine(線, 始点(i), 終点(i))
-            Next
-        End Using
+        Dim 線 As New Pen(色, 太さ)
+        For i As Integer = 0 To 始点.Length - 1
+            画面.DrawLine(線, 始点(i), 終点(i))
+        Next
     End Sub
     ''' <summary>
     ''' A new 32-bit bitmap holding the pixels of 元 inside 枠, copied as they are.
     ''' </summary>
     Public Function CropBitmap(ByVal 元 As Bitmap, ByVal 枠 As Rectangle) As Bitmap
         Dim 切 As New Bitmap(枠.Width, 枠.Height, Imaging.PixelFormat.Format32bppArgb)
-        Using 画切 As Graphics = Graphics.FromImage(切)
-            画切.CompositingMode = CompositingMode.SourceCopy
-            画切.DrawImage(元, New Rectangle(0, 0, 枠.Width, 枠.Height), 枠, GraphicsUnit.Pixel)
-        End Using
+        Dim 画切 As Graphics = Graphics.FromImage(切)
+        画切.CompositingMode = CompositingMode.SourceCopy
+        画切.DrawImage(元, New Rectangle(0, 0, 枠.Width, 枠.Height), 枠, GraphicsUnit.Pixel)
         Return 切
     End Function
     ''' <summary>
@@ -260,20 +244,18 @@ Module TextEffects
             New Single() {0, 0, 0, 0, 0}, _
             New Single() {0, 0, 0, CSng(ShadowColor.A / 255), 0}, _
             New Single() {CSng(ShadowColor.R / 255), CSng(ShadowColor.G / 255), CSng(ShadowColor.B / 255), 0, 1}})
-        Using 属性 As New Imaging.ImageAttributes, 画結 As Graphics = Graphics.FromImage(結)
-            属性.SetColorMatrix(行列)
-            画結.DrawImage(切, New Rectangle(影, 影, 枠.Width, 枠.Height), 0, 0, 枠.Width, 枠.Height, GraphicsUnit.Pixel, 属性)
-            画結.DrawImage(切, New Rectangle(0, 0, 枠.Width, 枠.Height), 0, 0, 枠.Width, 枠.Height, GraphicsUnit.Pixel)
-        End Using
+        Dim 属性 As New Imaging.ImageAttributes
+        属性.SetColorMatrix(行列)
+        Dim 画結 As Graphics = Graphics.FromImage(結)
+        画結.DrawImage(切, New Rectangle(影, 影, 枠.Width, 枠.Height), 0, 0, 枠.Width, 枠.Height, GraphicsUnit.Pixel, 属性)
+        画結.DrawImage(切, New Rectangle(0, 0, 枠.Width, 枠.Height), 0, 0, 枠.Width, 枠.Height, GraphicsUnit.Pixel)
         Return 結
     End Function
     ''' <summary>
     ''' Sets every pixel of 表 to 色, alpha included.
     ''' </summary>
     Public Sub akt(ByVal 表 As Bitmap, ByVal 色 As Color)
-        Using 画表 As Graphics = Graphics.FromImage(表)
-            画表.Clear(色)
-        End Using
+        Graphics.FromImage(表).Clear(色)
     End Sub
     ''' <summary>
     ''' A caption: 枠 filled with 色表, and 文章 in 色 centred in it, in the 14-point bold gothic of
@@ -281,11 +263,10 @@ Module TextEffects
     ''' </summary>
     Public Sub akt(ByRef 画面 As System.Drawing.Graphics, ByVal 文章 As String, ByVal 色 As Color, ByVal 色表 As Color, ByVal 枠 As Rectangle)
         FillRect(画面, 色表, 枠)
-        Using フォント As New Font("ＭＳ ゴシック", 14, FontStyle.Bold), 塗色 As New SolidBrush(色), 配置 As New StringFormat
-            配置.Alignment = StringAlignment.Center
-            配置.LineAlignment = StringAlignment.Center
-            画面.DrawString(文章, フォント, 塗色, 枠, 配置)
-        End Using
+        Dim 配置 As New StringFormat
+        配置.Alignment = StringAlignment.Center
+        配置.LineAlignment = StringAlignment.Center
+        画面.DrawString(文章, New Font("ＭＳ ゴシック", 14, FontStyle.Bold), New SolidBrush(色), 枠, 配置)
     End Sub
     ''' <summary>
     ''' DrawRoundRect for each element in turn: 枠(i), 半径(i), 太さ(i) (0 fills), 色(i).
