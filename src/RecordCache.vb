@@ -35,7 +35,7 @@ Friend Module RecordCache
             Dim sgftxt As String = Path.GetFileNameWithoutExtension(fileName)
             If fileName.CompareTo(GameSettings.FileListPath) = 0 Then
                 Dim trypwstr6aa As String = ComputeFileHash(GameSettings.FileListPath)
-                If trypwstr6aa.CompareTo("3ac411bc864a7c5c13085e34204ccae54614126d4b0e1445823fbb4f3d8e35a7ec3706b2e557d5b0e791ec26bedc5d5e8195518fdaa463d8e99fc3fbc72e6ff6") <> 0 Then
+                If trypwstr6aa.CompareTo("8a5aec2fe8e24bc43a4ea781e827bb7be01ccb2f9adaf827a4e19449a382de247ed9fa9c0ca24477ef98643cd91ea457ce08244b1cfafd0d229762c924722e67") <> 0 Then
                     Environment.Exit(0)
                 End If
             ElseIf sgftxt.CompareTo(Path.GetFileNameWithoutExtension(GameSettings.SettingFilePath)) = 0 Then

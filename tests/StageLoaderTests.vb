@@ -97,6 +97,32 @@ Public Class StageLoaderTests
     End Sub
 
     ''' <summary>
+    ''' Class-up as the unit panel offers it: 見習い (pool row 3) bought up to level 20 with LvUP
+    ''' (the stage's points raised to pay for it), then CLASS UP, the list's one entry and 決定
+    ''' make it the 騎士 that only class-up reaches, attacking every 30 − 6 ticks.
+    ''' </summary>
+    <Fact>
+    Public Sub ClassUpListTurnsTheTraineeIntoAKnight()
+        StartPlaying()
+        Dim controller As BattleState2 = ControllerOf(form)
+        controller.SetMaxHp(1000)
+        SetField(form, "_controller", controller)
+        Click(form, 620, 115)
+        Click(form, 631, 543)
+        Click(form, 684, 579)
+        For i As Integer = 1 To 19
+            Click(form, 728, 580)
+        Next
+        Click(form, 765, 469)
+        Click(form, 631, 485)
+        Click(form, 684, 579)
+
+        Dim knight As Unit = Field(Of Unit())(form, "_activeUnits2")(0)
+        Assert.Equal("騎士", knight.GetName())
+        Assert.Equal(24, knight.GetHitChance())
+    End Sub
+
+    ''' <summary>
     ''' Escape in a running battle opens the pause screen: the enemies stand still through the
     ''' ticks until ポーズ解除 (widget 24) lets them walk on.
     ''' </summary>
