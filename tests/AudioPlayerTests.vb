@@ -37,15 +37,16 @@ Public Class AudioPlayerTests
 
     ''' <summary>Opens the tracks as a screen does and leaves track 0 playing.</summary>
     Private Sub StartScreen(ByVal ms As Integer, ByVal ParamArray numbers As Integer())
+        ' Whatever the last test left, -1 ends it while no track is open (a track left current
+        ' would otherwise start the new list's first one); that one then starts without a fade.
         AudioPlayer.wn()
+        AudioPlayer.BgmTracks = numbers
+        AudioPlayer.PlayBgm(-1)
+        Frames(62)
         For Each n As Integer In numbers
             Dim file As String = MakeWav("BGM_" & n.ToString.PadLeft(2, "0"c), ms)
             AudioPlayer.wn(Path.GetFileNameWithoutExtension(file), file, GlobalData.ActiveSession.BgmVolume)
         Next
-        AudioPlayer.BgmTracks = numbers
-        ' Whatever the last test left, -1 ends it; the first track then starts without a fade.
-        AudioPlayer.PlayBgm(-1)
-        Frames(62)
         AudioPlayer.PlayBgm(0)
         Frames(2)
     End Sub

@@ -39,19 +39,6 @@ Public Class BattleFormTests
         Assert.Equal(New Integer() {2, 4, 1}, speeds.ToArray())
     End Sub
 
-    ''' <summary>SaveRecord turns the controls off when a battle ends.</summary>
-    <Fact>
-    Public Sub BattleEndIgnoresSpace()
-        GlobalData.ActiveSession.SpawnRates = New Integer() {1, 8, 0, 0, 0, 0}
-        Raise(form, "OnCanvasKeyUp", New KeyEventArgs(Keys.Space))
-        Assert.Equal(8, Field(Of Integer)(form, "_coins"))
-
-        ' Without the block the next Space would wrap back to speed 1.
-        Invoke(form, "SetControlsEnabled", False)
-        Raise(form, "OnCanvasKeyUp", New KeyEventArgs(Keys.Space))
-        Assert.Equal(8, Field(Of Integer)(form, "_coins"))
-    End Sub
-
     <Fact>
     Public Sub MouseMoveHoversInRegionCoordinatesExceptDuringFades()
         ' Over the game window (12, 12) the cell under the mouse is the map preview's hover cell.

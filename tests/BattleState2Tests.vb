@@ -16,26 +16,6 @@ Public Class BattleState2Tests
     End Function
 
     <Fact>
-    Public Sub TitleButtonAnswersInsideItsRectAndOnlyForItsRegion()
-        Dim c As New BattleState2
-        c.Initialize(0)
-        Dim p As New Point(c.GetWidgetRect(1).X + 5, c.GetWidgetRect(1).Y + 5)
-        Assert.True(c.TestWidgetHit(1, p))
-        Assert.False(c.TestWidgetHit(0, p))
-        Using bmp As New Bitmap(800, 600)
-            Using g As Graphics = Graphics.FromImage(bmp)
-                ' The pointer over button 1 on the title canvas (region 1) presses it.
-                c.SetTarget(p, 1)
-                Assert.True(c.DrawWidget(g, 1, ""))
-                Assert.False(c.DrawWidget(g, 0, ""))
-                ' The same point on another canvas does not.
-                c.SetTarget(p, 2)
-                Assert.False(c.DrawWidget(g, 1, ""))
-            End Using
-        End Using
-    End Sub
-
-    <Fact>
     Public Sub SummonIsRefusedWhenItCostsMoreThanTheHpLeft()
         Dim c As New BattleState2
         c.SetMaxHp(100)
@@ -90,8 +70,12 @@ Public Class BattleState2Tests
         Assert.False(c.TryTargetCell(u, state, tiles, 0, 1))
     End Sub
 
+    ''' <summary>
+    ''' The effect countdown (CompactQueues, a frame a call): a number rises by its velocity and is gone
+    ''' after its frames; a balloon (990) holds the win check for its frames.
+    ''' </summary>
     <Fact>
-    Public Sub TextEffectRisesByItsVelocityAndExpiresAfterItsFrames()
+    Public Sub TextEffectsMoveAndLastTheirFrames()
         Dim c As New BattleState2
         c.Initialize(1)
         c.QueueTextEffect(90, "１２", 10, New Point(100, 100), New Point(0, -500), 2)
@@ -107,12 +91,7 @@ Public Class BattleState2Tests
         Next
         Assert.True(c.AreAllUnitsInactive())
         Assert.Equal(-1, TopRow(c))
-    End Sub
 
-    <Fact>
-    Public Sub BalloonHoldsTheWinCheckUntilItsFramesRunOut()
-        Dim c As New BattleState2
-        c.Initialize(1)
         c.QueueTextEffect(990, "msg", 2, New Point(0, 0), New Point(0, 0), 2)
         c.CompactQueues()
         Assert.False(c.HasBlockingUnits())

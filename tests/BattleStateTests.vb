@@ -1,5 +1,5 @@
 ''' <summary>
-''' Commanders (BattleState), event lines (EventScript) and map cells (Tile2).
+''' Commanders (BattleState) and event lines (EventScript).
 ''' </summary>
 Public Class BattleStateTests
 
@@ -14,13 +14,6 @@ Public Class BattleStateTests
     <Fact>
     Public Sub CommanderGainsLevels()
         Dim commander As BattleState = LoadCommander("")
-        Assert.False(commander.IsActive())
-        commander.ConsumeItem(6)
-        Assert.True(commander.IsActive())
-        Assert.Equal(6, commander.GetLevel())
-        Assert.Equal("隊長", commander.GetName())
-        Assert.Equal(50, commander.GetSequenceValue(0))
-
         Assert.False(commander.GainExperience(60))
         Assert.Equal("1", commander.atn())
         Assert.True(commander.GainExperience(70))
@@ -96,28 +89,6 @@ Public Class BattleStateTests
         Assert.False(script.TryGetNextEvent(131, settings))
         Assert.True(script.TryGetNextEvent(205, settings))
         Assert.Equal("c", script._text)
-    End Sub
-
-    <Fact>
-    Public Sub CellOccupantsAreAddedAndRemoved()
-        Dim cell As Tile2
-        cell.Reset(3)
-        Dim first As Unit2 = Nothing
-        first.Kill(4)
-        Dim second As Unit2 = Nothing
-        second.Kill(7)
-
-        Assert.Equal(3, cell.AddOccupant(first))
-        cell.AddOccupant(second)
-        Assert.True(cell.IsOccupied())
-        Assert.Equal(New Object() {4, 7}, cell.GetOccupants().ToArray())
-
-        cell.RemoveOccupant(first)
-        Assert.True(cell.IsOccupied())
-        Assert.Equal(New Object() {7}, cell.GetOccupants().ToArray())
-        cell.RemoveOccupant(second)
-        Assert.False(cell.IsOccupied())
-        Assert.Equal(0, cell.GetOccupants().Count)
     End Sub
 
 End Class

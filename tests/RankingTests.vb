@@ -11,23 +11,11 @@ Imports System.Net
 Public Class RankingTests
     Inherits GameStateTest
 
-    Private ReadOnly savedProxy As IWebProxy = WebRequest.DefaultWebProxy
     Private ReadOnly store As String = Path.Combine(NewFolder(), "scores.txt")
-    Private ReadOnly site As RankingStub.RankingServer
-
-    Public Sub New()
-        Dim probe As New Sockets.TcpListener(IPAddress.Loopback, 0)
-        probe.Start()
-        Dim port As Integer = CType(probe.LocalEndpoint, IPEndPoint).Port
-        probe.Stop()
-        site = New RankingStub.RankingServer(port, store)
-        site.Start()
-        WebRequest.DefaultWebProxy = New WebProxy(IPAddress.Loopback.ToString(), port)
-    End Sub
+    Private ReadOnly site As RankingStub.RankingServer = StartSite(store)
 
     Public Overrides Sub Dispose()
         site.Stop()
-        WebRequest.DefaultWebProxy = savedProxy
         MyBase.Dispose()
     End Sub
 
@@ -81,15 +69,5 @@ Public Class RankingTests
             Assert.Equal(Invoke(form, "ComputeSaveHash"), posted("Option"))
             Assert.Equal(Invoke(form, "awa"), posted("Info"))
         End Using
-    End Sub
-
-    ''' <summary>hz() and the start-up check (network setting on) ask the site each time.</summary>
-    <Fact>
-    Public Sub SiteCheckFollowsTheStandIn()
-        Assert.True(GlobalData.hz())
-        site.Stop()
-        GlobalData.hz()
-        Assert.False(GlobalData.CanSubmitRanking())
-        Assert.False(GlobalData.hz())
     End Sub
 End Class

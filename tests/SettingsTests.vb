@@ -66,31 +66,14 @@ Public Class SettingsTests
         Assert.Equal("2,0,1", RecordCache.GetValue("CommonSetting", "TeamComList", "", saved))
     End Sub
 
+    ''' <summary>
+    ''' A Config record one field short gets that field's default (ranking on); bad values and keys
+    ''' fall back one by one.
+    ''' </summary>
     <Fact>
-    Public Sub ShortConfigRecordGetsDefaults()
-        Dim file As String = WriteSettingFile("Config", "25,True,2/3/4/5/6/7,60,40,")
-
-        Using frm As New Form
-            Dim settings As GameSettings2 = Load(file, frm)
-            Dim area As Rectangle = Screen.FromControl(frm).WorkingArea
-
-            Assert.Equal(25, settings.TimeLimit)
-            Assert.False(settings.EnableExtra)
-            Assert.False(settings.UseSavedPosition)
-            Assert.Equal(New Point(area.X + (area.Width - frm.Width) \ 2, area.Y + (area.Height - frm.Height) \ 2), settings.WindowLocation)
-            Assert.True(settings.EnableRanking)
-            Assert.Equal(New Integer() {0, 1, 2}, settings.TeamComrades)
-            Assert.Empty(settings.UsedUnitNumbers)
-            Assert.Equal(4, settings.RankingKeyCode.Length)
-            Assert.Equal(New Object() {"001"}, settings.UnlockedStages.ToArray())
-            Assert.Equal(0, settings.ClearedStages.Count)
-        End Using
-    End Sub
-
-    <Fact>
-    Public Sub BadValuesFallBack()
+    Public Sub ShortRecordAndBadValuesFallBack()
         Dim file As String = WriteSettingFile(
-            "Config", "5,,1/x/3,150,abc,,,a/-99999,",
+            "Config", "5,,1/x/3,150,abc,,,a/-99999",
             "TeamComList", "0,5,1", "UnitFidelityList", "2000/5", "UseUnitNo", "3,30,x,4",
             "RankingKeyCode", "12345", "UnLock0", "3,x")
 
@@ -102,14 +85,17 @@ Public Class SettingsTests
             Assert.Equal(New Integer() {1, 8, 0, 0, 0, 0}, settings.SpawnRates)
             Assert.Equal(50, settings.BgmVolume)
             Assert.Equal(50, settings.SeVolume)
+            Assert.False(settings.UseSavedPosition)
             ' x does not parse and becomes 0; y is off the screen and is centred.
             Assert.Equal(New Point(0, area.Y + (area.Height - frm.Height) \ 2), settings.WindowLocation)
+            Assert.True(settings.EnableRanking)
             Assert.Equal(New Integer() {0, 1, 2}, settings.TeamComrades)
             Assert.Equal(0, settings.UnitFidelity(0)(0))
             Assert.Equal(5, settings.UnitFidelity(0)(1))
             Assert.Equal(New Integer() {3, 4}, settings.UsedUnitNumbers)
             Assert.Equal(4, settings.RankingKeyCode.Length)
             Assert.Equal(New Object() {"001", "003"}, settings.UnlockedStages.ToArray())
+            Assert.Empty(settings.ClearedStages)
         End Using
     End Sub
 

@@ -117,6 +117,21 @@ Friend Module TestSupport
         Return answerer
     End Function
 
+    ''' <summary>
+    ''' The site stand-in (stubs/ranking) started on a free loopback port and made the default proxy,
+    ''' as Battle.exe.config makes it the game's (GameStateTest puts the proxy back).
+    ''' </summary>
+    Friend Function StartSite(ByVal store As String) As RankingStub.RankingServer
+        Dim probe As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, 0)
+        probe.Start()
+        Dim port As Integer = CType(probe.LocalEndpoint, Net.IPEndPoint).Port
+        probe.Stop()
+        Dim site As New RankingStub.RankingServer(port, store)
+        site.Start()
+        Net.WebRequest.DefaultWebProxy = New Net.WebProxy(Net.IPAddress.Loopback.ToString(), port)
+        Return site
+    End Function
+
     Friend Function IsMessageBox(ByVal f As Form) As Boolean
         Return f.GetType().Name = "MessageBoxForm"
     End Function
@@ -124,8 +139,8 @@ Friend Module TestSupport
 End Module
 
 ''' <summary>
-''' A test class that changes the game's module state: the session, the file paths and the music
-''' list are saved before each test and put back after it.
+''' A test class that changes the game's module state: the session, the file paths, the music
+''' list and the web proxy are saved before each test and put back after it.
 ''' </summary>
 Public MustInherit Class GameStateTest
     Implements IDisposable
@@ -133,6 +148,7 @@ Public MustInherit Class GameStateTest
     Private ReadOnly savedSession As GameSettings2 = GlobalData.ActiveSession
     Private ReadOnly savedPaths() As String = {GameSettings.DataFolder, GameSettings.SettingFilePath, GameSettings.WorldMapPath, GameSettings.CommanderFilePath, GameSettings.UnitFilePath, GameSettings.RankingFilePath}
     Private ReadOnly savedTracks() As Integer = AudioPlayer.BgmTracks
+    Private ReadOnly savedProxy As Net.IWebProxy = Net.WebRequest.DefaultWebProxy
 
     Public Overridable Sub Dispose() Implements IDisposable.Dispose
         GlobalData.ActiveSession = savedSession
@@ -143,6 +159,7 @@ Public MustInherit Class GameStateTest
         GameSettings.UnitFilePath = savedPaths(4)
         GameSettings.RankingFilePath = savedPaths(5)
         AudioPlayer.BgmTracks = savedTracks
+        Net.WebRequest.DefaultWebProxy = savedProxy
     End Sub
 
 End Class

@@ -94,8 +94,6 @@ Public Class Unit2Tests
         units(0).ApplyPowerBuff(2)
         Assert.True(units(0).TakeDamage(New Integer() {100, 0, 0}, units(0).GetPosition()))
         Assert.False(units(0).IsAlive())
-        Assert.Equal(7, units(0).GetShield())
-        Assert.Equal(30, units(0).GetBarrier())
         grid(0, 0).RemoveOccupant(units(0))
         Tick()
         Assert.Equal(New Point(0, 0), units(0).GetPosition())

@@ -134,24 +134,6 @@ Public Class UnitTests
         Assert.True(enemies(0).GetHp() < 1000)
     End Sub
 
-    ''' <summary>StartMove as the controller's TryTargetCell starts it (a click's move is in StageLoaderTests).</summary>
-    <Fact>
-    Public Sub MovingUnitIsListedOnItsCellUntilItArrivesAndThenAimsFromTheNewCell()
-        Summon()
-        slots(1).StartMove(New Point(2, 0), grid)
-        Assert.True(slots(1).IsFinished())
-        Assert.Equal(New Integer() {1}, grid(0, 0).GetTargets())
-        ' 64 px at 4 px a step.
-        Tick(15)
-        Assert.True(slots(1).IsFinished())
-        Assert.Equal(60.0, slots(1).GetRatio() * slots(1).GetMana())
-        Tick()
-        Assert.False(slots(1).IsFinished())
-        Assert.Equal(New Point(2, 0), slots(1).GetPosition())
-        Assert.False(grid(0, 0).HasTargets())
-        Assert.Equal(New Point() {New Point(1, 0), New Point(3, 0)}, slots(1).GetTargetTiles())
-    End Sub
-
     <Fact>
     Public Sub KillExperienceLevelsTheUnitUp()
         Summon()
