@@ -99,7 +99,8 @@ Public Class StageLoaderTests
     ''' <summary>
     ''' Class-up as the unit panel offers it: 見習い (pool row 3) bought up to level 20 with LvUP
     ''' (the stage's points raised to pay for it), then CLASS UP, the list's one entry and 決定
-    ''' make it the 騎士 that only class-up reaches, attacking every 30 − 6 ticks.
+    ''' make it the 騎士 that only class-up reaches: level 1 again, its HP added to the unit's and
+    ''' its 6 ticks taken off the interval of 30.
     ''' </summary>
     <Fact>
     Public Sub ClassUpListTurnsTheTraineeIntoAKnight()
@@ -119,6 +120,8 @@ Public Class StageLoaderTests
 
         Dim knight As Unit = Field(Of Unit())(form, "_activeUnits2")(0)
         Assert.Equal("騎士", knight.GetName())
+        Assert.Equal("1", knight.GetLevelText())
+        Assert.Equal(50 + 19 * 5 + 60, knight.GetMaxHealth())
         Assert.Equal(24, knight.GetHitChance())
     End Sub
 

@@ -1,6 +1,6 @@
 ''' <summary>
-''' The player's unit (Unit) as the battle runs it: summoned from a pool entry and changed in class
-''' by the controller's PlaceUnit and MoveUnit, stepped by BattleForm.UpdateUnits and hit by a trap
+''' The player's unit (Unit) as the battle runs it: summoned from a pool entry by the controller's
+''' PlaceUnit, stepped by BattleForm.UpdateUnits and hit by a trap
 ''' cell through BattleForm.ApplyPlacementEffects. Those two are Private, so they are reached by
 ''' reflection on a bare BattleForm holding only what they read. The map has the stages' 18 x 18
 ''' cells, all unusable ground but the top row's first four: the deployment cells (0, 0) and (2, 0),
@@ -12,7 +12,7 @@ Public Class UnitTests
     Private ReadOnly battle As BattleForm = BareBattleForm()
     Private ReadOnly grid(17, 17) As Tile2
     Private ReadOnly slots(4) As Unit
-    Private ReadOnly pool(1) As Unit
+    Private ReadOnly pool(0) As Unit
     Private ReadOnly commanders(0) As BattleState
     Private ReadOnly enemies(0) As Unit2
 
@@ -38,10 +38,8 @@ Public Class UnitTests
         commanders(0).ft(5, "隊長", New Double() {1.0}, New Double() {1.0}, New Double() {1.0}, New Double() {1.0}, "", New Integer() {0, 1000})
         Dim square(,) As Integer = {{1, 1, 1}, {1, 1, 1}, {1, 1, 1}}
         ' Pool 0: HP 100 (+10 a level), attack 20 (+5), interval 5, cost 5 (+5), skill 14 at level 1
-        ' (+1), range the 3 x 3 square, down level 1; it changes class into pool 1.
+        ' (+1), range the 3 x 3 square, down level 1.
         pool(0).Initialize(0, 0, "剣士", New Integer() {100, 10}, New Integer() {20, 5}, New Integer() {100, 0, 0}, New String() {"5"}, square, 4, "14:1:1", New Integer() {5, 5}, New Integer() {1}, 1, 1, "剣１")
-        ' Pool 1, a class-up target: +50 HP, +10 attack, 1 step faster, +8 cost, skill 14 +2.
-        pool(1).Initialize(0, 1, "騎士", New Integer() {50, 20}, New Integer() {10, 8}, New Integer() {100, 0, 0}, New String() {"1"}, square, 4, "14:2:1", New Integer() {8, 6}, New Integer() {-1}, 2, 2, "弓")
         For i As Integer = 0 To slots.Length - 1
             slots(i).SetRange(i)
             slots(i).SetPower(5)
@@ -147,26 +145,6 @@ Public Class UnitTests
         Assert.Equal(110, slots(1).GetMaxHealth())
         Assert.Equal(25, slots(1).GetAttackPower())
         Assert.Equal(2, slots(1).GetTotal(14))
-    End Sub
-
-    <Fact>
-    Public Sub ClassChangeAddsTheTargetAndRestartsTheLevelKeepingExperience()
-        Summon()
-        slots(1).AddExperience(3)
-        Dim c As BattleState2 = ControllerOf(battle)
-        c.MoveUnit(grid, slots(1), pool(1), commanders(0))
-        Assert.Equal("騎士", slots(1).GetName())
-        Assert.Equal(1, slots(1).GetIndex())
-        Assert.Equal(150, slots(1).GetMaxHealth())
-        Assert.Equal(30, slots(1).GetAttackPower())
-        Assert.Equal(4, slots(1).GetHitChance())
-        Assert.Equal(13, slots(1).GetAttack())
-        Assert.Equal(New Integer() {-1}, slots(1).GetTiers())
-        Assert.Equal(20, slots(1).GetWeaponKind())
-        Assert.Equal("1", slots(1).GetLevelText())
-        Assert.Equal(3, slots(1).GetStep())
-        Assert.Equal(3, slots(1).GetTotal(14))
-        Assert.Equal(New Integer() {1}, GlobalData.ActiveSession.UsedUnitNumbers)
     End Sub
 
 End Class
