@@ -1,5 +1,3 @@
-Imports System.Threading
-
 ''' <summary>
 ''' StartBattle on the shipped stage 1 (data/Stage001.sgf, commanders and unit pool beside it),
 ''' played through the form's own handlers: 準備ＯＫ？ ends the opening fade, a panel click, a row
@@ -33,11 +31,7 @@ Public Class StageLoaderTests
 
     ''' <summary>Runs OnGameTick, as SpsTimer does, until done or a minute has passed.</summary>
     Private Sub TickUntil(ByVal done As Func(Of Boolean))
-        Dim watch As Stopwatch = Stopwatch.StartNew()
-        Do Until done() OrElse watch.Elapsed.TotalSeconds > 60
-            Invoke(form, "OnGameTick", form.SpsTimer, EventArgs.Empty)
-            Thread.Sleep(2)
-        Loop
+        RunTimer(form, "OnGameTick", form.SpsTimer, done, 60)
     End Sub
 
     ''' <summary>準備ＯＫ？ (widget 27, game window at (12, 12)) twice: to the hold level, then on.</summary>
@@ -138,10 +132,8 @@ Public Class StageLoaderTests
 
         Raise(form, "OnCanvasKeyUp", New KeyEventArgs(Keys.Escape))
         Dim paused As String = walk()
-        For i As Integer = 1 To 50
-            Invoke(form, "OnGameTick", form.SpsTimer, EventArgs.Empty)
-            Thread.Sleep(2)
-        Next
+        Dim pause As Stopwatch = Stopwatch.StartNew()
+        TickUntil(Function() pause.ElapsedMilliseconds > 200)
         Assert.Equal(paused, walk())
 
         Click(form, 209, 183)

@@ -37,6 +37,18 @@ Friend Module TestSupport
         Raise(form, "OnBoardMouseUp", New MouseEventArgs(MouseButtons.Left, 1, x, y, 0))
     End Sub
 
+    ''' <summary>
+    ''' Runs the form's Private timer handler, as its timer does, every 2 ms until done or the
+    ''' seconds have passed.
+    ''' </summary>
+    Friend Sub RunTimer(ByVal form As Form, ByVal handler As String, ByVal timer As Timer, ByVal done As Func(Of Boolean), ByVal seconds As Integer)
+        Dim watch As Stopwatch = Stopwatch.StartNew()
+        Do Until done() OrElse watch.Elapsed.TotalSeconds > seconds
+            Invoke(form, handler, timer, EventArgs.Empty)
+            Threading.Thread.Sleep(2)
+        Loop
+    End Sub
+
     ''' <summary>A BattleForm never constructed, holding only the fields a test sets.</summary>
     Friend Function BareBattleForm() As BattleForm
         Dim form As BattleForm = CType(FormatterServices.GetUninitializedObject(GetType(BattleForm)), BattleForm)

@@ -81,11 +81,7 @@ Public Class TitleTests
     Public Sub QuitSavesTheSessionToSettingSgf()
         GlobalData.ActiveSession.TeamComrades = New Integer() {2, 0, 1}
         Press(3)
-        Dim watch As Stopwatch = Stopwatch.StartNew()
-        Do Until title.IsDisposed OrElse watch.Elapsed.TotalSeconds > 10
-            Invoke(title, "SpsTimer_Tick", title.SpsTimer, EventArgs.Empty)
-            Thread.Sleep(2)
-        Loop
+        RunTimer(title, "SpsTimer_Tick", title.SpsTimer, Function() title.IsDisposed, 10)
         Dim saved As String = CopyToNewFolder(setting)
         Assert.Equal("2,0,1", RecordCache.GetValue("CommonSetting", "TeamComList", "", saved))
         Assert.Equal("001", RecordCache.GetValue("CommonSetting", "UnLockStages", "", saved))

@@ -43,11 +43,7 @@ Public Class WorldMapTests
 
     ''' <summary>Runs the map's SpsTimer steps until done or ten seconds have passed.</summary>
     Private Sub StepUntil(ByVal done As Func(Of Boolean))
-        Dim watch As Stopwatch = Stopwatch.StartNew()
-        Do Until done() OrElse watch.Elapsed.TotalSeconds > 10
-            Invoke(map, "SpsTimer_Tick", map.SpsTimer, EventArgs.Empty)
-            Threading.Thread.Sleep(2)
-        Loop
+        RunTimer(map, "SpsTimer_Tick", map.SpsTimer, done, 10)
     End Sub
 
     <Fact>
