@@ -440,7 +440,7 @@ Partial Public Class BattleForm
                 End If
 
                 '召喚処理
-                If Not _activeUnits(i).HasStatus(3) AndAlso _activeUnits(i).CanApplyAbility(9) AndAlso _activeUnits(i)._turnGauge >= _activeUnits(i)._maxTurnGauge Then
+                If _activeUnits(i).IsAlive AndAlso Not _activeUnits(i).HasStatus(3) AndAlso _activeUnits(i).CanApplyAbility(9) AndAlso _activeUnits(i)._turnGauge >= _activeUnits(i)._maxTurnGauge Then
                     _activeUnits(i)._turnGauge = 0
                     Summon = False
                     ' Rank 0 always summons. Ranks 1 and 2 need HP at most 1/2 and 1/4 of max;

@@ -242,11 +242,11 @@ Partial Public Class BattleForm
             err &= "ユニットファイル" & GameSettings.UnitFilePath & vbCrLf
         End If
 
-        ' All missing files are reported in one message. The form then closes, and the constructor
-        ' stops before the ranking and frame settings are set.
+        ' All missing files are reported in one message. The constructor stops before the ranking
+        ' and frame settings are set, and the form closes once it is shown.
         If err.Length > 0 Then
             MessageBox.Show("ゲームを構成するファイルが見つかりません" & vbCrLf & vbCrLf & err, "エラー：ファイルが存在しません", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
-            Call ForceClose()
+            _isForcedClose = True
             Exit Sub
         End If
 

@@ -327,11 +327,9 @@ Partial Public Class BattleForm
                                         If _activeUnits2(unitId).GetCombo() > 0 Then
                                             chargeShade = 255 - (_activeUnits2(unitId).GetStreakBonus() + 1) * 20
                                             If chargeShade < 0 Then chargeShade = 0
-                                            ' The charge arc is coloured by the current charge
-                                            ' level, on the same 20-per-level scale as the ring
-                                            ' beneath it.
-                                            chargeShade = 255 - _activeUnits2(unitId).GetStreakBonus() * 20
-                                            If chargeShade < 0 Then chargeShade = 0
+                                            ' The charge arc is coloured by the next charge
+                                            ' level, one step darker on the same 20-per-level
+                                            ' scale than the ring beneath it.
                                             If _activeUnits2(unitId).HasBuff(1) Then
                                                 ' The charge arc is drawn over the level ring, so
                                                 ' its sweep of chargeCount/maxShots shows on top.

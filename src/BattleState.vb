@@ -185,9 +185,9 @@ Structure BattleState
     End Sub
     ' トレードオフ防御力取得
     Public Function GetRating() As Integer
-        Dim product As Double = GetIntervalRate()
+        Dim product As Double = Math.Round(GetIntervalRate(), 9)
         If product <= 0.6 Then
-            Dim rating As Integer = Convert.ToInt32(Math.Floor((0.7 - product) / 0.1))
+            Dim rating As Integer = Convert.ToInt32(Math.Floor(Math.Round((0.7 - product) / 0.1, 9)))
             If rating > 0 Then
                 Return rating
             End If

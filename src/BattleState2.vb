@@ -447,8 +447,8 @@ Friend Structure BattleState2
 
                 SetWidgetRect(16, New Rectangle(8, 5, 64, 64), 6)
 
-                ' ax carries over from the previous group, so widget 5 sits at X 158 like
-                ' widget 4, and widgets 10–14 run from 306 to 454.
+                ' Each panel's five buttons start again from X 10.
+                ax = 0
                 SetWidgetRect(5, New Rectangle(10 + 5 * ax + 32 * ax, 79, 32, 48), 6)
 
                 ax += 1
@@ -465,6 +465,7 @@ Friend Structure BattleState2
 
                 SetWidgetRect(17, New Rectangle(8, 5, 64, 64), 7)
 
+                ax = 0
                 SetWidgetRect(10, New Rectangle(10 + 5 * ax + 32 * ax, 79, 32, 48), 7)
 
                 ax += 1
@@ -822,6 +823,7 @@ Friend Structure BattleState2
         Dim damages() As Integer
         Dim hitList As System.Collections.ArrayList
         Dim targetTiles() As Point = attacker.GetTargetTiles()
+        If targetTiles Is Nothing Then targetTiles = New Point() {}
 
         hitList = New System.Collections.ArrayList
         hitList.Clear()
@@ -1398,13 +1400,6 @@ Friend Structure BattleState2
                 result += "COMLVUP"
 
                 ShowLevelUpItem(state)
-            End If
-
-            If monster.Priority >= 0 Then
-                If result.Length > 0 Then
-                    result += ","
-                End If
-                result += monster.Priority.ToString
             End If
 
             If attacker.AddExperience(experience) Then

@@ -362,6 +362,7 @@ Public Class MenuForm
                                 Me.b_PlayNowClick = False
 
 
+                                Dim wobj_FormMap As WorldMapForm = Nothing
                                 Try
                                     CloseBrowser()
 
@@ -377,12 +378,14 @@ Public Class MenuForm
                                     Me.obj_SystemFrameStopwatch.Stop()
                                     Me.obj_SPSStopwatch.Stop()
 
-                                    Dim wobj_FormMap As New WorldMapForm(Me, Me.nn_CurStgNo)
+                                    wobj_FormMap = New WorldMapForm(Me, Me.nn_CurStgNo)
                                     wobj_FormMap.Show()
                                     Me.b_FadeIn = False
                                 Catch ex As Exception
-                                    ' A failure while opening the map brings the menu back from
-                                    ' black with a message.
+                                    ' A failure while opening the map closes what was built of it
+                                    ' and brings the menu back from black with a message.
+                                    If wobj_FormMap IsNot Nothing Then wobj_FormMap.Dispose()
+                                    Me.Visible = True
                                     Me.Enabled = True
                                     MessageBox.Show("ファイルが破損しています", "エラー：ステージファイル取得失敗", MessageBoxButtons.OK, MessageBoxIcon.Error)
                                     Me.FadeIn()
@@ -390,6 +393,8 @@ Public Class MenuForm
                                     Me.obj_SystemFrameStopwatch.Start()
                                     Me.obj_SPSStopwatch.Reset()
                                     Me.obj_SPSStopwatch.Start()
+                                    Me.SpsTimer.Enabled = True
+                                    Me.FpsTimer.Enabled = True
                                 End Try
 
                             ElseIf Me.b_EndNowClick AndAlso AudioPlayer.GetPlayingCount() = 0 Then

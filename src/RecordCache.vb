@@ -51,9 +51,10 @@ Friend Module RecordCache
         End If
 
 		'ファイルオープン
+		Dim sr As StreamReader = Nothing
 		Try
 
-			Dim sr As StreamReader = New StreamReader(fileName, GameSettings.TextEncoding)
+			sr = New StreamReader(fileName, GameSettings.TextEncoding)
 			While sr.Peek() >= 0			'ファイルが終わるまで繰り返し
 
                 'ファイル(.ini)から、1行読み込む
@@ -89,6 +90,7 @@ Friend Module RecordCache
 
             Return True
 		Catch ex As Exception
+			If sr IsNot Nothing Then sr.Close()
 			Return False
 		End Try
 	End Function
@@ -111,7 +113,8 @@ Friend Module RecordCache
         Dim flg As Boolean = False
         '仮想INIファイルがまだ読み込まれていない場合、読み込む
         If cryptionData.ContainsKey(retFileName) = False AndAlso LoadFile(retFileName) = False Then
-            cryptionData.Add(retFileName, New Hashtable())
+            ' A file whose read failed part-way keeps the sections read before the failure.
+            If cryptionData.ContainsKey(retFileName) = False Then cryptionData.Add(retFileName, New Hashtable())
             flg = True
         End If
 
@@ -151,7 +154,7 @@ Friend Module RecordCache
     '仮想INIファイルを書き込む
     Public Sub SaveIniFile(ByVal retFileName As String)
         If cryptionData.ContainsKey(retFileName) = False AndAlso LoadFile(retFileName) = False Then
-            cryptionData.Add(retFileName, New Hashtable())
+            If cryptionData.ContainsKey(retFileName) = False Then cryptionData.Add(retFileName, New Hashtable())
         End If
 
         '書き込む情報
@@ -195,7 +198,7 @@ Friend Module RecordCache
     '仮想INIファイルを書き込む
     Public Sub SaveEncryptedIni(ByVal retFileName As String)
         If cryptionData.ContainsKey(retFileName) = False AndAlso LoadFile(retFileName) = False Then
-            cryptionData.Add(retFileName, New Hashtable())
+            If cryptionData.ContainsKey(retFileName) = False Then cryptionData.Add(retFileName, New Hashtable())
         End If
 
         '書き込む情報

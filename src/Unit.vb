@@ -641,7 +641,7 @@ Partial Friend Structure Unit
         _buffLevels(3) = level
         _buffTimers(3) = 2100 + level * 900
         ' Curse levels 1 and 2 give strength 1, and levels 3 and 4 give strength 2.
-        _curseStrength = _buffLevels(3) \ 2 + 1
+        _curseStrength = (_buffLevels(3) + 1) \ 2
         Return True
     End Function
 

@@ -509,7 +509,7 @@ Friend Partial Structure Unit2
         Return ActionType
     End Function
     Public Function GetActionCost(ByVal index As Integer) As Integer
-        Return _actionCosts(ActionType)
+        Return _actionCosts(index)
     End Function
     Public Function GetGauge() As Integer
         ' A unit with no gauge reports 1 out of 2, so gauge ratios in Tile2 come out as 0.5

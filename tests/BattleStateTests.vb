@@ -22,10 +22,13 @@ Public Class BattleStateTests
         Assert.Equal(200, commander.GetNextSequenceValue())
         Assert.Equal(1.5, commander.GetTotalScore())
         Assert.Equal(0.8, commander.GetIntervalRate(), 6)
+        Assert.Equal(0, commander.GetRating())
         Assert.Equal(1.2, commander.GetTotalWeight())
 
         Assert.True(commander.GainExperience(500))
         Assert.Equal("MAX", commander.atn())
+        ' An ATI rate of 0.5 gives (0.7 - 0.5) / 0.1 = 2 move-rate points; above 0.6 gives none.
+        Assert.Equal(2, commander.GetRating())
         Assert.Equal(0, commander.GetNextSequenceValue())
         Assert.Equal(330, commander.GetTurnCount())
         Assert.False(commander.GainExperience(1000))

@@ -99,6 +99,21 @@ Public Class SettingsTests
         End Using
     End Sub
 
+    ''' <summary>
+    ''' A Setting.sgf whose last line is no record (a torn write) fails to read; a value set on it is
+    ''' saved all the same, with the records read before that line.
+    ''' </summary>
+    <Fact>
+    Public Sub ValueSetOnAFileThatFailsToReadKeepsWhatWasRead()
+        Dim file As String = WriteSettingFile("TeamComList", "2,0,1", "ClearStages", "2")
+        IO.File.AppendAllText(file, "#torn" & vbCrLf)
+        RecordCache.SetValue("CommonSetting", "UseUnitNo", "4", file, True)
+
+        Dim saved As String = CopyToNewFolder(file)
+        Assert.Equal("4", RecordCache.GetValue("CommonSetting", "UseUnitNo", "", saved))
+        Assert.Equal("2,0,1", RecordCache.GetValue("CommonSetting", "TeamComList", "", saved))
+    End Sub
+
     <Fact>
     Public Sub LayoutSwitchesBetweenWindowAndFullScreen()
         ' Not shown: without a window manager (Xvfb) Mono cannot maximise a shown window.

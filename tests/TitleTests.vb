@@ -76,6 +76,29 @@ Public Class TitleTests
         Assert.False(Field(Of Boolean)(title, "b_ShowHelpClick"))
     End Sub
 
+    ''' <summary>
+    ''' 開始 over a commander file whose ATP is no number: the map cannot be built, the message
+    ''' comes, and the title fades back in with its timers running again.
+    ''' </summary>
+    <Fact>
+    Public Sub StartWithABrokenCommanderFileComesBackToTheTitle()
+        GameSettings.CommanderFilePath = WriteSgf("Commander.sgf", False, "0", "IMG", "Dummy.sgi,0,0,0,0", "0", "ATP", "x")
+        Dim boxes As New List(Of String)
+        Using AnswerBoxes(Function(f)
+                              If Not IsMessageBox(f) Then Return False
+                              boxes.Add(f.Text)
+                              f.DialogResult = DialogResult.OK
+                              Return True
+                          End Function)
+            Press(0)
+            RunTimer(title, "SpsTimer_Tick", title.SpsTimer, Function() boxes.Count > 0, 10)
+        End Using
+        Assert.Equal(New String() {"エラー：ステージファイル取得失敗"}, boxes.ToArray())
+        Assert.True(title.Canvas.Visible)
+        Assert.True(title.SpsTimer.Enabled)
+        Assert.True(title.FpsTimer.Enabled)
+    End Sub
+
     ''' <summary>終了 fades the title out (SpsTimer's steps), closes it and writes the session to Setting.sgf.</summary>
     <Fact>
     Public Sub QuitSavesTheSessionToSettingSgf()

@@ -107,6 +107,30 @@ Public Class Unit2Tests
         Assert.Equal(New Object() {0}, grid(0, 0).GetOccupants().ToArray())
     End Sub
 
+    ''' <summary>
+    ''' A summoner (産, rank 1: at half HP or less) whose summon turn is due as it is removed at the
+    ''' exit summons nothing: its slot, the only one, stays empty.
+    ''' </summary>
+    <Fact>
+    Public Sub SummonerRemovedAtTheExitSummonsNothing()
+        templates(0).Initialize("Caller", 100, 0, 0, 1, 4, 0, New Integer() {100, 100, 100}, "産", 0, New Size(32, 32), New Integer() {0, 0, 0, 0, 0, 0}, 5, 7, 30, 1, -1, -1, 1, 1, New Integer() {0})
+        Dim lone(0) As Unit2
+        lone(0).Kill(0)
+        SetField(battle, "_activeUnits", lone)
+        ' A summon queues its effect, so the controller's effect queues are made.
+        SkipEffectSheet()
+        Dim controller As New BattleState2
+        controller.Initialize(2)
+        SetField(battle, "_controller", controller)
+        MakeMap("25")
+        SpawnWave(New Point(0, 0))
+        For n As Integer = 1 To 12
+            Tick()
+        Next
+        Assert.False(lone(0).IsAlive())
+        Assert.False(grid(1, 0).IsOccupied())
+    End Sub
+
     <Fact>
     Public Sub EnemyStopsCentredWhereTheRoadEnds()
         MakeMap("220")

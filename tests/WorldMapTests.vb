@@ -98,6 +98,34 @@ Public Class WorldMapTests
         Assert.Equal(1, Field(Of Integer)(battle, "_stageNo"))
     End Sub
 
+    ''' <summary>
+    ''' はい on stage 1 with its stage file missing: only the missing-file message comes, the battle
+    ''' form closes once shown, and the map is back.
+    ''' </summary>
+    <Fact>
+    Public Sub YesWithTheStageFileMissingReportsItAndStaysOnTheMap()
+        OpenMap(Path.Combine(NewFolder(), "Setting.sgf"))
+        NewFolder()
+        Dim boxes As New List(Of String)
+        Using AnswerBoxes(Function(f)
+                              If Not IsMessageBox(f) Then Return False
+                              boxes.Add(f.Text)
+                              f.DialogResult = DialogResult.OK
+                              Return True
+                          End Function)
+            ClickMap(4 * 32 + 16, 12 * 32 + 16)
+            ClickMap(536, 282)
+            StepUntil(Function() boxes.Count > 0)
+            Dim watch As Stopwatch = Stopwatch.StartNew()
+            Do While Application.OpenForms.OfType(Of BattleForm)().Any() AndAlso watch.Elapsed.TotalSeconds < 10
+                Application.DoEvents()
+            Loop
+        End Using
+        Assert.Equal(New String() {"エラー：ファイルが存在しません"}, boxes.ToArray())
+        Assert.Empty(Application.OpenForms.OfType(Of BattleForm)())
+        Assert.True(map.Visible)
+    End Sub
+
     ''' <summary>タイトル画面: once the map has faded out it closes, and the title is back with its music list.</summary>
     <Fact>
     Public Sub TitleButtonGoesBackToTheTitle()
