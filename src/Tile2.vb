@@ -104,7 +104,7 @@ Friend Structure Tile2
                         End If
                     ElseIf units(id).GetActionType() = 3 AndAlso units(id).GetGauge() / units(id).GetMaxGauge() < 0.5 Then
                         ids.Add(_occupants(i))
-                        values.Add(units(id).GetGauge() / units(id).GetMaxGauge() + units(id).GetDeathCause() * 0.000001)
+                        values.Add(units(id).GetGauge() / units(id).GetMaxGauge() - units(id).GetDeathCause() * 0.000001)
                     End If
                 Next
             Case 3
@@ -117,7 +117,7 @@ Friend Structure Tile2
                         End If
                     ElseIf units(id).GetActionType() = 3 AndAlso units(id).GetGauge() / units(id).GetMaxGauge() >= 0.5 Then
                         ids.Add(_occupants(i))
-                        values.Add(units(id).GetGauge() / units(id).GetMaxGauge() + units(id).GetDeathCause() * 0.000001)
+                        values.Add(units(id).GetGauge() / units(id).GetMaxGauge() - units(id).GetDeathCause() * 0.000001)
                     End If
                 Next
         End Select
@@ -159,12 +159,12 @@ Friend Structure Tile2
             _occupants(i) = order(i)
         Next
     End Sub
+    Private Shared _rnd As New Random()
     ''' <summary>
     ''' Needs at least one occupant, or indexing the empty list throws.
     ''' </summary>
     Public Function PickRandomOccupant() As Integer
-        Dim rnd As New Random()
-        Return Integer.Parse(_occupants(rnd.Next(_occupants.Count)).ToString)
+        Return Integer.Parse(_occupants(_rnd.Next(_occupants.Count)).ToString)
     End Function
     Public Function IsOccupied() As Boolean
         Return _occupied
