@@ -640,6 +640,8 @@ Friend Structure BattleState2
             location = New Point(Convert.ToInt32(bounds.X + offsetX), Convert.ToInt32(bounds.Y + offsetY))
 
             TextEffects.DrawOutlinedText(g, text, textFont, Color.White, location.X, location.Y)
+            textFont.Dispose()
+            bs.Dispose()
 
         End If
 
@@ -2356,6 +2358,7 @@ Friend Structure BattleState2
                                 textFont, _
                                 Color.FromArgb(alpha, Color.White), Color.FromArgb(alpha, Color.Black), _
                                 _effectSlots(slot).GetPosition().X - _effectSlots(slot).GetText().Length * 7 - 7, _effectSlots(slot).GetPosition().Y)
+                        textFont.Dispose()
 
                     Case 900
                         If _effectSlots(slot).GetCount() = _effectSlots(slot).GetFrame() Then
@@ -2376,6 +2379,7 @@ Friend Structure BattleState2
                                 textFont, _
                                 Color.FromArgb(alpha, Color.White), Color.FromArgb(alpha, Color.Black), _
                                 _effectSlots(slot).GetPosition().X - _effectSlots(slot).GetText().Length * 3 - 3, _effectSlots(slot).GetPosition().Y)
+                        textFont.Dispose()
 
                     Case 91
                         If _effectSlots(slot).GetCount() = _effectSlots(slot).GetFrame() Then
@@ -2396,6 +2400,7 @@ Friend Structure BattleState2
                                 textFont, _
                                 Color.FromArgb(alpha, 120, 255, 120), Color.FromArgb(alpha, Color.Black), _
                                 _effectSlots(slot).GetPosition().X - _effectSlots(slot).GetText().Length * 7 - 7, _effectSlots(slot).GetPosition().Y)
+                        textFont.Dispose()
 
                     Case 910
                         If _effectSlots(slot).GetCount() = _effectSlots(slot).GetFrame() Then
@@ -2416,6 +2421,7 @@ Friend Structure BattleState2
                                 textFont, _
                                 Color.FromArgb(alpha, 120, 255, 120), Color.FromArgb(alpha, Color.Black), _
                                 _effectSlots(slot).GetPosition().X - _effectSlots(slot).GetText().Length * 5 - 5, _effectSlots(slot).GetPosition().Y)
+                        textFont.Dispose()
 
                     Case 911
                         If _effectSlots(slot).GetCount() = _effectSlots(slot).GetFrame() Then
@@ -2436,6 +2442,7 @@ Friend Structure BattleState2
                                 textFont, _
                                 Color.FromArgb(alpha, 120, 255, 120), Color.FromArgb(alpha, Color.Black), _
                                 _effectSlots(slot).GetPosition().X - _effectSlots(slot).GetText().Length * 3 - 3, _effectSlots(slot).GetPosition().Y)
+                        textFont.Dispose()
 
                     Case 92
                         If _effectSlots(slot).GetCount() = _effectSlots(slot).GetFrame() Then
@@ -2456,6 +2463,7 @@ Friend Structure BattleState2
                                 textFont, _
                                 Color.FromArgb(alpha, 255, 120, 120), Color.FromArgb(alpha, Color.Black), _
                                 _effectSlots(slot).GetPosition().X - _effectSlots(slot).GetText().Length * 7 - 7, _effectSlots(slot).GetPosition().Y)
+                        textFont.Dispose()
 
                     Case 920
                         If _effectSlots(slot).GetCount() = _effectSlots(slot).GetFrame() Then
@@ -2476,6 +2484,7 @@ Friend Structure BattleState2
                                 textFont, _
                                 Color.FromArgb(alpha, 255, 120, 120), Color.FromArgb(alpha, Color.Black), _
                                 _effectSlots(slot).GetPosition().X - _effectSlots(slot).GetText().Length * 5 - 5, _effectSlots(slot).GetPosition().Y)
+                        textFont.Dispose()
 
                     Case 921
                         If _effectSlots(slot).GetCount() = _effectSlots(slot).GetFrame() Then
@@ -2496,6 +2505,7 @@ Friend Structure BattleState2
                                 textFont, _
                                 Color.FromArgb(alpha, 255, 120, 120), Color.FromArgb(alpha, Color.Black), _
                                 _effectSlots(slot).GetPosition().X - _effectSlots(slot).GetText().Length * 3 - 3, _effectSlots(slot).GetPosition().Y)
+                        textFont.Dispose()
 
                     Case 93
                         If _effectSlots(slot).GetCount() = _effectSlots(slot).GetFrame() Then
@@ -2516,6 +2526,7 @@ Friend Structure BattleState2
                                 textFont, _
                                 Color.FromArgb(alpha, GameSettings.LightBlueColor), Color.FromArgb(alpha, Color.Black), _
                                 _effectSlots(slot).GetPosition().X - _effectSlots(slot).GetText().Length * 7 - 7, _effectSlots(slot).GetPosition().Y)
+                        textFont.Dispose()
 
                     Case 930
                         If _effectSlots(slot).GetCount() = _effectSlots(slot).GetFrame() Then
@@ -2536,6 +2547,7 @@ Friend Structure BattleState2
                                 textFont, _
                                 Color.FromArgb(alpha, GameSettings.LightBlueColor), Color.FromArgb(alpha, Color.Black), _
                                 _effectSlots(slot).GetPosition().X - _effectSlots(slot).GetText().Length * 5 - 5, _effectSlots(slot).GetPosition().Y)
+                        textFont.Dispose()
 
                     Case 931
                         If _effectSlots(slot).GetCount() = _effectSlots(slot).GetFrame() Then
@@ -2556,6 +2568,7 @@ Friend Structure BattleState2
                                 textFont, _
                                 Color.FromArgb(alpha, GameSettings.LightBlueColor), Color.FromArgb(alpha, Color.Black), _
                                 _effectSlots(slot).GetPosition().X - _effectSlots(slot).GetText().Length * 3 - 3, _effectSlots(slot).GetPosition().Y)
+                        textFont.Dispose()
 
                     Case 122
                         TextEffects.DrawTexture(g, GlobalData.RouteRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.RouteRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.RouteRecords(0).Height \ 2))

@@ -577,6 +577,7 @@ Public Class MenuForm
                 If Me.SpsCheckTimer.Enabled AndAlso Me.obj_FPSStopwatch.IsRunning Then
                     Dim wobj_Font As New Font("ＭＳ ゴシック", 8.5, FontStyle.Bold)
                     TextEffects.DrawOutlinedText(wgr_End, "フレームレート：" & StrConv(Me.nn_SystemFrame.ToString.PadLeft(3, " "c), VbStrConv.Wide, 0) & "　システムレート：" & StrConv(Me.nn_FPS.ToString.PadLeft(3, " "c), VbStrConv.Wide, 0), wobj_Font, Color.White, 0, 0)
+                    wobj_Font.Dispose()
                 End If
 
                 Dim wnn_Space As Integer = 20
@@ -715,7 +716,8 @@ Public Class MenuForm
                 wnn_Lines += 1
                 TextEffects.DrawOutlinedText(wgr_End, "素材サイトＥ (http://assets-e.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
                 wnn_Lines += 1
-                TextEffects.DrawOutlinedText(wgr_End, "ニュースレ・ディフェンス！は各素材サイト様の素材を使用し作成しております。同梱されているデータの２次使用を禁止致します。", New Font("ＭＳ ゴシック", 8.5, FontStyle.Bold), Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                TextEffects.DrawOutlinedText(wgr_End, "ニュースレ・ディフェンス！は各素材サイト様の素材を使用し作成しております。同梱されているデータの２次使用を禁止致します。", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                wobj_Font2.Dispose()
 
                 Me.obj_Select.DrawUnitEffects(wgr_End, 1)
 
@@ -951,6 +953,8 @@ Public Class MenuForm
                     TextEffects.akt(wB, Color.FromArgb(0, 0, 0, 0))
                     TextEffects.DrawTexture(gr_ImgBase_1, GlobalData.MapCellRecords(x, y, Me.nn_AllyCS), New Point(0, 0))
                     Me.gs_RI_ShadowEffect(x, y, 1).BuildTexture(TextEffects.akt(wB, New Rectangle(0, 0, wB.Width, wB.Height), 5))
+                    gr_ImgBase_1.Dispose()
+                    wB.Dispose()
                 Next
             Next
 

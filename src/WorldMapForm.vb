@@ -271,6 +271,7 @@ Public Class WorldMapForm
                         TextEffects.SetQualityHints(smallGraphics)
                         ' The first 64x64 face cell is scaled down to 10x10 for the map.
                         smallGraphics.DrawImage(TextEffects.CropBitmap(image, New Rectangle(srcPos.X, srcPos.Y, cellSize.Width, cellSize.Height)), 0, 0, 10, 10)
+                        smallGraphics.Dispose()
 
                         GlobalData.UnitRecords(unitNo).BuildTexture(smallImage)
                         '=====================================================================================
@@ -1098,6 +1099,7 @@ Public Class WorldMapForm
                                 'Cleared: blue
                                 TextEffects.DrawTwoToneOutlinedText(g, label, labelFont, Color.White, Color.FromArgb(blinkAlpha, 0, 0, 255), posX, posY + 4)
                             End If
+                            labelFont.Dispose()
                         End If
 
                     End If
@@ -1147,6 +1149,7 @@ Public Class WorldMapForm
             selector.DrawWidget(g, 0, "閉じる")
         End If
         selector.DrawUnitEffects(g, 2)
+        brush.Dispose()
 
         'Fade processing
         If fadingFromBlack OrElse fadingToBlack Then
@@ -1251,6 +1254,7 @@ Public Class WorldMapForm
 
         textY = rankingArea.Y + 70
         lineHeight = 25
+        textFont.Dispose()
         textFont = New Font("ＭＳ ゴシック", 10, System.Drawing.FontStyle.Bold)
         For Each entry As String In stages(selector.GetSelectedIndex()).Values
             TextEffects.DrawText(g, _
@@ -1260,6 +1264,7 @@ Public Class WorldMapForm
                   textX, textY + (line * lineHeight))
             line += 1
         Next
+        textFont.Dispose()
         '----------------------------------------------------------------------------------------------
     End Sub
 
@@ -1309,6 +1314,7 @@ Public Class WorldMapForm
             TextEffects.DrawOutlinedText(g, title, textFont, Color.White, baseX + 49, baseY + (lineHeight * line))
 
             line += 2
+            textFont.Dispose()
             textFont = New Font("ＭＳ ゴシック", 8.5!)
             'Icon
             TextEffects.DrawTexture(g, GlobalData.TileRecords(0, unitNo), New Point(baseX, baseY + 5 + (lineHeight * line)))
@@ -1371,6 +1377,7 @@ Public Class WorldMapForm
                 End If
             Next
             '-------------------------------------------------------
+            textFont.Dispose()
 
         Next
 
