@@ -33,8 +33,10 @@ Partial Public Class BattleForm
         ' Black copy offset one pixel first, so the white text drawn next has a shadow.
         TextEffects.DrawText(G, _controller.GetGauge().ToString().PadLeft(3, " "c) + "/ " + _controller.GetGaugeMax().ToString().PadLeft(3, " "c), f, Color.Black, 31, 5)
         TextEffects.DrawText(G, _controller.GetGauge().ToString().PadLeft(3, " "c) + "/ " + _controller.GetGaugeMax().ToString().PadLeft(3, " "c), f, Color.White, 30, 4)
+        f.Dispose()
         f = New Font("ＭＳ ゴシック", 12, FontStyle.Bold)
         TextEffects.DrawText(G, _controller.GetHp().ToString().PadLeft(7, " "c), f, Color.White, 127, 3)
+        f.Dispose()
 
         _controller.DrawUnitEffects(G, 4)
     End Sub

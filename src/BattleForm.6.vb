@@ -209,6 +209,7 @@ Partial Public Class BattleForm
                         If pass = 20 AndAlso _cellGrid(col, row).IsLocked() AndAlso Not _activeUnits2(_cellGrid(col, row).GetSourceId()).IsFinished() Then
                         ElseIf pass = 21 AndAlso _cellGrid(col, row).HasTargets() Then
                         Else
+                            highlightBrush.Dispose()
                             Continue For
                         End If
 
@@ -374,6 +375,7 @@ Partial Public Class BattleForm
                                         TextEffects.StoreCachedImage("封技:" & _cursorX.ToString())
                                         TextEffects.DrawCachedImage(g, "封技:" & _cursorX.ToString(), New Rectangle(drawX - 10, drawY, 52, 52))
                                     End If
+                                    sealFont.Dispose()
 
                                     TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetHits(), 2), New Point(drawX - 2, drawY))
                                 End If
@@ -399,13 +401,15 @@ Partial Public Class BattleForm
                                     ' Digits are widened and padded to two characters, so 3
                                     ' becomes " ３".
                                     timerValue = CInt(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300))
+                                    Dim timerFont As Font = New Font("ＭＳ ゴシック", 9, FontStyle.Bold)
                                     If timerValue > 9 Then
-                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), New Font("ＭＳ ゴシック", 9, FontStyle.Bold), GameSettings.LightRedColor, drawX + 1, drawY + 13)
+                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), timerFont, GameSettings.LightRedColor, drawX + 1, drawY + 13)
                                     ElseIf timerValue > 3 Then
-                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), New Font("ＭＳ ゴシック", 9, FontStyle.Bold), GameSettings.LightYellowColor, drawX + 1, drawY + 13)
+                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), timerFont, GameSettings.LightYellowColor, drawX + 1, drawY + 13)
                                     Else
-                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), New Font("ＭＳ ゴシック", 9, FontStyle.Bold), GameSettings.PaleBlueColor, drawX + 1, drawY + 13)
+                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), timerFont, GameSettings.PaleBlueColor, drawX + 1, drawY + 13)
                                     End If
+                                    timerFont.Dispose()
 
                                 End If
 
@@ -428,6 +432,9 @@ Partial Public Class BattleForm
                                 Else
                                     TextEffects.DrawText(g, "LvMAX", smallFont, mainBrush.Color, drawX + 1, drawY + 40)
                                 End If
+                                smallFont.Dispose()
+                                mainBrush.Dispose()
+                                fadeBrush.Dispose()
 
                                 ' The experience gauge is 22 px wide, centred on the sprite,
                                 ' inside a 24x7 black border, with red as the empty part. The
@@ -458,6 +465,7 @@ Partial Public Class BattleForm
                             End If
 
                         Next unitId
+                        highlightBrush.Dispose()
 
                     ElseIf _cellGrid(col, row).IsOccupied() Then
 
@@ -520,6 +528,9 @@ Partial Public Class BattleForm
 
                             Next enemyId
                         End If
+                        redBrush.Dispose()
+                        greenBrush.Dispose()
+                        purpleBrush.Dispose()
 
                     End If
 
@@ -767,7 +778,7 @@ fin:
                     TextEffects.DrawText(g, "STAGE CLEAR!", textFont, Color.White, 199, _controller.GetWidgetRect(25).Y - 125)
 
                 Else
-                    TextEffects.DrawTexture(g, GlobalData.TileOverlayRecords(1, bestId), New Point(_panelWindow.Bounds.Right - GlobalData.TileOverlayRecords(0, bestId).Width - 30, _gameWindow.Bounds.Height - GlobalData.TileOverlayRecords(0, bestId).Height))
+                    TextEffects.DrawTexture(g, GlobalData.TileOverlayRecords(1, bestId), New Point(_panelWindow.Bounds.Right - GlobalData.TileOverlayRecords(1, bestId).Width - 30, _gameWindow.Bounds.Height - GlobalData.TileOverlayRecords(1, bestId).Height))
                     TextEffects.DrawText(g, "STAGE FAILED", textFont, Color.White, 199, _controller.GetWidgetRect(25).Y - 125)
                 End If
 

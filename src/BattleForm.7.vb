@@ -69,6 +69,7 @@ Partial Public Class BattleForm
                             TextEffects.StoreCachedImage("封技:" & _cursorX.ToString & "," & drive)
                             TextEffects.DrawCachedImage(as橋, "封技:" & _cursorX.ToString & "," & drive, New Rectangle(-4, 62, 32 * drive + 20, 32 * drive + 20))
                         End If
+                        tmpFont.Dispose()
                         TextEffects.DrawTexture(as橋, _mapTilesBackup(_activeUnits2(ar_i選択色).GetHits(), 2), New Drawing.Point(6 - 2 * drive, 40 - 7 * drive))
                         statusCount += 1
                     End If
@@ -92,13 +93,15 @@ Partial Public Class BattleForm
                         ' digits are made full-width, and a single digit is padded to two
                         ' characters.
                         sai_f = Convert.ToInt32(Math.Ceiling(_activeUnits2(ar_i選択色).GetBuffTimer(0) / 300))
+                        Dim sai_font As Drawing.Font = New Drawing.Font("ＭＳ ゴシック", 18, FontStyle.Bold)
                         If sai_f > 9 Then
-                            Call TextEffects.DrawOutlinedText(as橋, StrConv(Math.Ceiling(_activeUnits2(ar_i選択色).GetBuffTimer(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), New Drawing.Font("ＭＳ ゴシック", 18, FontStyle.Bold), GameSettings.LightRedColor, 9, 38)
+                            Call TextEffects.DrawOutlinedText(as橋, StrConv(Math.Ceiling(_activeUnits2(ar_i選択色).GetBuffTimer(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), sai_font, GameSettings.LightRedColor, 9, 38)
                         ElseIf sai_f > 3 Then
-                            Call TextEffects.DrawOutlinedText(as橋, StrConv(Math.Ceiling(_activeUnits2(ar_i選択色).GetBuffTimer(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), New Drawing.Font("ＭＳ ゴシック", 18, FontStyle.Bold), GameSettings.LightYellowColor, 9, 38)
+                            Call TextEffects.DrawOutlinedText(as橋, StrConv(Math.Ceiling(_activeUnits2(ar_i選択色).GetBuffTimer(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), sai_font, GameSettings.LightYellowColor, 9, 38)
                         Else
-                            Call TextEffects.DrawOutlinedText(as橋, StrConv(Math.Ceiling(_activeUnits2(ar_i選択色).GetBuffTimer(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), New Drawing.Font("ＭＳ ゴシック", 18, FontStyle.Bold), GameSettings.PaleBlueColor, 9, 38)
+                            Call TextEffects.DrawOutlinedText(as橋, StrConv(Math.Ceiling(_activeUnits2(ar_i選択色).GetBuffTimer(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), sai_font, GameSettings.PaleBlueColor, 9, 38)
                         End If
+                        sai_font.Dispose()
                         statusCount += 1
                     End If
                     If statusCount > 0 Then
@@ -263,6 +266,9 @@ Partial Public Class BattleForm
                     End If
                     ' Unit effects are drawn last so they sit above the panel text.
                     Call _controller.DrawUnitEffects(as橋, 3)
+                    ax_font.Dispose()
+                    ar_textBrash.Dispose()
+                    ar_textBackBrash.Dispose()
                 Else
                     Dim selectUnitIndexTemp味 As Integer = _controller.GetSelectedIndex()
                     Dim tempflag As Boolean = _controller.IsWaiting2()
@@ -522,6 +528,7 @@ Partial Public Class BattleForm
                         as_色 = New Drawing.SolidBrush(GameSettings.PinkColor)
                     End If
                     TextEffects.DrawOutlinedText(as橋, x防御力差引値.ToString.PadLeft(3), fontSmall, as_色.Color, hx_width上限 + i示標X + width_space - 4, hx_height上限 + w行数 * i不能_標記)
+                    as_色.Dispose()
                     width_space += 18
                     TextEffects.DrawTexture(as橋, _nextTile, New Drawing.Point(hx_width上限 + i示標X + width_space, hx_height上限 + w行数 * i不能_標記 - 1))
                     x防御力差引値 = _activeUnits(temp_j地点).GetElementRates()(1)
@@ -535,6 +542,7 @@ Partial Public Class BattleForm
                         as_色 = New Drawing.SolidBrush(GameSettings.PinkColor)
                     End If
                     TextEffects.DrawOutlinedText(as橋, x防御力差引値.ToString.PadLeft(3), fontSmall, as_色.Color, hx_width上限 + i示標X + width_space - 4, hx_height上限 + w行数 * i不能_標記)
+                    as_色.Dispose()
 
                     width_space += 18
                     TextEffects.DrawTexture(as橋, _targetTile, New Drawing.Point(hx_width上限 + i示標X + width_space, hx_height上限 + w行数 * i不能_標記 - 1))
@@ -549,6 +557,7 @@ Partial Public Class BattleForm
                         as_色 = New Drawing.SolidBrush(GameSettings.PinkColor)
                     End If
                     TextEffects.DrawOutlinedText(as橋, x防御力差引値.ToString.PadLeft(3), fontSmall, as_色.Color, hx_width上限 + i示標X + width_space - 4, hx_height上限 + w行数 * i不能_標記)
+                    as_色.Dispose()
                     width_space += 24
 
                     ' Move speeds of 1000 or more are shown as 999 to keep three columns.

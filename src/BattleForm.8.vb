@@ -123,6 +123,7 @@ Partial Public Class BattleForm
                                 Exit Do
                             Else
                                 Call MessageBox.Show("ハイスコアの送信に失敗しました", "ランキングに参加")
+                                wc.Dispose()
                                 i += 1
                             End If
                         Else
