@@ -156,14 +156,14 @@ Friend Partial Structure Unit2
         _turnGauge += 1
         ' When status 0 runs out, both gauges are scaled back to their saved maxima so the fill
         ' fraction survives. With max 120, saved 100 and gauge 60, the gauge becomes 50. CInt
-        ' rounds halves to even.
+        ' rounds halves to even. A unit without a summon interval (max 0) has no fraction to keep.
         If HasStatus(0) Then
             _statusTurns(0) -= 1
             If _statusTurns(0) <= 0 Then
                 _statusLevels(0) = 0
                 _gauge = CInt(_gauge * _savedMaxGauge / _maxGauge)
                 _maxGauge = _savedMaxGauge
-                _turnGauge = CInt(_turnGauge * _savedMaxTurnGauge / _maxTurnGauge)
+                If _maxTurnGauge > 0 Then _turnGauge = CInt(_turnGauge * _savedMaxTurnGauge / _maxTurnGauge)
                 _maxTurnGauge = _savedMaxTurnGauge
             End If
         End If
@@ -581,7 +581,7 @@ Friend Partial Structure Unit2
             '上書きの場合
             _gauge = _gauge * _savedMaxGauge / _maxGauge
             _maxGauge = _savedMaxGauge
-            _turnGauge = _turnGauge * _savedMaxTurnGauge / _maxTurnGauge
+            If _maxTurnGauge > 0 Then _turnGauge = _turnGauge * _savedMaxTurnGauge / _maxTurnGauge
             _maxTurnGauge = _savedMaxTurnGauge
         End If
         _statusLevels(0) = level

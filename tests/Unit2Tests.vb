@@ -131,6 +131,23 @@ Public Class Unit2Tests
         Assert.False(grid(1, 0).IsOccupied())
     End Sub
 
+    ''' <summary>
+    ''' An enemy slowed at level 1 (status 0, as 鈍化 gives) takes 4.8 ticks a cell for 30 ticks;
+    ''' then it has its own pace back, though, like most enemies, it has no summon interval.
+    ''' </summary>
+    <Fact>
+    Public Sub SlowedEnemyGetsItsPaceBackWhenTheSlowEnds()
+        MakeMap("2222222225")
+        SpawnWave(New Point(0, 0))
+        Assert.True(units(0).UpgradeTier(1))
+        Assert.Equal(5, units(0).GetMaxGaugeRounded())
+        For n As Integer = 1 To 31
+            Tick()
+        Next
+        Assert.Equal(0, units(0).CountStatuses())
+        Assert.Equal(4, units(0).GetMaxGaugeRounded())
+    End Sub
+
     <Fact>
     Public Sub EnemyStopsCentredWhereTheRoadEnds()
         MakeMap("220")
