@@ -144,6 +144,16 @@ Friend Module TestSupport
         Return site
     End Function
 
+    ''' <summary>AnswerBoxes that answers each message box OK and adds its title to boxes.</summary>
+    Friend Function OkMessageBoxes(ByVal boxes As List(Of String)) As Timer
+        Return AnswerBoxes(Function(f)
+                               If Not IsMessageBox(f) Then Return False
+                               boxes.Add(f.Text)
+                               f.DialogResult = DialogResult.OK
+                               Return True
+                           End Function)
+    End Function
+
     Friend Function IsMessageBox(ByVal f As Form) As Boolean
         Return f.GetType().Name = "MessageBoxForm"
     End Function

@@ -63,12 +63,7 @@ Public Class TitleTests
 
         site.Stop()
         Dim boxes As New List(Of String)
-        Using AnswerBoxes(Function(f)
-                              If Not IsMessageBox(f) Then Return False
-                              boxes.Add(f.Text)
-                              f.DialogResult = DialogResult.OK
-                              Return True
-                          End Function)
+        Using OkMessageBoxes(boxes)
             Press(1)
         End Using
         Assert.Equal(New String() {"インターネット接続エラー"}, boxes.ToArray())
@@ -84,12 +79,7 @@ Public Class TitleTests
     Public Sub StartWithABrokenCommanderFileComesBackToTheTitle()
         GameSettings.CommanderFilePath = WriteSgf("Commander.sgf", False, "0", "IMG", "Dummy.sgi,0,0,0,0", "0", "ATP", "x")
         Dim boxes As New List(Of String)
-        Using AnswerBoxes(Function(f)
-                              If Not IsMessageBox(f) Then Return False
-                              boxes.Add(f.Text)
-                              f.DialogResult = DialogResult.OK
-                              Return True
-                          End Function)
+        Using OkMessageBoxes(boxes)
             Press(0)
             RunTimer(title, "SpsTimer_Tick", title.SpsTimer, Function() boxes.Count > 0, 10)
         End Using

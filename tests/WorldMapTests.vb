@@ -107,12 +107,7 @@ Public Class WorldMapTests
         OpenMap(Path.Combine(NewFolder(), "Setting.sgf"))
         NewFolder()
         Dim boxes As New List(Of String)
-        Using AnswerBoxes(Function(f)
-                              If Not IsMessageBox(f) Then Return False
-                              boxes.Add(f.Text)
-                              f.DialogResult = DialogResult.OK
-                              Return True
-                          End Function)
+        Using OkMessageBoxes(boxes)
             ClickMap(4 * 32 + 16, 12 * 32 + 16)
             ClickMap(536, 282)
             StepUntil(Function() boxes.Count > 0)
