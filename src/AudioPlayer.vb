@@ -209,7 +209,7 @@ Partial Module AudioPlayer
     End Sub
 
     'BGMを開く
-    Public Sub wn(ByVal name As String, ByVal filePath As String, ByVal volume As Integer)
+    Public Sub OpenMusic(ByVal name As String, ByVal filePath As String, ByVal volume As Integer)
         If musicTable Is Nothing Then
             musicTable = New Hashtable
         ElseIf musicTable.ContainsKey(name) Then
@@ -230,7 +230,7 @@ Partial Module AudioPlayer
     End Sub
 
     'BGMをすべて止めて閉じる
-    Public Sub wn()
+    Public Sub CloseAllMusic()
         If musicTable IsNot Nothing Then
             For Each entry As DictionaryEntry In musicTable
                 If CBool(entry.Value) Then

@@ -1377,8 +1377,8 @@ Partial Public Class BattleForm
             Dim nameFont As New Font("ＭＳ ゴシック", 10, FontStyle.Bold)
             TextEffects.DrawOutlinedText(g, Me._activeTemplates(commander).GetName(), nameFont, Color.White, faceRect.Right + 6, faceRect.Y + 2)
             ' "Lv:MAX" has no next value, so the experience alone fills the "nnnn/nnnn" width.
-            If Me._activeTemplates(commander).atn().CompareTo("MAX") <> 0 Then
-                TextEffects.DrawOutlinedText(g, "Lv:" & Me._activeTemplates(commander).atn().PadLeft(3, " "c), textFont, Color.White, faceRect.Right + 6, faceRect.Y + 22)
+            If Me._activeTemplates(commander).GetLevelText().CompareTo("MAX") <> 0 Then
+                TextEffects.DrawOutlinedText(g, "Lv:" & Me._activeTemplates(commander).GetLevelText().PadLeft(3, " "c), textFont, Color.White, faceRect.Right + 6, faceRect.Y + 22)
                 TextEffects.DrawOutlinedText(g, "EXP:" & Me._activeTemplates(commander).GetTurnCount().ToString.PadLeft(4, " "c) & "/" & Me._activeTemplates(commander).GetNextSequenceValue().ToString.PadLeft(4, " "c), textFont, Color.White, faceRect.Right + 6, faceRect.Y + 37)
             Else
                 TextEffects.DrawOutlinedText(g, "Lv:MAX", textFont, Color.White, faceRect.Right + 6, faceRect.Y + 22)

@@ -77,7 +77,7 @@ Partial Public Class BattleForm
                                 data.Add("Win", "00")
                             End If
                             data.Add("Option", ComputeSaveHash())
-                            data.Add("Info", awa())
+                            data.Add("Info", GetSystemInfo())
                             Try
                                 res = wc.UploadValues("http://www.ranking.example/php/RankingAdd.php", data)
                                 result = System.Text.Encoding.UTF8.GetString(res)
@@ -157,7 +157,7 @@ Partial Public Class BattleForm
             ' Without a sub-menu, the fixed page is shown only when both session checks pass.
             If _hasSubMenu = False Then
                 If Not GlobalData.ActiveSession.EnableExtra Then Return
-                If GlobalData.hz() = False Then Return
+                If GlobalData.CheckSiteReachable() = False Then Return
                 ' 「空」オブジェクトを作成
                 _browser = New WebBrowser
 
@@ -187,7 +187,7 @@ Partial Public Class BattleForm
     ''' The Info field of the score upload: the player's system, as the OS version and the .NET
     ''' runtime version joined by "/".
     ''' </summary>
-    Private Function awa() As String
+    Private Function GetSystemInfo() As String
         Return Environment.OSVersion.VersionString & "/" & Environment.Version.ToString()
     End Function
 
@@ -233,7 +233,7 @@ Partial Public Class BattleForm
                     CloseRankingBrowser()
 
                     AudioPlayer.CloseAllEffects()
-                    AudioPlayer.wn()
+                    AudioPlayer.CloseAllMusic()
 
                     Dim p As Boolean = False
                     Dim r As String = ""

@@ -166,7 +166,7 @@ Partial Public Class BattleForm
             Dim slot As Integer = 0
             Dim squad As Integer = Array.IndexOf(GlobalData.ActiveSession.TeamComrades, no)
             If squad >= 0 Then slot = 5 + squad
-            Me._activeTemplates(no).ft(slot, RecordCache.GetValue(key, "Name", "名無し", commanderFile), _
+            Me._activeTemplates(no).Initialize(slot, RecordCache.GetValue(key, "Name", "名無し", commanderFile), _
                 Array.ConvertAll(Of String, Double)(RecordCache.GetValue(key, "ATP", "1", commanderFile).Split(","c), AddressOf Double.Parse), _
                 Array.ConvertAll(Of String, Double)(RecordCache.GetValue(key, "ATI", "1", commanderFile).Split(","c), AddressOf Double.Parse), _
                 Array.ConvertAll(Of String, Double)(RecordCache.GetValue(key, "EXP", "1", commanderFile).Split(","c), AddressOf Double.Parse), _

@@ -46,7 +46,7 @@ Structure BattleState
     ''' "14:1/2,8:1" gives skill 14 level 1 at level 1 and 2 from level 2 on, and skill 8 level 1.
     ''' Entries that are not "id:value", such as the one an empty text gives, are skipped.
     ''' </summary>
-    Public Sub ft(ByVal id As Integer, ByVal name As String, ByVal atp() As Double, ByVal ati() As Double, ByVal exp() As Double, ByVal gold() As Double, ByVal skill As String, ByVal lvup() As Integer)
+    Public Sub Initialize(ByVal id As Integer, ByVal name As String, ByVal atp() As Double, ByVal ati() As Double, ByVal exp() As Double, ByVal gold() As Double, ByVal skill As String, ByVal lvup() As Integer)
         level = id
         levelName = name
         baseScores = atp
@@ -93,7 +93,7 @@ Structure BattleState
     ''' <summary>
     ''' The 20 skill levels of the current level.
     ''' </summary>
-    Public Function atm() As Integer()
+    Public Function GetSkillLevels() As Integer()
         Return nestedValues(index)
     End Function
 
@@ -101,14 +101,14 @@ Structure BattleState
     ''' Labels of the skills above 0 as "label(level)"; levels of 10 or more are written with digits
     ''' (base 36: 10 is "A").
     ''' </summary>
-    Public Function ft(ByVal labels() As String, ByVal digits() As String) As String()
-        Return Unit.FormatSkillNames(labels, digits, atm())
+    Public Function GetSkillNames(ByVal labels() As String, ByVal digits() As String) As String()
+        Return Unit.FormatSkillNames(labels, digits, GetSkillLevels())
     End Function
 
     ''' <summary>
     ''' Level number (1 for the first level), or "MAX" when there is no next level.
     ''' </summary>
-    Public Function atn() As String
+    Public Function GetLevelText() As String
         If sequenceValues.Length > (index + 1) Then
             Return (index + 1).ToString
         End If

@@ -258,7 +258,7 @@ Structure GameSettings2
         If tempstr(5).Length > 0 Then
             EnableExtra = True
             ' Extra mode is only switched on here, never off.
-            GlobalData.hz()
+            GlobalData.CheckSiteReachable()
         Else
             EnableExtra = False
         End If

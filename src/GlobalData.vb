@@ -56,7 +56,7 @@ Module GlobalData
 
     ''' <summary>ゲームのサイト(ネット接続で開くページ)</summary>
     Private Const SiteUrl As String = "http://www.game-site.example/Game01.html"
-    ''' <summary>最後の hz() の結果。CanSubmitRanking が返す。</summary>
+    ''' <summary>最後の CheckSiteReachable() の結果。CanSubmitRanking が返す。</summary>
     Private IsSiteReachable As Boolean = False
 
     ''' <summary>
@@ -64,7 +64,7 @@ Module GlobalData
     ''' the site answers with a success status; no answer, an error status or a timeout gives False.
     ''' The result is kept for CanSubmitRanking.
     ''' </summary>
-    Public Function hz() As Boolean
+    Public Function CheckSiteReachable() As Boolean
         Dim request As System.Net.HttpWebRequest
         Dim response As System.Net.HttpWebResponse = Nothing
         Try
@@ -92,7 +92,7 @@ Module GlobalData
     ''' A hit-chance (interval) text such as "2.5" as hundredths, 250. The text is read with the
     ''' invariant culture, so the decimal point is "." whatever the system's culture.
     ''' </summary>
-    Public Function hz(ByVal text As String) As Integer
+    Public Function ParseHundredths(ByVal text As String) As Integer
         Dim value As Double = Double.Parse(text, Globalization.CultureInfo.InvariantCulture)
         Return CInt(Math.Round(value * 100))
     End Function

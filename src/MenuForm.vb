@@ -78,7 +78,7 @@ Public Class MenuForm
     End Sub
 
     Private Sub FormMenu_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Shown
-        GlobalData.ActiveBattle.apq(Me)
+        GlobalData.ActiveBattle.CaptureLayout(Me)
         GlobalData.ActiveBattle.ApplyLayout(Me, Me.BasePanel)
 
         AddHandler Me.Canvas.Paint, AddressOf Canvas_Paint
@@ -112,7 +112,7 @@ Public Class MenuForm
         CloseBrowser()
 
         AudioPlayer.CloseAllEffects()
-        AudioPlayer.wn()
+        AudioPlayer.CloseAllMusic()
 
         GlobalData.ActiveSession.SaveSettings(b_EndSystem, Me.Location)
 
@@ -517,7 +517,7 @@ Public Class MenuForm
                             End If
 
                             If GlobalData.ActiveSession.EnableExtra Then
-                                GlobalData.hz()
+                                GlobalData.CheckSiteReachable()
                             End If
                         End If
                         ' Volumes are reapplied whatever the dialog result.
@@ -590,7 +590,7 @@ Public Class MenuForm
                 Dim wnn_WidthArray() As Integer = {wnn_Space, wnn_Space, wnn_Space}
                 Dim wnn_MarginArray() As Integer = {0, 5, 1}
                 Dim wclr_Array() As Color = {Color.FromArgb(150, 0, 0, 0), Color.White, Color.White}
-                TextEffects.akt(wgr_End, wrct_a, wnn_WidthArray, wnn_MarginArray, wclr_Array)
+                TextEffects.DrawRoundRects(wgr_End, wrct_a, wnn_WidthArray, wnn_MarginArray, wclr_Array)
 
 
                 ' A True from DrawWidget moves the sprites' goal to that button's row, PNM_y(index
@@ -736,7 +736,7 @@ Public Class MenuForm
         Try
             ' The browser is built once; further clicks while it exists do nothing.
             If Me.obj_WebBrowser Is Nothing Then
-                If GlobalData.hz() Then
+                If GlobalData.CheckSiteReachable() Then
                     Me.obj_WebBrowser = New WebBrowser
                     Me.obj_WebBrowser.MinimumSize = New Size(0, 0)
                     Me.obj_WebBrowser.Name = "WebBrowser"
@@ -946,13 +946,13 @@ Public Class MenuForm
                     Dim gr_ImgBase_1 As Graphics = Graphics.FromImage(wB)
                     TextEffects.SetQualityHints(gr_ImgBase_1)
                     TextEffects.DrawTexture(gr_ImgBase_1, GlobalData.MapCellRecords(x, y, Me.nn_BattlerCS), New Point(0, 0))
-                    Me.gs_RI_ShadowEffect(x, y, 0).BuildTexture(TextEffects.akt(wB, New Rectangle(0, 0, wB.Width, wB.Height), 5))
+                    Me.gs_RI_ShadowEffect(x, y, 0).BuildTexture(TextEffects.CropBitmapWithShadow(wB, New Rectangle(0, 0, wB.Width, wB.Height), 5))
 
                     ' The bitmap is cleared before the second unit is drawn, so the two sprites do
                     ' not overlap.
-                    TextEffects.akt(wB, Color.FromArgb(0, 0, 0, 0))
+                    TextEffects.ClearBitmap(wB, Color.FromArgb(0, 0, 0, 0))
                     TextEffects.DrawTexture(gr_ImgBase_1, GlobalData.MapCellRecords(x, y, Me.nn_AllyCS), New Point(0, 0))
-                    Me.gs_RI_ShadowEffect(x, y, 1).BuildTexture(TextEffects.akt(wB, New Rectangle(0, 0, wB.Width, wB.Height), 5))
+                    Me.gs_RI_ShadowEffect(x, y, 1).BuildTexture(TextEffects.CropBitmapWithShadow(wB, New Rectangle(0, 0, wB.Width, wB.Height), 5))
                     gr_ImgBase_1.Dispose()
                     wB.Dispose()
                 Next
@@ -988,7 +988,7 @@ Public Class MenuForm
 
         Me.nn_ButtonClicking = -1
 
-        AudioPlayer.wn()
+        AudioPlayer.CloseAllMusic()
 
         Dim wAL_BackMusic As New ArrayList
 
@@ -1000,7 +1000,7 @@ Public Class MenuForm
 
             Dim wstr_BGMPath As String = System.IO.Path.Combine(GameSettings.SoundFolder, "BGM_" & wnn_BackMusic.ToString.PadLeft(2, CChar("0")) & ".sgs")
 
-            AudioPlayer.wn(System.IO.Path.GetFileNameWithoutExtension(wstr_BGMPath), wstr_BGMPath, GlobalData.ActiveSession.BgmVolume)
+            AudioPlayer.OpenMusic(System.IO.Path.GetFileNameWithoutExtension(wstr_BGMPath), wstr_BGMPath, GlobalData.ActiveSession.BgmVolume)
             wAL_BackMusic.Add(wnn_BackMusic)
         End If
 

@@ -242,7 +242,7 @@ Module TextEffects
     ''' CropBitmap with a drop shadow: the crop's outline in GameSettings.ShadowColor, 影 pixels
     ''' right and down, under the crop itself. The result is 影 pixels wider and taller than 枠.
     ''' </summary>
-    Public Function akt(ByVal 元 As Bitmap, ByVal 枠 As Rectangle, ByVal 影 As Integer) As Bitmap
+    Public Function CropBitmapWithShadow(ByVal 元 As Bitmap, ByVal 枠 As Rectangle, ByVal 影 As Integer) As Bitmap
         Dim 切 As Bitmap = CropBitmap(元, 枠)
         Dim 結 As New Bitmap(枠.Width + 影, 枠.Height + 影, Imaging.PixelFormat.Format32bppArgb)
         ' Every pixel takes the shadow colour, and its alpha is scaled by the shadow's alpha.
@@ -262,14 +262,14 @@ Module TextEffects
     ''' <summary>
     ''' Sets every pixel of 表 to 色, alpha included.
     ''' </summary>
-    Public Sub akt(ByVal 表 As Bitmap, ByVal 色 As Color)
+    Public Sub ClearBitmap(ByVal 表 As Bitmap, ByVal 色 As Color)
         Graphics.FromImage(表).Clear(色)
     End Sub
     ''' <summary>
     ''' A caption: 枠 filled with 色表, and 文章 in 色 centred in it, in the 14-point bold gothic of
     ''' the map screen's text.
     ''' </summary>
-    Public Sub akt(ByRef 画面 As System.Drawing.Graphics, ByVal 文章 As String, ByVal 色 As Color, ByVal 色表 As Color, ByVal 枠 As Rectangle)
+    Public Sub DrawCaption(ByRef 画面 As System.Drawing.Graphics, ByVal 文章 As String, ByVal 色 As Color, ByVal 色表 As Color, ByVal 枠 As Rectangle)
         FillRect(画面, 色表, 枠)
         Dim 配置 As New StringFormat
         配置.Alignment = StringAlignment.Center
@@ -279,7 +279,7 @@ Module TextEffects
     ''' <summary>
     ''' DrawRoundRect for each element in turn: 枠(i), 半径(i), 太さ(i) (0 fills), 色(i).
     ''' </summary>
-    Public Sub akt(ByRef 画面 As System.Drawing.Graphics, ByVal 枠() As Rectangle, ByVal 半径() As Integer, ByVal 太さ() As Integer, ByVal 色() As Color)
+    Public Sub DrawRoundRects(ByRef 画面 As System.Drawing.Graphics, ByVal 枠() As Rectangle, ByVal 半径() As Integer, ByVal 太さ() As Integer, ByVal 色() As Color)
         For i As Integer = 0 To 枠.Length - 1
             DrawRoundRect(画面, 枠(i), 半径(i), 太さ(i), 色(i))
         Next

@@ -66,7 +66,7 @@ Partial Friend Structure Unit
     ''' maxHealths, attackPowers, hitChanceNames (intervals in steps, as text) and attacks (the
     ''' summon cost, which is also the first level's cost) hold the level 1 value, then optionally
     ''' what each level-up adds. grid is the range pattern with the unit on its middle cell, baseRate
-    ''' the move speed in pixels per step, scriptName the skill text (see ans), tiers the pool
+    ''' the move speed in pixels per step, scriptName the skill text (see ParseSkills), tiers the pool
     ''' indexes it can change class into ({-1} for none), speed what a down costs the team beyond 1,
     ''' and reviveTime the down level (at least 1).
     ''' </summary>
@@ -80,7 +80,7 @@ Partial Friend Structure Unit
         _attackPowers = attackPowers
         _hitChances = New Integer(hitChanceNames.Length - 1) {}
         For i As Integer = 0 To _hitChances.Length - 1
-            _hitChances(i) = GlobalData.hz(hitChanceNames(i))
+            _hitChances(i) = GlobalData.ParseHundredths(hitChanceNames(i))
         Next
         _grid = grid
         _baseRate = baseRate
@@ -101,7 +101,7 @@ Partial Friend Structure Unit
         _hits = 0
         _hitLimit = 6
         _finished = False
-        ans(scriptName)
+        ParseSkills(scriptName)
         _kind = 0
         _stage = 0
         ' An unknown weapon type gets the same kind and cost as 剣１.
@@ -647,10 +647,10 @@ Partial Friend Structure Unit
 
     ''' <summary>
     ''' Row 0 is divided by 100 in integer division, then the bonus is added, so 250 gives 2 plus
-    ''' the bonus. Id 13 also adds the rating. atm() must return at least 20 entries.
+    ''' the bonus. Id 13 also adds the rating. GetSkillLevels() must return at least 20 entries.
     ''' </summary>
     Public Sub RecomputeTotals(ByVal state As BattleState)
-        Dim bonuses() As Integer = state.atm()
+        Dim bonuses() As Integer = state.GetSkillLevels()
         For i As Integer = 0 To 19
             If i = 13 Then
                 _totals(i) = CInt(Math.Truncate(_trails(0)(i) \ 100 + bonuses(i) + state.GetRating()))
@@ -666,7 +666,7 @@ Partial Friend Structure Unit
     ''' adds, both in hundredths, so "3:1:0.25" gives skill 3 100 and 25. Entries without a
     ''' numeric id are skipped, and an empty text gives no skills.
     ''' </summary>
-    Private Sub ans(ByVal scriptName As String)
+    Private Sub ParseSkills(ByVal scriptName As String)
         _trails = New Integer(1)() {}
         _trails(0) = New Integer(19) {}
         _trails(1) = New Integer(19) {}
@@ -676,9 +676,9 @@ Partial Friend Structure Unit
             If parts.Length < 2 OrElse Integer.TryParse(parts(0), id) = False Then
                 Continue For
             End If
-            _trails(0)(id) += GlobalData.hz(parts(1))
+            _trails(0)(id) += GlobalData.ParseHundredths(parts(1))
             If parts.Length >= 3 Then
-                _trails(1)(id) += GlobalData.hz(parts(2))
+                _trails(1)(id) += GlobalData.ParseHundredths(parts(2))
             End If
         Next
     End Sub

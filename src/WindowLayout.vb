@@ -10,7 +10,7 @@ Structure WindowLayout
 	''' <summary>
 	''' Records the form's windowed look (state, border and client size) for ApplyLayout.
 	''' </summary>
-	Public Sub apq(ByVal frm As Form)
+	Public Sub CaptureLayout(ByVal frm As Form)
 		WindowState = frm.WindowState
 		BorderStyle = frm.FormBorderStyle
 		WindowSize = frm.ClientSize

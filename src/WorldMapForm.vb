@@ -74,7 +74,7 @@ Public Class WorldMapForm
 
             ' Twenty label slots are allocated. Indexes 0 and 2 to 17 are filled below, and 1,
             ' 18 and 19 stay unset. Each name goes to a fixed index, not in call order, and
-            ' the array is later passed with Base36Digits to ft in DrawUnitPanel.
+            ' the array is later passed with Base36Digits to GetSkillNames in DrawUnitPanel.
             selector.LabelList(6) = RecordCache.GetValue("ItemName", "SkillSlow", "鈍化", stageFilePath)
             selector.LabelList(5) = RecordCache.GetValue("ItemName", "SkillCurse", "浄化", stageFilePath)
             selector.LabelList(4) = RecordCache.GetValue("ItemName", "SkillPoison", "毒化", stageFilePath)
@@ -238,7 +238,7 @@ Public Class WorldMapForm
                     Dim skill As String = RecordCache.GetValue(unitNo.ToString, "Skill", "", GameSettings.CommanderFilePath)                                                           'Skill Name
                     Dim levelUps() As Integer = Array.ConvertAll(Of String, Integer)(RecordCache.GetValue(unitNo.ToString, "LVUP", "1", GameSettings.CommanderFilePath).Split(","c), AddressOf Integer.Parse)
 
-                    .ft(id, unitName, atpRates, atiRates, expRates, goldRates, skill, levelUps)
+                    .Initialize(id, unitName, atpRates, atiRates, expRates, goldRates, skill, levelUps)
 
                     'Read images
                     Dim imageInfo() As String = RecordCache.GetValue(unitNo.ToString, "IMG", "Dummy.sgi,0,0,32,32", GameSettings.CommanderFilePath).Split(","c)
@@ -707,7 +707,7 @@ Public Class WorldMapForm
         LoadClearFlags()
         '-----------------------------------------------------------------------------------------------------------
         'BGM元情報の取得
-        AudioPlayer.wn()
+        AudioPlayer.CloseAllMusic()
 
         Dim bgmList As New ArrayList
 
@@ -722,7 +722,7 @@ Public Class WorldMapForm
             Dim bgmNo As Integer
             If Integer.TryParse(value, bgmNo) Then
                 Dim bgmFile As String = IO.Path.Combine(GameSettings.SoundFolder, "BGM_" & bgmNo.ToString.PadLeft(2, "0"c) & ".sgs")
-                AudioPlayer.wn(IO.Path.GetFileNameWithoutExtension(bgmFile), bgmFile, GlobalData.ActiveSession.BgmVolume)
+                AudioPlayer.OpenMusic(IO.Path.GetFileNameWithoutExtension(bgmFile), bgmFile, GlobalData.ActiveSession.BgmVolume)
 
                 bgmList.Add(bgmNo)
             End If
@@ -1186,7 +1186,7 @@ Public Class WorldMapForm
             rankingArea = New Rectangle(-18, 210, 400, 60 + ((stages(selector.GetSelectedIndex()).Values.Length + 1) * 25))
         End If
 
-        TextEffects.akt(g, _
+        TextEffects.DrawRoundRects(g, _
               New Rectangle() {textArea, textArea, New Rectangle(textArea.X + 5, textArea.Y + 5, textArea.Width - 10, textArea.Height - 10), _
                                questionArea, questionArea, New Rectangle(questionArea.X + 5, questionArea.Y + 5, questionArea.Width - 10, questionArea.Height - 10), _
                                rankingArea, rankingArea, New Rectangle(rankingArea.X + 5, rankingArea.Y + 5, rankingArea.Width - 10, rankingArea.Height - 10)}, _
@@ -1293,7 +1293,7 @@ Public Class WorldMapForm
 
             End Select
 
-            TextEffects.akt(g, _
+            TextEffects.DrawRoundRects(g, _
                   New Rectangle() {panel, panel, New Rectangle(panel.X + 5, panel.Y + 5, panel.Width - 10, panel.Height - 10)}, _
                   New Integer() {radius, radius, radius}, _
                   New Integer() {0, 5, 1}, _
@@ -1324,8 +1324,8 @@ Public Class WorldMapForm
             'Lv exp
             line += 1
 
-            If commanders(unitNo).atn().CompareTo("MAX") <> 0 Then
-                TextEffects.DrawText(g, "Lv:" & commanders(unitNo).atn().PadLeft(3, " "c) & _
+            If commanders(unitNo).GetLevelText().CompareTo("MAX") <> 0 Then
+                TextEffects.DrawText(g, "Lv:" & commanders(unitNo).GetLevelText().PadLeft(3, " "c) & _
                             " EXP:" & _
                             commanders(unitNo).GetTurnCount().ToString.PadLeft(4, " "c) & "/" & _
                             commanders(unitNo).GetNextSequenceValue().ToString.PadLeft(4, " "c), textFont, Color.White, baseX + indent, baseY + (lineHeight * line))
@@ -1354,7 +1354,7 @@ Public Class WorldMapForm
 
             'Skill - two per line
             '-------------------------------------------------------
-            Dim skills As String() = commanders(unitNo).ft(selector.LabelList, selector.Base36Digits)
+            Dim skills As String() = commanders(unitNo).GetSkillNames(selector.LabelList, selector.Base36Digits)
             Dim prefix As String = "SKL: "
             Dim lineText As String = ""
             Dim newLine As Boolean
@@ -1404,7 +1404,7 @@ Public Class WorldMapForm
             panel.Height = 99
             ' Centres the 320 px list box in the 768 px map, giving X = 224.
             panel.X = (768 - panel.Width) \ 2
-            TextEffects.akt(g, _
+            TextEffects.DrawRoundRects(g, _
                   New Rectangle() {panel, panel, New Rectangle(panel.X + 5, panel.Y + 5, panel.Width - 10, panel.Height - 10)}, _
                   New Integer() {radius, radius, radius}, _
                   New Integer() {0, 5, 1}, _
@@ -1431,10 +1431,10 @@ Public Class WorldMapForm
 
         '部隊選択
         If selector.GetSubPhase() = 0 Then
-            TextEffects.akt(g, "指揮官を変更する部隊を選択", Color.White, Color.FromArgb(120, 0, 0, 0), New Rectangle(125, selector.GetWidgetRect(4).Y - 60, 518, 40))
+            TextEffects.DrawCaption(g, "指揮官を変更する部隊を選択", Color.White, Color.FromArgb(120, 0, 0, 0), New Rectangle(125, selector.GetWidgetRect(4).Y - 60, 518, 40))
         Else
-            TextEffects.akt(g, "指揮官を変更する部隊を選択", Color.White, Color.FromArgb(120, 0, 0, 0), New Rectangle(125, selector.GetWidgetRect(4).Y - 60, 518, 40))
-            TextEffects.akt(g, "担当する指揮官を選択", Color.White, Color.FromArgb(120, 0, 0, 0), New Rectangle(125, selector.GetWidgetRect(7).Y - 78, 518, 40))
+            TextEffects.DrawCaption(g, "指揮官を変更する部隊を選択", Color.White, Color.FromArgb(120, 0, 0, 0), New Rectangle(125, selector.GetWidgetRect(4).Y - 60, 518, 40))
+            TextEffects.DrawCaption(g, "担当する指揮官を選択", Color.White, Color.FromArgb(120, 0, 0, 0), New Rectangle(125, selector.GetWidgetRect(7).Y - 78, 518, 40))
         End If
     End Sub
 #End Region
@@ -1472,9 +1472,9 @@ Public Class WorldMapForm
         Try
             If rankingBrowser Is Nothing Then
 
-                ' hz() is checked before anything is created. When it fails, only a message is
+                ' CheckSiteReachable() is checked before anything is created. When it fails, only a message is
                 ' shown and no browser is kept.
-                If GlobalData.hz() Then
+                If GlobalData.CheckSiteReachable() Then
 
                     rankingBrowser = New WebBrowser
 
@@ -1538,7 +1538,7 @@ Public Class WorldMapForm
                     'SC_CLOSE
                     CloseRankingBrowser()
                     AudioPlayer.CloseAllEffects()
-                    AudioPlayer.wn()
+                    AudioPlayer.CloseAllMusic()
                     GlobalData.ActiveSession.SaveSettings(hasError, Me.Location)
 
                     'Wait for the music to stop

@@ -39,13 +39,13 @@ Public Class AudioPlayerTests
     Private Sub StartScreen(ByVal ms As Integer, ByVal ParamArray numbers As Integer())
         ' Whatever the last test left, -1 ends it while no track is open (a track left current
         ' would otherwise start the new list's first one); that one then starts without a fade.
-        AudioPlayer.wn()
+        AudioPlayer.CloseAllMusic()
         AudioPlayer.BgmTracks = numbers
         AudioPlayer.PlayBgm(-1)
         Frames(62)
         For Each n As Integer In numbers
             Dim file As String = MakeWav("BGM_" & n.ToString.PadLeft(2, "0"c), ms)
-            AudioPlayer.wn(Path.GetFileNameWithoutExtension(file), file, GlobalData.ActiveSession.BgmVolume)
+            AudioPlayer.OpenMusic(Path.GetFileNameWithoutExtension(file), file, GlobalData.ActiveSession.BgmVolume)
         Next
         AudioPlayer.PlayBgm(0)
         Frames(2)
@@ -137,7 +137,7 @@ Public Class AudioPlayerTests
     Public Sub ClosingAllMusicStopsAndClosesEachTrack()
         StartScreen(5000, 2)
         File.Delete(logPath)
-        AudioPlayer.wn()
+        AudioPlayer.CloseAllMusic()
         Dim lines As String() = LogLines()
         Assert.Contains("stop BGM_02 => 0", lines)
         Assert.Contains("close BGM_02 => 0", lines)
@@ -146,8 +146,8 @@ Public Class AudioPlayerTests
 
     <Fact>
     Public Sub MissingMusicFileIsNeitherOpenedNorPlayed()
-        AudioPlayer.wn()
-        AudioPlayer.wn("BGM_09", Path.Combine(folder, "BGM_09.sgs"), 100)
+        AudioPlayer.CloseAllMusic()
+        AudioPlayer.OpenMusic("BGM_09", Path.Combine(folder, "BGM_09.sgs"), 100)
         AudioPlayer.BgmTracks = New Integer() {9}
         AudioPlayer.PlayBgm(0)
         Frames(62)

@@ -7,7 +7,7 @@ Public Class BattleStateTests
         Dim commander As BattleState
         ' As WorldMapForm reads a Commander.sgf section: rates per level, deploy cost then the
         ' experience each next level needs.
-        commander.ft(0, "隊長", New Double() {1.0, 1.5, 2.0}, New Double() {1.0, 0.8, 0.5}, New Double() {1.0, 1.2, 1.4}, New Double() {1.0, 1.1, 1.2}, skill, New Integer() {50, 100, 200})
+        commander.Initialize(0, "隊長", New Double() {1.0, 1.5, 2.0}, New Double() {1.0, 0.8, 0.5}, New Double() {1.0, 1.2, 1.4}, New Double() {1.0, 1.1, 1.2}, skill, New Integer() {50, 100, 200})
         Return commander
     End Function
 
@@ -15,9 +15,9 @@ Public Class BattleStateTests
     Public Sub CommanderGainsLevels()
         Dim commander As BattleState = LoadCommander("")
         Assert.False(commander.GainExperience(60))
-        Assert.Equal("1", commander.atn())
+        Assert.Equal("1", commander.GetLevelText())
         Assert.True(commander.GainExperience(70))
-        Assert.Equal("2", commander.atn())
+        Assert.Equal("2", commander.GetLevelText())
         Assert.Equal(30, commander.GetTurnCount())
         Assert.Equal(200, commander.GetNextSequenceValue())
         Assert.Equal(1.5, commander.GetTotalScore())
@@ -26,7 +26,7 @@ Public Class BattleStateTests
         Assert.Equal(1.2, commander.GetTotalWeight())
 
         Assert.True(commander.GainExperience(500))
-        Assert.Equal("MAX", commander.atn())
+        Assert.Equal("MAX", commander.GetLevelText())
         ' An ATI rate of 0.5 gives (0.7 - 0.5) / 0.1 = 2 move-rate points; above 0.6 gives none.
         Assert.Equal(2, commander.GetRating())
         Assert.Equal(0, commander.GetNextSequenceValue())
@@ -43,10 +43,10 @@ Public Class BattleStateTests
         labels(14) = "攻UP"
         Dim digits() As String = New String() {"0", "1", "2", "3", "4", "5", "6", "7", "8", "9", "A", "B", "C", "D", "E", "F", "G", "H", "I", "J", "K", "L", "M", "N", "O", "P", "Q", "R", "S", "T", "U", "V", "W", "X", "Y", "Z"}
 
-        Assert.Equal(New String() {"治癒(B)", "攻UP(1)"}, commander.ft(labels, digits))
+        Assert.Equal(New String() {"治癒(B)", "攻UP(1)"}, commander.GetSkillNames(labels, digits))
         commander.GainExperience(100)
-        Assert.Equal(2, commander.atm()(14))
-        Assert.Equal(New String() {"治癒(B)", "攻UP(2)"}, commander.ft(labels, digits))
+        Assert.Equal(2, commander.GetSkillLevels()(14))
+        Assert.Equal(New String() {"治癒(B)", "攻UP(2)"}, commander.GetSkillNames(labels, digits))
     End Sub
 
     <Fact>

@@ -67,7 +67,7 @@ Public Class RankingTests
             Assert.Equal("0042", posted("KeyCode"))
             Assert.Equal("99", posted("Win"))
             Assert.Equal(Invoke(form, "ComputeSaveHash"), posted("Option"))
-            Assert.Equal(Invoke(form, "awa"), posted("Info"))
+            Assert.Equal(Invoke(form, "GetSystemInfo"), posted("Info"))
         End Using
     End Sub
 End Class

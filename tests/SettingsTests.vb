@@ -125,7 +125,7 @@ Public Class SettingsTests
             frm.ClientSize = New Size(200, 150)
 
             Dim layout As WindowLayout
-            layout.apq(frm)
+            layout.CaptureLayout(frm)
             GlobalData.ActiveSession.UseSavedPosition = True
             layout.ApplyLayout(frm, panel)
             Assert.Equal(FormBorderStyle.None, frm.FormBorderStyle)

@@ -72,7 +72,7 @@ Public Class TextEffectsTests
         Using g As Graphics = Graphics.FromImage(src)
             g.FillRectangle(Brushes.White, 0, 0, 4, 4)
         End Using
-        Dim shaded As Bitmap = TextEffects.akt(src, New Rectangle(0, 0, 4, 4), 5)
+        Dim shaded As Bitmap = TextEffects.CropBitmapWithShadow(src, New Rectangle(0, 0, 4, 4), 5)
         Assert.Equal(New Size(9, 9), shaded.Size)
         Assert.Equal(Color.White.ToArgb(), shaded.GetPixel(1, 1).ToArgb())
         Dim s As Color = shaded.GetPixel(7, 7)

@@ -35,7 +35,7 @@ Public Class UnitTests
         grid(2, 0).Reset(6)
         grid(3, 0).Reset(1)
         ' Every rate 1, and a first level that needs 1000 experience.
-        commanders(0).ft(5, "隊長", New Double() {1.0}, New Double() {1.0}, New Double() {1.0}, New Double() {1.0}, "", New Integer() {0, 1000})
+        commanders(0).Initialize(5, "隊長", New Double() {1.0}, New Double() {1.0}, New Double() {1.0}, New Double() {1.0}, "", New Integer() {0, 1000})
         Dim square(,) As Integer = {{1, 1, 1}, {1, 1, 1}, {1, 1, 1}}
         ' Pool 0: HP 100 (+10 a level), attack 20 (+5), interval 5, cost 5 (+5), skill 14 at level 1
         ' (+1), range the 3 x 3 square, down level 1.
