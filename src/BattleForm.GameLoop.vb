@@ -1330,7 +1330,7 @@ Partial Public Class BattleForm
 
         g.TranslateTransform(Me._panelMessage.Bounds.X, Me._panelMessage.Bounds.Y)
         g.SetClip(New Rectangle(0, 0, Me._panelMessage.Bounds.Width, Me._panelMessage.Bounds.Height))
-        Call Me.DrawBattleScreen(g)
+        Call Me.DrawInfoPanel(g)
         g.ResetClip()
         g.ResetTransform()
 

@@ -94,7 +94,7 @@ Partial Public Class BattleForm
                 End If
                 ' The balloon is cached even when EnableRanking is off. Only the queuing depends on it.
                 If GlobalData.ActiveSession.EnableRanking Then
-                    Me._controller.QueueTextEffect(990, Me._animator._unitId & "," & Me._animator._text, msgAlpha, New Point(64, -10), New Point(0, 0), Me._animator._animationIndex)
+                    Me._controller.QueueTextEffect(990, Me._animator._unitId & "," & Me._animator._text, msgAlpha, New Point(64, -10), New Point(0, 0), Me._animator._effectQueue)
                 End If
             ElseIf Me._animator._eventType.CompareTo("Unit") = 0 Then
                 Dim unitMsgAlpha As Integer = 0

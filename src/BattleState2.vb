@@ -2644,7 +2644,7 @@ Friend Structure BattleState2
 
                         '3点リーダー
                     Case 990
-                        TextEffects.DrawText(g, _effectSlots(slot).GetText(), New Point(_effectSlots(slot).GetPosition().X, _effectSlots(slot).GetPosition().Y))
+                        TextEffects.DrawCached(g, _effectSlots(slot).GetText(), New Point(_effectSlots(slot).GetPosition().X, _effectSlots(slot).GetPosition().Y))
 
                     Case 991
                         ' For 991 the position's X is an index into Characters. The label
@@ -2655,7 +2655,7 @@ Friend Structure BattleState2
 
                                 screenPoint = Characters(_effectSlots(slot).GetPosition().X).GetScreenLocation()
 
-                                TextEffects.DrawText(g, _effectSlots(slot).GetText(), New Point(screenPoint.X + 22 - 16, screenPoint.Y - 57 - 24))
+                                TextEffects.DrawCached(g, _effectSlots(slot).GetText(), New Point(screenPoint.X + 22 - 16, screenPoint.Y - 57 - 24))
 
                             Else
 
@@ -2664,7 +2664,7 @@ Friend Structure BattleState2
                                 mapPoint.X = CInt(target.GetPosX() * 32 + target.GetRatio() * target.GetMana() + 0)
                                 mapPoint.Y = CInt(target.GetPosY() * 32 + target.GetScale() * target.GetMana())
 
-                                TextEffects.DrawText(g, _effectSlots(slot).GetText(), New Point(mapPoint.X + 22, mapPoint.Y - 57 - 8))
+                                TextEffects.DrawCached(g, _effectSlots(slot).GetText(), New Point(mapPoint.X + 22, mapPoint.Y - 57 - 8))
 
                             End If
                         End If
@@ -2688,7 +2688,7 @@ Friend Structure BattleState2
                                     top = -12
                                 End If
 
-                                TextEffects.DrawText(g, _effectSlots(slot).GetText(), New Point(monster.GetAimPoint().X + 22 - 16, top))
+                                TextEffects.DrawCached(g, _effectSlots(slot).GetText(), New Point(monster.GetAimPoint().X + 22 - 16, top))
                             End If
 
                         End If
@@ -2755,10 +2755,10 @@ Friend Structure BattleState2
     ''' </summary>
     ''' <remarks>毎フレーム行われる</remarks>
     Public Sub AdvanceFrame()
-        ' Each call also advances the global tick and the TextEffects animation, so one call
+        ' Each call also advances the global tick and sweeps the stale TextEffects cache, so one call
         ' is one frame for them too.
         GlobalData.StartTicks += 1
-        TextEffects.AdvanceAnimation()
+        TextEffects.DropStaleCache()
         'パレット番号
         _frameCounter += 1
         If _frameCounter > 255 Then

@@ -4,53 +4,53 @@
 ''' fields for the caller to act on.
 ''' </summary>
 Friend Structure EventScript
-    Private 石 As Long
-    Private 大きさ As Integer
+    Private _nextStepTime As Long
+    Private _stepWait As Integer
     Public _delayTime As Integer
-    Public _animationIndex As Integer
+    Public _effectQueue As Integer
     Public _unitId As Integer
     Public _amount As Integer
     Public _text As String
     Public _eventType As String
-    Private 行動描画インデックス As Integer
-    Private 石カウント As Integer
-    Private 経過時間 As Long
-    Private 次の行動 As String
-    Private 行動 As ArrayList
+    Private _lineIndex As Integer
+    Private _statementIndex As Integer
+    Private _busyUntil As Long
+    Private _lastCommand As String
+    Private _lines As ArrayList
     Public _statements() As String
 
     ''' <summary>
     ''' Returns True only when an event statement was accepted on this call. It returns False when
-    ''' nothing is due, when a repeated command is still running, or when the script has ended. 石 =
+    ''' nothing is due, when a repeated command is still running, or when the script has ended. _nextStepTime =
     ''' 0 means the next step is due now. Otherwise the step fires only when the time passed in
-    ''' equals 石 exactly, so the caller must pass every time value without skipping.
+    ''' equals _nextStepTime exactly, so the caller must pass every time value without skipping.
     ''' </summary>
-    Public Function TryGetNextEvent(ByVal 現在の時間 As Long, ByRef 現在の陣営配列 As GameSettings2) As Boolean
+    Public Function TryGetNextEvent(ByVal 現在の時間 As Long, ByRef 現在の設定 As GameSettings2) As Boolean
         If _statements IsNot Nothing AndAlso _statements.Length > 0 Then
             '次に表示する段階になった
-            If 石 = 0 OrElse 石 = 現在の時間 Then
+            If _nextStepTime = 0 OrElse _nextStepTime = 現在の時間 Then
                 'うつわを初期化
                 _unitId = -1
                 ' Reset before parsing so a statement that fills only some fields leaves the rest
                 ' at -1 or empty.
-                _animationIndex = -1
+                _effectQueue = -1
                 _amount = 0
                 _text = ""
                 _eventType = ""
 
                 Do
                     '1行ずつ解析してコマンドの受け入れ
-                    If 石カウント < _statements.Length Then
+                    If _statementIndex < _statements.Length Then
                         '文字を区切る
-                        Dim 文字() As String = Split(_statements(石カウント), ":")
+                        Dim 文字() As String = Split(_statements(_statementIndex), ":")
                         ' W sets the wait between steps, scaled by 3: W:20 gives 60, and a
                         ' non-number gives 60. It does not end the loop, so the next statement is
                         ' parsed in the same call.
                         If 文字(0).CompareTo("W") = 0 Then
-                            If Integer.TryParse(文字(1), 大きさ) Then
-                                大きさ *= 3
+                            If Integer.TryParse(文字(1), _stepWait) Then
+                                _stepWait *= 3
                             Else
-                                大きさ = 60
+                                _stepWait = 60
                             End If
                         ElseIf 文字(0).CompareTo("D") = 0 Then
                             ' D sets the base display time of text events, scaled by 3: D:30 gives
@@ -66,8 +66,8 @@ Friend Structure EventScript
                             ' moves on.
                             If 文字(0).CompareTo("Com") = 0 Then
                                 'コマンドが同じならかぶり早い時間だけを処理
-                                If 次の行動.CompareTo(文字(0) & 文字(1)) = 0 AndAlso 現在の時間 < 経過時間 Then
-                                    石 = 経過時間
+                                If _lastCommand.CompareTo(文字(0) & 文字(1)) = 0 AndAlso 現在の時間 < _busyUntil Then
+                                    _nextStepTime = _busyUntil
                                     ' The same command is repeated while the previous one is still
                                     ' running, so the step is moved to the time the previous one
                                     ' ends. The statement index is not advanced, so this statement
@@ -80,13 +80,13 @@ Friend Structure EventScript
                                         While l <= 2
                                             ' Team slot 0, 1 or 2 maps to animation index 5, 6 or
                                             ' 7.
-                                            If _unitId = 現在の陣営配列.TeamComrades(l) Then
+                                            If _unitId = 現在の設定.TeamComrades(l) Then
                                                 If l = 0 Then
-                                                    _animationIndex = 5
+                                                    _effectQueue = 5
                                                 ElseIf l = 1 Then
-                                                    _animationIndex = 6
+                                                    _effectQueue = 6
                                                 ElseIf l = 2 Then
-                                                    _animationIndex = 7
+                                                    _effectQueue = 7
                                                 End If
                                                 If Integer.TryParse(文字(2), _amount) = False Then
                                                     _amount = 0
@@ -96,8 +96,8 @@ Friend Structure EventScript
                                                 ' and text "a+b+c", that is 90 + 135 = 225 after
                                                 ' now.
                                                 _text = 文字(3)
-                                                次の行動 = 文字(0) & 文字(1)
-                                                経過時間 = 現在の時間 + _delayTime + CInt((Split(文字(3), "+").Length - 1) * _delayTime * 0.75)
+                                                _lastCommand = 文字(0) & 文字(1)
+                                                _busyUntil = 現在の時間 + _delayTime + CInt((Split(文字(3), "+").Length - 1) * _delayTime * 0.75)
                                                 Exit Do
                                             End If
                                             l += 1
@@ -106,8 +106,8 @@ Friend Structure EventScript
                                 End If
                             ElseIf 文字(0).CompareTo("Message") = 0 Then
                                 'コマンドが同じならかぶり早い時間だけを処理
-                                If 次の行動.CompareTo(文字(0) & 文字(1) & 文字(2)) = 0 AndAlso 現在の時間 < 経過時間 Then
-                                    石 = 経過時間
+                                If _lastCommand.CompareTo(文字(0) & 文字(1) & 文字(2)) = 0 AndAlso 現在の時間 < _busyUntil Then
+                                    _nextStepTime = _busyUntil
                                     Return False
                                 Else
                                     _eventType = "Message"
@@ -116,8 +116,8 @@ Friend Structure EventScript
                                     ' as a repeat.
                                     If Integer.TryParse(文字(1), _unitId) AndAlso Integer.TryParse(文字(2), _amount) Then
                                         _text = 文字(3)
-                                        次の行動 = 文字(0) & 文字(1) & 文字(2)
-                                        経過時間 = 現在の時間 + _delayTime + CInt((Split(文字(3), "+").Length - 1) * _delayTime * 0.75)
+                                        _lastCommand = 文字(0) & 文字(1) & 文字(2)
+                                        _busyUntil = 現在の時間 + _delayTime + CInt((Split(文字(3), "+").Length - 1) * _delayTime * 0.75)
                                         Exit Do
                                     End If
                                 End If
@@ -127,30 +127,30 @@ Friend Structure EventScript
                             ' rules as Com, without the team lookup.
                             If 文字(0).CompareTo("Unit") = 0 Then
                                 'コマンドが同じならかぶり早い時間だけを処理
-                                If 次の行動.CompareTo(文字(0) & 文字(1)) = 0 AndAlso 現在の時間 < 経過時間 Then
-                                    石 = 経過時間
+                                If _lastCommand.CompareTo(文字(0) & 文字(1)) = 0 AndAlso 現在の時間 < _busyUntil Then
+                                    _nextStepTime = _busyUntil
                                     Return False
                                 Else
                                     _eventType = "Unit"
                                     If Integer.TryParse(文字(1), _unitId) Then
                                         _text = 文字(2)
-                                        次の行動 = 文字(0) & 文字(1)
-                                        経過時間 = 現在の時間 + _delayTime + CInt((Split(文字(2), "+").Length - 1) * _delayTime * 0.75)
+                                        _lastCommand = 文字(0) & 文字(1)
+                                        _busyUntil = 現在の時間 + _delayTime + CInt((Split(文字(2), "+").Length - 1) * _delayTime * 0.75)
                                         Exit Do
                                     End If
                                 End If
                             ElseIf 文字(0).CompareTo("Enemy") = 0 Then
                                 'コマンドが同じならかぶり早い時間だけを処理
-                                If 次の行動.CompareTo(文字(0) & 文字(1)) = 0 AndAlso 現在の時間 < 経過時間 Then
-                                    石 = 経過時間
+                                If _lastCommand.CompareTo(文字(0) & 文字(1)) = 0 AndAlso 現在の時間 < _busyUntil Then
+                                    _nextStepTime = _busyUntil
                                     Return False
                                 Else
                                     _eventType = "Enemy"
 
                                     If Integer.TryParse(文字(1), _unitId) Then
                                         _text = 文字(2)
-                                        次の行動 = 文字(0) & 文字(1)
-                                        経過時間 = 現在の時間 + _delayTime + CInt((Split(文字(2), "+").Length - 1) * _delayTime * 0.75)
+                                        _lastCommand = 文字(0) & 文字(1)
+                                        _busyUntil = 現在の時間 + _delayTime + CInt((Split(文字(2), "+").Length - 1) * _delayTime * 0.75)
                                         Exit Do
                                     End If
                                 End If
@@ -207,22 +207,22 @@ Friend Structure EventScript
                                 Exit Do
                             End If
                         End If
-                        石カウント += 1
+                        _statementIndex += 1
                     Else
                         ' No statements remain, so the script ends without an event on this call.
-                        Me.描画終了()
+                        Me.EndPlayback()
                         Return False
                     End If
                 Loop
-                石カウント += 1
+                _statementIndex += 1
                 ' The index is advanced past the accepted statement. If that was the last one, the
                 ' script ends now. Otherwise the next step is set to now plus the wait, e.g. 100 +
                 ' 30 = 130 with the default wait.
-                If 石カウント >= _statements.Length Then
+                If _statementIndex >= _statements.Length Then
                     '最後の元素を実行した
-                    Me.描画終了()
+                    Me.EndPlayback()
                 Else
-                    石 = 現在の時間 + 大きさ
+                    _nextStepTime = 現在の時間 + _stepWait
                 End If
                 Return True
             End If
@@ -232,17 +232,17 @@ Friend Structure EventScript
 
     ''' <summary>
     ''' Returns the player to idle. Clearing _statements makes TryGetNextEvent return False until
-    ''' LoadLine is called. The stored lines in 行動 are kept.
+    ''' LoadLine is called. The stored lines in _lines are kept.
     ''' </summary>
-    Private Sub 描画終了()
-        If Me.行動 Is Nothing Then
-            Me.行動 = New ArrayList
+    Private Sub EndPlayback()
+        If Me._lines Is Nothing Then
+            Me._lines = New ArrayList
         End If
-        Me.石 = 0
-        Me.行動描画インデックス = -1
-        Me.石カウント = -1
-        Me.次の行動 = ""
-        Me.経過時間 = 0
+        Me._nextStepTime = 0
+        Me._lineIndex = -1
+        Me._statementIndex = -1
+        Me._lastCommand = ""
+        Me._busyUntil = 0
         Me._statements = Nothing
     End Sub
     ''' <summary>
@@ -250,25 +250,25 @@ Friend Structure EventScript
     ''' player to idle, so the repeat check starts from an empty command.
     ''' </summary>
     Public Sub AddLine(ByVal 追加 As String)
-        If Me.行動 Is Nothing Then
-            Me.描画終了()
+        If Me._lines Is Nothing Then
+            Me.EndPlayback()
         End If
-        Me.行動.Add(追加)
+        Me._lines.Add(追加)
     End Sub
     '既存の行動から行動描画内容を構築する
     Public Sub LoadLine(ByVal インデックス As Integer)
         ' An index outside the stored lines ends playback instead of throwing.
-        If Me.行動 IsNot Nothing AndAlso インデックス < Me.行動.Count AndAlso インデックス >= 0 Then
+        If Me._lines IsNot Nothing AndAlso インデックス < Me._lines.Count AndAlso インデックス >= 0 Then
             ' A statement cannot contain a comma, since commas separate statements.
-            Me._statements = Split(DirectCast(行動(インデックス), String), ",")
-            Me.行動描画インデックス = インデックス
-            Me.石カウント = 0
+            Me._statements = Split(DirectCast(_lines(インデックス), String), ",")
+            Me._lineIndex = インデックス
+            Me._statementIndex = 0
             ' These defaults are used as they are. Only values given by W and D are multiplied by
             ' 3.
-            Me.大きさ = 30
+            Me._stepWait = 30
             Me._delayTime = 60
         Else
-            Me.描画終了()
+            Me.EndPlayback()
         End If
     End Sub
 

@@ -14,15 +14,15 @@ Module TextEffects
 #Region "文字表示"
 
     ''' <summary>
-    ''' 文字参照 maps a cache key to its drawn texture. 文字表示 maps the same key to the tick of its last
+    ''' 文字参照 maps a cache key to its drawn texture. 最終使用 maps the same key to the tick of its last
     ''' use.
     ''' </summary>
     Private 文字参照 As Hashtable = New Hashtable
-    Private 文字表示 As Hashtable = New Hashtable
-    Private 雫 As New Bitmap(1, 1)
+    Private 最終使用 As Hashtable = New Hashtable
+    Private 作成中画像 As New Bitmap(1, 1)
     Private 寿命 As Long = 5 * 60
-    Private 録終 As Long = 0
-    Private 文字予備 As Hashtable = New Hashtable
+    Private 前回整理 As Long = 0
+    Private 削除候補 As Hashtable = New Hashtable
     Public BaseTextureSize As Integer = 64
 
     Public Sub SetQualityHints(ByRef 画面 As System.Drawing.Graphics)
@@ -47,30 +47,30 @@ Module TextEffects
         If 文字参照.ContainsKey(Index) = False Then
             ' The width is font size x ShiftJisText.ByteCountShiftJis of the text + 10, and the
             ' height is size + 10. Size 12 with a count of 4 gives 58 x 22.
-            Dim 以字 As New Bitmap( _
+            Dim 字画像 As New Bitmap( _
             CInt(フォント.Size * ShiftJisText.ByteCountShiftJis(文章)) + 10, _
             CInt(フォント.Size + 10), _
             Imaging.PixelFormat.Format32bppArgb)
             ' Four black copies offset diagonally by one pixel, with the colour drawn on top, form
             ' the outline. The (1, 1) shift keeps the -1 offsets inside the bitmap.
-            Dim 画文 As Graphics = Graphics.FromImage(以字)
-            SetQualityHints(画文)
-            画文.TranslateTransform(1, 1)
-            画文.DrawString(文章, フォント, Brushes.Black, -1, 1)
-            画文.DrawString(文章, フォント, Brushes.Black, 1, 1)
-            画文.DrawString(文章, フォント, Brushes.Black, -1, -1)
-            画文.DrawString(文章, フォント, Brushes.Black, 1, -1)
+            Dim 字画面 As Graphics = Graphics.FromImage(字画像)
+            SetQualityHints(字画面)
+            字画面.TranslateTransform(1, 1)
+            字画面.DrawString(文章, フォント, Brushes.Black, -1, 1)
+            字画面.DrawString(文章, フォント, Brushes.Black, 1, 1)
+            字画面.DrawString(文章, フォント, Brushes.Black, -1, -1)
+            字画面.DrawString(文章, フォント, Brushes.Black, 1, -1)
             Dim 字色 As New SolidBrush(色)
-            画文.DrawString(文章, フォント, 字色, 0, 0)
+            字画面.DrawString(文章, フォント, 字色, 0, 0)
             字色.Dispose()
-            画文.Dispose()
-            文字文庫.BuildTexture(以字)
-            以字.Dispose()
+            字画面.Dispose()
+            文字文庫.BuildTexture(字画像)
+            字画像.Dispose()
             文字参照.Add(Index, 文字文庫)
-            文字表示.Add(Index, GlobalData.StartTicks)
+            最終使用.Add(Index, GlobalData.StartTicks)
         Else
             文字文庫 = CType(文字参照(Index), CachedTexture)
-            文字表示(Index) = GlobalData.StartTicks
+            最終使用(Index) = GlobalData.StartTicks
         End If
 
         画面.TranslateTransform(X, Y)
@@ -79,41 +79,41 @@ Module TextEffects
         画面.TranslateTransform(-X, -Y)
     End Sub
     ''' <summary>
-    ''' Same as DrawOutlinedText, but the outline uses 色表. The key includes 色表's alpha but not 色's.
+    ''' Same as DrawOutlinedText, but the outline uses 縁色. The key includes 縁色's alpha but not 色's.
     ''' </summary>
     Public Sub DrawTwoToneOutlinedText(ByRef 画面 As System.Drawing.Graphics, _
                           ByVal 文章 As String, _
                           ByVal フォント As Font, _
-                          ByVal 色 As Color, ByVal 色表 As Color, ByVal X As Integer, ByVal Y As Integer)
+                          ByVal 色 As Color, ByVal 縁色 As Color, ByVal X As Integer, ByVal Y As Integer)
 
 
-        Dim Index As String = "PSB:" & フォント.Size & "," & 色.R & "," & 色.G & "," & 色.B & "," & 色表.R & "," & 色表.G & "," & 色表.B & "," & 色表.A & "," & 文章
+        Dim Index As String = "PSB:" & フォント.Size & "," & 色.R & "," & 色.G & "," & 色.B & "," & 縁色.R & "," & 縁色.G & "," & 縁色.B & "," & 縁色.A & "," & 文章
 
         Dim 文字文庫 As CachedTexture = Nothing
         If 文字参照.ContainsKey(Index) = False Then
-            Dim 以字 As New Bitmap( _
+            Dim 字画像 As New Bitmap( _
             CInt(フォント.Size * ShiftJisText.ByteCountShiftJis(文章)) + 10, _
             CInt(フォント.Size + 10), _
             Imaging.PixelFormat.Format32bppArgb)
-            Dim 画文 As Graphics = Graphics.FromImage(以字)
-            SetQualityHints(画文)
-            画文.TranslateTransform(1, 1)
-            Dim 塗色 As New SolidBrush(色表)
-            画文.DrawString(文章, フォント, 塗色, -1, 1)
-            画文.DrawString(文章, フォント, 塗色, 1, 1)
-            画文.DrawString(文章, フォント, 塗色, -1, -1)
-            画文.DrawString(文章, フォント, 塗色, 1, -1)
+            Dim 字画面 As Graphics = Graphics.FromImage(字画像)
+            SetQualityHints(字画面)
+            字画面.TranslateTransform(1, 1)
+            Dim 塗色 As New SolidBrush(縁色)
+            字画面.DrawString(文章, フォント, 塗色, -1, 1)
+            字画面.DrawString(文章, フォント, 塗色, 1, 1)
+            字画面.DrawString(文章, フォント, 塗色, -1, -1)
+            字画面.DrawString(文章, フォント, 塗色, 1, -1)
             Dim 字色 As New SolidBrush(色)
-            画文.DrawString(文章, フォント, 字色, 0, 0)
+            字画面.DrawString(文章, フォント, 字色, 0, 0)
             塗色.Dispose()
             字色.Dispose()
-            画文.Dispose()
-            文字文庫.BuildTexture(以字)
+            字画面.Dispose()
+            文字文庫.BuildTexture(字画像)
             文字参照.Add(Index, 文字文庫)
-            文字表示.Add(Index, GlobalData.StartTicks)
+            最終使用.Add(Index, GlobalData.StartTicks)
         Else
             文字文庫 = CType(文字参照(Index), CachedTexture)
-            文字表示(Index) = GlobalData.StartTicks
+            最終使用(Index) = GlobalData.StartTicks
         End If
         画面.TranslateTransform(X, Y)
         文字文庫.Brush.ResetTransform()
@@ -121,14 +121,14 @@ Module TextEffects
         画面.TranslateTransform(-X, -Y)
     End Sub
     ''' <summary>
-    ''' A TextureBrush is anchored at the drawing origin, not at 点. The texture lines up with 点 only
+    ''' A TextureBrush is anchored at the drawing origin, not at 枠's corner. The texture lines up with 枠 only
     ''' if the graphics is translated first, as the text methods do.
     ''' </summary>
     Public Sub FillTexturedRect(ByRef 画面 As System.Drawing.Graphics, _
                         ByRef 文字素材 As CachedTexture, _
-                          ByRef 点 As Rectangle)
+                          ByRef 枠 As Rectangle)
         画面.FillRectangle(文字素材.Brush, _
-                          点.X, 点.Y, 点.Width, 点.Height)
+                          枠.X, 枠.Y, 枠.Width, 枠.Height)
     End Sub
 
     ''' <summary>
@@ -144,9 +144,9 @@ Module TextEffects
     ''' Draws the image stored under 鍵 (CreateCache, then StoreCachedImage) at 点, at its own size.
     ''' A key with no image draws nothing.
     ''' </summary>
-    Public Sub DrawText(ByRef 画面 As System.Drawing.Graphics, ByVal 鍵 As String, ByVal 点 As Point)
+    Public Sub DrawCached(ByRef 画面 As System.Drawing.Graphics, ByVal 鍵 As String, ByVal 点 As Point)
         If 文字参照.ContainsKey(鍵) = False Then Exit Sub
-        文字表示(鍵) = GlobalData.StartTicks
+        最終使用(鍵) = GlobalData.StartTicks
         DrawTexture(画面, CType(文字参照(鍵), CachedTexture), 点)
     End Sub
     ''' <summary>
@@ -266,11 +266,11 @@ Module TextEffects
         Graphics.FromImage(表).Clear(色)
     End Sub
     ''' <summary>
-    ''' A caption: 枠 filled with 色表, and 文章 in 色 centred in it, in the 14-point bold gothic of
+    ''' A caption: 枠 filled with 背景色, and 文章 in 色 centred in it, in the 14-point bold gothic of
     ''' the map screen's text.
     ''' </summary>
-    Public Sub DrawCaption(ByRef 画面 As System.Drawing.Graphics, ByVal 文章 As String, ByVal 色 As Color, ByVal 色表 As Color, ByVal 枠 As Rectangle)
-        FillRect(画面, 色表, 枠)
+    Public Sub DrawCaption(ByRef 画面 As System.Drawing.Graphics, ByVal 文章 As String, ByVal 色 As Color, ByVal 背景色 As Color, ByVal 枠 As Rectangle)
+        FillRect(画面, 背景色, 枠)
         Dim 配置 As New StringFormat
         配置.Alignment = StringAlignment.Center
         配置.LineAlignment = StringAlignment.Center
@@ -286,14 +286,14 @@ Module TextEffects
     End Sub
 
     ''' <summary>
-    ''' Starts a cache image the size of 枠 in 雫 and returns its Graphics. The image is kept only
+    ''' Starts a cache image the size of 枠 in 作成中画像 and returns its Graphics. The image is kept only
     ''' once StoreCachedImage is called with its key.
     ''' </summary>
     Public Function CreateCache(ByVal 枠 As Rectangle) As Graphics
-        雫 = New Bitmap(枠.Width, 枠.Height, Imaging.PixelFormat.Format32bppArgb)
-        Dim 画雫 As Graphics = Graphics.FromImage(雫)
-        SetQualityHints(画雫)
-        Return 画雫
+        作成中画像 = New Bitmap(枠.Width, 枠.Height, Imaging.PixelFormat.Format32bppArgb)
+        Dim 作成中画面 As Graphics = Graphics.FromImage(作成中画像)
+        SetQualityHints(作成中画面)
+        Return 作成中画面
     End Function
     ''' <summary>
     ''' CreateCache with a square twice BaseTextureSize across, room for a 64-pixel badge with its
@@ -303,24 +303,24 @@ Module TextEffects
         Return CreateCache(New Rectangle(0, 0, BaseTextureSize * 2, BaseTextureSize * 2))
     End Function
     ''' <summary>
-    ''' Keeps the image in 雫 under 鍵, replacing whatever the key held.
+    ''' Keeps the image in 作成中画像 under 鍵, replacing whatever the key held.
     ''' </summary>
     Public Sub StoreCachedImage(ByVal 鍵 As String)
         Dim 文字文庫 As CachedTexture = Nothing
-        文字文庫.BuildTexture(雫)
+        文字文庫.BuildTexture(作成中画像)
         文字参照(鍵) = 文字文庫
-        文字表示(鍵) = GlobalData.StartTicks
+        最終使用(鍵) = GlobalData.StartTicks
     End Sub
     Public Function HasCache(ByVal 鍵 As String) As Boolean
         Return 文字参照.ContainsKey(鍵)
     End Function
     ''' <summary>
-    ''' Draws the image under 鍵 at 枠's corner, unscaled (DrawText). Returns False, drawing nothing,
+    ''' Draws the image under 鍵 at 枠's corner, unscaled (DrawCached). Returns False, drawing nothing,
     ''' when the key holds no image.
     ''' </summary>
     Public Function DrawCachedImage(ByRef 画面 As System.Drawing.Graphics, ByVal 鍵 As String, ByVal 枠 As Rectangle) As Boolean
         If 文字参照.ContainsKey(鍵) = False Then Return False
-        DrawText(画面, 鍵, 枠.Location)
+        DrawCached(画面, 鍵, 枠.Location)
         Return True
     End Function
     ''' <summary>
@@ -328,24 +328,24 @@ Module TextEffects
     ''' </summary>
     Public Sub Clear()
         文字参照.Clear()
-        文字表示.Clear()
+        最終使用.Clear()
     End Sub
     ''' <summary>
-    ''' Called once per frame. Every 寿命 ticks (録終 holds the tick of the last sweep) each entry
-    ''' not used for more than 寿命 ticks is dropped; 文字予備 collects their keys, since a Hashtable
+    ''' Called once per frame. Every 寿命 ticks (前回整理 holds the tick of the last sweep) each entry
+    ''' not used for more than 寿命 ticks is dropped; 削除候補 collects their keys, since a Hashtable
     ''' cannot be changed while it is being walked.
     ''' </summary>
-    Public Sub AdvanceAnimation()
-        If GlobalData.StartTicks - 録終 < 寿命 Then Exit Sub
-        録終 = GlobalData.StartTicks
-        For Each 鍵 As Object In 文字表示.Keys
-            If 録終 - CLng(文字表示(鍵)) > 寿命 Then 文字予備(鍵) = 鍵
+    Public Sub DropStaleCache()
+        If GlobalData.StartTicks - 前回整理 < 寿命 Then Exit Sub
+        前回整理 = GlobalData.StartTicks
+        For Each 鍵 As Object In 最終使用.Keys
+            If 前回整理 - CLng(最終使用(鍵)) > 寿命 Then 削除候補(鍵) = 鍵
         Next
-        For Each 鍵 As Object In 文字予備.Keys
+        For Each 鍵 As Object In 削除候補.Keys
             文字参照.Remove(鍵)
-            文字表示.Remove(鍵)
+            最終使用.Remove(鍵)
         Next
-        文字予備.Clear()
+        削除候補.Clear()
     End Sub
 
     Public Structure CachedTexture

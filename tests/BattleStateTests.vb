@@ -63,7 +63,7 @@ Public Class BattleStateTests
         Assert.Equal("Com", script._eventType)
         Assert.Equal(0, script._unitId)
         Assert.Equal(3, script._amount)
-        Assert.Equal(6, script._animationIndex)
+        Assert.Equal(6, script._effectQueue)
         Assert.Equal(60, script._delayTime)
         Assert.Equal("やあ+またね", script._text)
 

@@ -54,14 +54,14 @@ Public Class TextEffectsTests
         GlobalData.StartTicks = t0 + 350
         Dim bmp As New Bitmap(40, 40, Imaging.PixelFormat.Format32bppArgb)
         Using g As Graphics = Graphics.FromImage(bmp)
-            TextEffects.DrawText(g, "tex:used", New Point(20, 20))
-            TextEffects.DrawText(g, "tex:none", New Point(0, 0))
+            TextEffects.DrawCached(g, "tex:used", New Point(20, 20))
+            TextEffects.DrawCached(g, "tex:none", New Point(0, 0))
         End Using
         Assert.Equal(Color.Lime.ToArgb(), bmp.GetPixel(22, 22).ToArgb())
         Assert.Equal(0, bmp.GetPixel(34, 22).A)
         Assert.Equal(0, bmp.GetPixel(5, 5).A)
 
-        TextEffects.AdvanceAnimation()
+        TextEffects.DropStaleCache()
         Assert.False(TextEffects.HasCache("tex:old"))
         Assert.True(TextEffects.HasCache("tex:used"))
     End Sub
