@@ -55,7 +55,7 @@ Partial Public Class BattleForm
         Call StartBattle()
 
         ' One logic step per slot, from the first entry of the speed list (_highScore indexes
-        ' SpawnRates; Space in OnCanvasKeyUp moves it on).
+        ' GameSpeeds; Space in OnCanvasKeyUp moves it on).
         _coins = 1
         _highScore = 0
 
@@ -63,7 +63,7 @@ Partial Public Class BattleForm
         SpsTimer.Enabled = True
         TimerFPS.Enabled = True
 
-        If GlobalData.ActiveSession.EnableBonus Then
+        If GlobalData.ActiveSession.ShowFps Then
             SpsCheckTimer.Enabled = True
         Else
             SpsCheckTimer.Enabled = False
@@ -113,7 +113,7 @@ Partial Public Class BattleForm
                 Call RecordCache.SaveEncryptedIni(GameSettings.RankingFilePath)
             End If
         End If
-        If Not GlobalData.ActiveSession.UseSavedPosition Then
+        If Not GlobalData.ActiveSession.UseFullScreen Then
             GlobalData.ActiveSession.WindowLocation = Me.Location
         End If
         _parentMenu.LoadStageEntries()
@@ -140,16 +140,16 @@ Partial Public Class BattleForm
     End Sub
 
     ''' <summary>
-    ''' Fading in raises _fadeLevel toward 255 and shows the hidden canvas first. When leaving, the
-    ''' jingle plays and the form closes after the fade.
+    ''' Fading out raises _fadeLevel toward 255 and shows the hidden canvas first. When leaving, the
+    ''' music fades out and the form closes after the fade.
     ''' </summary>
-    Public Sub BeginFadeIn()
+    Public Sub BeginFadeOut()
 
         If PB_Canvas.Visible = False Then PB_Canvas.Visible = True
 
-        'フェードイン
-        _isFadingOut = False
-        _isFadingIn = True
+        'フェードアウト
+        _isFadingFromBlack = False
+        _isFadingToBlack = True
         Call RefreshPanel()
 
         If _hasRecord Then
@@ -291,15 +291,15 @@ Partial Public Class BattleForm
 
         ' Draw rates of 30 and above, and non-positive rates, become 30. The draw slot length is
         ' 1000 / fps ms, for example 20 fps gives 50 ms.
-        If GlobalData.ActiveSession.TimeLimit >= 30 OrElse GlobalData.ActiveSession.TimeLimit <= 0 Then
+        If GlobalData.ActiveSession.FrameRate >= 30 OrElse GlobalData.ActiveSession.FrameRate <= 0 Then
             'フレームレートが30以上の場合、常に30とする
-            GlobalData.ActiveSession.TimeLimit = 30
-            GlobalData.ActiveSession.TimeLimit = 30
+            GlobalData.ActiveSession.FrameRate = 30
+            GlobalData.ActiveSession.FrameRate = 30
             Me._bonusRate = 33.333333333333336
 
         Else
-            GlobalData.ActiveSession.TimeLimit = GlobalData.ActiveSession.TimeLimit
-            Me._bonusRate = 1000 / GlobalData.ActiveSession.TimeLimit
+            GlobalData.ActiveSession.FrameRate = GlobalData.ActiveSession.FrameRate
+            Me._bonusRate = 1000 / GlobalData.ActiveSession.FrameRate
         End If
 
     End Sub
@@ -362,8 +362,8 @@ Partial Public Class BattleForm
         If Me._frameClock.ElapsedMilliseconds >= 1000 Then
 
             '初期化してやり直し
-            For i As Integer = 0 To GlobalData.ActiveSession.OtherFlags.Length - 1
-                GlobalData.ActiveSession.OtherFlags(i) = False
+            For i As Integer = 0 To GlobalData.ActiveSession.SteppedSlots.Length - 1
+                GlobalData.ActiveSession.SteppedSlots(i) = False
             Next
 
             Call Me._frameClock.Reset()
@@ -376,7 +376,7 @@ Partial Public Class BattleForm
             Dim frameIndex As Integer = CType(Me._frameClock.ElapsedMilliseconds / Me._msPerTick, Integer)
             ' At most 30 logic slots run per second. Slots past 29 are ignored until the clock
             ' passes 1000 ms and the flags are cleared.
-            If frameIndex < 30 AndAlso GlobalData.ActiveSession.OtherFlags(frameIndex) = False Then
+            If frameIndex < 30 AndAlso GlobalData.ActiveSession.SteppedSlots(frameIndex) = False Then
 
                 Me._isPaused = True
 
@@ -384,18 +384,18 @@ Partial Public Class BattleForm
 
                 '飛び越えた分のタイマーフレームの処理を追いつくまでする
                 Dim skippedFrames As Integer = 0
-                If frameIndex > 0 AndAlso GlobalData.ActiveSession.OtherFlags(frameIndex - 1) = False Then
+                If frameIndex > 0 AndAlso GlobalData.ActiveSession.SteppedSlots(frameIndex - 1) = False Then
                     skippedFrames += 1
-                    GlobalData.ActiveSession.OtherFlags(frameIndex - 1) = True
-                    If frameIndex > 1 AndAlso GlobalData.ActiveSession.OtherFlags(frameIndex - 2) = False Then
+                    GlobalData.ActiveSession.SteppedSlots(frameIndex - 1) = True
+                    If frameIndex > 1 AndAlso GlobalData.ActiveSession.SteppedSlots(frameIndex - 2) = False Then
                         skippedFrames += 1
-                        GlobalData.ActiveSession.OtherFlags(frameIndex - 2) = True
-                        If frameIndex > 2 AndAlso GlobalData.ActiveSession.OtherFlags(frameIndex - 3) = False Then
+                        GlobalData.ActiveSession.SteppedSlots(frameIndex - 2) = True
+                        If frameIndex > 2 AndAlso GlobalData.ActiveSession.SteppedSlots(frameIndex - 3) = False Then
                             skippedFrames += 1
-                            GlobalData.ActiveSession.OtherFlags(frameIndex - 3) = True
-                            If frameIndex > 3 AndAlso GlobalData.ActiveSession.OtherFlags(frameIndex - 4) = False Then
+                            GlobalData.ActiveSession.SteppedSlots(frameIndex - 3) = True
+                            If frameIndex > 3 AndAlso GlobalData.ActiveSession.SteppedSlots(frameIndex - 4) = False Then
                                 skippedFrames += 1
-                                GlobalData.ActiveSession.OtherFlags(frameIndex - 4) = True
+                                GlobalData.ActiveSession.SteppedSlots(frameIndex - 4) = True
                             End If
                         End If
                     End If
@@ -411,7 +411,7 @@ Partial Public Class BattleForm
                     For stepNo As Integer = 1 To Me._coins
 
                         ' The battle itself only advances while input is not blocked and _isDirty
-                        ' is set, which first happens when the opening fade-out reaches zero.
+                        ' is set, which first happens when the opening fade-in reaches zero.
                         If Me._isInputBlocked = False AndAlso Me._isDirty Then
 
                             ' Per-step counters are cleared before the event script runs, so
@@ -547,10 +547,10 @@ Partial Public Class BattleForm
                             End If
                         End If
 
-                        ' Fade-out lowers _fadeLevel by 8 per step. From 255 it lands exactly on
+                        ' Fade-in lowers _fadeLevel by 8 per step. From 255 it lands exactly on
                         ' 127 after 16 steps, where it holds before the battle starts until a
                         ' click moves it on.
-                        If Me._isFadingOut Then
+                        If Me._isFadingFromBlack Then
                             If Me._isDirty = False AndAlso Me._fadeLevel = 127 Then
                                 If Me._scrollOffset >= 177 Then
                                     Me._scrollOffset = 177
@@ -560,18 +560,18 @@ Partial Public Class BattleForm
                                 Me._fadeLevel -= 8
                             End If
 
-                            ' Below zero the fade-out ends, the battle starts running (_isDirty)
+                            ' Below zero the fade-in ends, the battle starts running (_isDirty)
                             ' and the level is clamped to 0.
                             If Me._fadeLevel < 0 Then
-                                Me._isFadingOut = False
+                                Me._isFadingFromBlack = False
                                 Me._isDirty = True
 
                                 Me._fadeLevel = 0
                                 Call AudioPlayer.PlayBgm(-2)
 
                             End If
-                        ElseIf Me._isFadingIn Then
-                            ' Fade-in raises _fadeLevel by 8 up to 255. When leaving (_hasRecord),
+                        ElseIf Me._isFadingToBlack Then
+                            ' Fade-out raises _fadeLevel by 8 up to 255. When leaving (_hasRecord),
                             ' it then waits at least 30 steps and until no audio plays before
                             ' returning to the world map.
                             Me._fadeLevel += 8
@@ -586,7 +586,7 @@ Partial Public Class BattleForm
                                     End If
 
                                 Else
-                                    Me._isFadingIn = False
+                                    Me._isFadingToBlack = False
                                 End If
 
                             End If
@@ -643,7 +643,7 @@ Partial Public Class BattleForm
                     Next
                     ' Marks the current slot done on every catch-up pass, so a later tick in the
                     ' same slot does nothing.
-                    GlobalData.ActiveSession.OtherFlags(frameIndex) = True
+                    GlobalData.ActiveSession.SteppedSlots(frameIndex) = True
                 Next
             End If
             ' Cleared on every tick that reaches here, including ticks whose slot was already
@@ -657,8 +657,8 @@ Partial Public Class BattleForm
         If Me._fpsClock.ElapsedMilliseconds >= 1000 Then
             'フレームコンテンツを初期化
 
-            For i As Integer = 0 To GlobalData.ActiveSession.Flags.Length - 1
-                GlobalData.ActiveSession.Flags(i) = False
+            For i As Integer = 0 To GlobalData.ActiveSession.DrawnSlots.Length - 1
+                GlobalData.ActiveSession.DrawnSlots(i) = False
             Next
 
             Call Me._fpsClock.Reset()
@@ -667,7 +667,7 @@ Partial Public Class BattleForm
         Else
             '次に描画可能な時間がきていれば描画する
             Dim frameIndex As Integer = CType(Me._fpsClock.ElapsedMilliseconds / Me._bonusRate, Integer)
-            If frameIndex < GlobalData.ActiveSession.TimeLimit AndAlso GlobalData.ActiveSession.Flags(frameIndex) = False Then
+            If frameIndex < GlobalData.ActiveSession.FrameRate AndAlso GlobalData.ActiveSession.DrawnSlots(frameIndex) = False Then
 
                 '描画中フラグ
                 Me._isRedrawing = True
@@ -677,7 +677,7 @@ Partial Public Class BattleForm
                 Call AudioPlayer.UpdateBgm()
                 Me._pendingFrames += 1
 
-                GlobalData.ActiveSession.Flags(frameIndex) = True
+                GlobalData.ActiveSession.DrawnSlots(frameIndex) = True
             End If
         End If
 
@@ -725,7 +725,7 @@ Partial Public Class BattleForm
 
         ' While a fade runs, only widgets 27 and 28 respond, and only before the battle starts.
         ' Every other click is swallowed.
-        If Me._isFadingOut OrElse Me._isFadingIn Then
+        If Me._isFadingFromBlack OrElse Me._isFadingToBlack Then
 
             If Not Me._isDirty Then
                 If Me._controller.TestWidgetHit(27, cmdPoint) Then
@@ -747,12 +747,12 @@ Partial Public Class BattleForm
                         End If
                     End If
                 ElseIf Me._controller.TestWidgetHit(28, cmdPoint) Then
-                    ' Leaving: fade in and then close. Disabling the form stops further clicks
+                    ' Leaving: fade out and then close. Disabling the form stops further clicks
                     ' during the fade.
                     Call CloseRankingBrowser()
 
                     Me._hasRecord = True
-                    Call BeginFadeIn()
+                    Call BeginFadeOut()
                     Me.Enabled = False
                     Exit Sub
                 End If
@@ -802,7 +802,7 @@ Partial Public Class BattleForm
                     If Me._hasSubMenu = True Then
                         If Me._isBoss = True Then
 
-                            If Me._canShowRanking AndAlso GlobalData.ActiveSession.EnableExtra AndAlso Me._controller.TestWidgetHit(26, cmdPoint) Then
+                            If Me._canShowRanking AndAlso GlobalData.ActiveSession.EnableNetConnect AndAlso Me._controller.TestWidgetHit(26, cmdPoint) Then
 
                                 If _browser Is Nothing Then
                                     Call ShowRankingBrowser()
@@ -820,7 +820,7 @@ Partial Public Class BattleForm
 
                                 Me._hasRecord = True
                                 Me._fadeLevel = 180
-                                Call BeginFadeIn()
+                                Call BeginFadeOut()
                                 Exit Sub
                             End If
                         Else
@@ -859,7 +859,7 @@ Partial Public Class BattleForm
 
                             Me._hasRecord = True
                             Me._fadeLevel = 180
-                            Call BeginFadeIn()
+                            Call BeginFadeOut()
                             Me.Enabled = False
                             Exit Sub
                         ElseIf Me._controller.TestWidgetHit(26, cmdPoint) Then
@@ -1240,7 +1240,7 @@ Partial Public Class BattleForm
     ''' </summary>
     Private Sub OnCanvasMouseMove(ByVal first As Object, ByVal mea As System.Windows.Forms.MouseEventArgs)
 
-        If Me._isFadingOut OrElse Me._isFadingIn Then Exit Sub
+        If Me._isFadingFromBlack OrElse Me._isFadingToBlack Then Exit Sub
 
         Dim tag As Integer
         Dim cmdPoint As Point = Me.MapToRegion(mea, tag)
@@ -1258,7 +1258,7 @@ Partial Public Class BattleForm
 
     ''' <summary>
     ''' Space switches the game speed (ゲーム速度はSpaceキーで切り替わります): _highScore moves to the next
-    ''' positive entry of SpawnRates, trying at most five entries and wrapping to 0, and _coins,
+    ''' positive entry of GameSpeeds, trying at most five entries and wrapping to 0, and _coins,
     ''' the logic steps per slot, takes its value; with none found the speed is 1. This is the
     ''' search MenuForm.InitFrameTiming makes. Escape enters the pause screen, as the "PAUSE"
     ''' command does. Keys do nothing during a fade (the ready screen included) or while input is
@@ -1266,16 +1266,16 @@ Partial Public Class BattleForm
     ''' </summary>
     Private Sub OnCanvasKeyUp(ByVal first As Object, ByVal kea As System.Windows.Forms.KeyEventArgs)
 
-        If Me._isFadingOut OrElse Me._isFadingIn OrElse Me._isInputBlocked Then Exit Sub
+        If Me._isFadingFromBlack OrElse Me._isFadingToBlack OrElse Me._isInputBlocked Then Exit Sub
 
         Select Case kea.KeyCode
             Case Keys.Space
                 Dim tries As Integer = 5
                 Do While tries > 0
                     Me._highScore += 1
-                    If Me._highScore >= GlobalData.ActiveSession.SpawnRates.Length Then Me._highScore = 0
+                    If Me._highScore >= GlobalData.ActiveSession.GameSpeeds.Length Then Me._highScore = 0
 
-                    If GlobalData.ActiveSession.SpawnRates(Me._highScore) > 0 Then
+                    If GlobalData.ActiveSession.GameSpeeds(Me._highScore) > 0 Then
                         Exit Do
                     End If
                     tries -= 1
@@ -1284,7 +1284,7 @@ Partial Public Class BattleForm
                 If tries = 0 Then
                     Me._coins = 1
                 Else
-                    Me._coins = GlobalData.ActiveSession.SpawnRates(Me._highScore)
+                    Me._coins = GlobalData.ActiveSession.GameSpeeds(Me._highScore)
                 End If
             Case Keys.Escape
                 Me._isInputBlocked = True
@@ -1301,11 +1301,11 @@ Partial Public Class BattleForm
     ''' </summary>
     Private Sub OnCanvasPaint(ByVal first As Object, ByVal pea As System.Windows.Forms.PaintEventArgs)
 
-        If Not Me._isRedrawing AndAlso Not Me._isFadingOut AndAlso Not Me._isFadingIn Then
+        If Not Me._isRedrawing AndAlso Not Me._isFadingFromBlack AndAlso Not Me._isFadingToBlack Then
             Dim frameIndex As Integer = CType(Me._frameClock.ElapsedMilliseconds / Me._msPerTick, Integer)
 
-            If frameIndex < 30 AndAlso GlobalData.ActiveSession.OtherFlags(frameIndex) = False Then
-                GlobalData.ActiveSession.OtherFlags(frameIndex) = True
+            If frameIndex < 30 AndAlso GlobalData.ActiveSession.SteppedSlots(frameIndex) = False Then
+                GlobalData.ActiveSession.SteppedSlots(frameIndex) = True
                 Me._pendingFrames += 1
             Else
                 Exit Sub

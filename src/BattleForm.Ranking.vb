@@ -156,7 +156,7 @@ Partial Public Class BattleForm
         Else
             ' Without a sub-menu, the fixed page is shown only when both session checks pass.
             If _hasSubMenu = False Then
-                If Not GlobalData.ActiveSession.EnableExtra Then Return
+                If Not GlobalData.ActiveSession.EnableNetConnect Then Return
                 If GlobalData.CheckSiteReachable() = False Then Return
                 ' 「空」オブジェクトを作成
                 _browser = New WebBrowser

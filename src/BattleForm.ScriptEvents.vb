@@ -92,8 +92,8 @@ Partial Public Class BattleForm
                     ' sits inside the first segment.
                     msgAlpha = Me._animator._delayTime + Convert.ToInt32((Split(Me._animator._text, "+").Length - 1) * Me._animator._delayTime * 0.75)
                 End If
-                ' The balloon is cached even when EnableRanking is off. Only the queuing depends on it.
-                If GlobalData.ActiveSession.EnableRanking Then
+                ' The balloon is cached even when ShowEvents is off. Only the queuing depends on it.
+                If GlobalData.ActiveSession.ShowEvents Then
                     Me._controller.QueueTextEffect(990, Me._animator._unitId & "," & Me._animator._text, msgAlpha, New Point(64, -10), New Point(0, 0), Me._animator._effectQueue)
                 End If
             ElseIf Me._animator._eventType.CompareTo("Unit") = 0 Then
@@ -147,7 +147,7 @@ Partial Public Class BattleForm
                 Else
                     unitMsgAlpha = Me._animator._delayTime + Convert.ToInt32((Split(Me._animator._text, "+").Length - 1) * Me._animator._delayTime * 0.75)
                 End If
-                If GlobalData.ActiveSession.EnableRanking Then
+                If GlobalData.ActiveSession.ShowEvents Then
                     ' _unitId gives the horizontal position of this balloon.
                     Me._controller.QueueTextEffect(991, Me._animator._eventType & "," & Me._animator._text, unitMsgAlpha, New Point(Me._animator._unitId, 0), New Point(0, 0), 2)
                 End If
@@ -187,7 +187,7 @@ Partial Public Class BattleForm
                 ' nothing is queued, although the image stays cached.
                 For i = 0 To Me._activeUnits.Length - 1
                     If Me._activeUnits(i).IsAlive() AndAlso Me._activeUnits(i).GetRewardValue() = Me._animator._unitId Then
-                        If GlobalData.ActiveSession.EnableRanking Then
+                        If GlobalData.ActiveSession.ShowEvents Then
                             ' Passes the unit's index and wave number as the point, not pixel
                             ' coordinates.
                             Me._controller.QueueTextEffect(992, Me._animator._eventType & "," & Me._animator._text, eneMsgAlpha, New Point(i, Me._activeUnits(i).GetRewardValue()), New Point(0, 0), 2)
@@ -256,7 +256,7 @@ Partial Public Class BattleForm
                 Else
                     msgAlpha = Me._animator._delayTime + Convert.ToInt32((Split(Me._animator._text, "+").Length - 1) * Me._animator._delayTime * 0.75)
                 End If
-                If GlobalData.ActiveSession.EnableRanking Then
+                If GlobalData.ActiveSession.ShowEvents Then
                     Me._controller.QueueTextEffect(990, Me._animator._eventType & "," & Me._animator._text, msgAlpha, New Point(Me._animator._unitId, Me._animator._amount), New Point(0, 0), 2)
                 End If
             ElseIf Me._animator._eventType.CompareTo("Quake") = 0 Then
@@ -337,7 +337,7 @@ Partial Public Class BattleForm
                     Next i
                     TextEffects.StoreCachedImage(Me._animator._eventType)
                 End If
-                If GlobalData.ActiveSession.EnableRanking Then
+                If GlobalData.ActiveSession.ShowEvents Then
                     Me._controller.QueueTextEffect(990, Me._animator._eventType, Me._animator._delayTime, New Point(0, -20), New Point(0, 0), 6)
                 End If
             ElseIf Me._animator._eventType.CompareTo("↓Guild") = 0 Then
@@ -354,7 +354,7 @@ Partial Public Class BattleForm
                     Next i
                     TextEffects.StoreCachedImage(Me._animator._eventType)
                 End If
-                If GlobalData.ActiveSession.EnableRanking Then
+                If GlobalData.ActiveSession.ShowEvents Then
                     ' Converts the anchor cell to pixels at 32 per cell. The -37 lifts the image
                     ' so the arrow tip, drawn at y 37, lands on the cell's top edge.
                     Me._controller.QueueTextEffect(990, Me._animator._eventType, Me._animator._delayTime, New Point(Me._controller.Anchor.X * 32, -37 + Me._controller.Anchor.Y * 32), New Point(0, 0), 2)
@@ -386,7 +386,7 @@ Partial Public Class BattleForm
                     Next j
                     TextEffects.StoreCachedImage(Me._animator._eventType)
                 End If
-                If GlobalData.ActiveSession.EnableRanking Then
+                If GlobalData.ActiveSession.ShowEvents Then
                     Me._controller.QueueTextEffect(990, Me._animator._eventType, Me._animator._delayTime, New Point(-1, 1), New Point(0, 0), 2)
                 End If
             End If

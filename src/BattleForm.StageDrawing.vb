@@ -656,7 +656,7 @@ fin:
             TextEffects.DrawEllipses(g, {deadRing, deadRing, deadRing}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(_cursorX, 0, 0, 255), GameSettings.HighlightColor})
         End If
 
-        If _isFadingOut OrElse _isFadingIn Then
+        If _isFadingFromBlack OrElse _isFadingToBlack Then
 
             If Not _hasRecord Then
 

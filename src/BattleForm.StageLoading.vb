@@ -312,8 +312,8 @@ Partial Public Class BattleForm
         '================================================================================
         '時間・フラグ・フェード
         ' 30 logic slots per second as on the world map, and one redraw slot per frame.
-        ReDim GlobalData.ActiveSession.OtherFlags(30 - 1)
-        ReDim GlobalData.ActiveSession.Flags(GlobalData.ActiveSession.TimeLimit - 1)
+        ReDim GlobalData.ActiveSession.SteppedSlots(30 - 1)
+        ReDim GlobalData.ActiveSession.DrawnSlots(GlobalData.ActiveSession.FrameRate - 1)
         Me._msPerTick = 1000 / 30
 
         Me._isDirty = False
@@ -335,8 +335,8 @@ Partial Public Class BattleForm
         ' The opening fade from black down to the ready screen (held at 127 until 準備ＯＫ？).
         Me._fadeLevel = 255
         Me._fadeHoldCount = 0
-        Me._isFadingIn = False
-        Me._isFadingOut = True
+        Me._isFadingToBlack = False
+        Me._isFadingFromBlack = True
         Me._scrollOffset = 0
         Me._scrollStep = 1
         Me._bobPhase = 0

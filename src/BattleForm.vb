@@ -137,7 +137,7 @@ Partial Public Class BattleForm
             _controller.SetAp(Math.Floor(_controller.GetAp * _multiplier))
 
             ' Only keys not already unlocked are added, so repeated wins add no duplicates.
-            For Each stageKey As String In GlobalData.ActiveSession.ExtraStrings
+            For Each stageKey As String In GlobalData.ActiveSession.PendingUnlocks
                 If GlobalData.ActiveSession.UnlockedStages.IndexOf(stageKey) = -1 Then
                     GlobalData.ActiveSession.UnlockedStages.Add(stageKey)
                 End If
@@ -217,7 +217,7 @@ Partial Public Class BattleForm
                 _isRankUp = False
             End If
         End If
-        If GlobalData.ActiveSession.EnableExtra Then
+        If GlobalData.ActiveSession.EnableNetConnect Then
             _canShowRanking = GlobalData.CanSubmitRanking()
         Else
             _canShowRanking = False
@@ -263,7 +263,7 @@ Partial Public Class BattleForm
         Next
         _rankingLines = DirectCast(A.ToArray(GetType(String)), String())
         _controller.SetPhase(0)
-        BeginFadeIn()
+        BeginFadeOut()
     End Sub
 
     Private Sub UpdateUnits()
@@ -497,8 +497,8 @@ Partial Public Class BattleForm
 
 
     Private _fadeHoldCount As Integer
-    Private _isFadingOut As Boolean
-    Private _isFadingIn As Boolean
+    Private _isFadingFromBlack As Boolean
+    Private _isFadingToBlack As Boolean
     Private _fadeLevel As Integer
     Private _cursorX As Integer
 

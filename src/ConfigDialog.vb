@@ -91,15 +91,15 @@ Partial Public Class ConfigDialog
         RankingKeyCodeTextBox.Text = conf.RankingKeyCode
 
         'ゲーム速度リスト設定
-        XSpeed1TextBox.Text = conf.SpawnRates(1).ToString
-        XSpeed2TextBox.Text = conf.SpawnRates(2).ToString
-        XSpeed3TextBox.Text = conf.SpawnRates(3).ToString
-        XSpeed4TextBox.Text = conf.SpawnRates(4).ToString
-        XSpeed5TextBox.Text = conf.SpawnRates(5).ToString
+        XSpeed1TextBox.Text = conf.GameSpeeds(1).ToString
+        XSpeed2TextBox.Text = conf.GameSpeeds(2).ToString
+        XSpeed3TextBox.Text = conf.GameSpeeds(3).ToString
+        XSpeed4TextBox.Text = conf.GameSpeeds(4).ToString
+        XSpeed5TextBox.Text = conf.GameSpeeds(5).ToString
 
         'フレームレートのコントロール値を設定
-        FpsTrackBar.Value = conf.TimeLimit
-        FpsMaxLabel.Text = conf.TimeLimit.ToString
+        FpsTrackBar.Value = conf.FrameRate
+        FpsMaxLabel.Text = conf.FrameRate.ToString
 
         'BGM音量のコントロール値を設置
         BgmVolumeTrackBar.Value = conf.BgmVolume
@@ -110,16 +110,16 @@ Partial Public Class ConfigDialog
         SeValueLabel.Text = conf.SeVolume.ToString
 
         'ネット接続設定値を設定
-        NetConnectCheckBox.Checked = conf.EnableExtra
+        NetConnectCheckBox.Checked = conf.EnableNetConnect
 
         'FPSの都度表示
-        ShowFpsCheckBox.Checked = conf.EnableBonus
+        ShowFpsCheckBox.Checked = conf.ShowFps
 
         '全画面表示
-        FullWindowCheckBox.Checked = conf.UseSavedPosition
+        FullWindowCheckBox.Checked = conf.UseFullScreen
 
         'イベントの都度表示
-        ShowEventCheckBox.Checked = conf.EnableRanking
+        ShowEventCheckBox.Checked = conf.ShowEvents
 
     End Sub
 
@@ -175,24 +175,24 @@ Partial Public Class ConfigDialog
         conf.RankingKeyCode = RankingKeyCodeTextBox.Text
 
         'ゲーム速度リスト
-        conf.SpawnRates(1) = Integer.Parse(XSpeed1TextBox.Text)
-        conf.SpawnRates(2) = Integer.Parse(XSpeed2TextBox.Text)
-        conf.SpawnRates(3) = Integer.Parse(XSpeed3TextBox.Text)
-        conf.SpawnRates(4) = Integer.Parse(XSpeed4TextBox.Text)
-        conf.SpawnRates(5) = Integer.Parse(XSpeed5TextBox.Text)
+        conf.GameSpeeds(1) = Integer.Parse(XSpeed1TextBox.Text)
+        conf.GameSpeeds(2) = Integer.Parse(XSpeed2TextBox.Text)
+        conf.GameSpeeds(3) = Integer.Parse(XSpeed3TextBox.Text)
+        conf.GameSpeeds(4) = Integer.Parse(XSpeed4TextBox.Text)
+        conf.GameSpeeds(5) = Integer.Parse(XSpeed5TextBox.Text)
 
         'フレームレート
-        conf.TimeLimit = FpsTrackBar.Value
+        conf.FrameRate = FpsTrackBar.Value
 
         'BGM音量・SE音量
         conf.BgmVolume = BgmVolumeTrackBar.Value
         conf.SeVolume = SeVolumeTrackBar.Value
 
         'ネット接続・FPS表示・全画面表示・イベント表示
-        conf.EnableExtra = NetConnectCheckBox.Checked
-        conf.EnableBonus = ShowFpsCheckBox.Checked
-        conf.UseSavedPosition = FullWindowCheckBox.Checked
-        conf.EnableRanking = ShowEventCheckBox.Checked
+        conf.EnableNetConnect = NetConnectCheckBox.Checked
+        conf.ShowFps = ShowFpsCheckBox.Checked
+        conf.UseFullScreen = FullWindowCheckBox.Checked
+        conf.ShowEvents = ShowEventCheckBox.Checked
 
         GlobalData.ActiveSession = conf
 
@@ -320,7 +320,7 @@ Partial Public Class ConfigDialog
         messRet = MessageBox.Show("設定を初期状態にしても宜しいですか？", "初期化確認", MessageBoxButtons.YesNo, MessageBoxIcon.Exclamation, MessageBoxDefaultButton.Button2)
         Select Case messRet
             Case System.Windows.Forms.DialogResult.Yes
-                conf.TimeLimit = 30
+                conf.FrameRate = 30
                 conf.BgmVolume = 50
                 ' BGM is pushed to the live session and the player at once, so the reset is heard
                 ' before the dialog closes.
@@ -329,18 +329,18 @@ Partial Public Class ConfigDialog
                 AudioPlayer.UpdateBgm()
                 conf.SeVolume = 50
                 ' ReDim without Preserve drops the old array and makes six slots, 0 to 5.
-                ReDim conf.SpawnRates(5)
-                conf.SpawnRates(0) = 1
-                conf.SpawnRates(1) = 8
-                conf.SpawnRates(2) = 0
-                conf.SpawnRates(3) = 0
-                conf.SpawnRates(4) = 0
-                conf.SpawnRates(5) = 0
+                ReDim conf.GameSpeeds(5)
+                conf.GameSpeeds(0) = 1
+                conf.GameSpeeds(1) = 8
+                conf.GameSpeeds(2) = 0
+                conf.GameSpeeds(3) = 0
+                conf.GameSpeeds(4) = 0
+                conf.GameSpeeds(5) = 0
 
-                conf.EnableExtra = True
-                conf.EnableBonus = False
-                conf.EnableRanking = True
-                conf.UseSavedPosition = False
+                conf.EnableNetConnect = True
+                conf.ShowFps = False
+                conf.ShowEvents = True
+                conf.UseFullScreen = False
                 ' Refreshes every control from the reset values in conf.
                 Initialize()
             Case System.Windows.Forms.DialogResult.No

@@ -3,24 +3,24 @@
 ''' section of GameSettings.SettingFilePath.
 ''' </summary>
 Structure GameSettings2
-    Dim TimeLimit As Integer
-    Dim EnableBonus As Boolean
-    Dim SpawnRates As Integer()
+    Dim FrameRate As Integer
+    Dim ShowFps As Boolean
+    Dim GameSpeeds As Integer()
     Dim BgmVolume As Integer
     Dim SeVolume As Integer
-    Dim EnableExtra As Boolean
-    Dim UseSavedPosition As Boolean
+    Dim EnableNetConnect As Boolean
+    Dim UseFullScreen As Boolean
     Dim WindowLocation As Point
     Dim UnlockedStages As ArrayList '開放済み連番リスト
     Dim ClearedStages As ArrayList 'クリア済み連番リスト
-    Dim ExtraStrings As String()
+    Dim PendingUnlocks As String()
     Dim RankingName As String
-    Dim EnableRanking As Boolean
+    Dim ShowEvents As Boolean
     Dim TeamComrades As Integer()
     Dim UnitFidelity As Integer()()
     Dim UsedUnitNumbers As Integer()
-    Dim Flags As Boolean()
-    Dim OtherFlags As Boolean()
+    Dim DrawnSlots As Boolean()
+    Dim SteppedSlots As Boolean()
     Dim RankingKeyCode As String
 
     ''' <summary>
@@ -33,9 +33,9 @@ Structure GameSettings2
         Dim unitList As ArrayList
         Dim centerPosition As Point
         Dim index As Integer
-        ' Config holds nine comma-separated fields: 0 time limit, 1 bonus flag, 2 six spawn rates
-        ' joined by "/", 3 BGM volume, 4 SE volume, 5 extra flag, 6 saved-position flag, 7 "x/y"
-        ' window position, 8 ranking flag. A missing key yields the single field "30".
+        ' Config holds nine comma-separated fields: 0 frame rate, 1 show-FPS flag, 2 six game speeds
+        ' joined by "/", 3 BGM volume, 4 SE volume, 5 net-connect flag, 6 full-screen flag, 7 "x/y"
+        ' window position, 8 show-events flag. A missing key yields the single field "30".
         Dim tempstr As String() = Split(RecordCache.GetValue("CommonSetting", "Config", "30", GameSettings.SettingFilePath), ",")
         Dim screenArea As Rectangle
         Dim stageNo As Integer
@@ -230,22 +230,22 @@ Structure GameSettings2
         UsedUnitNumbers = CType(unitList.ToArray(GetType(Integer)), Integer())
 
         '設定の反映
-        If Not Integer.TryParse(tempstr(0), TimeLimit) Then
-            TimeLimit = 30
+        If Not Integer.TryParse(tempstr(0), FrameRate) Then
+            FrameRate = 30
         End If
         ' A flag is True for any non-empty text, so a stored "False" also reads as True.
         If tempstr(1).Length > 0 Then
-            EnableBonus = True
+            ShowFps = True
         Else
-            EnableBonus = False
+            ShowFps = False
         End If
         rateParts = Split(tempstr(2), "/")
-        ' tempstr(2) was already reduced to six integers, so SpawnRates always has six entries.
-        SpawnRates = New Integer(rateParts.Length - 1) {}
+        ' tempstr(2) was already reduced to six integers, so GameSpeeds always has six entries.
+        GameSpeeds = New Integer(rateParts.Length - 1) {}
         index = 0
         For Each ratePart As String In rateParts
-            If Not Integer.TryParse(ratePart, SpawnRates(index)) Then
-                SpawnRates(index) = 1
+            If Not Integer.TryParse(ratePart, GameSpeeds(index)) Then
+                GameSpeeds(index) = 1
             End If
             index += 1
         Next
@@ -256,16 +256,16 @@ Structure GameSettings2
             SeVolume = 100
         End If
         If tempstr(5).Length > 0 Then
-            EnableExtra = True
-            ' Extra mode is only switched on here, never off.
+            EnableNetConnect = True
+            ' The site check runs only when net connect is on.
             GlobalData.CheckSiteReachable()
         Else
-            EnableExtra = False
+            EnableNetConnect = False
         End If
         If tempstr(6).Length > 0 Then
-            UseSavedPosition = True
+            UseFullScreen = True
         Else
-            UseSavedPosition = False
+            UseFullScreen = False
         End If
         positionParts = Split(tempstr(7), "/")
         If positionParts.Length <> 2 Then
@@ -280,12 +280,12 @@ Structure GameSettings2
                 WindowLocation.Y = screenArea.Y
             End If
         End If
-        ' The form is placed at WindowLocation whether or not UseSavedPosition is set.
+        ' The form is placed at WindowLocation whether or not UseFullScreen is set.
         Frm.Location = WindowLocation
         If tempstr(8).Length > 0 Then
-            EnableRanking = True
+            ShowEvents = True
         Else
-            EnableRanking = False
+            ShowEvents = False
         End If
 
         'ランキング
@@ -334,11 +334,11 @@ Structure GameSettings2
     End Sub
 
     ''' <summary>
-    ''' When Remote is set nothing is written. Otherwise each key is written only if its text
+    ''' When SkipWrite is set nothing is written. Otherwise each key is written only if its text
     ''' differs from the stored value, and the file is saved once at the end.
     ''' </summary>
-    Friend Sub SaveSettings(ByVal Remote As Boolean, ByVal DefaultWindowPosition As Point)
-        If Remote Then
+    Friend Sub SaveSettings(ByVal SkipWrite As Boolean, ByVal DefaultWindowPosition As Point)
+        If SkipWrite Then
             Exit Sub
         End If
         '====================================================================================================
@@ -348,10 +348,10 @@ Structure GameSettings2
 
         'コンフィグデータの作成
         Dim tempstr(8) As String
-        tempstr(0) = TimeLimit.ToString
+        tempstr(0) = FrameRate.ToString
         '------------------------------------------------------------------------------------------------------------------------
         'フラグ
-        If EnableBonus Then
+        If ShowFps Then
             tempstr(1) = "True"
         Else
             tempstr(1) = ""
@@ -359,7 +359,7 @@ Structure GameSettings2
         '------------------------------------------------------------------------------------------------------------------------
         'その他
         tempstr(2) = ""
-        For Each i As Integer In SpawnRates
+        For Each i As Integer In GameSpeeds
             If tempstr(2).Length > 0 Then
                 tempstr(2) &= "/"
             End If
@@ -367,21 +367,21 @@ Structure GameSettings2
         Next
         tempstr(3) = BgmVolume.ToString
         tempstr(4) = SeVolume.ToString
-        If EnableExtra Then
+        If EnableNetConnect Then
             tempstr(5) = "True"
         Else
             tempstr(5) = ""
         End If
-        If UseSavedPosition Then
+        If UseFullScreen Then
             tempstr(6) = "True"
         Else
             tempstr(6) = ""
-            ' When the saved position is off, the default position replaces WindowLocation on this
+            ' When full screen is off, the default position replaces WindowLocation on this
             ' instance and is written as field 7.
             WindowLocation = DefaultWindowPosition
         End If
         tempstr(7) = WindowLocation.X.ToString & "/" & WindowLocation.Y.ToString
-        If EnableRanking Then
+        If ShowEvents Then
             tempstr(8) = "True"
         Else
             tempstr(8) = ""

@@ -45,8 +45,8 @@ Public Class MenuForm
     Private nn_PNM_y_Goal As Integer
     Private nn_PNM_y As Integer
     Private obj_Select As BattleState2
-    Private b_FadeOut As Boolean
-    Private b_FadeIn As Boolean
+    Private b_FadingFromBlack As Boolean
+    Private b_FadingToBlack As Boolean
 
     Private nn_FadeColor As Integer = 0
     Private nn_SelectAnimation As Integer = 0
@@ -64,11 +64,11 @@ Public Class MenuForm
 
         ' Accepts 1..29; anything else becomes 30. A value of 30 gives 33.3 ms per drawing slot;
         ' 20 gives 50 ms.
-        If Not (0 < GlobalData.ActiveSession.TimeLimit AndAlso GlobalData.ActiveSession.TimeLimit < 30) OrElse GlobalData.ActiveSession.TimeLimit.ToString.Length = 0 Then
-            GlobalData.ActiveSession.TimeLimit = 30
+        If Not (0 < GlobalData.ActiveSession.FrameRate AndAlso GlobalData.ActiveSession.FrameRate < 30) OrElse GlobalData.ActiveSession.FrameRate.ToString.Length = 0 Then
+            GlobalData.ActiveSession.FrameRate = 30
             nn_SPSIntervalMS = 1000 / 30
         Else
-            nn_SPSIntervalMS = 1000 / GlobalData.ActiveSession.TimeLimit
+            nn_SPSIntervalMS = 1000 / GlobalData.ActiveSession.FrameRate
         End If
     End Sub
 
@@ -95,7 +95,7 @@ Public Class MenuForm
 
         FpsTimer.Enabled = True
 
-        If GlobalData.ActiveSession.EnableBonus Then
+        If GlobalData.ActiveSession.ShowFps Then
             SpsCheckTimer.Enabled = True
         Else
             SpsCheckTimer.Enabled = False
@@ -129,8 +129,8 @@ Public Class MenuForm
     End Sub
 
     Private Sub FormMenu_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
-        If Not Me.b_FadeOut Then
-            If Not Me.b_FadeIn Then
+        If Not Me.b_FadingFromBlack Then
+            If Not Me.b_FadingToBlack Then
                 Select Case e.KeyCode
                     Case Keys.Escape, Keys.Space
 
@@ -146,7 +146,7 @@ Public Class MenuForm
 
         Me.obj_Select.SetTarget(New Point(0, 0), 1)
 
-        If Not GlobalData.ActiveSession.UseSavedPosition Then
+        If Not GlobalData.ActiveSession.UseFullScreen Then
             Me.Location = GlobalData.ActiveSession.WindowLocation
         End If
 
@@ -168,8 +168,8 @@ Public Class MenuForm
             Me.Canvas.Visible = True
         End If
         Me.nn_FadeColor = 255
-        Me.b_FadeOut = True
-        Me.b_FadeIn = False
+        Me.b_FadingFromBlack = True
+        Me.b_FadingToBlack = False
         RefreshCanvas()
     End Sub
 
@@ -178,8 +178,8 @@ Public Class MenuForm
             Me.Canvas.Visible = True
         End If
         Me.nn_FadeColor = 0
-        Me.b_FadeOut = False
-        Me.b_FadeIn = True
+        Me.b_FadingFromBlack = False
+        Me.b_FadingToBlack = True
         RefreshCanvas()
 
         If Me.b_EndNowClick OrElse Me.b_PlayNowClick Then
@@ -197,8 +197,8 @@ Public Class MenuForm
         If Not Me.obj_SystemFrameStopwatch.IsRunning Then Exit Sub
         ' Once a second all 30 logic slots are cleared and the stopwatch restarts.
         If Me.obj_SystemFrameStopwatch.ElapsedMilliseconds >= 1000 Then
-            For ii As Integer = 0 To GlobalData.ActiveSession.OtherFlags.Length - 1
-                GlobalData.ActiveSession.OtherFlags(ii) = False
+            For ii As Integer = 0 To GlobalData.ActiveSession.SteppedSlots.Length - 1
+                GlobalData.ActiveSession.SteppedSlots(ii) = False
             Next
             Me.obj_SystemFrameStopwatch.Reset()
             Me.obj_SystemFrameStopwatch.Start()
@@ -209,7 +209,7 @@ Public Class MenuForm
             ' tick does nothing until the reset at 1000 ms.
             Dim wnn_CurFrame As Integer = CInt(Me.obj_SystemFrameStopwatch.ElapsedMilliseconds / Me.nn_SystemFrameRate)
 
-            If wnn_CurFrame < 30 AndAlso Not GlobalData.ActiveSession.OtherFlags(wnn_CurFrame) Then
+            If wnn_CurFrame < 30 AndAlso Not GlobalData.ActiveSession.SteppedSlots(wnn_CurFrame) Then
                 Me.b_JustDrawing = True
                 If Not Me.BasePanel.Visible Then
                     Me.BasePanel.Visible = True
@@ -220,18 +220,18 @@ Public Class MenuForm
                 ' Catch-up: up to four earlier slots of this second that were missed are marked
                 ' done and counted. One tick therefore runs at most five steps, and older gaps are
                 ' dropped.
-                If 0 < wnn_CurFrame AndAlso GlobalData.ActiveSession.OtherFlags(wnn_CurFrame - 1) = False Then
+                If 0 < wnn_CurFrame AndAlso GlobalData.ActiveSession.SteppedSlots(wnn_CurFrame - 1) = False Then
                     wnn_AddFrame += 1
-                    GlobalData.ActiveSession.OtherFlags(wnn_CurFrame - 1) = True
-                    If 1 < wnn_CurFrame AndAlso GlobalData.ActiveSession.OtherFlags(wnn_CurFrame - 2) = False Then
+                    GlobalData.ActiveSession.SteppedSlots(wnn_CurFrame - 1) = True
+                    If 1 < wnn_CurFrame AndAlso GlobalData.ActiveSession.SteppedSlots(wnn_CurFrame - 2) = False Then
                         wnn_AddFrame += 1
-                        GlobalData.ActiveSession.OtherFlags(wnn_CurFrame - 2) = True
-                        If 2 < wnn_CurFrame AndAlso GlobalData.ActiveSession.OtherFlags(wnn_CurFrame - 3) = False Then
+                        GlobalData.ActiveSession.SteppedSlots(wnn_CurFrame - 2) = True
+                        If 2 < wnn_CurFrame AndAlso GlobalData.ActiveSession.SteppedSlots(wnn_CurFrame - 3) = False Then
                             wnn_AddFrame += 1
-                            GlobalData.ActiveSession.OtherFlags(wnn_CurFrame - 3) = True
-                            If 3 < wnn_CurFrame AndAlso GlobalData.ActiveSession.OtherFlags(wnn_CurFrame - 4) = False Then
+                            GlobalData.ActiveSession.SteppedSlots(wnn_CurFrame - 3) = True
+                            If 3 < wnn_CurFrame AndAlso GlobalData.ActiveSession.SteppedSlots(wnn_CurFrame - 4) = False Then
                                 wnn_AddFrame += 1
-                                GlobalData.ActiveSession.OtherFlags(wnn_CurFrame - 4) = True
+                                GlobalData.ActiveSession.SteppedSlots(wnn_CurFrame - 4) = True
                             End If
                         End If
                     End If
@@ -340,17 +340,17 @@ Public Class MenuForm
                         End If
                     End If
 
-                    ' b_FadeOut lowers the black overlay's alpha by 8 per step: 255 reaches -1
-                    ' after 32 steps and is clamped to 0, about a second at 30 steps. b_FadeIn
-                    ' raises it the same way to 255. FadeIn sets b_FadeOut, and FadeOut sets
-                    ' b_FadeIn.
-                    If Me.b_FadeOut Then
+                    ' b_FadingFromBlack lowers the black overlay's alpha by 8 per step: 255 reaches -1
+                    ' after 32 steps and is clamped to 0, about a second at 30 steps. b_FadingToBlack
+                    ' raises it the same way to 255. FadeIn sets b_FadingFromBlack, and FadeOut sets
+                    ' b_FadingToBlack.
+                    If Me.b_FadingFromBlack Then
                         Me.nn_FadeColor -= 8
                         If Me.nn_FadeColor < 0 Then
-                            Me.b_FadeOut = False
+                            Me.b_FadingFromBlack = False
                             Me.nn_FadeColor = 0
                         End If
-                    ElseIf Me.b_FadeIn Then
+                    ElseIf Me.b_FadingToBlack Then
                         Me.nn_FadeColor += 8
                         If Me.nn_FadeColor > 255 Then
                             Me.nn_FadeColor = 255
@@ -367,7 +367,7 @@ Public Class MenuForm
                                     CloseBrowser()
 
                                     ' Kept so StartGame can restore the window position.
-                                    If Not GlobalData.ActiveSession.UseSavedPosition Then
+                                    If Not GlobalData.ActiveSession.UseFullScreen Then
                                         GlobalData.ActiveSession.WindowLocation = Me.Location
                                     End If
 
@@ -380,7 +380,7 @@ Public Class MenuForm
 
                                     wobj_FormMap = New WorldMapForm(Me, Me.nn_CurStgNo)
                                     wobj_FormMap.Show()
-                                    Me.b_FadeIn = False
+                                    Me.b_FadingToBlack = False
                                 Catch ex As Exception
                                     ' A failure while opening the map closes what was built of it
                                     ' and brings the menu back from black with a message.
@@ -398,7 +398,7 @@ Public Class MenuForm
                                 End Try
 
                             ElseIf Me.b_EndNowClick AndAlso AudioPlayer.GetPlayingCount() = 0 Then
-                                Me.b_FadeIn = False
+                                Me.b_FadingToBlack = False
 
                                 Threading.Thread.Sleep(300)
 
@@ -410,7 +410,7 @@ Public Class MenuForm
                     End If
 
                     Me.nn_FPSCount += 1
-                    GlobalData.ActiveSession.OtherFlags(wnn_CurFrame) = True
+                    GlobalData.ActiveSession.SteppedSlots(wnn_CurFrame) = True
                 Next
             End If
 
@@ -422,21 +422,21 @@ Public Class MenuForm
         If Not Me.obj_SystemFrameStopwatch.IsRunning Then Exit Sub
 
         If Me.obj_SPSStopwatch.ElapsedMilliseconds >= 1000 Then
-            For ii As Integer = 0 To GlobalData.ActiveSession.Flags.Length - 1
-                GlobalData.ActiveSession.Flags(ii) = False
+            For ii As Integer = 0 To GlobalData.ActiveSession.DrawnSlots.Length - 1
+                GlobalData.ActiveSession.DrawnSlots(ii) = False
             Next
             Me.obj_SPSStopwatch.Reset()
             Me.obj_SPSStopwatch.Start()
         End If
 
-        ' Drawing slot on a grid of TimeLimit slots per second. With TimeLimit 20 each slot is 50
+        ' Drawing slot on a grid of FrameRate slots per second. With FrameRate 20 each slot is 50
         ' ms, and 525 ms gives 10 (CInt rounds 10.5 to even). Missed drawing slots are not made
         ' up.
         Dim wnn_CurFrame As Integer = CInt(Me.obj_SPSStopwatch.ElapsedMilliseconds / Me.nn_SPSIntervalMS)
 
-        ' Flags must hold TimeLimit entries. InitFrameTiming sizes it, so any change to TimeLimit
+        ' DrawnSlots must hold FrameRate entries. InitFrameTiming sizes it, so any change to FrameRate
         ' needs InitFrameTiming after it.
-        If wnn_CurFrame < GlobalData.ActiveSession.TimeLimit AndAlso Not GlobalData.ActiveSession.Flags(wnn_CurFrame) Then
+        If wnn_CurFrame < GlobalData.ActiveSession.FrameRate AndAlso Not GlobalData.ActiveSession.DrawnSlots(wnn_CurFrame) Then
             b_Drawing = True
 
             RefreshCanvas()
@@ -447,7 +447,7 @@ Public Class MenuForm
 
             ' Drawn frames feed the "フレームレート" figure; logic steps (nn_FPSCount) feed "システムレート".
             Me.nn_SystemFrameCount += 1
-            GlobalData.ActiveSession.Flags(wnn_CurFrame) = True
+            GlobalData.ActiveSession.DrawnSlots(wnn_CurFrame) = True
         End If
     End Sub
 
@@ -473,7 +473,7 @@ Public Class MenuForm
     End Sub
 
     Private Sub Canvas_MouseUp(ByVal sender As Object, ByVal e As MouseEventArgs)
-        If Me.b_FadeOut OrElse Me.b_FadeIn Then Exit Sub
+        If Me.b_FadingFromBlack OrElse Me.b_FadingToBlack Then Exit Sub
 
         If e.Button = Windows.Forms.MouseButtons.Right Then
             Me.obj_Select.SetPhase(0)
@@ -491,7 +491,7 @@ Public Class MenuForm
                         ' error path enables it again.
                         Me.Enabled = False
                         Exit Sub
-                    ElseIf GlobalData.ActiveSession.EnableExtra AndAlso Me.obj_Select.TestWidgetHit(SEL_HELP, e.Location) Then
+                    ElseIf GlobalData.ActiveSession.EnableNetConnect AndAlso Me.obj_Select.TestWidgetHit(SEL_HELP, e.Location) Then
                         Me.b_ShowHelpClick = True
                         ShowBrowser()
                         Exit Sub
@@ -506,17 +506,17 @@ Public Class MenuForm
                         If formConfigResult = Windows.Forms.DialogResult.OK Then
                             GlobalData.ActiveBattle.ApplyLayout(Me, Me.BasePanel)
 
-                            ' Rebuilds the slot tables so Flags matches a TimeLimit changed in the
+                            ' Rebuilds the slot tables so DrawnSlots matches a FrameRate changed in the
                             ' dialog, and restarts all timing.
                             InitFrameTiming(False)
 
-                            If GlobalData.ActiveSession.EnableBonus Then
+                            If GlobalData.ActiveSession.ShowFps Then
                                 Me.SpsCheckTimer.Enabled = True
                             Else
                                 Me.SpsCheckTimer.Enabled = False
                             End If
 
-                            If GlobalData.ActiveSession.EnableExtra Then
+                            If GlobalData.ActiveSession.EnableNetConnect Then
                                 GlobalData.CheckSiteReachable()
                             End If
                         End If
@@ -543,7 +543,7 @@ Public Class MenuForm
         ' the Integer.Parse used in the other handlers.
         Dim wnn_Tag As Integer = DirectCast(CType(sender, PictureBox).Tag, Integer)
 
-        If Me.b_FadeOut OrElse Me.b_FadeIn Then Exit Sub
+        If Me.b_FadingFromBlack OrElse Me.b_FadingToBlack Then Exit Sub
 
         Me.obj_Select.SetTarget(New Point(e.X, e.Y), wnn_Tag)
 
@@ -551,13 +551,13 @@ Public Class MenuForm
 
     Private Sub Canvas_Paint(ByVal sender As System.Object, ByVal e As System.Windows.Forms.PaintEventArgs)
         ' Paints not started by FpsTimer and outside a fade use up the current logic slot in
-        ' OtherFlags, so SpsTimer_Tick skips that slot's step. When the slot is already taken,
+        ' SteppedSlots, so SpsTimer_Tick skips that slot's step. When the slot is already taken,
         ' nothing is painted.
-        If Not Me.b_Drawing AndAlso Not Me.b_FadeOut AndAlso Not Me.b_FadeIn Then
+        If Not Me.b_Drawing AndAlso Not Me.b_FadingFromBlack AndAlso Not Me.b_FadingToBlack Then
             Dim wnn_CurFrame As Integer = CInt(Me.obj_SystemFrameStopwatch.ElapsedMilliseconds / Me.nn_SystemFrameRate)
 
-            If wnn_CurFrame < 30 AndAlso Not GlobalData.ActiveSession.OtherFlags(wnn_CurFrame) Then
-                GlobalData.ActiveSession.OtherFlags(wnn_CurFrame) = True
+            If wnn_CurFrame < 30 AndAlso Not GlobalData.ActiveSession.SteppedSlots(wnn_CurFrame) Then
+                GlobalData.ActiveSession.SteppedSlots(wnn_CurFrame) = True
                 Me.nn_SystemFrameCount += 1
             Else
                 Exit Sub
@@ -603,7 +603,7 @@ Public Class MenuForm
                     End If
                 End If
 
-                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso GlobalData.ActiveSession.EnableExtra Then
+                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso GlobalData.ActiveSession.EnableNetConnect Then
                     If Me.obj_Select.DrawWidget(wgr_End, 1, "説　明") Then
                         If Me.nn_PNM_y_Goal <> Me.PNM_y(2) Then
                             Me.nn_PNM_y_Goal = Me.PNM_y(2)
@@ -722,7 +722,7 @@ Public Class MenuForm
                 Me.obj_Select.DrawUnitEffects(wgr_End, 1)
 
                 ' The fade overlay is drawn last so it also covers the sprites and text.
-                If Me.b_FadeOut OrElse Me.b_FadeIn Then
+                If Me.b_FadingFromBlack OrElse Me.b_FadingToBlack Then
                     Dim wClearColor As Color = Color.FromArgb(Me.nn_FadeColor, 0, 0, 0)
                     Dim rct_All As New Rectangle(0, 0, wpnl_Canvas.Width, wpnl_Canvas.Height)
                     TextEffects.FillRect(wgr_End, wClearColor, rct_All)
@@ -731,7 +731,7 @@ Public Class MenuForm
     End Sub
 
     Public Sub ShowBrowser()
-        If Not GlobalData.ActiveSession.EnableExtra Then Exit Sub
+        If Not GlobalData.ActiveSession.EnableNetConnect Then Exit Sub
 
         Try
             ' The browser is built once; further clicks while it exists do nothing.
@@ -792,8 +792,8 @@ Public Class MenuForm
         Application.Run(New MenuForm)
     End Sub
     Private Sub InitializeMenu()
-        Me.b_FadeOut = False
-        Me.b_FadeIn = False
+        Me.b_FadingFromBlack = False
+        Me.b_FadingToBlack = False
         Me.b_PlayNowClick = False
         Me.b_ShowHelpClick = False
         Me.b_ConfigClick = False
@@ -1022,7 +1022,7 @@ Public Class MenuForm
     Private Sub InitFrameTiming(ByVal bln_RandomBattleBG As Boolean)
         Dim wnn_RandomBattleBGRET As Integer
 
-        ' Tries at most five SpawnRates positions, wrapping to 0, for a positive entry, and falls
+        ' Tries at most five GameSpeeds positions, wrapping to 0, for a positive entry, and falls
         ' back to nn_BGM = 1. Both calls in this class pass False.
         If bln_RandomBattleBG Then
 
@@ -1030,9 +1030,9 @@ Public Class MenuForm
 
             Do While wnn_RandomBattleBGRET > 0
                 Me.nn_BGMIndex += 1
-                If Me.nn_BGMIndex >= GlobalData.ActiveSession.SpawnRates.Length Then Me.nn_BGMIndex = 0
+                If Me.nn_BGMIndex >= GlobalData.ActiveSession.GameSpeeds.Length Then Me.nn_BGMIndex = 0
 
-                If GlobalData.ActiveSession.SpawnRates(Me.nn_BGMIndex) > 0 Then
+                If GlobalData.ActiveSession.GameSpeeds(Me.nn_BGMIndex) > 0 Then
                     Exit Do
                 End If
                 wnn_RandomBattleBGRET -= 1
@@ -1041,27 +1041,27 @@ Public Class MenuForm
             If wnn_RandomBattleBGRET = 0 Then
                 Me.nn_BGM = 1
             Else
-                Me.nn_BGM = GlobalData.ActiveSession.SpawnRates(Me.nn_BGMIndex)
+                Me.nn_BGM = GlobalData.ActiveSession.GameSpeeds(Me.nn_BGMIndex)
             End If
         Else
             Me.nn_BGMIndex = 0
             Me.nn_BGM = 1
         End If
 
-        ReDim GlobalData.ActiveSession.OtherFlags(30 - 1)
-        For ii As Integer = 0 To GlobalData.ActiveSession.OtherFlags.Length - 1
-            GlobalData.ActiveSession.OtherFlags(ii) = False
+        ReDim GlobalData.ActiveSession.SteppedSlots(30 - 1)
+        For ii As Integer = 0 To GlobalData.ActiveSession.SteppedSlots.Length - 1
+            GlobalData.ActiveSession.SteppedSlots(ii) = False
         Next
 
-        ' 30 logic slots of 33.3 ms each per second, independent of TimeLimit.
+        ' 30 logic slots of 33.3 ms each per second, independent of FrameRate.
         Me.nn_SystemFrameRate = 1000 / 30
 
-        ' Expects TimeLimit of at least 1; only the constructor clamps it.
-        ReDim GlobalData.ActiveSession.Flags(GlobalData.ActiveSession.TimeLimit - 1)
-        For ii As Integer = 0 To GlobalData.ActiveSession.Flags.Length - 1
-            GlobalData.ActiveSession.Flags(ii) = False
+        ' Expects FrameRate of at least 1; only the constructor clamps it.
+        ReDim GlobalData.ActiveSession.DrawnSlots(GlobalData.ActiveSession.FrameRate - 1)
+        For ii As Integer = 0 To GlobalData.ActiveSession.DrawnSlots.Length - 1
+            GlobalData.ActiveSession.DrawnSlots(ii) = False
         Next
-        Me.nn_SPSIntervalMS = 1000 / GlobalData.ActiveSession.TimeLimit
+        Me.nn_SPSIntervalMS = 1000 / GlobalData.ActiveSession.FrameRate
 
         Me.obj_SystemFrameStopwatch.Reset()
         Me.obj_SystemFrameStopwatch.Start()

@@ -17,12 +17,12 @@ Structure WindowLayout
 	End Sub
 
 	''' <summary>
-	''' With the full-screen setting (UseSavedPosition) the form loses its border, is maximised and
+	''' With the full-screen setting (UseFullScreen) the form loses its border, is maximised and
 	''' the panel is centred in it. Otherwise the recorded state, border and client size come back
 	''' and the panel sits at 0,0.
 	''' </summary>
 	Public Sub ApplyLayout(ByVal frm As Form, ByVal panel As Panel)
-		If GlobalData.ActiveSession.UseSavedPosition Then
+		If GlobalData.ActiveSession.UseFullScreen Then
 			frm.FormBorderStyle = FormBorderStyle.None
 			frm.WindowState = FormWindowState.Maximized
 			panel.Location = New Point((frm.ClientSize.Width - panel.Width) \ 2, (frm.ClientSize.Height - panel.Height) \ 2)

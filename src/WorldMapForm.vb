@@ -315,11 +315,11 @@ Public Class WorldMapForm
     'Frame timing set-up: slot tables and stopwatches
     Private Sub InitFrameTiming()
         ' 30 frame slots of 33.3 ms each per second, whatever the fps setting.
-        ReDim GlobalData.ActiveSession.OtherFlags(30 - 1)
+        ReDim GlobalData.ActiveSession.SteppedSlots(30 - 1)
         frameMilliseconds = 1000 / 30
 
-        ' One redraw slot per configured frame; the constructor keeps TimeLimit within 1..30.
-        ReDim GlobalData.ActiveSession.Flags(GlobalData.ActiveSession.TimeLimit - 1)
+        ' One redraw slot per configured frame; the constructor keeps FrameRate within 1..30.
+        ReDim GlobalData.ActiveSession.DrawnSlots(GlobalData.ActiveSession.FrameRate - 1)
 
         ' Stopped, not reset; CheckTimer_Tick restarts it and zeros the counters.
         counterWatch.Stop()
@@ -330,35 +330,35 @@ Public Class WorldMapForm
         'Advance the frame animation
         If frameWatch.IsRunning = False Then Exit Sub
         Dim battle As BattleForm
-        ' Once a full second has passed, every OtherFlags slot is cleared and the stopwatch restarts,
+        ' Once a full second has passed, every SteppedSlots slot is cleared and the stopwatch restarts,
         ' so slot numbers always count from the start of the current second.
         If frameWatch.ElapsedMilliseconds >= 1000 Then
-            For i As Integer = 0 To GlobalData.ActiveSession.OtherFlags.Length - 1
-                GlobalData.ActiveSession.OtherFlags(i) = False
+            For i As Integer = 0 To GlobalData.ActiveSession.SteppedSlots.Length - 1
+                GlobalData.ActiveSession.SteppedSlots(i) = False
             Next
             frameWatch.Reset()
             frameWatch.Start()
         Else
             ' Slot index of the current frame within this second: elapsed milliseconds divided
             ' by the frame length, rounded to the nearest slot. Each handled slot is marked in
-            ' OtherFlags, so a tick that lands in an already handled slot does nothing.
+            ' SteppedSlots, so a tick that lands in an already handled slot does nothing.
             Dim frame As Integer = Convert.ToInt32(frameWatch.ElapsedMilliseconds / frameMilliseconds)
             ' Only slots 0 to 29 are processed. A frame index of 30 or more late in the second
             ' is dropped until the reset.
-            If frame < 30 AndAlso GlobalData.ActiveSession.OtherFlags(frame) = False Then
+            If frame < 30 AndAlso GlobalData.ActiveSession.SteppedSlots(frame) = False Then
                 redrawForFrame = True
                 If Me.P_Base.Visible = False Then Me.P_Base.Visible = True
 
                 'Catch up on up to four skipped frames
                 Dim skipped As Integer = 0
-                If frame > 0 AndAlso GlobalData.ActiveSession.OtherFlags(frame - 1) = False Then
-                    skipped += 1 : GlobalData.ActiveSession.OtherFlags(frame - 1) = True
-                    If frame > 1 AndAlso GlobalData.ActiveSession.OtherFlags(frame - 2) = False Then
-                        skipped += 1 : GlobalData.ActiveSession.OtherFlags(frame - 2) = True
-                        If frame > 2 AndAlso GlobalData.ActiveSession.OtherFlags(frame - 3) = False Then
-                            skipped += 1 : GlobalData.ActiveSession.OtherFlags(frame - 3) = True
-                            If frame > 3 AndAlso GlobalData.ActiveSession.OtherFlags(frame - 4) = False Then
-                                skipped += 1 : GlobalData.ActiveSession.OtherFlags(frame - 4) = True
+                If frame > 0 AndAlso GlobalData.ActiveSession.SteppedSlots(frame - 1) = False Then
+                    skipped += 1 : GlobalData.ActiveSession.SteppedSlots(frame - 1) = True
+                    If frame > 1 AndAlso GlobalData.ActiveSession.SteppedSlots(frame - 2) = False Then
+                        skipped += 1 : GlobalData.ActiveSession.SteppedSlots(frame - 2) = True
+                        If frame > 2 AndAlso GlobalData.ActiveSession.SteppedSlots(frame - 3) = False Then
+                            skipped += 1 : GlobalData.ActiveSession.SteppedSlots(frame - 3) = True
+                            If frame > 3 AndAlso GlobalData.ActiveSession.SteppedSlots(frame - 4) = False Then
+                                skipped += 1 : GlobalData.ActiveSession.SteppedSlots(frame - 4) = True
                             End If
                         End If
                     End If
@@ -392,9 +392,9 @@ Public Class WorldMapForm
                                 fadingToBattle = False
                                 fadingToBlack = False
                                 Try
-                                    ' The window position is kept in the session unless UseSavedPosition is
+                                    ' The window position is kept in the session unless UseFullScreen is
                                     ' set, the same rule used when returning to the title.
-                                    If GlobalData.ActiveSession.UseSavedPosition = False Then GlobalData.ActiveSession.WindowLocation = Me.Location
+                                    If GlobalData.ActiveSession.UseFullScreen = False Then GlobalData.ActiveSession.WindowLocation = Me.Location
                                     ' Stopping both stopwatches halts this form's frame
                                     ' stepping while the battle form is shown, because
                                     ' SpsTimer_Tick exits at once while frameWatch is stopped.
@@ -426,7 +426,7 @@ Public Class WorldMapForm
                     End If
 
                     frameCount += 1
-                    GlobalData.ActiveSession.OtherFlags(frame) = True
+                    GlobalData.ActiveSession.SteppedSlots(frame) = True
                 Next
             End If
             redrawForFrame = False
@@ -436,19 +436,19 @@ Public Class WorldMapForm
     Private Sub TimerFPS_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles TimerFPS.Tick
         'Redraw at the configured fps
         If fpsWatch.ElapsedMilliseconds >= 1000 Then
-            For i As Integer = 0 To GlobalData.ActiveSession.Flags.Length - 1
-                GlobalData.ActiveSession.Flags(i) = False
+            For i As Integer = 0 To GlobalData.ActiveSession.DrawnSlots.Length - 1
+                GlobalData.ActiveSession.DrawnSlots(i) = False
             Next
             fpsWatch.Reset()
             fpsWatch.Start()
         Else
-            ' FPS slots are 1000 / TimeLimit ms long. With TimeLimit = 20 each slot is 50 ms, so at most 20
-            ' redraws happen per second. Flags marks the slots already drawn and is cleared each
+            ' FPS slots are 1000 / FrameRate ms long. With FrameRate = 20 each slot is 50 ms, so at most 20
+            ' redraws happen per second. DrawnSlots marks the slots already drawn and is cleared each
             ' second.
             Dim frame As Integer = Convert.ToInt32(fpsWatch.ElapsedMilliseconds / fpsFrameMilliseconds)
 
             '今時点の値が未処理なら
-            If frame < GlobalData.ActiveSession.TimeLimit AndAlso GlobalData.ActiveSession.Flags(frame) = False Then
+            If frame < GlobalData.ActiveSession.FrameRate AndAlso GlobalData.ActiveSession.DrawnSlots(frame) = False Then
                 ' redrawForFps is true only during this refresh, so DrawMap can tell a timed
                 ' redraw, which may apply the shake offset, from any other Paint.
                 redrawForFps = True
@@ -457,7 +457,7 @@ Public Class WorldMapForm
                 AudioPlayer.UpdateBgm()
 
                 fpsCount += 1
-                GlobalData.ActiveSession.Flags(frame) = True
+                GlobalData.ActiveSession.DrawnSlots(frame) = True
 
                 System.Threading.Thread.Sleep(1)
             End If
@@ -492,9 +492,9 @@ Public Class WorldMapForm
         System.Threading.Thread.Sleep(600)
         SpsTimer.Enabled = True
         TimerFPS.Enabled = True
-        ' CheckTimer, which keeps the per-second frame and redraw counts, runs only when EnableBonus is
+        ' CheckTimer, which keeps the per-second frame and redraw counts, runs only when ShowFps is
         ' set.
-        If GlobalData.ActiveSession.EnableBonus Then
+        If GlobalData.ActiveSession.ShowFps Then
             CheckTimer.Enabled = True
         Else
             CheckTimer.Enabled = False
@@ -522,7 +522,7 @@ Public Class WorldMapForm
         ' TopMost passes from this form to the title form with short pauses in between, so the
         ' title is on top before this form closes.
         Me.TopMost = True
-        If GlobalData.ActiveSession.UseSavedPosition = False Then GlobalData.ActiveSession.WindowLocation = Me.Location
+        If GlobalData.ActiveSession.UseFullScreen = False Then GlobalData.ActiveSession.WindowLocation = Me.Location
 
         'Returns to the title screen
         titleForm.StartGame()
@@ -613,7 +613,7 @@ Public Class WorldMapForm
 
 #Region "Initialization"
     Public Sub LoadStageEntries()
-        If GlobalData.ActiveSession.UseSavedPosition = False Then Me.Location = GlobalData.ActiveSession.WindowLocation
+        If GlobalData.ActiveSession.UseFullScreen = False Then Me.Location = GlobalData.ActiveSession.WindowLocation
         selector.SetTarget(New Point(0, 0), 1)
 
         '===============================================================================================================================
@@ -628,7 +628,7 @@ Public Class WorldMapForm
             'Only if the stage exists
             If stages(stageNo).Title.Length > 0 Then
                 ' StageUnLock lists keys that are added as they are to the open list once this
-                ' stage is cleared. ExtraStrings also receives this list when the stage is chosen.
+                ' stage is cleared. PendingUnlocks also receives this list when the stage is chosen.
                 stages(stageNo).Sections = Split(RecordCache.GetValue(stageNo.ToString.PadLeft(2, "0"c), "StageUnLock", "0", stageFilePath), ",")
                 stages(stageNo).Number = stageNo
 
@@ -804,14 +804,14 @@ Public Class WorldMapForm
         ' back to the title.
         LoadStageSettings()
 
-        ' Values of 30 or more, and 0 or less, become 30, so TimeLimit stays in 1..30 and an FPS slot
+        ' Values of 30 or more, and 0 or less, become 30, so FrameRate stays in 1..30 and an FPS slot
         ' lasts between 33.3 and 1000 ms.
-        If GlobalData.ActiveSession.TimeLimit >= 30 OrElse GlobalData.ActiveSession.TimeLimit <= 0 OrElse GlobalData.ActiveSession.TimeLimit.ToString.Length = 0 Then
-            GlobalData.ActiveSession.TimeLimit = 30
+        If GlobalData.ActiveSession.FrameRate >= 30 OrElse GlobalData.ActiveSession.FrameRate <= 0 OrElse GlobalData.ActiveSession.FrameRate.ToString.Length = 0 Then
+            GlobalData.ActiveSession.FrameRate = 30
             fpsFrameMilliseconds = 1000 / 30
         Else
-            GlobalData.ActiveSession.TimeLimit = GlobalData.ActiveSession.TimeLimit
-            fpsFrameMilliseconds = 1000 / GlobalData.ActiveSession.TimeLimit
+            GlobalData.ActiveSession.FrameRate = GlobalData.ActiveSession.FrameRate
+            fpsFrameMilliseconds = 1000 / GlobalData.ActiveSession.FrameRate
         End If
     End Sub
 
@@ -912,7 +912,7 @@ Public Class WorldMapForm
                             fadingToBattle = True
                             ' The stage's StageUnLock list is handed to the session before the
                             ' fade. The battle form itself is created once the fade ends.
-                            GlobalData.ActiveSession.ExtraStrings = stages(selector.GetSelectedIndex()).Sections
+                            GlobalData.ActiveSession.PendingUnlocks = stages(selector.GetSelectedIndex()).Sections
                             BeginFadeOut()
                             ' Input stays off until the fade ends in a new screen or in a
                             ' failed battle start.
@@ -921,7 +921,7 @@ Public Class WorldMapForm
                             selector.SetPhase(0)
                             selector.SetSelectedIndex(-1)
                             CloseRankingBrowser()
-                        ElseIf GlobalData.ActiveSession.EnableExtra AndAlso selector.TestWidgetHit(3, pt) Then
+                        ElseIf GlobalData.ActiveSession.EnableNetConnect AndAlso selector.TestWidgetHit(3, pt) Then
                             OpenRankingBrowser()
                         ElseIf selector.TestWidgetHit(0, pt) Then
                             If rankingBrowser Is Nothing Then
@@ -1076,7 +1076,7 @@ Public Class WorldMapForm
 
                             selector.DrawWidget(g, 1, "は" & "　" & "い")
                             selector.DrawWidget(g, 2, "いいえ")
-                            If GlobalData.ActiveSession.EnableExtra Then selector.DrawWidget(g, 3, "ネット")
+                            If GlobalData.ActiveSession.EnableNetConnect Then selector.DrawWidget(g, 3, "ネット")
 
                         End If
 
@@ -1467,7 +1467,7 @@ Public Class WorldMapForm
     ''' </summary>
     ''' <remarks></remarks>
     Public Sub OpenRankingBrowser()
-        If GlobalData.ActiveSession.EnableExtra = False Then Exit Sub
+        If GlobalData.ActiveSession.EnableNetConnect = False Then Exit Sub
 
         Try
             If rankingBrowser Is Nothing Then

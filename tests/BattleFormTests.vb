@@ -29,7 +29,7 @@ Public Class BattleFormTests
 
     <Fact>
     Public Sub SpaceSwitchesToTheNextPositiveSpeed()
-        GlobalData.ActiveSession.SpawnRates = New Integer() {1, 2, 0, 4, 0, 0}
+        GlobalData.ActiveSession.GameSpeeds = New Integer() {1, 2, 0, 4, 0, 0}
         Dim speeds As New List(Of Integer)
         For i As Integer = 1 To 3
             Raise(form, "OnCanvasKeyUp", New KeyEventArgs(Keys.Space))
@@ -52,7 +52,7 @@ Public Class BattleFormTests
         Assert.Equal(New Point(30, 90), ControllerOf(form).GetTargetPosition())
         Assert.False(ControllerOf(form).IsLocked2())
 
-        SetField(form, "_isFadingOut", True)
+        SetField(form, "_isFadingFromBlack", True)
         Raise(form, "OnCanvasMouseMove", New MouseEventArgs(MouseButtons.None, 0, 100, 100, 0))
         Assert.Equal(New Point(30, 90), ControllerOf(form).GetTargetPosition())
     End Sub

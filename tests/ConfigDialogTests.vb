@@ -10,14 +10,14 @@ Public Class ConfigDialogTests
 
     Public Sub New()
         Dim s As GameSettings2 = Nothing
-        s.TimeLimit = 20
-        s.SpawnRates = New Integer() {1, 2, 4, 8, 16, 0}
+        s.FrameRate = 20
+        s.GameSpeeds = New Integer() {1, 2, 4, 8, 16, 0}
         s.BgmVolume = 40
         s.SeVolume = 60
-        s.EnableExtra = False
-        s.EnableBonus = True
-        s.UseSavedPosition = True
-        s.EnableRanking = False
+        s.EnableNetConnect = False
+        s.ShowFps = True
+        s.UseFullScreen = True
+        s.ShowEvents = False
         s.RankingName = "もとの名前"
         s.RankingKeyCode = "1234"
         GlobalData.ActiveSession = s
@@ -79,14 +79,14 @@ Public Class ConfigDialogTests
         With GlobalData.ActiveSession
             Assert.Equal("とても長いプレイヤー", .RankingName)
             Assert.Equal("0007", .RankingKeyCode)
-            Assert.Equal(New Integer() {1, 999, 0, 3, 0, 12}, .SpawnRates)
-            Assert.Equal(15, .TimeLimit)
+            Assert.Equal(New Integer() {1, 999, 0, 3, 0, 12}, .GameSpeeds)
+            Assert.Equal(15, .FrameRate)
             Assert.Equal(70, .BgmVolume)
             Assert.Equal(20, .SeVolume)
-            Assert.True(.EnableExtra)
-            Assert.False(.EnableBonus)
-            Assert.False(.UseSavedPosition)
-            Assert.True(.EnableRanking)
+            Assert.True(.EnableNetConnect)
+            Assert.False(.ShowFps)
+            Assert.False(.UseFullScreen)
+            Assert.True(.ShowEvents)
         End With
     End Sub
 
@@ -106,8 +106,8 @@ Public Class ConfigDialogTests
 
         Assert.Equal(DialogResult.Cancel, result)
         Assert.Equal(40, GlobalData.ActiveSession.BgmVolume)
-        Assert.Equal(2, GlobalData.ActiveSession.SpawnRates(1))
-        Assert.True(GlobalData.ActiveSession.EnableBonus)
+        Assert.Equal(2, GlobalData.ActiveSession.GameSpeeds(1))
+        Assert.True(GlobalData.ActiveSession.ShowFps)
     End Sub
 
     <Fact>
@@ -126,14 +126,14 @@ Public Class ConfigDialogTests
 
         Assert.Equal(DialogResult.OK, result)
         With GlobalData.ActiveSession
-            Assert.Equal(30, .TimeLimit)
+            Assert.Equal(30, .FrameRate)
             Assert.Equal(50, .BgmVolume)
             Assert.Equal(50, .SeVolume)
-            Assert.Equal(New Integer() {1, 8, 0, 0, 0, 0}, .SpawnRates)
-            Assert.True(.EnableExtra)
-            Assert.False(.EnableBonus)
-            Assert.False(.UseSavedPosition)
-            Assert.True(.EnableRanking)
+            Assert.Equal(New Integer() {1, 8, 0, 0, 0, 0}, .GameSpeeds)
+            Assert.True(.EnableNetConnect)
+            Assert.False(.ShowFps)
+            Assert.False(.UseFullScreen)
+            Assert.True(.ShowEvents)
         End With
         Dim lines() As String = Array.ConvertAll(File.ReadAllLines(ranking), AddressOf RecordCache.DecryptText)
         Assert.Contains(lines, Function(l) Regex.IsMatch(l, "^01=0{10}/\d{14}/☆$"))
@@ -154,8 +154,8 @@ Public Class ConfigDialogTests
             End Sub, DialogResult.No, DialogResult.Yes, DialogResult.No)
 
         Assert.Equal(DialogResult.OK, result)
-        Assert.Equal(20, GlobalData.ActiveSession.TimeLimit)
-        Assert.Equal(New Integer() {1, 2, 4, 8, 16, 0}, GlobalData.ActiveSession.SpawnRates)
+        Assert.Equal(20, GlobalData.ActiveSession.FrameRate)
+        Assert.Equal(New Integer() {1, 2, 4, 8, 16, 0}, GlobalData.ActiveSession.GameSpeeds)
         Assert.Equal("0000001200/20240102030405/☆", RecordCache.GetValue("0", "01", "", ranking))
         Assert.Equal(before, File.ReadAllBytes(ranking))
     End Sub

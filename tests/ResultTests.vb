@@ -16,8 +16,8 @@ Public Class ResultTests
         With GlobalData.ActiveSession
             .TeamComrades = New Integer() {2, 0, 1}
             .UnlockedStages = New ArrayList From {"101"}
-            .ExtraStrings = New String() {"102"}
-            .EnableExtra = False
+            .PendingUnlocks = New String() {"102"}
+            .EnableNetConnect = False
             .SeVolume = 0
         End With
         ' the battle's music, which the result jingle stops

@@ -31,16 +31,16 @@ Public Class SettingsTests
         Using frm As New Form
             Dim settings As GameSettings2 = Load(file, frm)
 
-            Assert.Equal(20, settings.TimeLimit)
-            Assert.True(settings.EnableBonus)
-            Assert.Equal(New Integer() {1, 2, 3, 4, 5, 6}, settings.SpawnRates)
+            Assert.Equal(20, settings.FrameRate)
+            Assert.True(settings.ShowFps)
+            Assert.Equal(New Integer() {1, 2, 3, 4, 5, 6}, settings.GameSpeeds)
             Assert.Equal(70, settings.BgmVolume)
             Assert.Equal(40, settings.SeVolume)
-            Assert.False(settings.EnableExtra)
-            Assert.True(settings.UseSavedPosition)
+            Assert.False(settings.EnableNetConnect)
+            Assert.True(settings.UseFullScreen)
             Assert.Equal(New Point(10, 20), settings.WindowLocation)
             Assert.Equal(New Point(10, 20), frm.Location)
-            Assert.False(settings.EnableRanking)
+            Assert.False(settings.ShowEvents)
             Assert.Equal(New Integer() {2, 0, 1}, settings.TeamComrades)
             Assert.Equal(6, settings.UnitFidelity(0)(1))
             Assert.Equal(7, settings.UnitFidelity(1)(0))
@@ -81,14 +81,14 @@ Public Class SettingsTests
             Dim settings As GameSettings2 = Load(file, frm)
             Dim area As Rectangle = Screen.FromControl(frm).WorkingArea
 
-            Assert.Equal(30, settings.TimeLimit)
-            Assert.Equal(New Integer() {1, 8, 0, 0, 0, 0}, settings.SpawnRates)
+            Assert.Equal(30, settings.FrameRate)
+            Assert.Equal(New Integer() {1, 8, 0, 0, 0, 0}, settings.GameSpeeds)
             Assert.Equal(50, settings.BgmVolume)
             Assert.Equal(50, settings.SeVolume)
-            Assert.False(settings.UseSavedPosition)
+            Assert.False(settings.UseFullScreen)
             ' x does not parse and becomes 0; y is off the screen and is centred.
             Assert.Equal(New Point(0, area.Y + (area.Height - frm.Height) \ 2), settings.WindowLocation)
-            Assert.True(settings.EnableRanking)
+            Assert.True(settings.ShowEvents)
             Assert.Equal(New Integer() {0, 1, 2}, settings.TeamComrades)
             Assert.Equal(0, settings.UnitFidelity(0)(0))
             Assert.Equal(5, settings.UnitFidelity(0)(1))
@@ -126,7 +126,7 @@ Public Class SettingsTests
 
             Dim layout As WindowLayout
             layout.CaptureLayout(frm)
-            GlobalData.ActiveSession.UseSavedPosition = True
+            GlobalData.ActiveSession.UseFullScreen = True
             layout.ApplyLayout(frm, panel)
             Assert.Equal(FormBorderStyle.None, frm.FormBorderStyle)
             Assert.Equal(FormWindowState.Maximized, frm.WindowState)
@@ -134,7 +134,7 @@ Public Class SettingsTests
             Assert.NotEqual(New Point(0, 0), panel.Location)
             Assert.True(GlobalData.IsFullscreen)
 
-            GlobalData.ActiveSession.UseSavedPosition = False
+            GlobalData.ActiveSession.UseFullScreen = False
             layout.ApplyLayout(frm, panel)
             Assert.Equal(FormBorderStyle.FixedSingle, frm.FormBorderStyle)
             Assert.Equal(FormWindowState.Normal, frm.WindowState)

@@ -14,8 +14,8 @@ Public Class StageLoaderTests
         With GlobalData.ActiveSession
             .TeamComrades = New Integer() {0, 1, 2}
             .UnlockedStages = New ArrayList
-            .ExtraStrings = New String() {"002"}
-            .TimeLimit = 30
+            .PendingUnlocks = New String() {"002"}
+            .FrameRate = 30
             .SeVolume = 0
         End With
         AudioPlayer.BgmTracks = New Integer() {0, 1, 2, 3}

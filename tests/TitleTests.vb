@@ -29,7 +29,7 @@ Public Class TitleTests
 
     ''' <summary>A click on button 0 開始, 1 説明, 2 設定 or 3 終了, the opening fade being over.</summary>
     Private Sub Press(ByVal button As Integer)
-        SetField(title, "b_FadeOut", False)
+        SetField(title, "b_FadingFromBlack", False)
         Invoke(title, "Canvas_MouseUp", title.Canvas, New MouseEventArgs(MouseButtons.Left, 1, 400, 252 + 60 * button, 0))
     End Sub
 
@@ -115,7 +115,7 @@ Public Class TitleTests
                           End Function)
             Press(2)
         End Using
-        Assert.Equal(15, GlobalData.ActiveSession.Flags.Length)
+        Assert.Equal(15, GlobalData.ActiveSession.DrawnSlots.Length)
         Assert.True(title.SpsCheckTimer.Enabled)
         Assert.Equal(FormBorderStyle.None, title.FormBorderStyle)
     End Sub
