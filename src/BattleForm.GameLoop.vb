@@ -881,7 +881,7 @@ Partial Public Class BattleForm
                         If cellY < Me._cellGrid.GetLength(1) Then
                             If Me._controller.GetPhase() = 2 AndAlso Me._activeUnits2(Me._controller.GetSelectedIndex()).IsDeployed() Then
                                 If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).HasBuff(0) Then
-                                    If Me._controller.TryTargetCell(Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCooldown()), Me._cellGrid, cellX, cellY) Then
+                                    If Me._controller.TryTargetCell(Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCommanderIndex()), Me._cellGrid, cellX, cellY) Then
                                         Me._controller.SetPhase(0)
                                     End If
                                 Else
@@ -890,8 +890,8 @@ Partial Public Class BattleForm
                                     ' is refused.
                                     Dim remainingTurns As Integer = CType(Math.Ceiling(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetBuffTimer(0) / 300), Integer)
                                     If remainingTurns <= 3 Then
-                                        If Me._controller.TryTargetCell(Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCooldown()), Me._cellGrid, cellX, cellY) Then
-                                            Me._activeUnits2(Me._controller.GetSelectedIndex()).TryApplyEnhancement(-1)
+                                        If Me._controller.TryTargetCell(Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCommanderIndex()), Me._cellGrid, cellX, cellY) Then
+                                            Me._activeUnits2(Me._controller.GetSelectedIndex()).TryApplyStun(-1)
                                             Me._controller.SetPhase(0)
                                         End If
                                     End If
@@ -903,7 +903,7 @@ Partial Public Class BattleForm
                             ' finished selects that unit; then an occupied cell selects a random
                             ' occupant; then a second click on the anchor cell cycles the unit
                             ' list.
-                            If Me._cellGrid(cellX, cellY).IsLocked() AndAlso Not Me._activeUnits2(Me._cellGrid(cellX, cellY).GetSourceId()).IsFinished() Then
+                            If Me._cellGrid(cellX, cellY).IsLocked() AndAlso Not Me._activeUnits2(Me._cellGrid(cellX, cellY).GetSourceId()).IsMoving() Then
                                 Me._controller.SetPhase(2)
                                 Me._controller.SetSelectedIndex(Me._cellGrid(cellX, cellY).GetSourceId())
                             ElseIf Me._cellGrid(cellX, cellY).IsOccupied() Then
@@ -922,7 +922,7 @@ Partial Public Class BattleForm
                                         If Me._activeUnits2(i).IsDeployed() = False Then
                                             Dim candidates As System.Collections.ArrayList = New System.Collections.ArrayList()
                                             For j As Integer = 0 To Me._unitPool.Length - 1
-                                                If Me._unitPool(j).GetAttack() > 0 Then
+                                                If Me._unitPool(j).GetNextLevelCost() > 0 Then
                                                     ' A pool unit is listed only when its attack is
                                                     ' above zero and its index appears in Log.
                                                     If Me._controller.Log.IndexOf(j) > -1 Then
@@ -938,7 +938,7 @@ Partial Public Class BattleForm
                                                 Me._controller.SetSelectedIndex(i)
 
                                                 Me._controller.SetSubIndex(-1)
-                                                Me._controller.SetSubPhase(Me._activeUnits2(i).GetPower())
+                                                Me._controller.SetSubPhase(Me._activeUnits2(i).GetSquadSlot())
                                                 Me._controller.SetRowsB(candidates.ToArray(GetType(Integer)))
                                                 Exit Sub
                                             Else
@@ -986,10 +986,10 @@ Partial Public Class BattleForm
                             ElseIf Me._controller.TestWidgetHit(19, cmdPoint) Then
                                 Me._controller.SetSubIndex(Me._controller.GetSubIndex() + 1)
                                 If Me._controller.GetSubIndex() >= Me._controller.GetRowsB().Length Then Me._controller.SetSubIndex(0)
-                            ElseIf Me._controller.TestWidgetHit(20, cmdPoint) AndAlso Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())).GetAttack() <= Me._controller.GetHp() Then
-                                If Me._controller.TryConsumeHp(Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())).GetAttack()) Then
+                            ElseIf Me._controller.TestWidgetHit(20, cmdPoint) AndAlso Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())).GetNextLevelCost() <= Me._controller.GetHp() Then
+                                If Me._controller.TryConsumeHp(Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())).GetNextLevelCost()) Then
                                     '行動力を減らして、スロットにユニットを設定
-                                    Me._controller.ShowApDelta(-Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())).GetAttack())
+                                    Me._controller.ShowApDelta(-Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())).GetNextLevelCost())
 
                                     ' The sub-phase holds the panel tag (5, 6 or 7) chosen on
                                     ' entry, and it selects which slot's template the unit is
@@ -1042,22 +1042,22 @@ Partial Public Class BattleForm
                                     Me._controller.SetSubIndex(Me._controller.GetSubIndex() + 1)
                                     If Me._controller.GetSubIndex() >= Me._controller.GetRowsB().Length Then Me._controller.SetSubIndex(0)
                                 ElseIf Me._controller.TestWidgetHit(20, cmdPoint) Then
-                                    Me._controller.MoveUnit(Me._cellGrid, Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())), Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCooldown()))
+                                    Me._controller.MoveUnit(Me._cellGrid, Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())), Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCommanderIndex()))
                                     Me._controller.SetWaiting(False)
                                 ElseIf Me._controller.TestWidgetHit(21, cmdPoint) Then
                                     Me._controller.SetSubIndex(-1)
                                 End If
                             Else
                                 If Me._controller.TestWidgetHit(22, cmdPoint) Then
-                                    ' Repair costs the difference between GetAttack and GetStep,
+                                    ' A level-up costs the difference between GetNextLevelCost and GetExperience,
                                     ' and applies only when that difference is positive.
-                                    Dim repairCost As Integer = Me._activeUnits2(Me._controller.GetSelectedIndex()).GetAttack() - Me._activeUnits2(Me._controller.GetSelectedIndex()).GetStep()
-                                    If repairCost > 0 Then
-                                        If Me._controller.TryConsumeHp(repairCost) Then
-                                            If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).AddExperience(repairCost) Then Exit Sub
-                                            Me._activeUnits2(Me._controller.GetSelectedIndex()).UpdateState(Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCooldown()), Me._cellGrid)
+                                    Dim levelUpCost As Integer = Me._activeUnits2(Me._controller.GetSelectedIndex()).GetNextLevelCost() - Me._activeUnits2(Me._controller.GetSelectedIndex()).GetExperience()
+                                    If levelUpCost > 0 Then
+                                        If Me._controller.TryConsumeHp(levelUpCost) Then
+                                            If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).AddExperience(levelUpCost) Then Exit Sub
+                                            Me._activeUnits2(Me._controller.GetSelectedIndex()).UpdateState(Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCommanderIndex()), Me._cellGrid)
                                             Me._controller.ShowLevelUpUnit(Me._activeUnits2(Me._controller.GetSelectedIndex()))
-                                            Me._controller.ShowApDelta(-repairCost)
+                                            Me._controller.ShowApDelta(-levelUpCost)
                                             Exit Sub
                                         Else
                                             Me._controller.SetPhase(0)
@@ -1068,7 +1068,7 @@ Partial Public Class BattleForm
                                     ' A tier list holding only −1 means no upgrade. Upgrading also
                                     ' requires the unit's state to be at least 19.
                                     If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).GetTiers().Length = 1 OrElse Not Me._activeUnits2(Me._controller.GetSelectedIndex()).GetTiers()(0) = -1 Then
-                                        If Me._activeUnits2(Me._controller.GetSelectedIndex()).GetState() >= 19 Then
+                                        If Me._activeUnits2(Me._controller.GetSelectedIndex()).GetLevel() >= 19 Then
                                             Me._controller.SetRowsB(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetTiers())
                                             Me._controller.SetSubIndex(-1)
                                             Me._controller.SetWaiting(True)
@@ -1204,7 +1204,7 @@ Partial Public Class BattleForm
                         End If
                         Dim candidates As System.Collections.ArrayList = New System.Collections.ArrayList()
                         For i As Integer = 0 To Me._unitPool.Length - 1
-                            If Me._unitPool(i).GetAttack() > 0 Then
+                            If Me._unitPool(i).GetNextLevelCost() > 0 Then
                                 If Me._controller.Log.IndexOf(i) > -1 Then
                                     candidates.Add(Me._unitPool(i).GetIndex())
                                 End If
@@ -1221,7 +1221,7 @@ Partial Public Class BattleForm
 
 
                     Else
-                        If Me._activeUnits2(Me._controller.GetSelectedIndex()).IsFinished() Then
+                        If Me._activeUnits2(Me._controller.GetSelectedIndex()).IsMoving() Then
                             Me._controller.SetPhase(0)
                         End If
                     End If

@@ -41,10 +41,10 @@ Partial Public Class BattleForm
                     Dim portraitScale As Integer = CInt(64 / _cursorTile.Width)
 
                     ''顔描写
-                    TextEffects.DrawTexture(g, GlobalData.MapLayerRecords(_activeUnits2(unitId).GetHits(), _activeUnits2(unitId).GetTempo(), _activeUnits2(unitId).GetIndex()), _
+                    TextEffects.DrawTexture(g, GlobalData.MapLayerRecords(_activeUnits2(unitId).GetHits(), _activeUnits2(unitId).GetFacing(), _activeUnits2(unitId).GetIndex()), _
                                         New Drawing.Point(6, 40))
                     ''クラス描写
-                    TextEffects.DrawTexture(g, GlobalData.UnitRecords(_activeUnits2(unitId).GetCooldown()), New Drawing.Point(37 + status_x, status_y + width_space * rowNo))
+                    TextEffects.DrawTexture(g, GlobalData.UnitRecords(_activeUnits2(unitId).GetCommanderIndex()), New Drawing.Point(37 + status_x, status_y + width_space * rowNo))
                     Dim statusCount As Integer = 0
                     If _activeUnits2(unitId).HasBuff(3) = True Then
                         ' All ailment icons share one position, so later ones cover earlier ones,
@@ -142,7 +142,7 @@ Partial Public Class BattleForm
 
                     ' Arithmetic binds tighter than &, so the slot shows as (slot Mod 5) + 1: slot
                     ' 7 shows "No: 3". This text shares row 0 with the class image drawn above.
-                    Call TextEffects.DrawText(g, "所属:　 " & _activeTemplates(_activeUnits2(unitId).GetCooldown()).GetName() & "部隊  No: " & _activeUnits2(unitId).GetRange() Mod 5 + 1, ax_font, textBrush.Color, status_x, status_y + width_space * rowNo)
+                    Call TextEffects.DrawText(g, "所属:　 " & _activeTemplates(_activeUnits2(unitId).GetCommanderIndex()).GetName() & "部隊  No: " & _activeUnits2(unitId).GetSlotId() Mod 5 + 1, ax_font, textBrush.Color, status_x, status_y + width_space * rowNo)
                     rowNo += 1
 
                     ' Medal icons are placed right to left from x 183, 13 px apart, with entry 2
@@ -168,27 +168,27 @@ Partial Public Class BattleForm
                     ' width as "nnnn/nnnn". "MAX" has three characters, so the Lv field keeps its
                     ' width.
                     If _activeUnits2(unitId).GetLevelText().CompareTo("MAX") <> 0 Then
-                        Call TextEffects.DrawText(g, "Lv:" & _activeUnits2(unitId).GetLevelText().PadLeft(3) & "  EXP:" & _activeUnits2(unitId).GetStep().ToString.PadLeft(4) & "/" & _activeUnits2(unitId).GetAttack().ToString.PadLeft(4), ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
+                        Call TextEffects.DrawText(g, "Lv:" & _activeUnits2(unitId).GetLevelText().PadLeft(3) & "  EXP:" & _activeUnits2(unitId).GetExperience().ToString.PadLeft(4) & "/" & _activeUnits2(unitId).GetNextLevelCost().ToString.PadLeft(4), ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
                     Else
-                        Call TextEffects.DrawText(g, "Lv:" & _activeUnits2(unitId).GetLevelText() & "  EXP:" & _activeUnits2(unitId).GetStep().ToString.PadLeft(9), ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
+                        Call TextEffects.DrawText(g, "Lv:" & _activeUnits2(unitId).GetLevelText() & "  EXP:" & _activeUnits2(unitId).GetExperience().ToString.PadLeft(9), ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
                     End If
                     rowNo += 1
                     Call TextEffects.DrawText(g, "HP: " & _activeUnits2(unitId).GetHealth().ToString.PadLeft(5) & "/" & _activeUnits2(unitId).GetMaxHealth().ToString.PadLeft(5), ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
                     rowNo += 1
-                    Dim attackValue As Integer = GlobalData.LimitStat(_activeUnits2(unitId).GetAttack(_activeTemplates(_activeUnits2(unitId).GetCooldown())))
+                    Dim attackValue As Integer = GlobalData.LimitStat(_activeUnits2(unitId).GetAttack(_activeTemplates(_activeUnits2(unitId).GetCommanderIndex())))
                     ' LimitStat results of six or more characters are shown as 99999 to keep the
                     ' field at five columns. The length includes a minus sign.
                     If attackValue.ToString.Length >= 6 Then
                         ' The attack multiplier adds the template rate minus 1 to the unit's
                         ' bonus: rate 2.0 and bonus 0.5 show "x1.5".
-                        Call TextEffects.DrawText(g, "ATP:99999" & ("(" & _activeUnits2(unitId).GetAttackPower().ToString.PadLeft(4)).PadLeft(6) & ("x" & (_activeTemplates(_activeUnits2(unitId).GetCooldown()).GetTotalScore() - 1 + _activeUnits2(unitId).GetAttackMultiplier()).ToString("0.0")).PadLeft(5) & ")", ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
+                        Call TextEffects.DrawText(g, "ATP:99999" & ("(" & _activeUnits2(unitId).GetAttackPower().ToString.PadLeft(4)).PadLeft(6) & ("x" & (_activeTemplates(_activeUnits2(unitId).GetCommanderIndex()).GetTotalScore() - 1 + _activeUnits2(unitId).GetAttackMultiplier()).ToString("0.0")).PadLeft(5) & ")", ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
                     Else
-                        Call TextEffects.DrawText(g, "ATP:" & attackValue.ToString.PadLeft(5) & ("(" & _activeUnits2(unitId).GetAttackPower().ToString.PadLeft(4)).PadLeft(6) & ("x" & (_activeTemplates(_activeUnits2(unitId).GetCooldown()).GetTotalScore() - 1 + _activeUnits2(unitId).GetAttackMultiplier()).ToString("0.0")).PadLeft(5) & ")", ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
+                        Call TextEffects.DrawText(g, "ATP:" & attackValue.ToString.PadLeft(5) & ("(" & _activeUnits2(unitId).GetAttackPower().ToString.PadLeft(4)).PadLeft(6) & ("x" & (_activeTemplates(_activeUnits2(unitId).GetCommanderIndex()).GetTotalScore() - 1 + _activeUnits2(unitId).GetAttackMultiplier()).ToString("0.0")).PadLeft(5) & ")", ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
                     End If
                     rowNo += 1
                     ' Unlike attack, the interval multiplier is the product of the template rate
                     ' and the unit rate: 1.2 and 0.5 show "x0.6".
-                    Call TextEffects.DrawText(g, "ATI: " & _activeUnits2(unitId).ComputeHitChance(_activeTemplates(_activeUnits2(unitId).GetCooldown())).ToString.PadLeft(4) & " (" & _activeUnits2(unitId).GetHitChance().ToString.PadLeft(4) & ("x" & (_activeTemplates(_activeUnits2(unitId).GetCooldown()).GetIntervalRate() * _activeUnits2(unitId).GetIntervalRate()).ToString("0.0")).PadLeft(5) & ")", ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
+                    Call TextEffects.DrawText(g, "ATI: " & _activeUnits2(unitId).ComputeInterval(_activeTemplates(_activeUnits2(unitId).GetCommanderIndex())).ToString.PadLeft(4) & " (" & _activeUnits2(unitId).GetBaseInterval().ToString.PadLeft(4) & ("x" & (_activeTemplates(_activeUnits2(unitId).GetCommanderIndex()).GetIntervalRate() * _activeUnits2(unitId).GetIntervalRate()).ToString("0.0")).PadLeft(5) & ")", ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
                     rowNo += 1
 
                     Dim skillColor As Drawing.Color
@@ -245,8 +245,8 @@ Partial Public Class BattleForm
                         Next
                     End If
 
-                    If _activeUnits2(unitId).GetAttack() > 0 Then   '次LevelUPまでの経験値
-                        Dim expToNext As Integer = _activeUnits2(unitId).GetAttack() - _activeUnits2(unitId).GetStep()
+                    If _activeUnits2(unitId).GetNextLevelCost() > 0 Then   '次LevelUPまでの経験値
+                        Dim expToNext As Integer = _activeUnits2(unitId).GetNextLevelCost() - _activeUnits2(unitId).GetExperience()
                         ' The LvUP button appears only when the experience still needed is no more
                         ' than _controller.GetHp(). Next 500 with EXP 380 shows "LvUP: 120". A
                         ' next value of 0 or less never shows it.
@@ -260,7 +260,7 @@ Partial Public Class BattleForm
                     ' test, so the (0) index is never read on it. Only a one-entry array holding
                     ' -1 hides the CLASS UP button.
                     If _activeUnits2(unitId).GetTiers().Length <> 1 OrElse _activeUnits2(unitId).GetTiers()(0) <> -1 Then
-                        If _activeUnits2(unitId).GetState() >= 19 Then
+                        If _activeUnits2(unitId).GetLevel() >= 19 Then
                             Call _controller.DrawWidget(g, 23, "CLASS UP")
                         End If
                     End If
@@ -280,7 +280,7 @@ Partial Public Class BattleForm
                     If isClassUp Then
                         baseMaxHp = _activeUnits2(selectUnitIndexTemp味).GetMaxHealth()
                         baseAttack = _activeUnits2(selectUnitIndexTemp味).GetAttackPower()
-                        baseInterval = _activeUnits2(selectUnitIndexTemp味).GetHitChance()
+                        baseInterval = _activeUnits2(selectUnitIndexTemp味).GetBaseInterval()
                         skillBonus = _activeUnits2(selectUnitIndexTemp味).GetTotals()
                     Else
                         baseMaxHp = 0
@@ -324,9 +324,9 @@ Partial Public Class BattleForm
                             Call TextEffects.DrawText(g, "ATP:" & (_unitPool(poolIndex).GetAttackPower() + baseAttack).ToString.PadLeft(4), ax_font, Color.White, cellX + 28, cellY + 7)
                             If isClassUp Then
                                 ' Current base interval 60 against a candidate's 45 shows ATI 15.
-                                Call TextEffects.DrawText(g, "ATI:" & (baseInterval - _unitPool(poolIndex).GetHitChance()).ToString().PadLeft(4), ax_font, Color.White, cellX + 28, cellY + 14)
+                                Call TextEffects.DrawText(g, "ATI:" & (baseInterval - _unitPool(poolIndex).GetBaseInterval()).ToString().PadLeft(4), ax_font, Color.White, cellX + 28, cellY + 14)
                             Else
-                                Call TextEffects.DrawText(g, "ATI:" & _unitPool(poolIndex).GetHitChance().ToString().PadLeft(4), ax_font, Color.White, cellX + 28, cellY + 14)
+                                Call TextEffects.DrawText(g, "ATI:" & _unitPool(poolIndex).GetBaseInterval().ToString().PadLeft(4), ax_font, Color.White, cellX + 28, cellY + 14)
                             End If
                             ''skill Begin
                             Dim skillRow As Integer = 1
@@ -366,7 +366,7 @@ Partial Public Class BattleForm
                                 Next
                             End If
                             ''skill End
-                            If _controller.IsWaiting2() = False Then Call TextEffects.DrawText(g, "Cost:" & _unitPool(poolIndex).GetAttack().ToString.PadLeft(4) & " " & _pathKey, ax_font, Color.White, cellX + 0, cellY + 40)
+                            If _controller.IsWaiting2() = False Then Call TextEffects.DrawText(g, "Cost:" & _unitPool(poolIndex).GetNextLevelCost().ToString.PadLeft(4) & " " & _pathKey, ax_font, Color.White, cellX + 0, cellY + 40)
                             rc += 1
                             If rc Mod 3 = 0 Then wc += 1
                         Next
@@ -388,13 +388,13 @@ Partial Public Class BattleForm
                         If _controller.IsWaiting2() = False Then
                             ' The summon button appears only when the cost is no more than
                             ' _controller.GetHp(). The class-up confirm button is always shown.
-                            If _unitPool(poolIndex).GetAttack() <= _controller.GetHp() Then Call _controller.DrawWidget(g, 20, "召喚")
+                            If _unitPool(poolIndex).GetNextLevelCost() <= _controller.GetHp() Then Call _controller.DrawWidget(g, 20, "召喚")
                         Else
                             Call _controller.DrawWidget(g, 20, "決定")
                         End If
                         Call _controller.DrawWidget(g, 21, "戻る")
 
-                        TextEffects.DrawTexture(g, GlobalData.MapLayerRecords(1, _unitPool(poolIndex).GetTempo(), _unitPool(poolIndex).GetIndex()), New Drawing.Point(20, 30))
+                        TextEffects.DrawTexture(g, GlobalData.MapLayerRecords(1, _unitPool(poolIndex).GetFacing(), _unitPool(poolIndex).GetIndex()), New Drawing.Point(20, 30))
 
                         Dim ax_font As Drawing.Font = New Drawing.Font("ＭＳ ゴシック", 8.5)
                         Call TextEffects.DrawText(g, "クラス: " & _unitPool(poolIndex).GetName(), ax_font, Color.White, leftX + 10, topY + lineHeight * rowNo)
@@ -418,9 +418,9 @@ Partial Public Class BattleForm
                         End If
 
                         If _unitPool(poolIndex).GetLevelText().CompareTo("MAX") <> 0 Then
-                            Call TextEffects.DrawText(g, "Lv:" & _unitPool(poolIndex).GetLevelText().PadLeft(3) & "  NextEXP:" & _unitPool(poolIndex).GetAttack().ToString.PadLeft(4), ax_font, Color.White, leftX + 10, topY + lineHeight * rowNo)
+                            Call TextEffects.DrawText(g, "Lv:" & _unitPool(poolIndex).GetLevelText().PadLeft(3) & "  NextEXP:" & _unitPool(poolIndex).GetNextLevelCost().ToString.PadLeft(4), ax_font, Color.White, leftX + 10, topY + lineHeight * rowNo)
                         Else
-                            Call TextEffects.DrawText(g, "Lv: " & _unitPool(poolIndex).GetLevelText().PadLeft(3) & "  EXP:" & _unitPool(poolIndex).GetStep().ToString.PadLeft(5), ax_font, Color.White, leftX + 10, topY + lineHeight * rowNo)
+                            Call TextEffects.DrawText(g, "Lv: " & _unitPool(poolIndex).GetLevelText().PadLeft(3) & "  EXP:" & _unitPool(poolIndex).GetExperience().ToString.PadLeft(5), ax_font, Color.White, leftX + 10, topY + lineHeight * rowNo)
                         End If
                         rowNo += 1
                         Call TextEffects.DrawText(g, "HP: " & (_unitPool(poolIndex).GetMaxHealth() + baseMaxHp).ToString.PadLeft(4), ax_font, Color.White, leftX + valueX, topY + lineHeight * rowNo)
@@ -430,9 +430,9 @@ Partial Public Class BattleForm
                         ' ATP/ATI row.
                         TextEffects.FillRect(g, GameSettings.DarkOverlayColor, New Rectangle(leftX + valueX, topY + lineHeight * rowNo, 100, lineHeight * 2))
                         If isClassUp Then
-                            Call TextEffects.DrawText(g, "ATP:" & (_unitPool(poolIndex).GetAttackPower() + baseAttack).ToString.PadLeft(4) & " ATI:" & (baseInterval - _unitPool(poolIndex).GetHitChance()).ToString().PadLeft(4), ax_font, Color.White, leftX + valueX, topY + lineHeight * rowNo)
+                            Call TextEffects.DrawText(g, "ATP:" & (_unitPool(poolIndex).GetAttackPower() + baseAttack).ToString.PadLeft(4) & " ATI:" & (baseInterval - _unitPool(poolIndex).GetBaseInterval()).ToString().PadLeft(4), ax_font, Color.White, leftX + valueX, topY + lineHeight * rowNo)
                         Else
-                            Call TextEffects.DrawText(g, "ATP:" & (_unitPool(poolIndex).GetAttackPower() + baseAttack).ToString.PadLeft(4) & " ATI:" & _unitPool(poolIndex).GetHitChance().ToString().PadLeft(4), ax_font, Color.White, leftX + valueX, topY + lineHeight * rowNo)
+                            Call TextEffects.DrawText(g, "ATP:" & (_unitPool(poolIndex).GetAttackPower() + baseAttack).ToString.PadLeft(4) & " ATI:" & _unitPool(poolIndex).GetBaseInterval().ToString().PadLeft(4), ax_font, Color.White, leftX + valueX, topY + lineHeight * rowNo)
                         End If
                         rowNo += 1
 
@@ -476,7 +476,7 @@ Partial Public Class BattleForm
                             ax_font = New Drawing.Font("ＭＳ ゴシック", 10, FontStyle.Bold)
                             ' The cost is placed 15 px above button 20, so it follows that
                             ' button's position.
-                            Call TextEffects.DrawText(g, "Cost:" & _unitPool(poolIndex).GetAttack().ToString.PadLeft(4) & " " & _pathKey, ax_font, Color.White, leftX + valueX, _controller.GetWidgetRect(20).Y - 15)
+                            Call TextEffects.DrawText(g, "Cost:" & _unitPool(poolIndex).GetNextLevelCost().ToString.PadLeft(4) & " " & _pathKey, ax_font, Color.White, leftX + valueX, _controller.GetWidgetRect(20).Y - 15)
                         End If
 
                     End If
@@ -568,7 +568,7 @@ Partial Public Class BattleForm
                     End If
 
                     rowNo += 1
-                    Call TextEffects.DrawText(g, "EXP:" & _activeUnits(enemyId).GetShield().ToString.PadLeft(6) & " " & _pathKey & ":" & _activeUnits(enemyId).GetBarrier().ToString.PadLeft(5), fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
+                    Call TextEffects.DrawText(g, "EXP:" & _activeUnits(enemyId).GetExperience().ToString.PadLeft(6) & " " & _pathKey & ":" & _activeUnits(enemyId).GetReward().ToString.PadLeft(5), fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
                     rowNo += 1
 
                     Dim font_list As Font = fontNormal

@@ -186,11 +186,11 @@ Partial Public Class BattleForm
                 ' The balloon attaches to the first active unit of wave _unitId. If there is none,
                 ' nothing is queued, although the image stays cached.
                 For i = 0 To Me._activeUnits.Length - 1
-                    If Me._activeUnits(i).IsAlive() AndAlso Me._activeUnits(i).GetRewardValue() = Me._animator._unitId Then
+                    If Me._activeUnits(i).IsAlive() AndAlso Me._activeUnits(i).GetWaveNo() = Me._animator._unitId Then
                         If GlobalData.ActiveSession.ShowEvents Then
                             ' Passes the unit's index and wave number as the point, not pixel
                             ' coordinates.
-                            Me._controller.QueueTextEffect(992, Me._animator._eventType & "," & Me._animator._text, eneMsgAlpha, New Point(i, Me._activeUnits(i).GetRewardValue()), New Point(0, 0), 2)
+                            Me._controller.QueueTextEffect(992, Me._animator._eventType & "," & Me._animator._text, eneMsgAlpha, New Point(i, Me._activeUnits(i).GetWaveNo()), New Point(0, 0), 2)
                             Exit For
                         Else
                             Exit For
@@ -267,16 +267,16 @@ Partial Public Class BattleForm
             ElseIf Me._animator._eventType.CompareTo("EnemyReborn") = 0 Then
                 ' Only the first active unit of wave _unitId is revived.
                 For ipp = 0 To Me._activeUnits.Length - 1
-                    If Me._activeUnits(ipp).IsAlive() AndAlso Me._activeUnits(ipp).GetRewardValue() = Me._animator._unitId Then
-                        Me._activeUnits(ipp).ResolveAction(Me._controller, Me._cellGrid, Me._baseTemplates)
+                    If Me._activeUnits(ipp).IsAlive() AndAlso Me._activeUnits(ipp).GetWaveNo() = Me._animator._unitId Then
+                        Me._activeUnits(ipp).RebornAsPartner(Me._controller, Me._cellGrid, Me._baseTemplates)
                         Exit For
                     End If
                 Next ipp
             ElseIf Me._animator._eventType.CompareTo("EnemyRebornAll") = 0 Then
                 ' Every active unit of wave _unitId is revived.
                 For ipp = 0 To Me._activeUnits.Length - 1
-                    If Me._activeUnits(ipp).IsAlive() AndAlso Me._activeUnits(ipp).GetRewardValue() = Me._animator._unitId Then
-                        Me._activeUnits(ipp).ResolveAction(Me._controller, Me._cellGrid, Me._baseTemplates)
+                    If Me._activeUnits(ipp).IsAlive() AndAlso Me._activeUnits(ipp).GetWaveNo() = Me._animator._unitId Then
+                        Me._activeUnits(ipp).RebornAsPartner(Me._controller, Me._cellGrid, Me._baseTemplates)
                     End If
                 Next ipp
             ElseIf Me._animator._eventType.CompareTo("EnemyKillAll") = 0 Then
@@ -284,7 +284,7 @@ Partial Public Class BattleForm
                     If Me._activeUnits(ipp).IsAlive() Then
                         ' _unitId = -1 targets all active units, and any other value targets one wave
                         ' only.
-                        If Me._animator._unitId = -1 OrElse Me._animator._unitId = Me._activeUnits(ipp).GetRewardValue() Then
+                        If Me._animator._unitId = -1 OrElse Me._animator._unitId = Me._activeUnits(ipp).GetWaveNo() Then
                             ' The effect size is chosen by GetMaxHp: below 100000, below 1000000, or
                             ' above that.
                             If Me._activeUnits(ipp).GetMaxHp() < 100000 Then

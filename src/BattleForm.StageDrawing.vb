@@ -206,7 +206,7 @@ Partial Public Class BattleForm
                         ' moving. Pass 21 draws each unit listed in the cell's targets. Every
                         ' other case skips the cell, so a moving unit appears only if some
                         ' cell lists it in pass 21.
-                        If pass = 20 AndAlso _cellGrid(col, row).IsLocked() AndAlso Not _activeUnits2(_cellGrid(col, row).GetSourceId()).IsFinished() Then
+                        If pass = 20 AndAlso _cellGrid(col, row).IsLocked() AndAlso Not _activeUnits2(_cellGrid(col, row).GetSourceId()).IsMoving() Then
                         ElseIf pass = 21 AndAlso _cellGrid(col, row).HasTargets() Then
                         Else
                             highlightBrush.Dispose()
@@ -238,11 +238,11 @@ Partial Public Class BattleForm
                                 ' other facings are not lifted.
                                 Select Case _activeUnits2(unitId).GetKind()
                                     Case 1
-                                        dir = _activeUnits2(unitId).GetTempo()
+                                        dir = _activeUnits2(unitId).GetFacing()
                                         offsetX = CInt((GlobalData.MapCellRecords(kind, dir, frame).Width - 32) / -2)
                                         offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1
 
-                                        Select Case _activeUnits2(unitId).GetStage()
+                                        Select Case _activeUnits2(unitId).GetPoseFrames()
                                             Case 4
                                                 offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1 - 4
                                             Case 3
@@ -262,7 +262,7 @@ Partial Public Class BattleForm
                                         offsetX = CInt((GlobalData.MapCellRecords(kind, 3, frame).Width - 32) / -2)
                                         offsetY = (GlobalData.MapCellRecords(kind, 3, frame).Height - 32) * -1
 
-                                        Select Case _activeUnits2(unitId).GetStage()
+                                        Select Case _activeUnits2(unitId).GetPoseFrames()
                                             Case 7, 8
                                                 dir = 4
                                             Case 5, 6
@@ -274,7 +274,7 @@ Partial Public Class BattleForm
                                         End Select
 
                                     Case Else
-                                        dir = _activeUnits2(unitId).GetTempo()
+                                        dir = _activeUnits2(unitId).GetFacing()
                                         offsetX = CInt((GlobalData.MapCellRecords(kind, dir, frame).Width - 32) / -2)
                                         offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1
                                 End Select
@@ -292,7 +292,7 @@ Partial Public Class BattleForm
                                 ' progress 0.5 and offsetX -8 give 96 + 16 - 8 = 104. Only the
                                 ' small pad at the origin cell is drawn, and no shot or charge
                                 ' ring.
-                                If _activeUnits2(unitId).IsFinished() Then
+                                If _activeUnits2(unitId).IsMoving() Then
 
                                     drawX = CInt(_activeUnits2(unitId).GetPosX() * 32 + _activeUnits2(unitId).GetRatio() * _activeUnits2(unitId).GetMana() + offsetX)
                                     drawY = CInt(_activeUnits2(unitId).GetPosY() * 32 + _activeUnits2(unitId).GetScale() * _activeUnits2(unitId).GetMana() + offsetY)
@@ -322,7 +322,7 @@ Partial Public Class BattleForm
                                             ' shots sweeps 270 degrees. GetMaxShots must not
                                             ' return 0, since the infinite or NaN quotient makes
                                             ' CInt throw.
-                                            TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetTimer() / _activeUnits2(unitId).ComputeHitChance(_activeTemplates(_activeUnits2(unitId).GetCooldown())) * 360), Color.FromArgb(GameSettings.MaxPercent, mainBrush.Color))
+                                            TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetTimer() / _activeUnits2(unitId).ComputeInterval(_activeTemplates(_activeUnits2(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.MaxPercent, mainBrush.Color))
                                         End If
 
                                         If _activeUnits2(unitId).GetCombo() > 0 Then
@@ -334,13 +334,13 @@ Partial Public Class BattleForm
                                             If _activeUnits2(unitId).HasBuff(1) Then
                                                 ' The charge arc is drawn over the level ring, so
                                                 ' its sweep of chargeCount/maxShots shows on top.
-                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetCombo() / _activeUnits2(unitId).ComputeHitChance(_activeTemplates(_activeUnits2(unitId).GetCooldown())) * 360), Color.FromArgb(GameSettings.MaxPercent, chargeShade, 0, chargeShade))
+                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetCombo() / _activeUnits2(unitId).ComputeInterval(_activeTemplates(_activeUnits2(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.MaxPercent, chargeShade, 0, chargeShade))
                                             Else
-                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetCombo() / _activeUnits2(unitId).ComputeHitChance(_activeTemplates(_activeUnits2(unitId).GetCooldown())) * 360), Color.FromArgb(GameSettings.MaxPercent, 255, chargeShade, chargeShade))
+                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetCombo() / _activeUnits2(unitId).ComputeInterval(_activeTemplates(_activeUnits2(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.MaxPercent, 255, chargeShade, chargeShade))
                                             End If
                                         End If
                                     Else
-                                        TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetTimer() / _activeUnits2(unitId).ComputeHitChance(_activeTemplates(_activeUnits2(unitId).GetCooldown())) * 360), Color.FromArgb(GameSettings.MaxPercent, mainBrush.Color))
+                                        TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetTimer() / _activeUnits2(unitId).ComputeInterval(_activeTemplates(_activeUnits2(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.MaxPercent, mainBrush.Color))
                                     End If
                                 End If
 
@@ -419,10 +419,10 @@ Partial Public Class BattleForm
 
                                 TextEffects.FillRect(g, Color.FromArgb(80, 0, 0, 0), New Rectangle(drawX, drawY + 40, 32, 12))
 
-                                TextEffects.DrawTexture(g, GlobalData.UnitRecords(_activeUnits2(unitId).GetCooldown()), New Point(drawX, drawY - 5))
+                                TextEffects.DrawTexture(g, GlobalData.UnitRecords(_activeUnits2(unitId).GetCommanderIndex()), New Point(drawX, drawY - 5))
                                 ' Rank is shown as (rank mod 5) + 1, so it cycles 1 to 5. For
                                 ' example, rank 7 shows 3.
-                                TextEffects.DrawText(g, (_activeUnits2(unitId).GetRange() Mod 5 + 1).ToString(), smallFont, mainBrush.Color, drawX + 12, drawY - 5)
+                                TextEffects.DrawText(g, (_activeUnits2(unitId).GetSlotId() Mod 5 + 1).ToString(), smallFont, mainBrush.Color, drawX + 12, drawY - 5)
 
                                 ' Only the exact text "MAX" gets the "LvMAX" form, shifted 1
                                 ' px right. Other values are padded to two characters, as in
@@ -443,7 +443,7 @@ Partial Public Class BattleForm
                                 gaugeBrush = New SolidBrush(GameSettings.RedColor)
 
                                 gaugeX = drawX + CInt((GlobalData.MapCellRecords(kind, dir, frame).Width - 22) / 2)
-                                gaugeWidth = If(_activeUnits2(unitId).GetAttack() > 0, CInt(_activeUnits2(unitId).GetStep() / _activeUnits2(unitId).GetAttack() * 22), 22)
+                                gaugeWidth = If(_activeUnits2(unitId).GetNextLevelCost() > 0, CInt(_activeUnits2(unitId).GetExperience() / _activeUnits2(unitId).GetNextLevelCost() * 22), 22)
                                 TextEffects.FillRect(g, Color.Black, New Rectangle(gaugeX - 1, drawY + GlobalData.MapCellRecords(kind, dir, frame).Height + 3 - 1, 24, 7))
 
                                 TextEffects.FillRect(g, gaugeBrush.Color, New Rectangle(gaugeX, drawY + GlobalData.MapCellRecords(kind, dir, frame).Height + 3, 22, 5))
@@ -488,7 +488,7 @@ Partial Public Class BattleForm
                                     enemyDir = _activeUnits(enemyId).ActionType
                                     enemyKind = _activeUnits(enemyId).GetImageKind()
 
-                                    TextEffects.DrawTexture(g, _layerTiles(enemyKind, enemyDir, enemyFrame), New Point(_activeUnits(enemyId).PosX, _activeUnits(enemyId).PosY + _activeUnits(enemyId).GetActionCost(enemyDir)))
+                                    TextEffects.DrawTexture(g, _layerTiles(enemyKind, enemyDir, enemyFrame), New Point(_activeUnits(enemyId).PosX, _activeUnits(enemyId).PosY + _activeUnits(enemyId).GetSpriteOffset(enemyDir)))
 
                                     If _activeUnits(enemyId).ShowGauge Then
                                         TextEffects.FillRect(g, Color.Black, New Rectangle(_activeUnits(enemyId).PosX + CInt((_layerTiles(enemyKind, enemyDir, enemyFrame).Width - 22) / 2) - 1, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3 - 1, 24, 7))
@@ -573,7 +573,7 @@ Partial Public Class BattleForm
 
                 For col = 0 To _cellGrid.GetLength(0) - 1
 
-                    If _cellGrid(col, row).Revealed AndAlso Not _cellGrid(col, row).IsLocked() Then
+                    If _cellGrid(col, row).Placeable AndAlso Not _cellGrid(col, row).IsLocked() Then
                         If _activeUnits2(_controller.GetSelectedIndex()).HasBuff(0) Then
                             remaining = CInt(Math.Ceiling(_activeUnits2(_controller.GetSelectedIndex()).GetBuffTimer(0) / 300))
                             If remaining <= 3 Then
@@ -600,7 +600,7 @@ Partial Public Class BattleForm
                     ' The hover cell counts if it is revealed, or if it has terrain 6 owned by
                     ' the dragged unit. It must also be unlocked or locked by the selected
                     ' unit. GetOrigin must lie inside _cellGrid.
-                    If _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).Revealed OrElse (_cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).GetTerrain() = 6 AndAlso _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).GetSourceId() = dragUnitId) Then
+                    If _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).Placeable OrElse (_cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).GetTerrain() = 6 AndAlso _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).GetSourceId() = dragUnitId) Then
                         If Not _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).IsLocked() OrElse _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).GetSourceId() = _controller.GetSelectedIndex() Then
                             TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetOrigin().X * 32 + 5, _controller.GetOrigin().Y * 32 + 5, 22, 22))
                             For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_controller.GetOrigin(), _cellGrid)

@@ -77,7 +77,7 @@ Partial Public Class BattleForm
         '================================================================================
         'マップ
         ' Rows Y00, Y01, ... are counted until the first empty one; Y00 gives the width. Terrain
-        ' 0 is ground a unit may use (Revealed), 1-4 road (up, right, down, left), 5 the exit, 6
+        ' 0 is ground a unit may use (Placeable), 1-4 road (up, right, down, left), 5 the exit, 6
         ' the deployment anchor; anything else is ground no unit may use.
         Dim lastRow As Integer = -1
         Do While RecordCache.GetValue("MAP", "Y" & (lastRow + 1).ToString.PadLeft(2, "0"c), "", stageFile).Length > 0
@@ -94,7 +94,7 @@ Partial Public Class BattleForm
                 Me._cellGrid(col, row).Reset(terrain)
                 Select Case terrain
                     Case 0
-                        Me._cellGrid(col, row).Revealed = True
+                        Me._cellGrid(col, row).Placeable = True
                     Case 1 To 5
                         roads.Add(New Point(col, row))
                     Case 6
@@ -132,7 +132,7 @@ Partial Public Class BattleForm
             End If
         Next
 
-        ' Special cells, ChargeCounter lines joined by "/": 1 haste, 2 curse, 3 shield, 4 damage
+        ' Special cells, ChargeCounter lines joined by "/": 1 poison, 2 slow, 3 seal, 4 damage
         ' to the unit standing on it, 5 an enemy summoned (level = template, bonus = point).
         Me._controller.SlotGroup1 = Me.ReadChargeCounters(RecordCache.GetValue("StageInfo", "SlotGroup1", "", stageFile))
         Me._controller.SlotGroup2 = Me.ReadChargeCounters(RecordCache.GetValue("StageInfo", "SlotGroup2", "", stageFile))
@@ -207,12 +207,12 @@ Partial Public Class BattleForm
                 RecordCache.GetValue(key, "Weapon", "剣１", unitFile))
         Next
 
-        ' Fifteen empty slots, five per squad: the slot id (GetRange) that cells are locked by,
-        ' and the squad's panel tag (GetPower, 5 to 7).
+        ' Fifteen empty slots, five per squad: the slot id (GetSlotId) that cells are locked by,
+        ' and the squad's panel tag (GetSquadSlot, 5 to 7).
         Me._activeUnits2 = New Unit(14) {}
         For i As Integer = 0 To Me._activeUnits2.Length - 1
-            Me._activeUnits2(i).SetRange(i)
-            Me._activeUnits2(i).SetPower(5 + i \ 5)
+            Me._activeUnits2(i).SetSlotId(i)
+            Me._activeUnits2(i).SetSquadSlot(5 + i \ 5)
         Next
 
         '================================================================================

@@ -32,9 +32,9 @@ Partial Public Class BattleForm
                     ' GetSourceId gives the _activeUnits2 index of the unit placed on the locked
                     ' cell.
                     PosNO = _cellGrid(_controller.SlotGroup1(i).PosX, _controller.SlotGroup1(i).PosY).GetSourceId
-                    If Not _activeUnits2(PosNO).HasBuff(0) AndAlso Not _activeUnits2(PosNO).IsFinished Then
+                    If Not _activeUnits2(PosNO).HasBuff(0) AndAlso Not _activeUnits2(PosNO).IsMoving Then
                         If _controller.SlotGroup1(i).Tick Then
-                            _activeUnits2(PosNO).TryApplyHaste(_controller.SlotGroup1(i).Level)
+                            _activeUnits2(PosNO).TryApplyPoison(_controller.SlotGroup1(i).Level)
                             _controller.QueueEffect(110, 0, 10, _activeUnits2(PosNO).GetScreenLocation, New Point(0, 0), 2)
                         End If
                     End If
@@ -48,9 +48,9 @@ Partial Public Class BattleForm
             For i = 0 To _controller.SlotGroup2.Length - 1
                 If _cellGrid(_controller.SlotGroup2(i).PosX, _controller.SlotGroup2(i).PosY).IsLocked Then
                     PosNO = _cellGrid(_controller.SlotGroup2(i).PosX, _controller.SlotGroup2(i).PosY).GetSourceId
-                    If Not _activeUnits2(PosNO).IsFinished Then
+                    If Not _activeUnits2(PosNO).IsMoving Then
                         If _controller.SlotGroup2(i).Tick Then
-                            _activeUnits2(PosNO).TryApplyCurse(_controller.SlotGroup2(i).Level)
+                            _activeUnits2(PosNO).TryApplySlow(_controller.SlotGroup2(i).Level)
                             _controller.QueueEffect(106, 0, 15, _activeUnits2(PosNO).GetScreenLocation, New Point(0, 0), 2)
                         End If
                     End If
@@ -64,9 +64,9 @@ Partial Public Class BattleForm
             For i = 0 To _controller.SlotGroup3.Length - 1
                 If _cellGrid(_controller.SlotGroup3(i).PosX, _controller.SlotGroup3(i).PosY).IsLocked Then
                     PosNO = _cellGrid(_controller.SlotGroup3(i).PosX, _controller.SlotGroup3(i).PosY).GetSourceId
-                    If Not _activeUnits2(PosNO).IsFinished Then
+                    If Not _activeUnits2(PosNO).IsMoving Then
                         If _controller.SlotGroup3(i).Tick Then
-                            _activeUnits2(PosNO).TryApplyShield(_controller.SlotGroup3(i).Level)
+                            _activeUnits2(PosNO).TryApplySeal(_controller.SlotGroup3(i).Level)
                             _controller.QueueEffect(114, 0, 10, _activeUnits2(PosNO).GetScreenLocation, New Point(0, 0), 2)
                         End If
                     End If
@@ -82,12 +82,12 @@ Partial Public Class BattleForm
                     PosNO = _cellGrid(_controller.SlotGroup4(i).PosX, _controller.SlotGroup4(i).PosY).GetSourceId
                     ' Units with buff 0 are skipped. Buff 0 is checked again after the hit, so a
                     ' unit that gains it from this damage adds 1 plus its speed to DefeatCount.
-                    If Not _activeUnits2(PosNO).HasBuff(0) AndAlso Not _activeUnits2(PosNO).IsFinished Then
+                    If Not _activeUnits2(PosNO).HasBuff(0) AndAlso Not _activeUnits2(PosNO).IsMoving Then
                         If _controller.SlotGroup4(i).Tick Then
                             _controller.ShowDamage(_activeUnits2(PosNO), _activeUnits2(PosNO).ApplyDamage(_controller.SlotGroup4(i).Level))
                             _controller.QueueEffect(122, 0, 9, _activeUnits2(PosNO).GetScreenLocation, New Point(0, 0), 2)
                             If _activeUnits2(PosNO).HasBuff(0) Then
-                                _controller.DefeatCount += 1 + _activeUnits2(PosNO).GetSpeed
+                                _controller.DefeatCount += 1 + _activeUnits2(PosNO).GetDownCost
                             End If
                         End If
                     End If
@@ -103,7 +103,7 @@ Partial Public Class BattleForm
                     PosNO = _cellGrid(_controller.SlotGroup5(i).PosX, _controller.SlotGroup5(i).PosY).GetSourceId
                     ' A summon slot fires once per locking. It clears IsLoaded and is reloaded
                     ' only while its cell is unlocked, and each firing spends one Charge.
-                    If Not _activeUnits2(PosNO).IsFinished AndAlso _controller.SlotGroup5(i).IsLoaded AndAlso _controller.SlotGroup5(i).Charge > 0 Then
+                    If Not _activeUnits2(PosNO).IsMoving AndAlso _controller.SlotGroup5(i).IsLoaded AndAlso _controller.SlotGroup5(i).Charge > 0 Then
                         _controller.SlotGroup5(i).Charge -= 1
                         _controller.SlotGroup5(i).IsLoaded = False
                         _controller.QueueEffect(124, 0, 11, _activeUnits2(PosNO).GetScreenLocation, New Point(0, 0), 2)
@@ -176,7 +176,7 @@ Partial Public Class BattleForm
                 If _activeUnits(i).ProcessTurn(_cellGrid) OrElse _activeUnits(i).HasActed Then
 
                     If _activeUnits(i).HasStatus(1) Then
-                        Result = _controller.ResolveSingleHit(_cellGrid, _activeUnits2(_activeUnits(i).GetChargeCount), _activeTemplates(_activeUnits2(_activeUnits(i).GetChargeCount).GetCooldown), _activeUnits(i))
+                        Result = _controller.ResolveSingleHit(_cellGrid, _activeUnits2(_activeUnits(i).GetPoisonerSlot), _activeTemplates(_activeUnits2(_activeUnits(i).GetPoisonerSlot).GetCommanderIndex), _activeUnits(i))
                         If Result.Length > 0 Then
                             ' The result is a comma list; an empty string means there is nothing
                             ' to handle.
@@ -185,23 +185,23 @@ Partial Public Class BattleForm
                                 ' slots chosen by power: 5 gives slots 0 to 4, 6 gives 5 to 9, and
                                 ' 7 gives 10 to 14. Any other power does nothing.
                                 If Word.CompareTo("COMLVUP") = 0 Then
-                                    Select Case _activeUnits2(_activeUnits(i).GetChargeCount).GetPower
+                                    Select Case _activeUnits2(_activeUnits(i).GetPoisonerSlot).GetSquadSlot
                                         Case 5
                                             For k = 0 To 4
                                                 If _activeUnits2(k).IsDeployed Then
-                                                    _activeUnits2(k).UpdateState(_activeTemplates(_activeUnits2(k).GetCooldown), _cellGrid)
+                                                    _activeUnits2(k).UpdateState(_activeTemplates(_activeUnits2(k).GetCommanderIndex), _cellGrid)
                                                 End If
                                             Next
                                         Case 6
                                             For k = 5 To 9
                                                 If _activeUnits2(k).IsDeployed Then
-                                                    _activeUnits2(k).UpdateState(_activeTemplates(_activeUnits2(k).GetCooldown), _cellGrid)
+                                                    _activeUnits2(k).UpdateState(_activeTemplates(_activeUnits2(k).GetCommanderIndex), _cellGrid)
                                                 End If
                                             Next
                                         Case 7
                                             For k = 10 To 14
                                                 If _activeUnits2(k).IsDeployed Then
-                                                    _activeUnits2(k).UpdateState(_activeTemplates(_activeUnits2(k).GetCooldown), _cellGrid)
+                                                    _activeUnits2(k).UpdateState(_activeTemplates(_activeUnits2(k).GetCommanderIndex), _cellGrid)
                                                 End If
                                             Next
                                     End Select
@@ -219,21 +219,21 @@ Partial Public Class BattleForm
                         ' A unit standing on terrain 5 without an extra turn is removed by damage
                         ' equal to its max HP.
                         If _cellGrid(Masu.X, Masu.Y).GetTerrain = 5 AndAlso Not _activeUnits(i).HasExtraTurn Then
-                            If _activeUnits(i).GetBaseDefense > 0 Then
+                            If _activeUnits(i).GetBaseDamage > 0 Then
                                 If _controller.FindEffect(Masu.X, Masu.Y).Tertiary <> 0 Then
                                     ' Damage here only sets the hit sound: 2 plus 2 per defence
                                     ' point, capped at 30. For example, defence 5 gives 12, and
                                     ' defence 14 or more gives 30.
-                                    Damage = 2 + _activeUnits(i).GetBaseDefense * 2
+                                    Damage = 2 + _activeUnits(i).GetBaseDamage * 2
                                     If Damage > 30 Then
                                         Damage = 30
                                     End If
                                     _controller.PlayHitSound(Damage)
-                                    _controller.QueueTextEffect(92, "－" & StrConv(_activeUnits(i).GetBaseDefense.ToString, VbStrConv.Wide), 10, _activeUnits(i).GetAimPoint, New Point(0, -200), 2)
+                                    _controller.QueueTextEffect(92, "－" & StrConv(_activeUnits(i).GetBaseDamage.ToString, VbStrConv.Wide), 10, _activeUnits(i).GetAimPoint, New Point(0, -200), 2)
                                     ' The gauge and the HP display are fed the defence value, not
                                     ' Damage.
-                                    _controller.AdvanceGauge(_activeUnits(i).GetBaseDefense)
-                                    _controller.ShowHpDelta(-_activeUnits(i).GetBaseDefense)
+                                    _controller.AdvanceGauge(_activeUnits(i).GetBaseDamage)
+                                    _controller.ShowHpDelta(-_activeUnits(i).GetBaseDamage)
                                 End If
                             End If
                             _activeUnits(i).TakeFlatDamage(_activeUnits(i).GetMaxHp)
@@ -334,13 +334,13 @@ Partial Public Class BattleForm
                                 ' Support effects are tried only on a target whose buff 0 level is
                                 ' 0.
                                 If _activeUnits2(TargetNO).GetBuffLevel(0) = 0 Then
-                                    If _activeUnits(i).CanApplyAbility(5) AndAlso _activeUnits2(TargetNO).TryApplyShield(_activeUnits(i).GetAbilityLevel(5)) Then
+                                    If _activeUnits(i).CanApplyAbility(5) AndAlso _activeUnits2(TargetNO).TryApplySeal(_activeUnits(i).GetAbilityLevel(5)) Then
                                         _controller.QueueEffect(114, 0, 10, _activeUnits(i).GetAimPoint, New Point(Offset.X \ 10, Offset.Y \ 10), 2)
                                     End If
-                                    If _activeUnits(i).CanApplyAbility(2) AndAlso _activeUnits2(TargetNO).TryApplyHaste(_activeUnits(i).GetAbilityLevel(2)) Then
+                                    If _activeUnits(i).CanApplyAbility(2) AndAlso _activeUnits2(TargetNO).TryApplyPoison(_activeUnits(i).GetAbilityLevel(2)) Then
                                         _controller.QueueEffect(110, 0, 10, _activeUnits(i).GetAimPoint, New Point(Offset.X \ 10, Offset.Y \ 10), 2)
                                     End If
-                                    If _activeUnits(i).CanApplyAbility(3) AndAlso _activeUnits2(TargetNO).TryApplyRegen(_activeUnits(i).GetAbilityLevel(3)) Then
+                                    If _activeUnits(i).CanApplyAbility(3) AndAlso _activeUnits2(TargetNO).TryApplyFragile(_activeUnits(i).GetAbilityLevel(3)) Then
                                         _controller.QueueEffect(125, 0, 10, _activeUnits(i).GetAimPoint, New Point(Offset.X \ 10, Offset.Y \ 10), 2)
                                     End If
                                 End If
@@ -348,7 +348,7 @@ Partial Public Class BattleForm
                                     Bonus = 0
                                     If _activeUnits(i).CanApplyAbility(6) Then
                                         Bonus = _activeUnits(i).GetAbilityLevel(6)
-                                        If _activeUnits2(TargetNO).GetHealth = 0 AndAlso _activeUnits2(TargetNO).TryApplyEnhancement(Bonus) Then
+                                        If _activeUnits2(TargetNO).GetHealth = 0 AndAlso _activeUnits2(TargetNO).TryApplyStun(Bonus) Then
                                             _controller.QueueEffect(120, 0, 5, _activeUnits(i).GetAimPoint, New Point(Offset.X \ 5, Offset.Y \ 5), 2)
                                         End If
                                     End If
@@ -372,7 +372,7 @@ Partial Public Class BattleForm
                                                 ' A defeat adds 1 plus the target's speed to
                                                 ' DefeatCount, plus the ability 6 level when the
                                                 ' attacker has that ability.
-                                                _controller.DefeatCount += 1 + _activeUnits2(TargetNO).GetSpeed
+                                                _controller.DefeatCount += 1 + _activeUnits2(TargetNO).GetDownCost
                                                 If _activeUnits(i).CanApplyAbility(6) Then
                                                     _controller.DefeatCount += Bonus
                                                 End If
@@ -381,10 +381,10 @@ Partial Public Class BattleForm
                                         _controller.QueueEffect(122, 0, 9, _activeUnits(i).GetAimPoint, New Point(Offset.X \ 9, Offset.Y \ 9), 2)
                                     End If
                                 End If
-                                ' Curse is tried on every target whatever its buff level, and its
+                                ' Slow is tried on every target whatever its buff level, and its
                                 ' effect is queued whether or not the try succeeds.
                                 If _activeUnits(i).CanApplyAbility(4) Then
-                                    _activeUnits2(TargetNO).TryApplyCurse(_activeUnits(i).GetAbilityLevel(4))
+                                    _activeUnits2(TargetNO).TryApplySlow(_activeUnits(i).GetAbilityLevel(4))
                                     _controller.QueueEffect(106, 0, 15, _activeUnits(i).GetAimPoint, New Point(Offset.X \ 15, Offset.Y \ 15), 2)
                                 End If
                             Next
@@ -443,18 +443,18 @@ Partial Public Class BattleForm
                 If _activeUnits(i).IsAlive AndAlso Not _activeUnits(i).HasStatus(3) AndAlso _activeUnits(i).CanApplyAbility(9) AndAlso _activeUnits(i)._turnGauge >= _activeUnits(i)._maxTurnGauge Then
                     _activeUnits(i)._turnGauge = 0
                     Summon = False
-                    ' Rank 0 always summons. Ranks 1 and 2 need HP at most 1/2 and 1/4 of max;
-                    ' ranks 3 and 4 need at least 1/2 and 1/4; other ranks never summon. "/"
+                    ' SummonRule 0 always summons. Rules 1 and 2 need HP at most 1/2 and 1/4 of max;
+                    ' rules 3 and 4 need at least 1/2 and 1/4; other rules never summon. "/"
                     ' divides as Double, so max HP 101 gives a threshold of 50.5.
-                    If _activeUnits(i).Rank = 0 Then
+                    If _activeUnits(i).SummonRule = 0 Then
                         Summon = True
-                    ElseIf _activeUnits(i).Rank = 1 AndAlso _activeUnits(i).GetHp <= _activeUnits(i).GetMaxHp / 2 Then
+                    ElseIf _activeUnits(i).SummonRule = 1 AndAlso _activeUnits(i).GetHp <= _activeUnits(i).GetMaxHp / 2 Then
                         Summon = True
-                    ElseIf _activeUnits(i).Rank = 2 AndAlso _activeUnits(i).GetHp <= _activeUnits(i).GetMaxHp / 4 Then
+                    ElseIf _activeUnits(i).SummonRule = 2 AndAlso _activeUnits(i).GetHp <= _activeUnits(i).GetMaxHp / 4 Then
                         Summon = True
-                    ElseIf _activeUnits(i).Rank = 3 AndAlso _activeUnits(i).GetHp >= _activeUnits(i).GetMaxHp / 2 Then
+                    ElseIf _activeUnits(i).SummonRule = 3 AndAlso _activeUnits(i).GetHp >= _activeUnits(i).GetMaxHp / 2 Then
                         Summon = True
-                    ElseIf _activeUnits(i).Rank = 4 AndAlso _activeUnits(i).GetHp >= _activeUnits(i).GetMaxHp / 4 Then
+                    ElseIf _activeUnits(i).SummonRule = 4 AndAlso _activeUnits(i).GetHp >= _activeUnits(i).GetMaxHp / 4 Then
                         Summon = True
                     End If
                     If Summon Then
@@ -465,12 +465,12 @@ Partial Public Class BattleForm
                         Ratio = CDbl(_activeUnits(i).GetGauge) / CDbl(_activeUnits(i).GetMaxGauge)
                         For j = 0 To _activeUnits.Length - 1
                             If Not _activeUnits(j).IsAlive Then
-                                ' Scores holds indexes into _baseTemplates, used in turn. Tier
+                                ' SummonTemplateIndexes holds indexes into _baseTemplates, used in turn. NextSummon
                                 ' wraps to 0 and advances only when a slot is free.
-                                _activeUnits(j).CopyFrom(_baseTemplates(_activeUnits(i).Scores(_activeUnits(i).Tier)))
-                                _activeUnits(i).Tier += 1
-                                If _activeUnits(i).Scores.Length <= _activeUnits(i).Tier Then
-                                    _activeUnits(i).Tier = 0
+                                _activeUnits(j).CopyFrom(_baseTemplates(_activeUnits(i).SummonTemplateIndexes(_activeUnits(i).NextSummon)))
+                                _activeUnits(i).NextSummon += 1
+                                If _activeUnits(i).SummonTemplateIndexes.Length <= _activeUnits(i).NextSummon Then
+                                    _activeUnits(i).NextSummon = 0
                                 End If
                                 SpawnDirection = CStr(_activeUnits(i).ActionType) & CStr(_cellGrid(SpawnPos.X, SpawnPos.Y).GetTerrain)
                                 _activeUnits(j).PlaceAt(SpawnPos, SpawnDirection)

@@ -271,17 +271,17 @@ Partial Public Class BattleForm
         Dim isTick As Boolean = _controller.TickCounter
         For neko As Integer = 0 To _activeUnits2.Length - 1
             If _activeUnits2(neko).IsDeployed Then
-                If _activeUnits2(neko).IsFinished Then
+                If _activeUnits2(neko).IsMoving Then
                     ' When UpdateStatus returns True, the unit's range is cleared from its cell
                     ' before UpdateStatus runs again.
-                    If _activeUnits2(neko).UpdateStatus(_activeTemplates(_activeUnits2(neko).GetCooldown), _cellGrid) Then
-                        _cellGrid(_activeUnits2(neko)._position.X, _activeUnits2(neko)._position.Y).RemoveTarget(_activeUnits2(neko).GetRange)
-                        _activeUnits2(neko).UpdateStatus(_activeTemplates(_activeUnits2(neko).GetCooldown), _cellGrid)
+                    If _activeUnits2(neko).UpdateStatus(_activeTemplates(_activeUnits2(neko).GetCommanderIndex), _cellGrid) Then
+                        _cellGrid(_activeUnits2(neko)._position.X, _activeUnits2(neko)._position.Y).RemoveTarget(_activeUnits2(neko).GetSlotId)
+                        _activeUnits2(neko).UpdateStatus(_activeTemplates(_activeUnits2(neko).GetCommanderIndex), _cellGrid)
                     End If
 
                 Else
-                    If _activeUnits2(neko).Advance(_activeTemplates(_activeUnits2(neko).GetCooldown)) Then
-                        Dim result As String = _controller.ResolveAttacks(_cellGrid, _activeUnits2(neko), _activeUnits2, _activeTemplates(_activeUnits2(neko).GetCooldown), _activeUnits)
+                    If _activeUnits2(neko).Advance(_activeTemplates(_activeUnits2(neko).GetCommanderIndex)) Then
+                        Dim result As String = _controller.ResolveAttacks(_cellGrid, _activeUnits2(neko), _activeUnits2, _activeTemplates(_activeUnits2(neko).GetCommanderIndex), _activeUnits)
                         If result.Length > 0 Then
                             ' The result is a comma-separated list. COMLVUP and PAUSE are
                             ' commands, a number is passed to LoadLine, and anything else is
@@ -290,24 +290,24 @@ Partial Public Class BattleForm
                                 If command.CompareTo("COMLVUP") = 0 Then
                                     ' Power 5, 6 and 7 refresh the deployed units in slots 0–4,
                                     ' 5–9 and 10–14 respectively. Other powers refresh nothing.
-                                    Select Case _activeUnits2(neko).GetPower
+                                    Select Case _activeUnits2(neko).GetSquadSlot
                                         Case 5
                                             For ik As Integer = 0 To 4
                                                 If _activeUnits2(ik).IsDeployed Then
-                                                    _activeUnits2(ik).UpdateStatus(_activeTemplates(_activeUnits2(ik).GetCooldown), _cellGrid)
+                                                    _activeUnits2(ik).UpdateStatus(_activeTemplates(_activeUnits2(ik).GetCommanderIndex), _cellGrid)
                                                 End If
                                             Next
 
                                         Case 6
                                             For ik As Integer = 5 To 9
                                                 If _activeUnits2(ik).IsDeployed Then
-                                                    _activeUnits2(ik).UpdateStatus(_activeTemplates(_activeUnits2(ik).GetCooldown), _cellGrid)
+                                                    _activeUnits2(ik).UpdateStatus(_activeTemplates(_activeUnits2(ik).GetCommanderIndex), _cellGrid)
                                                 End If
                                             Next
                                         Case 7
                                             For ik As Integer = 10 To 14
                                                 If _activeUnits2(ik).IsDeployed Then
-                                                    _activeUnits2(ik).UpdateStatus(_activeTemplates(_activeUnits2(ik).GetCooldown), _cellGrid)
+                                                    _activeUnits2(ik).UpdateStatus(_activeTemplates(_activeUnits2(ik).GetCommanderIndex), _cellGrid)
                                                 End If
                                             Next
                                         Case Else
@@ -327,13 +327,13 @@ Partial Public Class BattleForm
                     End If
                     If isTick Then
                         If _activeUnits2(neko).CanUseSkill(18) Then
-                            If _activeUnits2(neko).GetState < 99 AndAlso _activeUnits2(neko).HasBuff(0) = False Then
+                            If _activeUnits2(neko).GetLevel < 99 AndAlso _activeUnits2(neko).HasBuff(0) = False Then
                                 ' Experience per tick is (state + 11) \ 10. For example, state 0
                                 ' gives 1, state 9 gives 2 and state 98 gives 10. There is no gain
                                 ' once state reaches 99.
-                                If _activeUnits2(neko).AddExperience((_activeUnits2(neko).GetState + 11) \ 10) Then
+                                If _activeUnits2(neko).AddExperience((_activeUnits2(neko).GetLevel + 11) \ 10) Then
                                     _controller.ShowLevelUpUnit(_activeUnits2(neko))
-                                    _activeUnits2(neko).UpdateStatus(_activeTemplates(_activeUnits2(neko).GetCooldown), _cellGrid)
+                                    _activeUnits2(neko).UpdateStatus(_activeTemplates(_activeUnits2(neko).GetCommanderIndex), _cellGrid)
 
                                 End If
                             End If
@@ -346,7 +346,7 @@ Partial Public Class BattleForm
                             ' DefeatCount grows only on the tick where the poison itself sets buff
                             ' 0, not when buff 0 was already set.
                             If wasBuffed = False AndAlso _activeUnits2(neko).HasBuff(0) Then
-                                _controller.DefeatCount += 1 + (_activeUnits2(neko).GetSpeed)
+                                _controller.DefeatCount += 1 + (_activeUnits2(neko).GetDownCost)
                             End If
                             _controller.ShowDamage(_activeUnits2(neko), damage)
 
@@ -357,27 +357,27 @@ Partial Public Class BattleForm
                                         ' Heal per tick is bonus total × max health, divided by
                                         ' 750 or 1000 with skill 18 and by 1000 or 2000 without
                                         ' it. The smaller divisor applies when the timer has
-                                        ' reached the hit chance, and the heal is at least 1. For
+                                        ' reached the interval, and the heal is at least 1. For
                                         ' example, bonus 30 and max health 500 give 20, 15 or 7.
                                         ' The product must fit in an Integer.
-                                        If _activeUnits2(neko).GetTimer >= _activeUnits2(neko).ComputeHitChance(_activeTemplates(_activeUnits2(neko).GetCooldown)) Then
-                                            Dim tmp As Integer = _activeTemplates(_activeUnits2(neko).GetCooldown).GetBonusTotal * _activeUnits2(neko).GetMaxHealth \ 750
+                                        If _activeUnits2(neko).GetTimer >= _activeUnits2(neko).ComputeInterval(_activeTemplates(_activeUnits2(neko).GetCommanderIndex)) Then
+                                            Dim tmp As Integer = _activeTemplates(_activeUnits2(neko).GetCommanderIndex).GetBonusTotal * _activeUnits2(neko).GetMaxHealth \ 750
                                             If tmp = 0 Then tmp = 1
                                             _activeUnits2(neko).Heal(tmp)
                                         Else
-                                            Dim tmp As Integer = _activeTemplates(_activeUnits2(neko).GetCooldown).GetBonusTotal * _activeUnits2(neko).GetMaxHealth \ 1000
+                                            Dim tmp As Integer = _activeTemplates(_activeUnits2(neko).GetCommanderIndex).GetBonusTotal * _activeUnits2(neko).GetMaxHealth \ 1000
                                             If tmp = 0 Then tmp = 1
                                             _activeUnits2(neko).Heal(tmp)
                                         End If
                                     End If
                                 Else
                                     If _activeUnits2(neko).HasBuff(0) = False Then
-                                        If _activeUnits2(neko).GetTimer >= _activeUnits2(neko).ComputeHitChance(_activeTemplates(_activeUnits2(neko).GetCooldown)) Then
-                                            Dim tmp As Integer = _activeTemplates(_activeUnits2(neko).GetCooldown).GetBonusTotal * _activeUnits2(neko).GetMaxHealth \ 1000
+                                        If _activeUnits2(neko).GetTimer >= _activeUnits2(neko).ComputeInterval(_activeTemplates(_activeUnits2(neko).GetCommanderIndex)) Then
+                                            Dim tmp As Integer = _activeTemplates(_activeUnits2(neko).GetCommanderIndex).GetBonusTotal * _activeUnits2(neko).GetMaxHealth \ 1000
                                             If tmp = 0 Then tmp = 1
                                             _activeUnits2(neko).Heal(tmp)
                                         Else
-                                            Dim tmp As Integer = _activeTemplates(_activeUnits2(neko).GetCooldown).GetBonusTotal * _activeUnits2(neko).GetMaxHealth \ 2000
+                                            Dim tmp As Integer = _activeTemplates(_activeUnits2(neko).GetCommanderIndex).GetBonusTotal * _activeUnits2(neko).GetMaxHealth \ 2000
                                             If tmp = 0 Then tmp = 1
                                             _activeUnits2(neko).Heal(tmp)
                                         End If
@@ -388,16 +388,16 @@ Partial Public Class BattleForm
                     End If
                     ' This is a second Advance in the same tick. Its result is ignored, so no
                     ' attacks are resolved for it.
-                    If _activeUnits2(neko).GetTimer >= _activeUnits2(neko).ComputeHitChance(_activeTemplates(_activeUnits2(neko).GetCooldown)) Then
+                    If _activeUnits2(neko).GetTimer >= _activeUnits2(neko).ComputeInterval(_activeTemplates(_activeUnits2(neko).GetCommanderIndex)) Then
                         If _activeUnits2(neko).CanUseSkill(2) Then
 
-                            _activeUnits2(neko).Advance(_activeTemplates(_activeUnits2(neko).GetCooldown))
+                            _activeUnits2(neko).Advance(_activeTemplates(_activeUnits2(neko).GetCommanderIndex))
                         End If
                     End If
                 End If
                 ' Timers advance for every deployed unit, finished or not.
                 _activeUnits2(neko).UpdateTimers()
-                If _activeUnits2(neko).IsFinished OrElse _activeUnits2(neko).HasBuff(4) Then
+                If _activeUnits2(neko).IsMoving OrElse _activeUnits2(neko).HasBuff(4) Then
                     If _activeUnits2(neko).HasTotal(2) OrElse _activeUnits2(neko).HasTotal(3) Then
 
                         _activeUnits2(neko).ResetCombo()

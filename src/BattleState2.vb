@@ -873,9 +873,9 @@ Friend Structure BattleState2
 
             If attacker.CanUseSkill(8) Then
                 Dim group As Integer
-                ' GetPower() of 5 picks characters 0–4, 6 picks 5–9, and any other value picks
+                ' GetSquadSlot() of 5 picks characters 0–4, 6 picks 5–9, and any other value picks
                 ' 10–14.
-                Select Case attacker.GetPower()
+                Select Case attacker.GetSquadSlot()
                     Case 5
                         group = 0
                     Case 6
@@ -888,14 +888,14 @@ Friend Structure BattleState2
 
                 Dim amount As Integer
                 For member As Integer = 5 * group To 5 * group + 4
-                    If characters(member).IsDeployed() AndAlso characters(member).IsFinished() = False AndAlso characters(member).GetHealth() < characters(member).GetMaxHealth() Then
+                    If characters(member).IsDeployed() AndAlso characters(member).IsMoving() = False AndAlso characters(member).GetHealth() < characters(member).GetMaxHealth() Then
 
                         ' The heal per member is (max HP / 100 × t + t) ×
                         ' GetAttackMultiplier() × GetTotalScore(), where t = GetTotal(8). The
                         ' / is floating, so max HP 150 with t 10 and both factors 1 gives 1.5
                         ' × 10 + 10 = 25.
                         amount = System.Convert.ToInt32((characters(member).GetMaxHealth() / 100 * attacker.GetTotal(8) + attacker.GetTotal(8)) * attacker.GetAttackMultiplier() * state.GetTotalScore())
-                        characters(member).TakeDamage(amount, attacker.GetTotal(8))
+                        characters(member).AdjustHealth(amount, attacker.GetTotal(8))
                         ShowHeal(characters(member), amount)
 
                         ' Experience is granted per member healed, so healing three members
@@ -927,7 +927,7 @@ Friend Structure BattleState2
         ' When this holds while fatigue is left, the chain restarts. Fatigue drops to 0 here,
         ' so the skill-3 branch below takes its Else path and computes fresh counters instead
         ' of halving the old ones.
-        If attacker.CanUseSkill(3) AndAlso attacker.GetFatigue() > 0 AndAlso attacker.ComputeHitChance(state) - 1 <= 1 + attacker.GetTotal(3) - attacker.GetFatigue() Then
+        If attacker.CanUseSkill(3) AndAlso attacker.GetFatigue() > 0 AndAlso attacker.ComputeInterval(state) - 1 <= 1 + attacker.GetTotal(3) - attacker.GetFatigue() Then
             attacker.SetFatigue(0)
         End If
 
@@ -1052,19 +1052,19 @@ Friend Structure BattleState2
                     End If
                 End If
 
-                If attacker.CanUseSkill(4) AndAlso monsters(index).ApplyBuff(attacker.GetTotal(4), attacker.GetRange()) Then
+                If attacker.CanUseSkill(4) AndAlso monsters(index).ApplyPoison(attacker.GetTotal(4), attacker.GetSlotId()) Then
                     QueueEffect(111, 0, 8, monsters(index).GetAimPoint(), New Point(0, 0), 2)
                 End If
 
-                If attacker.CanUseSkill(5) AndAlso monsters(index).ApplyPowerBuff(attacker.GetTotal(5)) Then
+                If attacker.CanUseSkill(5) AndAlso monsters(index).ApplyFragile(attacker.GetTotal(5)) Then
                     QueueEffect(109, 0, 10, monsters(index).GetAimPoint(), New Point(0, 0), 2)
                 End If
 
-                If attacker.CanUseSkill(6) AndAlso monsters(index).UpgradeTier(attacker.GetTotal(6)) Then
+                If attacker.CanUseSkill(6) AndAlso monsters(index).ApplySlow(attacker.GetTotal(6)) Then
                     QueueEffect(107, 0, 8, monsters(index).GetAimPoint(), New Point(0, 0), 2)
                 End If
 
-                If attacker.CanUseSkill(7) AndAlso monsters(index).ApplyDebuff(attacker.GetTotal(7)) Then
+                If attacker.CanUseSkill(7) AndAlso monsters(index).ApplySeal(attacker.GetTotal(7)) Then
                     QueueEffect(115, 0, 8, monsters(index).GetAimPoint(), New Point(0, 0), 2)
                 End If
 
@@ -1102,7 +1102,7 @@ Friend Structure BattleState2
                 ' Weapon kinds 20, 21 and 39 always travel for 5 frames and pass the direction
                 ' where other effects pass 0. DrawUnitEffects indexes their 8-frame tables by
                 ' GetCategory(), which matches directions 0–7. Other kinds animate for
-                ' GetCost() frames.
+                ' GetEffectFrames() frames.
                 Select Case attacker.GetWeaponKind()
                     Case 20, 21, 39
                         offset = attacker.GetScreenLocation()
@@ -1146,11 +1146,11 @@ Friend Structure BattleState2
                     Case Else
                         offset = attacker.GetScreenLocation()
 
-                        ' The gap × 100 is divided by GetCost(), which is also the duration,
-                        ' so GetCost() must not be 0.
-                        offset = New Point(((monsters(index).GetAimPoint().X - offset.X) * 100 \ attacker.GetCost()), ((monsters(index).GetAimPoint().Y - offset.Y) * 100 \ attacker.GetCost()))
+                        ' The gap × 100 is divided by GetEffectFrames(), which is also the duration,
+                        ' so GetEffectFrames() must not be 0.
+                        offset = New Point(((monsters(index).GetAimPoint().X - offset.X) * 100 \ attacker.GetEffectFrames()), ((monsters(index).GetAimPoint().Y - offset.Y) * 100 \ attacker.GetEffectFrames()))
 
-                        QueueEffect(attacker.GetWeaponKind(), 0, attacker.GetCost(), attacker.GetScreenLocation(), offset, 2)
+                        QueueEffect(attacker.GetWeaponKind(), 0, attacker.GetEffectFrames(), attacker.GetScreenLocation(), offset, 2)
 
                 End Select
 
@@ -1197,7 +1197,7 @@ Friend Structure BattleState2
 
                     Dim experience As Integer
                     ' CInt rounds halves to even: 2.5 becomes 2 and 3.5 becomes 4.
-                    experience = CInt(monsters(index).GetShield() * state.GetTotalWeight())
+                    experience = CInt(monsters(index).GetExperience() * state.GetTotalWeight())
 
                     ' The team gains twice the experience value as action points. This happens
                     ' before any level-up recomputes experience.
@@ -1206,10 +1206,10 @@ Friend Structure BattleState2
                     If state.GainExperience(experience) Then
                         ' This is recomputed after a team level-up. If GainExperience changes
                         ' GetTotalWeight, the attacker's share below uses the new value.
-                        experience = CInt(monsters(index).GetShield() * state.GetTotalWeight())
+                        experience = CInt(monsters(index).GetExperience() * state.GetTotalWeight())
 
                         ' The result is a comma-separated list: "COMLVUP" for a team level-up,
-                        ' plus the Priority of each defeated monster whose Priority is 0 or
+                        ' plus the DeathEventLine of each defeated monster whose DeathEventLine is 0 or
                         ' more. An attack with no such events returns an empty string.
                         If result.Length > 0 Then
                             result += ","
@@ -1229,18 +1229,18 @@ Friend Structure BattleState2
 
                     ' Drain on defeat goes through RestoreHp, so it counts in _displayHp.
                     ' Action points rise by twice the amount.
-                    drain = CInt(monsters(index).GetBarrier() * state.GetTotalCost())
+                    drain = CInt(monsters(index).GetReward() * state.GetTotalCost())
                     RestoreHp(drain)
 
                     GainAp(drain * 2)
 
                     ShowApDelta(drain)
 
-                    If monsters(index).Priority >= 0 Then
+                    If monsters(index).DeathEventLine >= 0 Then
                         If result.Length > 0 Then
                             result += ","
                         End If
-                        result += monsters(index).Priority.ToString
+                        result += monsters(index).DeathEventLine.ToString
                     End If
 
                     ' A monster with _partnerIndex of 0 or more is restored from Partners in
@@ -1338,9 +1338,9 @@ Friend Structure BattleState2
 
                             offset = monsters(index).GetAimPoint()
 
-                            offset = New Point(((attacker.GetScreenLocation().X - offset.X) * 100 \ attacker.GetCost()), ((attacker.GetScreenLocation().Y - offset.Y) * 100 \ attacker.GetCost()))
+                            offset = New Point(((attacker.GetScreenLocation().X - offset.X) * 100 \ attacker.GetEffectFrames()), ((attacker.GetScreenLocation().Y - offset.Y) * 100 \ attacker.GetEffectFrames()))
 
-                            QueueEffect(attacker.GetWeaponKind(), 0, attacker.GetCost(), monsters(index).GetAimPoint(), offset, 2)
+                            QueueEffect(attacker.GetWeaponKind(), 0, attacker.GetEffectFrames(), monsters(index).GetAimPoint(), offset, 2)
                     End Select
                 End If
             End If
@@ -1371,8 +1371,8 @@ Friend Structure BattleState2
         End If
 
         If monster.ApplyTickDamage() Then
-            ' Here the selection is compared with GetDeathCause(), not with a monster index.
-            If _phase = 3 AndAlso _selectedIndex = monster.GetDeathCause() Then
+            ' Here the selection is compared with GetSlotIndex(), not with a monster index.
+            If _phase = 3 AndAlso _selectedIndex = monster.GetSlotIndex() Then
                 _phase = 0
                 _selectedIndex = -1
             End If
@@ -1388,13 +1388,13 @@ Friend Structure BattleState2
             tiles(monster.GetColumn(), monster.GetRow()).RemoveOccupant(monster)
 
             Dim experience As Integer
-            experience = CInt(monster.GetShield() * state.GetTotalWeight())
+            experience = CInt(monster.GetExperience() * state.GetTotalWeight())
 
             GainAp(experience * 2)
 
             If state.GainExperience(experience) Then
 
-                experience = CInt(monster.GetShield() * state.GetTotalWeight())
+                experience = CInt(monster.GetExperience() * state.GetTotalWeight())
 
                 If result.Length > 0 Then
                     result += ","
@@ -1410,18 +1410,18 @@ Friend Structure BattleState2
             End If
 
             Dim drain As Integer
-            drain = CInt(monster.GetBarrier() * state.GetTotalCost())
+            drain = CInt(monster.GetReward() * state.GetTotalCost())
             RestoreHp(drain)
 
             GainAp(drain * 2)
 
             ShowApDelta(drain)
 
-            If monster.Priority >= 0 Then
+            If monster.DeathEventLine >= 0 Then
                 If result.Length > 0 Then
                     result += ","
                 End If
-                result += monster.Priority.ToString
+                result += monster.DeathEventLine.ToString
             End If
 
             If monster._partnerIndex >= 0 Then
@@ -1854,11 +1854,11 @@ Friend Structure BattleState2
         ' leaves it as is.
         Select Case _subPhase
             Case 5
-                unit.SetCooldown(_slot5Value)
+                unit.SetCommanderIndex(_slot5Value)
             Case 6
-                unit.SetCooldown(_slot6Value)
+                unit.SetCommanderIndex(_slot6Value)
             Case 7
-                unit.SetCooldown(_slot7Value)
+                unit.SetCommanderIndex(_slot7Value)
         End Select
 
         unit.CopyFrom(template)
@@ -1879,11 +1879,11 @@ Friend Structure BattleState2
 
         Select Case slot
             Case 5
-                unit.SetCooldown(_slot5Value)
+                unit.SetCommanderIndex(_slot5Value)
             Case 6
-                unit.SetCooldown(_slot6Value)
+                unit.SetCommanderIndex(_slot6Value)
             Case 7
-                unit.SetCooldown(_slot7Value)
+                unit.SetCommanderIndex(_slot7Value)
         End Select
 
         unit.CopyFrom(template)
@@ -1904,11 +1904,11 @@ Friend Structure BattleState2
     ''' </summary>
     Public Function TryTargetCell(ByRef unit As Unit, ByRef state As BattleState, ByRef tiles As Tile2(,), ByVal x As Integer, ByVal y As Integer) As Boolean
 
-        If unit.IsFinished() Then
+        If unit.IsMoving() Then
             Return False
         End If
 
-        If Not (tiles(x, y).Revealed OrElse (tiles(x, y).GetTerrain() = 6 AndAlso tiles(x, y).GetSourceId() = unit.GetRange())) Then
+        If Not (tiles(x, y).Placeable OrElse (tiles(x, y).GetTerrain() = 6 AndAlso tiles(x, y).GetSourceId() = unit.GetSlotId())) Then
             Return False
         End If
 
@@ -1928,12 +1928,12 @@ Friend Structure BattleState2
 
     Public Sub MoveUnit(ByRef tiles As Tile2(,), ByRef unit As Unit, ByVal target As Unit, ByRef state As BattleState)
 
-        ' The step value is read before MoveTo so the experience below uses the value from
+        ' The step value is read before ChangeClass so the experience below uses the value from
         ' before the move.
-        Dim stepValue As Integer = unit.GetStep()
+        Dim stepValue As Integer = unit.GetExperience()
 
         '元座標から目的座標へ
-        unit.MoveTo(target)
+        unit.ChangeClass(target)
 
         ShowClassUp(unit)
 
@@ -2015,7 +2015,7 @@ Friend Structure BattleState2
                         If tx >= 0 AndAlso tx < tiles.GetLength(0) AndAlso tiles(tx, ty).IsLocked() Then
                             id = tiles(tx, ty).GetSourceId()
 
-                            If units(id).IsFinished() = False Then
+                            If units(id).IsMoving() = False Then
                                 result.Add(id)
                             End If
                         End If
@@ -2106,18 +2106,18 @@ Friend Structure BattleState2
         QueueEffect(102, 0, 10, unit.GetScreenLocation(), New Point(0, 0), 2)
         QueueTextEffect(90, "レベルアップ！", 10, unit.GetScreenLocation(), New Point(0, -200), 2)
 
-        ' X = (GetRange() mod 5) × 37 + 26 is the centre of the member's button in layout 2
+        ' X = (GetSlotId() mod 5) × 37 + 26 is the centre of the member's button in layout 2
         ' (10 + 37 × column + 16), so range 0 gives 26 and range 4 gives 174.
-        lk = New Point((unit.GetRange() Mod 5) * 37 + 26, 110)
+        lk = New Point((unit.GetSlotId() Mod 5) * 37 + 26, 110)
 
-        ' The queue number comes from GetPower(), so it must be one of the queues Initialize
+        ' The queue number comes from GetSquadSlot(), so it must be one of the queues Initialize
         ' set up.
-        QueueEffect(102, 0, 10, lk, New Point(0, 0), unit.GetPower())
-        QueueTextEffect(900, "レベルアップ！", 10, lk, New Point(0, -200), unit.GetPower())
+        QueueEffect(102, 0, 10, lk, New Point(0, 0), unit.GetSquadSlot())
+        QueueTextEffect(900, "レベルアップ！", 10, lk, New Point(0, -200), unit.GetSquadSlot())
 
         ' A third copy goes to the detail panel only while this unit is selected in phase 2
         ' and not waiting.
-        If _selectedIndex = unit.GetRange() AndAlso _phase = 2 AndAlso Not _waiting Then
+        If _selectedIndex = unit.GetSlotId() AndAlso _phase = 2 AndAlso Not _waiting Then
             lk = New Point(70, 100)
 
             QueueEffect(102, 0, 10, lk, New Point(0, 0), 3)
@@ -2129,11 +2129,11 @@ Friend Structure BattleState2
     Public Sub ShowDamage(ByVal unit As Unit, ByVal amount As Integer)
         QueueTextEffect(92, "－" + StrConv(amount.ToString(), VbStrConv.Wide, 0), 10, unit.GetScreenLocation(), New Point(0, -200), 2)
 
-        Dim lk As New Point((unit.GetRange() Mod 5) * 37 + 26, 110)
+        Dim lk As New Point((unit.GetSlotId() Mod 5) * 37 + 26, 110)
 
-        QueueTextEffect(921, "－" + StrConv(amount.ToString(), VbStrConv.Wide, 0), 10, lk, New Point(0, -200), unit.GetPower())
+        QueueTextEffect(921, "－" + StrConv(amount.ToString(), VbStrConv.Wide, 0), 10, lk, New Point(0, -200), unit.GetSquadSlot())
 
-        If _selectedIndex = unit.GetRange() AndAlso _phase = 2 AndAlso Not _waiting Then
+        If _selectedIndex = unit.GetSlotId() AndAlso _phase = 2 AndAlso Not _waiting Then
             lk = New Point(70, 100)
 
             QueueTextEffect(92, "－" + StrConv(amount.ToString(), VbStrConv.Wide, 0), 10, lk, New Point(0, -200), 3)
@@ -2145,11 +2145,11 @@ Friend Structure BattleState2
 
         QueueTextEffect(93, "＋" + StrConv(amount.ToString(), VbStrConv.Wide, 0), 10, unit.GetScreenLocation(), New Point(0, -200), 2)
 
-        Dim lk As New Point((unit.GetRange() Mod 5) * 37 + 26, 110)
+        Dim lk As New Point((unit.GetSlotId() Mod 5) * 37 + 26, 110)
 
-        QueueTextEffect(931, "＋" + StrConv(amount.ToString(), VbStrConv.Wide, 0), 10, lk, New Point(0, -200), unit.GetPower())
+        QueueTextEffect(931, "＋" + StrConv(amount.ToString(), VbStrConv.Wide, 0), 10, lk, New Point(0, -200), unit.GetSquadSlot())
 
-        If _selectedIndex = unit.GetRange() AndAlso _phase = 2 AndAlso Not _waiting Then
+        If _selectedIndex = unit.GetSlotId() AndAlso _phase = 2 AndAlso Not _waiting Then
             lk = New Point(70, 100)
 
             QueueTextEffect(93, "＋" + StrConv(amount.ToString(), VbStrConv.Wide, 0), 10, lk, New Point(0, -200), 3)
@@ -2159,11 +2159,11 @@ Friend Structure BattleState2
     Public Sub ShowStatBonus(ByVal unit As Unit)
         QueueEffect(100, 0, 10, unit.GetScreenLocation(), New Point(0, 0), 2)
 
-        Dim lk As New Point((unit.GetRange() Mod 5) * 37 + 26, 110)
+        Dim lk As New Point((unit.GetSlotId() Mod 5) * 37 + 26, 110)
 
-        QueueEffect(100, 0, 10, lk, New Point(0, 0), unit.GetPower())
+        QueueEffect(100, 0, 10, lk, New Point(0, 0), unit.GetSquadSlot())
 
-        If _selectedIndex = unit.GetRange() AndAlso _phase = 2 Then
+        If _selectedIndex = unit.GetSlotId() AndAlso _phase = 2 Then
             lk = New Point(39, 120)
 
             QueueEffect(100, 0, 10, lk, New Point(0, 0), 3)
@@ -2181,12 +2181,12 @@ Friend Structure BattleState2
 
         QueueTextEffect(90, "クラスアップ！", 10, unit.GetScreenLocation(), New Point(0, -200), 2)
 
-        Dim lk As New Point((unit.GetRange() Mod 5) * 37 + 26, 110)
+        Dim lk As New Point((unit.GetSlotId() Mod 5) * 37 + 26, 110)
 
-        QueueEffect(101, 0, 8, lk, New Point(0, 0), unit.GetPower())
-        QueueTextEffect(900, "クラスアップ！", 10, lk, New Point(0, -200), unit.GetPower())
+        QueueEffect(101, 0, 8, lk, New Point(0, 0), unit.GetSquadSlot())
+        QueueTextEffect(900, "クラスアップ！", 10, lk, New Point(0, -200), unit.GetSquadSlot())
 
-        If _selectedIndex = unit.GetRange() AndAlso _phase = 2 Then
+        If _selectedIndex = unit.GetSlotId() AndAlso _phase = 2 Then
             lk = New Point(39, 120)
 
             QueueEffect(101, 0, 8, lk, New Point(0, 0), 3)
@@ -2651,7 +2651,7 @@ Friend Structure BattleState2
                         ' follows the character while it is not finished. Otherwise it is
                         ' placed from the grid position, GetRatio(), GetScale() and GetMana().
                         If Characters(_effectSlots(slot).GetPosition().X).IsDeployed() Then
-                            If Characters(_effectSlots(slot).GetPosition().X).IsFinished() = False Then
+                            If Characters(_effectSlots(slot).GetPosition().X).IsMoving() = False Then
 
                                 screenPoint = Characters(_effectSlots(slot).GetPosition().X).GetScreenLocation()
 
@@ -2672,11 +2672,11 @@ Friend Structure BattleState2
                     Case 992
 
                         ' For 992 the position's X indexes Monsters, and its Y must equal the
-                        ' monster's GetRewardValue(); otherwise nothing is drawn.
+                        ' monster's GetWaveNo(); otherwise nothing is drawn.
                         monster = Monsters(_effectSlots(slot).GetPosition().X)
 
                         If monster.IsAlive() Then
-                            If monster.GetRewardValue() = _effectSlots(slot).GetPosition().Y Then
+                            If monster.GetWaveNo() = _effectSlots(slot).GetPosition().Y Then
 
                                 screenPoint = monster.GetAimPoint()
 

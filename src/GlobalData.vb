@@ -89,7 +89,7 @@ Module GlobalData
     End Function
 
     ''' <summary>
-    ''' A hit-chance (interval) text such as "2.5" as hundredths, 250. The text is read with the
+    ''' An interval text such as "2.5" as hundredths, 250. The text is read with the
     ''' invariant culture, so the decimal point is "." whatever the system's culture.
     ''' </summary>
     Public Function ParseHundredths(ByVal text As String) As Integer

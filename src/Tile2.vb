@@ -5,7 +5,7 @@
 Friend Structure Tile2
     Private _occupied As Boolean
     Private _locked As Boolean
-    Friend Revealed As Boolean
+    Friend Placeable As Boolean
     Private _terrain As Integer
     Private _heat As Integer
     Private _occupants As ArrayList
@@ -14,14 +14,14 @@ Friend Structure Tile2
     Public Sub Reset(ByVal terrain As Integer)
         _locked = False
         _occupied = False
-        Revealed = False
+        Placeable = False
         _terrain = terrain
         _heat = 0
         _occupants = New ArrayList
         _targets = New ArrayList
     End Sub
     ''' <summary>
-    ''' Keeps terrain, heat and Revealed, and clears occupancy, lock and targets.
+    ''' Keeps terrain, heat and Placeable, and clears occupancy, lock and targets.
     ''' </summary>
     Public Sub Reset()
         _locked = False
@@ -83,7 +83,7 @@ Friend Structure Tile2
                     id = Integer.Parse(_occupants(i).ToString)
                     If units(id).GetActionType() = 4 Then
                         ids.Add(id)
-                        values.Add(units(id).GetGauge() / units(id).GetMaxGauge() - units(id).GetDeathCause() * 0.000001)
+                        values.Add(units(id).GetGauge() / units(id).GetMaxGauge() - units(id).GetSlotIndex() * 0.000001)
                     End If
                 Next
             Case 2
@@ -91,7 +91,7 @@ Friend Structure Tile2
                     id = Integer.Parse(_occupants(i).ToString)
                     If units(id).GetActionType() = 2 Then
                         ids.Add(_occupants(i))
-                        values.Add(units(id).GetGauge() / units(id).GetMaxGauge() - units(id).GetDeathCause() * 0.000001)
+                        values.Add(units(id).GetGauge() / units(id).GetMaxGauge() - units(id).GetSlotIndex() * 0.000001)
                     End If
                 Next
             Case 1
@@ -100,11 +100,11 @@ Friend Structure Tile2
                     If units(id).GetActionType() = 1 Then
                         If units(id).GetGauge() / units(id).GetMaxGauge() >= 0.5 Then
                             ids.Add(_occupants(i))
-                            values.Add(-units(id).GetGauge() / units(id).GetMaxGauge() - units(id).GetDeathCause() * 0.000001)
+                            values.Add(-units(id).GetGauge() / units(id).GetMaxGauge() - units(id).GetSlotIndex() * 0.000001)
                         End If
                     ElseIf units(id).GetActionType() = 3 AndAlso units(id).GetGauge() / units(id).GetMaxGauge() < 0.5 Then
                         ids.Add(_occupants(i))
-                        values.Add(units(id).GetGauge() / units(id).GetMaxGauge() - units(id).GetDeathCause() * 0.000001)
+                        values.Add(units(id).GetGauge() / units(id).GetMaxGauge() - units(id).GetSlotIndex() * 0.000001)
                     End If
                 Next
             Case 3
@@ -113,11 +113,11 @@ Friend Structure Tile2
                     If units(id).GetActionType() = 1 Then
                         If units(id).GetGauge() / units(id).GetMaxGauge() < 0.5 Then
                             ids.Add(_occupants(i))
-                            values.Add(-units(id).GetGauge() / units(id).GetMaxGauge() - units(id).GetDeathCause() * 0.000001)
+                            values.Add(-units(id).GetGauge() / units(id).GetMaxGauge() - units(id).GetSlotIndex() * 0.000001)
                         End If
                     ElseIf units(id).GetActionType() = 3 AndAlso units(id).GetGauge() / units(id).GetMaxGauge() >= 0.5 Then
                         ids.Add(_occupants(i))
-                        values.Add(units(id).GetGauge() / units(id).GetMaxGauge() - units(id).GetDeathCause() * 0.000001)
+                        values.Add(units(id).GetGauge() / units(id).GetMaxGauge() - units(id).GetSlotIndex() * 0.000001)
                     End If
                 Next
         End Select
@@ -147,7 +147,7 @@ Friend Structure Tile2
         'あらかじめ速度値を計算する
         For Each id In _occupants
             ids.Add(id)
-            values.Add(units(id).GetGauge() / units(id).GetMaxGauge() - units(id).GetDeathCause() * 0.000001)
+            values.Add(units(id).GetGauge() / units(id).GetMaxGauge() - units(id).GetSlotIndex() * 0.000001)
         Next
         order = ids.ToArray(GetType(Integer))
         keys = values.ToArray(GetType(Double))
@@ -170,31 +170,31 @@ Friend Structure Tile2
         Return _occupied
     End Function
     ''' <summary>
-    ''' Stores the GetDeathCause value, which SelectTargets and SortOccupants then use as an index
+    ''' Stores the GetSlotIndex value, which SelectTargets and SortOccupants then use as an index
     ''' into units. It must therefore equal the unit's index there. No duplicate check is made.
     ''' </summary>
     Public Function AddOccupant(ByVal unit As Unit2) As Integer
-        _occupants.Add(unit.GetDeathCause())
+        _occupants.Add(unit.GetSlotIndex())
         _occupied = True
         Return _terrain
     End Function
     Public Sub RemoveOccupant(ByVal unit As Unit2)
         If _occupied = False Then Exit Sub
         ' Removes one copy only. The flag clears when the list empties.
-        _occupants.Remove(unit.GetDeathCause())
+        _occupants.Remove(unit.GetSlotIndex())
         If _occupants.Count = 0 Then
             _occupied = False
         End If
     End Sub
     ''' <summary>
-    ''' The first caller holds the lock until Unlock and leaves its GetRange value as the source id.
+    ''' The first caller holds the lock until Unlock and leaves its GetSlotId value as the source id.
     ''' </summary>
     Public Function TryLock(ByVal unit As Unit) As Boolean
         If _locked Then
             Return False
         End If
         _locked = True
-        _sourceId = unit.GetRange()
+        _sourceId = unit.GetSlotId()
         Return True
     End Function
     Public Sub Unlock()

@@ -1,34 +1,34 @@
 Partial Friend Structure Unit
     ''' <summary>
-    ''' Buff slots 0 to 4 in _buffLevels and _buffTimers are set by TryApplyEnhancement,
-    ''' TryApplyHaste, TryApplyRegen, TryApplyCurse and TryApplyShield in that order. Element 0 of
-    ''' _maxHealths, _attackPowers and _hitChances holds the value in use.
+    ''' Buff slots 0 to 4 in _buffLevels and _buffTimers are set by TryApplyStun,
+    ''' TryApplyPoison, TryApplyFragile, TryApplySlow and TryApplySeal in that order. Element 0 of
+    ''' _maxHealths, _attackPowers and _intervals holds the value in use.
     ''' </summary>
-    Private _power As Integer
+    Private _squadSlot As Integer
     Private _flag As Boolean
-    Private _range As Integer
-    Private _cooldown As Integer
+    Private _slotId As Integer
+    Private _commanderIndex As Integer
     Private _index As Integer
     Private _name As String
-    Private _state As Integer
-    Private _step As Integer
-    Private _attacks() As Integer
+    Private _level As Integer
+    Private _experience As Integer
+    Private _levelCosts() As Integer
     Private _tiers() As Integer
-    Private _speed As Integer
-    Private _finished As Boolean
+    Private _downCost As Integer
+    Private _moving As Boolean
     Private _timer As Integer
     Private _mana As Integer
     Private _health As Integer
     Private _maxHealths() As Integer
     Private _attackPowers() As Integer
     Private _damage As Integer
-    Private _hitChances() As Integer
-    Private _hitChance As Integer
+    Private _intervals() As Integer
+    Private _interval As Integer
     Private _damageSplit() As Integer
     Private _weaponKind As Integer
-    Private _cost As Integer
+    Private _effectFrames As Integer
     Private _kind As Integer
-    Private _stage As Integer
+    Private _poseFrames As Integer
     Private _grid(,) As Integer
     Private _baseRate As Double
     Private _rateScale As Double
@@ -37,7 +37,7 @@ Partial Friend Structure Unit
     Private _waypoints() As Point
     Public _trails()() As Integer
     Public _totals() As Integer
-    Private _tempo As Integer
+    Private _facing As Integer
     Private _posX As Integer
     Private _posY As Integer
     Public _position As Point
@@ -57,41 +57,41 @@ Partial Friend Structure Unit
     Private _counters() As Integer
     Private _buffLevels() As Integer
     Private _buffTimers() As Integer
-    Private _curseStrength As Integer
+    Private _slowStrength As Integer
 
     ''' <summary>
     ''' The arrays passed in are stored by reference, apart from damageSplit when it is resized.
     ''' Health starts full at maxHealths(0). _trails is not set here, but CopyFrom reads it from its
     ''' source.
-    ''' maxHealths, attackPowers, hitChanceNames (intervals in steps, as text) and attacks (the
+    ''' maxHealths, attackPowers, intervalTexts (intervals in steps, as text) and levelCosts (the
     ''' summon cost, which is also the first level's cost) hold the level 1 value, then optionally
     ''' what each level-up adds. grid is the range pattern with the unit on its middle cell, baseRate
-    ''' the move speed in pixels per step, scriptName the skill text (see ParseSkills), tiers the pool
-    ''' indexes it can change class into ({-1} for none), speed what a down costs the team beyond 1,
+    ''' the move speed in pixels per step, skillText the skill text (see ParseSkills), tiers the pool
+    ''' indexes it can change class into ({-1} for none), downCost what a down costs the team beyond 1,
     ''' and reviveTime the down level (at least 1).
     ''' </summary>
-    Public Sub Initialize(ByVal range As Integer, ByVal index As Integer, ByVal name As String, ByVal maxHealths() As Integer, ByVal attackPowers() As Integer, ByVal damageSplit() As Integer, ByVal hitChanceNames() As String, ByVal grid(,) As Integer, ByVal baseRate As Double, ByVal scriptName As String, ByVal attacks() As Integer, ByVal tiers() As Integer, ByVal speed As Integer, ByVal reviveTime As Integer, ByVal weaponType As String)
+    Public Sub Initialize(ByVal slotId As Integer, ByVal index As Integer, ByVal name As String, ByVal maxHealths() As Integer, ByVal attackPowers() As Integer, ByVal damageSplit() As Integer, ByVal intervalTexts() As String, ByVal grid(,) As Integer, ByVal baseRate As Double, ByVal skillText As String, ByVal levelCosts() As Integer, ByVal tiers() As Integer, ByVal downCost As Integer, ByVal reviveTime As Integer, ByVal weaponType As String)
         _flag = False
-        _range = range
+        _slotId = slotId
         _index = index
         _name = name
         _maxHealths = maxHealths
         _health = maxHealths(0)
         _attackPowers = attackPowers
-        _hitChances = New Integer(hitChanceNames.Length - 1) {}
-        For i As Integer = 0 To _hitChances.Length - 1
-            _hitChances(i) = GlobalData.ParseHundredths(hitChanceNames(i))
+        _intervals = New Integer(intervalTexts.Length - 1) {}
+        For i As Integer = 0 To _intervals.Length - 1
+            _intervals(i) = GlobalData.ParseHundredths(intervalTexts(i))
         Next
         _grid = grid
         _baseRate = baseRate
         _rateScale = 1
-        _attacks = attacks
+        _levelCosts = levelCosts
         _tiers = tiers
-        _speed = speed
-        _state = 0
-        _step = 0
+        _downCost = downCost
+        _level = 0
+        _experience = 0
         _timer = 0
-        _tempo = 3
+        _facing = 3
         _active = True
         _pierce = 0
         _extra = 0
@@ -100,54 +100,54 @@ Partial Friend Structure Unit
         _hitCount = 0
         _hits = 0
         _hitLimit = 6
-        _finished = False
-        ParseSkills(scriptName)
+        _moving = False
+        ParseSkills(skillText)
         _kind = 0
-        _stage = 0
+        _poseFrames = 0
         ' An unknown weapon type gets the same kind and cost as 剣１.
         Select Case weaponType
             Case "剣１"
                 _weaponKind = 10
-                _cost = 5
+                _effectFrames = 5
             Case "剣２"
                 _weaponKind = 11
-                _cost = 7
+                _effectFrames = 7
             Case "剣３"
                 _weaponKind = 12
-                _cost = 7
+                _effectFrames = 7
             Case "魔法剣"
                 _weaponKind = 39
-                _cost = 8
+                _effectFrames = 8
             Case "弓"
                 _weaponKind = 20
-                _cost = 8
+                _effectFrames = 8
             Case "弾"
                 _weaponKind = 21
-                _cost = 8
+                _effectFrames = 8
             Case "魔法(浄化)"
                 _weaponKind = 30
-                _cost = 5
+                _effectFrames = 5
             Case "魔法(鈍足)"
                 _weaponKind = 31
-                _cost = 5
+                _effectFrames = 5
             Case "魔法(毒化)"
                 _weaponKind = 32
-                _cost = 5
+                _effectFrames = 5
             Case "魔法(封魔)"
                 _weaponKind = 33
-                _cost = 5
+                _effectFrames = 5
             Case "魔法(火)"
                 _weaponKind = 34
-                _cost = 7
+                _effectFrames = 7
             Case "魔法(風)"
                 _weaponKind = 35
-                _cost = 7
+                _effectFrames = 7
             Case "拳"
                 _weaponKind = 19
-                _cost = 9
+                _effectFrames = 9
             Case Else
                 _weaponKind = 10
-                _cost = 5
+                _effectFrames = 5
         End Select
         _damageSplit = damageSplit
         ' ComputeDamage reads exactly indices 0 to 2. ReDim Preserve pads with zeros or truncates
@@ -164,15 +164,15 @@ Partial Friend Structure Unit
     End Sub
 
     ''' <summary>
-    ''' Builds a battle copy scaled by fidelity. The lookup uses this unit's own _cooldown, so
-    ''' SetCooldown must come first, and it uses _index only after the line above sets it. A stored
-    ''' value of 1000 gives fidelity 1: health and attack x1.5, hit chance x0.9, base rate x1.5.
+    ''' Builds a battle copy scaled by fidelity. The lookup uses this unit's own _commanderIndex, so
+    ''' SetCommanderIndex must come first, and it uses _index only after the line above sets it. A stored
+    ''' value of 1000 gives fidelity 1: health and attack x1.5, interval x0.9, base rate x1.5.
     ''' </summary>
     Public Sub CopyFrom(ByVal source As Unit)
         _flag = False
         _index = source._index
         _name = source._name
-        Dim fidelity As Double = GlobalData.ActiveSession.UnitFidelity(_cooldown)(_index) / 1000
+        Dim fidelity As Double = GlobalData.ActiveSession.UnitFidelity(_commanderIndex)(_index) / 1000
         _maxHealths = New Integer(source._maxHealths.Length - 1) {}
         For i As Integer = 0 To _maxHealths.Length - 1
             _maxHealths(i) = CInt(source._maxHealths(i) * (1 + 0.5 * fidelity))
@@ -182,21 +182,21 @@ Partial Friend Structure Unit
         For i As Integer = 0 To _attackPowers.Length - 1
             _attackPowers(i) = CInt(source._attackPowers(i) * (1 + 0.5 * fidelity))
         Next
-        _hitChances = New Integer(source._hitChances.Length - 1) {}
-        For i As Integer = 0 To _hitChances.Length - 1
-            _hitChances(i) = CInt(source._hitChances(i) * (1 - 0.1 * fidelity))
+        _intervals = New Integer(source._intervals.Length - 1) {}
+        For i As Integer = 0 To _intervals.Length - 1
+            _intervals(i) = CInt(source._intervals(i) * (1 - 0.1 * fidelity))
         Next
-        ' _grid, _tiers and _damageSplit stay shared with the source, while _attacks and the buff
+        ' _grid, _tiers and _damageSplit stay shared with the source, while _levelCosts and the buff
         ' arrays are cloned.
         _grid = source._grid
         _baseRate = source._baseRate * (1 + 0.5 * fidelity)
         _rateScale = 1
-        _attacks = CType(source._attacks.Clone(), Integer())
+        _levelCosts = CType(source._levelCosts.Clone(), Integer())
         _tiers = source._tiers
-        _speed = source.GetSpeed()
-        _state = 0
-        _step = 0
-        _tempo = 3
+        _downCost = source.GetDownCost()
+        _level = 0
+        _experience = 0
+        _facing = 3
         _timer = 0
         _active = True
         _pierce = 0
@@ -206,7 +206,7 @@ Partial Friend Structure Unit
         _hitCount = 0
         _hits = 0
         _hitLimit = 6
-        _finished = False
+        _moving = False
         ' Each trail row holds 20 entries, one per skill id used by GetTotal. Row 0 starts at
         ' zero, so adding the source row makes it an exact copy.
         _totals = New Integer(19) {}
@@ -224,9 +224,9 @@ Partial Friend Structure Unit
             _totals(j) = CInt(Math.Truncate(source._trails(0)(j)))
         Next
         _kind = 0
-        _stage = 0
+        _poseFrames = 0
         _weaponKind = source._weaponKind
-        _cost = source._cost
+        _effectFrames = source._effectFrames
         _damageSplit = source._damageSplit
         ' An existing three-element counter array is kept, values included.
         If _counters Is Nothing OrElse _counters.Length <> 3 Then
@@ -236,13 +236,13 @@ Partial Friend Structure Unit
         _buffTimers = CType(source._buffTimers.Clone(), Integer())
     End Sub
 
-    Public Function IsFinished() As Boolean
-        Return _finished
+    Public Function IsMoving() As Boolean
+        Return _moving
     End Function
 
     ''' <summary>
-    ''' Regen adds 20% per level and skill 19 adds 20% per point, and skill 18 then takes two
-    ''' thirds. With 100, regen 1 and skill 19 at 2: floor(100 x 1.6) = 160, then 106.
+    ''' Fragile adds 20% per level and skill 19 adds 20% per point, and skill 18 then takes two
+    ''' thirds. With 100, fragile 1 and skill 19 at 2: floor(100 x 1.6) = 160, then 106.
     ''' </summary>
     Private Function ScaleByBuffs(ByVal value As Integer) As Integer
         If GetBuffLevel(2) > 0 Then
@@ -297,7 +297,7 @@ Partial Friend Structure Unit
     ''' Buff timers drop by ticks x 150 before health changes by +amount, so a positive amount
     ''' raises health. A level 1 buff (3000) runs out after 20 ticks.
     ''' </summary>
-    Public Sub TakeDamage(ByVal amount As Integer, ByVal ticks As Integer)
+    Public Sub AdjustHealth(ByVal amount As Integer, ByVal ticks As Integer)
         For i As Integer = 0 To 4
             If _buffLevels(i) > 0 Then
                 _buffTimers(i) -= ticks * 150
@@ -305,10 +305,10 @@ Partial Friend Structure Unit
                     _buffLevels(i) = 0
                     _buffTimers(i) = 0
                     ' When slot 0 expires at exactly zero health, 5% of max health is restored
-                    ' (500 gives 25) and haste is cleared. This happens before amount is applied.
+                    ' (500 gives 25) and poison is cleared. This happens before amount is applied.
                     If i = 0 AndAlso _health = 0 Then
                         _health += _maxHealths(0) \ 20
-                        TryApplyHaste(0)
+                        TryApplyPoison(0)
                     End If
                 End If
             End If
@@ -319,32 +319,32 @@ Partial Friend Structure Unit
         End If
     End Sub
 
-    Public Sub SetPower(ByVal value As Integer)
-        _power = value
+    Public Sub SetSquadSlot(ByVal value As Integer)
+        _squadSlot = value
     End Sub
 
-    Public Sub SetRange(ByVal value As Integer)
-        _range = value
+    Public Sub SetSlotId(ByVal value As Integer)
+        _slotId = value
     End Sub
 
-    Public Sub SetCooldown(ByVal value As Integer)
-        _cooldown = value
+    Public Sub SetCommanderIndex(ByVal value As Integer)
+        _commanderIndex = value
     End Sub
 
     Public Sub SetTimer(ByVal value As Integer)
         _timer = value
     End Sub
 
-    Public Function GetPower() As Integer
-        Return _power
+    Public Function GetSquadSlot() As Integer
+        Return _squadSlot
     End Function
 
-    Public Function GetCooldown() As Integer
-        Return _cooldown
+    Public Function GetCommanderIndex() As Integer
+        Return _commanderIndex
     End Function
 
-    Public Function GetRange() As Integer
-        Return _range
+    Public Function GetSlotId() As Integer
+        Return _slotId
     End Function
 
     Public Function GetName() As String
@@ -355,22 +355,22 @@ Partial Friend Structure Unit
         Return _index
     End Function
 
-    Public Function GetStep() As Integer
-        Return _step
+    Public Function GetExperience() As Integer
+        Return _experience
     End Function
 
     ''' <summary>
-    ''' State 99 reports no attack.
+    ''' Level 99, the cap, has no next level and costs 0.
     ''' </summary>
-    Public Function GetAttack() As Integer
-        If _state = 99 Then
+    Public Function GetNextLevelCost() As Integer
+        If _level = 99 Then
             Return 0
         End If
-        Return _attacks(0)
+        Return _levelCosts(0)
     End Function
 
-    Public Function GetState() As Integer
-        Return _state
+    Public Function GetLevel() As Integer
+        Return _level
     End Function
 
     Public Function GetHealth() As Integer
@@ -382,7 +382,7 @@ Partial Friend Structure Unit
     End Function
 
     ''' <summary>
-    ''' Damage is attack x (score - 1 + multiplier), where haste lowers the multiplier by 5% per
+    ''' Damage is attack x (score - 1 + multiplier), where poison lowers the multiplier by 5% per
     ''' level. Attack 50, score 2 and streak 0 give 100, and a split of 60/30/10 gives 60, 30 and
     ''' 10.
     ''' </summary>
@@ -414,20 +414,20 @@ Partial Friend Structure Unit
     End Function
 
     ''' <summary>
-    ''' The hit chance is scaled by state.GetIntervalRate() and 20% per curse level (GetIntervalRate),
+    ''' The interval is scaled by state.GetIntervalRate() and 20% per slow level (GetIntervalRate),
     ''' rounded up, divided by 100, then rounded by CInt (250 gives 2). The return value is at least
-    ''' 1, while _hitChance keeps the unclamped value.
+    ''' 1, while _interval keeps the unclamped value.
     ''' </summary>
-    Public Function ComputeHitChance(ByVal state As BattleState) As Integer
-        _hitChance = CInt(Math.Ceiling(_hitChances(0) * state.GetIntervalRate() * GetIntervalRate()) / 100)
-        If _hitChance <= 0 Then
+    Public Function ComputeInterval(ByVal state As BattleState) As Integer
+        _interval = CInt(Math.Ceiling(_intervals(0) * state.GetIntervalRate() * GetIntervalRate()) / 100)
+        If _interval <= 0 Then
             Return 1
         End If
-        Return _hitChance
+        Return _interval
     End Function
 
-    Public Function GetHitChance() As Integer
-        Return CInt(_hitChances(0) / 100)
+    Public Function GetBaseInterval() As Integer
+        Return CInt(_intervals(0) / 100)
     End Function
 
     Public Function GetTotals() As Integer()
@@ -451,8 +451,8 @@ Partial Friend Structure Unit
         Return _posY
     End Function
 
-    Public Function GetTempo() As Integer
-        Return _tempo
+    Public Function GetFacing() As Integer
+        Return _facing
     End Function
 
     Public Function GetMana() As Integer
@@ -467,8 +467,8 @@ Partial Friend Structure Unit
         Return _scale
     End Function
 
-    Public Function GetSpeed() As Integer
-        Return _speed
+    Public Function GetDownCost() As Integer
+        Return _downCost
     End Function
 
     Public Function GetPierce() As Integer
@@ -483,16 +483,16 @@ Partial Friend Structure Unit
         Return _kind
     End Function
 
-    Public Function GetStage() As Integer
-        Return _stage
+    Public Function GetPoseFrames() As Integer
+        Return _poseFrames
     End Function
 
     Public Function GetWeaponKind() As Integer
         Return _weaponKind
     End Function
 
-    Public Function GetCost() As Integer
-        Return _cost
+    Public Function GetEffectFrames() As Integer
+        Return _effectFrames
     End Function
 
     Public Function GetTiers() As Integer()
@@ -576,11 +576,11 @@ Partial Friend Structure Unit
     End Function
 
     ''' <summary>
-    ''' Level -1 clears slot 0 and haste, and raises health to at least 30% of max. Otherwise only a
+    ''' Level -1 clears slot 0 and poison, and raises health to at least 30% of max. Otherwise only a
     ''' higher level replaces the buff, lasting 2100 + 900 x level: level 2 gives 3900, which is 26
     ''' ticks.
     ''' </summary>
-    Public Function TryApplyEnhancement(ByVal level As Integer) As Boolean
+    Public Function TryApplyStun(ByVal level As Integer) As Boolean
         If level = -1 Then
             _buffLevels(0) = 0
             _buffTimers(0) = 0
@@ -588,7 +588,7 @@ Partial Friend Structure Unit
             If _health < _maxHealths(0) * 0.3 Then
                 _health = CInt(_maxHealths(0) * 0.3)
             End If
-            TryApplyHaste(0)
+            TryApplyPoison(0)
             Return True
         End If
         If _buffLevels(0) >= level Then
@@ -600,13 +600,13 @@ Partial Friend Structure Unit
         Return True
     End Function
 
-    Public Function TryApplyHaste(ByVal level As Integer) As Boolean
+    Public Function TryApplyPoison(ByVal level As Integer) As Boolean
         If level = 0 Then
             _buffLevels(1) = 0
             _buffTimers(1) = 0
             Return True
         End If
-        ' Haste is refused when the current level is not lower, when skill 8 has a positive total,
+        ' Poison is refused when the current level is not lower, when skill 8 has a positive total,
         ' or when the level does not exceed the skill 4 total.
         If _buffLevels(1) >= level OrElse GetTotal(8) > 0 OrElse level <= GetTotal(4) Then
             Return False
@@ -616,7 +616,7 @@ Partial Friend Structure Unit
         Return True
     End Function
 
-    Public Function TryApplyShield(ByVal level As Integer) As Boolean
+    Public Function TryApplySeal(ByVal level As Integer) As Boolean
         If _buffLevels(4) >= level Then
             Return False
         End If
@@ -625,7 +625,7 @@ Partial Friend Structure Unit
         Return True
     End Function
 
-    Public Function TryApplyRegen(ByVal level As Integer) As Boolean
+    Public Function TryApplyFragile(ByVal level As Integer) As Boolean
         If _buffLevels(2) >= level Then
             Return False
         End If
@@ -634,14 +634,14 @@ Partial Friend Structure Unit
         Return True
     End Function
 
-    Public Function TryApplyCurse(ByVal level As Integer) As Boolean
+    Public Function TryApplySlow(ByVal level As Integer) As Boolean
         If _buffLevels(3) >= level Then
             Return False
         End If
         _buffLevels(3) = level
         _buffTimers(3) = 2100 + level * 900
-        ' Curse levels 1 and 2 give strength 1, and levels 3 and 4 give strength 2.
-        _curseStrength = (_buffLevels(3) + 1) \ 2
+        ' Slow levels 1 and 2 give strength 1, and levels 3 and 4 give strength 2.
+        _slowStrength = (_buffLevels(3) + 1) \ 2
         Return True
     End Function
 
@@ -666,12 +666,12 @@ Partial Friend Structure Unit
     ''' adds, both in hundredths, so "3:1:0.25" gives skill 3 100 and 25. Entries without a
     ''' numeric id are skipped, and an empty text gives no skills.
     ''' </summary>
-    Private Sub ParseSkills(ByVal scriptName As String)
+    Private Sub ParseSkills(ByVal skillText As String)
         _trails = New Integer(1)() {}
         _trails(0) = New Integer(19) {}
         _trails(1) = New Integer(19) {}
         Dim id As Integer
-        For Each entry As String In Split(scriptName, ",")
+        For Each entry As String In Split(skillText, ",")
             Dim parts() As String = Split(entry, ":")
             If parts.Length < 2 OrElse Integer.TryParse(parts(0), id) = False Then
                 Continue For
@@ -697,7 +697,7 @@ Partial Friend Structure Unit
         _posX = cell.X
         _posY = cell.Y
         _position = cell
-        _tempo = dir
+        _facing = dir
     End Sub
 
     ''' <summary>
@@ -756,7 +756,7 @@ Partial Friend Structure Unit
 
     ''' <summary>
     ''' Starts a move to cell. The unit keeps its cell (GetPosX/GetPosY) and is drawn from there
-    ''' at GetRatio/GetScale (the direction) x GetMana (pixels gone) while IsFinished; it is listed
+    ''' at GetRatio/GetScale (the direction) x GetMana (pixels gone) while IsMoving; it is listed
     ''' as a target of that cell (_position) so the map draws it, and it faces along the longer
     ''' axis of the move.
     ''' </summary>
@@ -766,7 +766,7 @@ Partial Friend Structure Unit
         Dim distance As Double = Math.Sqrt(dx * dx + dy * dy)
         _target = cell
         _position = GetPosition()
-        tiles(_posX, _posY).AddTarget(_range)
+        tiles(_posX, _posY).AddTarget(_slotId)
         _ratio = 0
         _scale = 0
         If distance > 0 Then
@@ -774,12 +774,12 @@ Partial Friend Structure Unit
             _scale = dy / distance
         End If
         If Math.Abs(dx) >= Math.Abs(dy) Then
-            If dx > 0 Then _tempo = 2 Else _tempo = 4
+            If dx > 0 Then _facing = 2 Else _facing = 4
         Else
-            If dy > 0 Then _tempo = 3 Else _tempo = 1
+            If dy > 0 Then _facing = 3 Else _facing = 1
         End If
         _mana = 0
-        _finished = True
+        _moving = True
     End Sub
 
     ''' <summary>
@@ -789,7 +789,7 @@ Partial Friend Structure Unit
     ''' UpdateState and False.
     ''' </summary>
     Public Function UpdateStatus(ByVal state As BattleState, ByVal tiles As Tile2(,)) As Boolean
-        If _finished Then
+        If _moving Then
             _mana += CInt(Math.Ceiling(_baseRate * _rateScale))
             Dim dx As Integer = (_target.X - _posX) * 32
             Dim dy As Integer = (_target.Y - _posY) * 32
@@ -797,7 +797,7 @@ Partial Friend Structure Unit
                 _posX = _target.X
                 _posY = _target.Y
                 _mana = 0
-                _finished = False
+                _moving = False
                 Return True
             End If
             Return False
@@ -808,11 +808,11 @@ Partial Friend Structure Unit
 
     ''' <summary>
     ''' Starts pose 1 (a hop) or 2 (a turn) for frames steps; UpdateTimers counts them down
-    ''' (GetStage) and then returns to pose 0.
+    ''' (GetPoseFrames) and then returns to pose 0.
     ''' </summary>
     Public Sub SetAnimation(ByVal pose As Integer, ByVal frames As Integer)
         _kind = pose
-        _stage = frames
+        _poseFrames = frames
     End Sub
 
     ''' <summary>
@@ -820,7 +820,7 @@ Partial Friend Structure Unit
     ''' every _hitLimit steps, a pose counts down its frames, and the buff timers drop by 10, so
     ''' 300 is one second at 30 steps. A buff that runs out is cleared; when the down (slot 0)
     ''' runs out at 0 health the unit gets up with 5% of max health and poison cleared, as in
-    ''' TakeDamage.
+    ''' AdjustHealth.
     ''' </summary>
     Public Sub UpdateTimers()
         _hitCount += 1
@@ -840,9 +840,9 @@ Partial Friend Structure Unit
                 End If
             End If
         End If
-        If _stage > 0 Then
-            _stage -= 1
-            If _stage = 0 Then
+        If _poseFrames > 0 Then
+            _poseFrames -= 1
+            If _poseFrames = 0 Then
                 _kind = 0
             End If
         End If
@@ -854,7 +854,7 @@ Partial Friend Structure Unit
                     _buffTimers(i) = 0
                     If i = 0 AndAlso _health = 0 Then
                         _health += _maxHealths(0) \ 20
-                        TryApplyHaste(0)
+                        TryApplyPoison(0)
                     End If
                 End If
             End If
@@ -862,7 +862,7 @@ Partial Friend Structure Unit
     End Sub
 
     ''' <summary>
-    ''' One step of the attack timer, True once it has reached the interval (ComputeHitChance);
+    ''' One step of the attack timer, True once it has reached the interval (ComputeInterval);
     ''' ResolveAttacks resets it after a hit. A downed unit (buff 0) neither counts nor attacks.
     ''' With skill 2 a unit waiting at a full timer charges: _combo counts to the interval, then
     ''' the streak rises by one, up to the skill 2 total, and each streak adds 1 to the attack
@@ -872,7 +872,7 @@ Partial Friend Structure Unit
         If HasBuff(0) Then
             Return False
         End If
-        Dim interval As Integer = ComputeHitChance(state)
+        Dim interval As Integer = ComputeInterval(state)
         If _timer < interval Then
             _timer += 1
         ElseIf CanUseSkill(2) AndAlso _streak < GetTotal(2) Then
@@ -894,7 +894,7 @@ Partial Friend Structure Unit
     End Function
 
     ''' <summary>
-    ''' The unit's own interval factor: 20% more per slow level (buff 3). ComputeHitChance scales by it.
+    ''' The unit's own interval factor: 20% more per slow level (buff 3). ComputeInterval scales by it.
     ''' </summary>
     Public Function GetIntervalRate() As Double
         If _buffLevels(3) > 0 Then
@@ -912,7 +912,7 @@ Partial Friend Structure Unit
     ''' </summary>
     Private Sub KnockDown(ByVal bonus As Integer)
         _health = 0
-        TryApplyEnhancement(_reviveTime + bonus)
+        TryApplyStun(_reviveTime + bonus)
     End Sub
 
     ''' <summary>
@@ -943,11 +943,11 @@ Partial Friend Structure Unit
     End Function
 
     ''' <summary>
-    ''' Damage taken as it is (reflected damage): TakeDamage with the amount negated, so the buff
+    ''' Damage taken as it is (reflected damage): AdjustHealth with the amount negated, so the buff
     ''' timers drop by ticks x 150 first. At 0 health the unit is downed.
     ''' </summary>
     Public Sub ReceiveDamage(ByVal amount As Integer, ByVal ticks As Integer)
-        TakeDamage(-amount, ticks)
+        AdjustHealth(-amount, ticks)
         If _health <= 0 Then
             KnockDown(0)
         End If
@@ -957,23 +957,23 @@ Partial Friend Structure Unit
     ''' Level 1 is state 0; state 99 is the cap and shows "MAX".
     ''' </summary>
     Public Function GetLevelText() As String
-        If _state = 99 Then
+        If _level = 99 Then
             Return "MAX"
         End If
-        Return (_state + 1).ToString
+        Return (_level + 1).ToString
     End Function
 
     ''' <summary>
-    ''' Adds experience and levels up each time it reaches the next-level cost (GetAttack), which
+    ''' Adds experience and levels up each time it reaches the next-level cost (GetNextLevelCost), which
     ''' is spent: at cost 100 growing by 20, 250 gives two levels and leaves 30. True when a level
     ''' was gained. At the cap experience only adds up.
     ''' </summary>
     Public Function AddExperience(ByVal amount As Integer) As Boolean
         Dim levelUp As Boolean = False
-        _step += amount
-        Do While _state < 99 AndAlso _step >= _attacks(0)
-            _step -= _attacks(0)
-            _state += 1
+        _experience += amount
+        Do While _level < 99 AndAlso _experience >= _levelCosts(0)
+            _experience -= _levelCosts(0)
+            _level += 1
             ' Element 1 of each stat array and row 1 of the skill rows are the growth per level.
             If _maxHealths.Length > 1 Then
                 _maxHealths(0) += _maxHealths(1)
@@ -982,11 +982,11 @@ Partial Friend Structure Unit
             If _attackPowers.Length > 1 Then
                 _attackPowers(0) += _attackPowers(1)
             End If
-            If _hitChances.Length > 1 Then
-                _hitChances(0) += _hitChances(1)
+            If _intervals.Length > 1 Then
+                _intervals(0) += _intervals(1)
             End If
-            If _attacks.Length > 1 Then
-                _attacks(0) += _attacks(1)
+            If _levelCosts.Length > 1 Then
+                _levelCosts(0) += _levelCosts(1)
             End If
             For j As Integer = 0 To 19
                 _trails(0)(j) += _trails(1)(j)
@@ -1002,27 +1002,27 @@ Partial Friend Structure Unit
     ''' attack, skill levels and next-level cost to its own and shortens its interval by the
     ''' target's, as the class-up list shows them. Level and experience restart at 0.
     ''' </summary>
-    Public Sub MoveTo(ByVal target As Unit)
+    Public Sub ChangeClass(ByVal target As Unit)
         _index = target._index
         _name = target._name
         _tiers = target._tiers
         _grid = target._grid
         _weaponKind = target._weaponKind
-        _cost = target._cost
+        _effectFrames = target._effectFrames
         _damageSplit = target._damageSplit
-        _speed = target._speed
+        _downCost = target._downCost
         _reviveTime = target._reviveTime
         _health += target._maxHealths(0)
         _maxHealths = WithFirst(_maxHealths(0) + target._maxHealths(0), target._maxHealths)
         _attackPowers = WithFirst(_attackPowers(0) + target._attackPowers(0), target._attackPowers)
-        _hitChances = WithFirst(_hitChances(0) - target._hitChances(0), target._hitChances)
-        _attacks = WithFirst(_attacks(0) + target._attacks(0), target._attacks)
+        _intervals = WithFirst(_intervals(0) - target._intervals(0), target._intervals)
+        _levelCosts = WithFirst(_levelCosts(0) + target._levelCosts(0), target._levelCosts)
         For j As Integer = 0 To 19
             _trails(0)(j) += target._trails(0)(j)
             _trails(1)(j) = target._trails(1)(j)
         Next
-        _state = 0
-        _step = 0
+        _level = 0
+        _experience = 0
     End Sub
 
     ''' <summary>

@@ -7,8 +7,8 @@ Friend Partial Structure Unit2
     ''' </summary>
     Private _alive As Boolean
     Private _marked As Boolean
-    Private _deathCause As Integer
-    Private _rewardValue As Integer
+    Private _slotIndex As Integer
+    Private _waveNo As Integer
     Private _name As String
     Friend Footprint As System.Drawing.Size
     Friend HasActed As Boolean
@@ -21,7 +21,7 @@ Friend Partial Structure Unit2
     Private _statusTurns() As Integer
     Private _savedMaxGauge As Double
     Private _savedMaxTurnGauge As Double
-    Private _chargeCount As Integer
+    Private _poisonerSlot As Integer
     Private _equipment() As Integer
     Private _maxHp As Integer
     Private _hp As Integer
@@ -31,16 +31,16 @@ Friend Partial Structure Unit2
     Friend _gauge As Double
     Friend _maxTurnGauge As Double
     Friend _turnGauge As Double
-    Friend Scores() As Integer
-    Friend Tier As Integer
-    Friend Rank As Integer
+    Friend SummonTemplateIndexes() As Integer
+    Friend NextSummon As Integer
+    Friend SummonRule As Integer
     Friend _partnerIndex As Integer
     Friend MaxCharges As Integer
     Friend Charges As Integer
     Friend HasExtraTurn As Boolean
-    Friend Priority As Integer
-    Private _shield As Integer
-    Private _barrier As Integer
+    Friend DeathEventLine As Integer
+    Private _experience As Integer
+    Private _reward As Integer
     Private _pendingHeal As Integer
     Private _pendingDamage As Integer
     Friend ActionType As Integer
@@ -54,7 +54,7 @@ Friend Partial Structure Unit2
     Private _animInterval As Integer
     Private _animTimer As Integer
     Private _animRising As Boolean
-    Private _actionCosts() As Integer
+    Private _spriteOffsets() As Integer
     Friend ReflectedDamage As Integer
     Private _imageKind As Integer
     ''' <summary>
@@ -179,7 +179,7 @@ Friend Partial Structure Unit2
                 _statusLevels(3) = 0
             End If
         End If
-        RecalculateStats()
+        UpdateAimPoint()
         ' A full gauge resets to 0 and refills the charges. Otherwise each charge grants an extra
         ' turn at an equal fraction of the gauge. With max 90 and MaxCharges 2, extra turns come
         ' at 30 (Charges 2) and 60 (Charges 1), and the full turn at 90.
@@ -310,7 +310,7 @@ Friend Partial Structure Unit2
     ''' EnemyReborn: a live enemy with a partner template turns into it in place, keeping its cell,
     ''' its direction and its gauge fraction, as the defeat branch of BattleState2 does.
     ''' </summary>
-    Public Function ResolveAction(ByVal state As BattleState2, ByRef tiles As Tile2(,), ByVal units() As Unit2) As Boolean
+    Public Function RebornAsPartner(ByVal state As BattleState2, ByRef tiles As Tile2(,), ByVal units() As Unit2) As Boolean
         Dim result As Boolean
         If _partnerIndex >= 0 Then
             state.QueueEffect(123, 0, 10, GetAimPoint(), New Point(0, 0), 2)
@@ -428,14 +428,14 @@ Friend Partial Structure Unit2
         _row = y
         ActionType = Integer.Parse(key.Substring(0, 1))
         _placementKey = key
-        RecalculateStats()
+        UpdateAimPoint()
     End Sub
     Public Sub PlaceAt(ByVal pos As Point, ByVal key As String)
         _column = pos.X
         _row = pos.Y
         ActionType = Integer.Parse(key.Substring(0, 1))
         _placementKey = key
-        RecalculateStats()
+        UpdateAimPoint()
     End Sub
     Public Function IsAlive() As Boolean
         Return _alive
@@ -443,20 +443,20 @@ Friend Partial Structure Unit2
     Public Function IsMarked() As Boolean
         Return _marked
     End Function
-    Public Function GetDeathCause() As Integer
-        Return _deathCause
+    Public Function GetSlotIndex() As Integer
+        Return _slotIndex
     End Function
-    Public Function GetRewardValue() As Integer
-        Return _rewardValue
+    Public Function GetWaveNo() As Integer
+        Return _waveNo
     End Function
     Public Function GetName() As String
         Return _name
     End Function
-    Public Function GetShield() As Integer
-        Return _shield
+    Public Function GetExperience() As Integer
+        Return _experience
     End Function
-    Public Function GetBarrier() As Integer
-        Return _barrier
+    Public Function GetReward() As Integer
+        Return _reward
     End Function
     Public Function ConsumePendingDamage(ByVal amount As Integer) As Integer
         If _pendingDamage <= 0 Then
@@ -486,7 +486,7 @@ Friend Partial Structure Unit2
     Public Function GetHp() As Integer
         Return _hp
     End Function
-    Public Function GetBaseDefense() As Integer
+    Public Function GetBaseDamage() As Integer
         Return _baseStats(1)
     End Function
     Public Function GetBaseAttack() As Integer
@@ -508,8 +508,8 @@ Friend Partial Structure Unit2
     Public Function GetActionType() As Integer
         Return ActionType
     End Function
-    Public Function GetActionCost(ByVal index As Integer) As Integer
-        Return _actionCosts(index)
+    Public Function GetSpriteOffset(ByVal index As Integer) As Integer
+        Return _spriteOffsets(index)
     End Function
     Public Function GetGauge() As Integer
         ' A unit with no gauge reports 1 out of 2, so gauge ratios in Tile2 come out as 0.5
@@ -535,7 +535,7 @@ Friend Partial Structure Unit2
         Return _animFrame
     End Function
     Public Sub Kill(ByVal cause As Integer)
-        _deathCause = cause
+        _slotIndex = cause
         _alive = False
     End Sub
     Public Function GetPlacementKey() As String
@@ -568,7 +568,7 @@ Friend Partial Structure Unit2
     ''' ticks per level and growing both gauges by 20% per level. At level 2, max 100 becomes 140
     ''' and gauge 50 becomes 70.
     ''' </summary>
-    Public Function UpgradeTier(ByVal level As Integer) As Boolean
+    Public Function ApplySlow(ByVal level As Integer) As Boolean
         If _maxGauge <= 0 Then
             Return False
         End If
@@ -597,7 +597,7 @@ Friend Partial Structure Unit2
     ''' <summary>
     ''' Duration is 3 plus level, capped at 6 turns. A lower level than the current one is refused.
     ''' </summary>
-    Public Function ApplyBuff(ByVal level As Integer, ByVal count As Integer) As Boolean
+    Public Function ApplyPoison(ByVal level As Integer, ByVal poisonerSlot As Integer) As Boolean
         If _maxGauge <= 0 Then
             Return False
         End If
@@ -610,17 +610,17 @@ Friend Partial Structure Unit2
         If _statusTurns(1) > 6 Then
             _statusTurns(1) = 6
         End If
-        _chargeCount = count
+        _poisonerSlot = poisonerSlot
         Return True
     End Function
-    Public Function GetChargeCount() As Integer
-        Return _chargeCount
+    Public Function GetPoisonerSlot() As Integer
+        Return _poisonerSlot
     End Function
     ''' <summary>
-    ''' Lasts 30 ticks per level. Unlike UpgradeTier and ApplyBuff, this applies to units without a
+    ''' Lasts 30 ticks per level. Unlike ApplySlow and ApplyPoison, this applies to units without a
     ''' gauge too.
     ''' </summary>
-    Public Function ApplyPowerBuff(ByVal level As Integer) As Boolean
+    Public Function ApplyFragile(ByVal level As Integer) As Boolean
         If _statusLevels(2) > level Then
             Return False
         End If
@@ -628,7 +628,7 @@ Friend Partial Structure Unit2
         _statusTurns(2) = 30 * level
         Return True
     End Function
-    Public Function ApplyDebuff(ByVal level As Integer) As Boolean
+    Public Function ApplySeal(ByVal level As Integer) As Boolean
         If _statusLevels(3) > level Then
             Return False
         End If
@@ -823,24 +823,24 @@ Friend Partial Structure Unit2
         ParseAbilities(abilityText)
         _imageKind = imageKind
         Footprint = spriteSize
-        _actionCosts = spriteOffsets
+        _spriteOffsets = spriteOffsets
         _animInterval = animInterval
-        _shield = experience
-        _barrier = reward
-        _rewardValue = waveNo
-        Priority = deathEvent
+        _experience = experience
+        _reward = reward
+        _waveNo = waveNo
+        DeathEventLine = deathEvent
         _partnerIndex = partnerIndex
         _maxTurnGauge = summonInterval
-        Rank = summonRank
-        Scores = summonTemplates
+        SummonRule = summonRank
+        SummonTemplateIndexes = summonTemplates
         _statusLevels = New Integer(3) {}
         _statusTurns = New Integer(3) {}
     End Sub
     ''' <summary>
     ''' Makes this slot a fresh live copy of a template: arrays are cloned, HP is full, gauges,
     ''' statuses and the summon turn start at zero, and it counts as ready for the win check. The
-    ''' slot keeps its own index (GetDeathCause, given by Kill when the slots are made), which the
-    ''' cells list it under. Cell, placement key and ActionType are left to PlaceAt. Scores is only
+    ''' slot keeps its own index (GetSlotIndex, given by Kill when the slots are made), which the
+    ''' cells list it under. Cell, placement key and ActionType are left to PlaceAt. SummonTemplateIndexes is only
     ''' read, so it stays shared.
     ''' </summary>
     Public Sub CopyFrom(ByVal source As Unit2)
@@ -850,10 +850,10 @@ Friend Partial Structure Unit2
         HasActed = False
         HasExtraTurn = False
         _name = source._name
-        _rewardValue = source._rewardValue
+        _waveNo = source._waveNo
         Footprint = source.Footprint
         _imageKind = source._imageKind
-        _actionCosts = CType(source._actionCosts.Clone(), Integer())
+        _spriteOffsets = CType(source._spriteOffsets.Clone(), Integer())
         _animInterval = source._animInterval
         _animTimer = 0
         _animFrame = 1
@@ -876,14 +876,14 @@ Friend Partial Structure Unit2
         Charges = MaxCharges
         _statusLevels = New Integer(source._statusLevels.Length - 1) {}
         _statusTurns = New Integer(source._statusTurns.Length - 1) {}
-        _chargeCount = 0
-        _shield = source._shield
-        _barrier = source._barrier
-        Priority = source.Priority
+        _poisonerSlot = 0
+        _experience = source._experience
+        _reward = source._reward
+        DeathEventLine = source.DeathEventLine
         _partnerIndex = source._partnerIndex
-        Rank = source.Rank
-        Scores = source.Scores
-        Tier = 0
+        SummonRule = source.SummonRule
+        SummonTemplateIndexes = source.SummonTemplateIndexes
+        NextSummon = 0
         Group = source.Group
         Initiative = source.Initiative
         ReflectedDamage = 0
@@ -898,7 +898,7 @@ Friend Partial Structure Unit2
     ''' 4 gives (72, 48), 8 px short of the centre (80, 48). A unit without a gauge, or whose mark
     ''' was cleared because the road ahead is blocked, stays at the centre.
     ''' </summary>
-    Private Sub RecalculateStats()
+    Private Sub UpdateAimPoint()
         _aimPoint = New Point(_column * 32 + 16, _row * 32 + 16)
         If _maxGauge <= 0 OrElse Not _marked Then
             Exit Sub

@@ -20,7 +20,7 @@ Public Class BattleFormTests
         MyBase.Dispose()
     End Sub
 
-    ''' <summary>A pool unit whose summon cost (GetAttack) is cost.</summary>
+    ''' <summary>A pool unit whose summon cost (GetNextLevelCost) is cost.</summary>
     Private Shared Function PoolUnit(ByVal index As Integer, ByVal cost As Integer) As Unit
         Dim u As Unit = Nothing
         u.Initialize(0, index, "U" & index, New Integer() {100}, New Integer() {10}, New Integer() {100, 0, 0}, New String() {"1"}, New Integer(0, 0) {}, 1, "", New Integer() {cost}, New Integer() {-1}, 1, 0, "剣１")

@@ -53,10 +53,10 @@ Public Class BattleState2Tests
         For x As Integer = 0 To 2
             For y As Integer = 0 To 2
                 tiles(x, y).Reset(0)
-                tiles(x, y).Revealed = True
+                tiles(x, y).Placeable = True
             Next
         Next
-        tiles(2, 2).Revealed = False
+        tiles(2, 2).Placeable = False
         Dim u As New Unit
         u.SetLocation(New Point(0, 0), 3)
         tiles(0, 0).TryLock(u)
@@ -66,7 +66,7 @@ Public Class BattleState2Tests
         Assert.True(tiles(1, 0).IsLocked())
         Assert.False(tiles(0, 0).IsLocked())
         ' Walking now, so a second order waits for the arrival.
-        Assert.True(u.IsFinished())
+        Assert.True(u.IsMoving())
         Assert.False(c.TryTargetCell(u, state, tiles, 0, 1))
     End Sub
 

@@ -82,8 +82,8 @@ Public Class StageLoaderTests
 
         Click(form, 12 + 11 * 32 + 16, 12 + 4 * 32 + 16)
         Dim sword As Func(Of Unit) = Function() Field(Of Unit())(form, "_activeUnits2")(0)
-        Assert.True(sword().IsFinished(), "walking")
-        TickUntil(Function() Not sword().IsFinished())
+        Assert.True(sword().IsMoving(), "walking")
+        TickUntil(Function() Not sword().IsMoving())
 
         Assert.Equal(New Point(11, 4), New Point(sword().GetPosX(), sword().GetPosY()))
         Assert.True(Field(Of Tile2(,))(form, "_cellGrid")(11, 4).IsLocked())
@@ -116,7 +116,7 @@ Public Class StageLoaderTests
         Assert.Equal("騎士", knight.GetName())
         Assert.Equal("1", knight.GetLevelText())
         Assert.Equal(50 + 19 * 5 + 60, knight.GetMaxHealth())
-        Assert.Equal(24, knight.GetHitChance())
+        Assert.Equal(24, knight.GetBaseInterval())
     End Sub
 
     ''' <summary>

@@ -91,7 +91,7 @@ Public Class Unit2Tests
         Assert.Equal(80, units(0).GetHp())
         Assert.True(units(0).ShowGauge())
         ' Weakened (status 2, +20%) and hit on its own cell (x1.5): 100 becomes 180, halved to 90.
-        units(0).ApplyPowerBuff(2)
+        units(0).ApplyFragile(2)
         Assert.True(units(0).TakeDamage(New Integer() {100, 0, 0}, units(0).GetPosition()))
         Assert.False(units(0).IsAlive())
         grid(0, 0).RemoveOccupant(units(0))
@@ -139,7 +139,7 @@ Public Class Unit2Tests
     Public Sub SlowedEnemyGetsItsPaceBackWhenTheSlowEnds()
         MakeMap("2222222225")
         SpawnWave(New Point(0, 0))
-        Assert.True(units(0).UpgradeTier(1))
+        Assert.True(units(0).ApplySlow(1))
         Assert.Equal(5, units(0).GetMaxGaugeRounded())
         For n As Integer = 1 To 31
             Tick()

@@ -41,8 +41,8 @@ Public Class UnitTests
         ' (+1), range the 3 x 3 square, down level 1.
         pool(0).Initialize(0, 0, "剣士", New Integer() {100, 10}, New Integer() {20, 5}, New Integer() {100, 0, 0}, New String() {"5"}, square, 4, "14:1:1", New Integer() {5, 5}, New Integer() {1}, 1, 1, "剣１")
         For i As Integer = 0 To slots.Length - 1
-            slots(i).SetRange(i)
-            slots(i).SetPower(5)
+            slots(i).SetSlotId(i)
+            slots(i).SetSquadSlot(5)
         Next
         enemies(0).Kill(0)
         SetField(battle, "_cellGrid", grid)
@@ -89,7 +89,7 @@ Public Class UnitTests
         labels(14) = "攻UP"
         Assert.Equal(New String() {"攻UP(1)"}, slots(1).GetSkillNames(labels, ControllerOf(battle).Base36Digits))
         Assert.Equal("1", slots(1).GetLevelText())
-        Assert.Equal(5, slots(1).GetAttack())
+        Assert.Equal(5, slots(1).GetNextLevelCost())
     End Sub
 
     <Fact>
@@ -140,8 +140,8 @@ Public Class UnitTests
         Assert.False(enemies(0).IsAlive())
         ' 7 experience against a cost of 5: level 2 with 2 left, and the level's growth added.
         Assert.Equal("2", slots(1).GetLevelText())
-        Assert.Equal(2, slots(1).GetStep())
-        Assert.Equal(10, slots(1).GetAttack())
+        Assert.Equal(2, slots(1).GetExperience())
+        Assert.Equal(10, slots(1).GetNextLevelCost())
         Assert.Equal(110, slots(1).GetMaxHealth())
         Assert.Equal(25, slots(1).GetAttackPower())
         Assert.Equal(2, slots(1).GetTotal(14))
