@@ -428,7 +428,7 @@ Partial Public Class BattleForm
                                 Call Me.ApplyPlacementEffects()
 
                                 Call Me.UpdateUnits(-1)
-                                Call Me.ApplyClassBonuses()
+                                Call Me.ApplyCommanderBonuses()
                             End If
 
                             If Me._gridWidth >= 0 Then
@@ -1085,8 +1085,8 @@ Partial Public Class BattleForm
                         ElseIf Me._controller.TestWidgetHit(19, cmdPoint) Then
                             Me._controller.SetSubIndex(Me._controller.GetSubIndex() + 1)
                             If Me._controller.GetSubIndex() >= Me._controller.GetRowsA().Length Then Me._controller.SetSubIndex(0)
-                        ElseIf Me._controller.TestWidgetHit(20, cmdPoint) AndAlso Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())).GetSequenceValue(0) <= Me._controller.GetHp() Then
-                            If Me._controller.TryConsumeHp(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())).GetSequenceValue(0)) Then
+                        ElseIf Me._controller.TestWidgetHit(20, cmdPoint) AndAlso Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())).GetLevelCost(0) <= Me._controller.GetHp() Then
+                            If Me._controller.TryConsumeHp(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())).GetLevelCost(0)) Then
                                 Select Case Me._controller.GetSubPhase()
                                     Case 5
                                         Me._controller.UseItem(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())), 5)
@@ -1153,7 +1153,7 @@ Partial Public Class BattleForm
                         '生産
                         Dim producible As System.Collections.ArrayList = New System.Collections.ArrayList()
                         For i As Integer = 0 To Me._activeTemplates.Length - 1
-                            If Me._activeTemplates(i).GetLevel() = 0 Then
+                            If Me._activeTemplates(i).GetSquadSlot() = 0 Then
                                 producible.Add(i)
                             End If
                         Next
@@ -1379,10 +1379,10 @@ Partial Public Class BattleForm
             ' "Lv:MAX" has no next value, so the experience alone fills the "nnnn/nnnn" width.
             If Me._activeTemplates(commander).GetLevelText().CompareTo("MAX") <> 0 Then
                 TextEffects.DrawOutlinedText(g, "Lv:" & Me._activeTemplates(commander).GetLevelText().PadLeft(3, " "c), textFont, Color.White, faceRect.Right + 6, faceRect.Y + 22)
-                TextEffects.DrawOutlinedText(g, "EXP:" & Me._activeTemplates(commander).GetTurnCount().ToString.PadLeft(4, " "c) & "/" & Me._activeTemplates(commander).GetNextSequenceValue().ToString.PadLeft(4, " "c), textFont, Color.White, faceRect.Right + 6, faceRect.Y + 37)
+                TextEffects.DrawOutlinedText(g, "EXP:" & Me._activeTemplates(commander).GetExperience().ToString.PadLeft(4, " "c) & "/" & Me._activeTemplates(commander).GetNextLevelCost().ToString.PadLeft(4, " "c), textFont, Color.White, faceRect.Right + 6, faceRect.Y + 37)
             Else
                 TextEffects.DrawOutlinedText(g, "Lv:MAX", textFont, Color.White, faceRect.Right + 6, faceRect.Y + 22)
-                TextEffects.DrawOutlinedText(g, "EXP:" & Me._activeTemplates(commander).GetTurnCount().ToString.PadLeft(9, " "c), textFont, Color.White, faceRect.Right + 6, faceRect.Y + 37)
+                TextEffects.DrawOutlinedText(g, "EXP:" & Me._activeTemplates(commander).GetExperience().ToString.PadLeft(9, " "c), textFont, Color.White, faceRect.Right + 6, faceRect.Y + 37)
             End If
         Else
             ' An empty slot: a click on widget 15 opens the list of free commanders.

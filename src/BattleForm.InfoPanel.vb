@@ -181,9 +181,9 @@ Partial Public Class BattleForm
                     If attackValue.ToString.Length >= 6 Then
                         ' The attack multiplier adds the template rate minus 1 to the unit's
                         ' bonus: rate 2.0 and bonus 0.5 show "x1.5".
-                        Call TextEffects.DrawText(g, "ATP:99999" & ("(" & _activeUnits2(unitId).GetAttackPower().ToString.PadLeft(4)).PadLeft(6) & ("x" & (_activeTemplates(_activeUnits2(unitId).GetCommanderIndex()).GetTotalScore() - 1 + _activeUnits2(unitId).GetAttackMultiplier()).ToString("0.0")).PadLeft(5) & ")", ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
+                        Call TextEffects.DrawText(g, "ATP:99999" & ("(" & _activeUnits2(unitId).GetAttackPower().ToString.PadLeft(4)).PadLeft(6) & ("x" & (_activeTemplates(_activeUnits2(unitId).GetCommanderIndex()).GetAtpRate() - 1 + _activeUnits2(unitId).GetAttackMultiplier()).ToString("0.0")).PadLeft(5) & ")", ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
                     Else
-                        Call TextEffects.DrawText(g, "ATP:" & attackValue.ToString.PadLeft(5) & ("(" & _activeUnits2(unitId).GetAttackPower().ToString.PadLeft(4)).PadLeft(6) & ("x" & (_activeTemplates(_activeUnits2(unitId).GetCommanderIndex()).GetTotalScore() - 1 + _activeUnits2(unitId).GetAttackMultiplier()).ToString("0.0")).PadLeft(5) & ")", ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
+                        Call TextEffects.DrawText(g, "ATP:" & attackValue.ToString.PadLeft(5) & ("(" & _activeUnits2(unitId).GetAttackPower().ToString.PadLeft(4)).PadLeft(6) & ("x" & (_activeTemplates(_activeUnits2(unitId).GetCommanderIndex()).GetAtpRate() - 1 + _activeUnits2(unitId).GetAttackMultiplier()).ToString("0.0")).PadLeft(5) & ")", ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
                     End If
                     rowNo += 1
                     ' Unlike attack, the interval multiplier is the product of the template rate

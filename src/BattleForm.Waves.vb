@@ -498,19 +498,19 @@ Partial Public Class BattleForm
 
     End Sub
 
-    '■ クラスのレベルに応じたボーナスを配置ユニットに反映する
-    Private Sub ApplyClassBonuses()
+    '■ 配置中の指揮官の補正を、その部隊の配置ユニットに反映する
+    Private Sub ApplyCommanderBonuses()
 
         Dim First As Integer
-        Dim Level As Integer
+        Dim SquadSlot As Integer
         Dim k As Integer
 
         For Each ID As Integer In GlobalData.ActiveSession.TeamComrades
             If _activeTemplates(ID).IsActive Then
-                Level = _activeTemplates(ID).GetLevel
-                ' Class level 5 maps to slots 0 to 4, 6 maps to 5 to 9, and any other level maps
+                SquadSlot = _activeTemplates(ID).GetSquadSlot
+                ' Squad slot 5 maps to unit slots 0 to 4, 6 maps to 5 to 9, and any other slot maps
                 ' to 10 to 14.
-                Select Case Level
+                Select Case SquadSlot
                     Case 5
                         First = 0
                     Case 6

@@ -1,37 +1,37 @@
 ''' <summary>
-''' レベルアップポイント振り分け用データ
+''' 指揮官のデータ: レベルごとのレート、スキル、レベル、経験値、部隊スロット
 ''' </summary>
 Structure BattleState
 
-    'レベル
-    Private level As Integer
-    'レベル表示名
-    Private levelName As String
+    '部隊スロット (5～7、未配置は 0)
+    Private squadSlot As Integer
+    '指揮官名
+    Private commanderName As String
 
     '補正前の基本値 
-    Private baseScores() As Double
+    Private atpRates() As Double
     '補正データ
-    Private scoreBonuses() As Double
-    '補正前の基本値 (防御用)
-    Private baseRatings() As Double
+    Private atpBonuses() As Double
+    '補正前の基本値 (ATI)
+    Private atiRates() As Double
     '補正データ
-    Private ratingFactors() As Double
-    Private baseWeights() As Double
-    Private weightBonuses() As Double
-    Private baseCosts() As Double
-    Private costBonuses() As Double
+    Private atiFactors() As Double
+    Private expRates() As Double
+    Private expBonuses() As Double
+    Private goldRates() As Double
+    Private goldBonuses() As Double
     Private bonusValues() As Integer
     Private nestedValues()() As Integer
 
     'データ振り分け種類
-    '魔法レベル
-    Private index As Integer
+    '現在のレベル (0 から)
+    Private levelIndex As Integer
 
-    '指揮力
-    Private turnCount As Integer
+    '次のレベルまでの経験値
+    Private experience As Integer
 
-    'スキル発動レベル(０～最大レベル) （最後のレベルの次）
-    Private sequenceValues() As Integer
+    '配置コスト、続いて各レベルに必要な経験値 (LVUP)
+    Private levelCosts() As Integer
     Private reserved As Integer
     '作成レベル
     Private createLevel As Integer
@@ -39,37 +39,37 @@ Structure BattleState
     Private kills As Integer
 
     ''' <summary>
-    ''' Fills the commander from its Commander.sgf section. id is the squad slot it starts in (0 =
+    ''' Fills the commander from its Commander.sgf section. slot is the squad slot it starts in (0 =
     ''' none). atp, ati, exp and gold hold one rate per level and lvup is the deploy cost followed
     ''' by the experience each next level needs. skill lists "id:value" entries joined by ",", id
     ''' 0 to 19 and one value per level separated by "/" (the last value holds for higher levels):
     ''' "14:1/2,8:1" gives skill 14 level 1 at level 1 and 2 from level 2 on, and skill 8 level 1.
     ''' Entries that are not "id:value", such as the one an empty text gives, are skipped.
     ''' </summary>
-    Public Sub Initialize(ByVal id As Integer, ByVal name As String, ByVal atp() As Double, ByVal ati() As Double, ByVal exp() As Double, ByVal gold() As Double, ByVal skill As String, ByVal lvup() As Integer)
-        level = id
-        levelName = name
-        baseScores = atp
-        baseRatings = ati
-        baseWeights = exp
-        baseCosts = gold
-        sequenceValues = lvup
-        index = 0
-        turnCount = 0
+    Public Sub Initialize(ByVal slot As Integer, ByVal name As String, ByVal atp() As Double, ByVal ati() As Double, ByVal exp() As Double, ByVal gold() As Double, ByVal skill As String, ByVal lvup() As Integer)
+        squadSlot = slot
+        commanderName = name
+        atpRates = atp
+        atiRates = ati
+        expRates = exp
+        goldRates = gold
+        levelCosts = lvup
+        levelIndex = 0
+        experience = 0
         kills = 0
 
-        ' One slot per skill id for the bonus arrays; rating factors multiply, so they start at 1.
-        scoreBonuses = New Double(19) {}
-        weightBonuses = New Double(19) {}
-        costBonuses = New Double(19) {}
-        ratingFactors = New Double(19) {}
-        For i As Integer = 0 To ratingFactors.Length - 1
-            ratingFactors(i) = 1.0
+        ' One slot per skill id for the bonus arrays; ATI factors multiply, so they start at 1.
+        atpBonuses = New Double(19) {}
+        expBonuses = New Double(19) {}
+        goldBonuses = New Double(19) {}
+        atiFactors = New Double(19) {}
+        For i As Integer = 0 To atiFactors.Length - 1
+            atiFactors(i) = 1.0
         Next
         bonusValues = New Integer() {}
 
         '各レベルのスキル
-        nestedValues = New Integer(sequenceValues.Length - 1)() {}
+        nestedValues = New Integer(levelCosts.Length - 1)() {}
         For row As Integer = 0 To nestedValues.Length - 1
             nestedValues(row) = New Integer(19) {}
         Next
@@ -94,7 +94,7 @@ Structure BattleState
     ''' The 20 skill levels of the current level.
     ''' </summary>
     Public Function GetSkillLevels() As Integer()
-        Return nestedValues(index)
+        Return nestedValues(levelIndex)
     End Function
 
     ''' <summary>
@@ -109,22 +109,22 @@ Structure BattleState
     ''' Level number (1 for the first level), or "MAX" when there is no next level.
     ''' </summary>
     Public Function GetLevelText() As String
-        If sequenceValues.Length > (index + 1) Then
-            Return (index + 1).ToString
+        If levelCosts.Length > (levelIndex + 1) Then
+            Return (levelIndex + 1).ToString
         End If
         Return "MAX"
     End Function
 
     ''' <summary>
-    ''' The interval multiplier: the rating factors times the level's ATI rate, the same product
-    ''' GetRating starts from.
+    ''' The interval multiplier: the ATI factors times the level's ATI rate, the same product
+    ''' GetMoveRateBonus starts from.
     ''' </summary>
     Public Function GetIntervalRate() As Double
         Dim product As Double = 1.0
-        For Each value As Double In ratingFactors
+        For Each value As Double In atiFactors
             product *= value
         Next
-        Return product * baseRatings(index)
+        Return product * atiRates(levelIndex)
     End Function
 
     ''' <summary>
@@ -136,55 +136,55 @@ Structure BattleState
     Public Function GainExperience(ByVal amount As Integer) As Boolean
         Dim levelUp As Boolean = False
         kills += amount
-        turnCount += amount
-        Do While sequenceValues.Length > (index + 1) AndAlso turnCount >= sequenceValues(index + 1)
-            turnCount -= sequenceValues(index + 1)
-            index += 1
+        experience += amount
+        Do While levelCosts.Length > (levelIndex + 1) AndAlso experience >= levelCosts(levelIndex + 1)
+            experience -= levelCosts(levelIndex + 1)
+            levelIndex += 1
             levelUp = True
         Loop
         Return levelUp
     End Function
 
     ''' <summary>
-    ''' Deployed in a squad slot (GetLevel 5 to 7).
+    ''' Deployed in a squad slot (GetSquadSlot 5 to 7).
     ''' </summary>
     Public Function IsActive() As Boolean
-        Return level <> 0
+        Return squadSlot <> 0
     End Function
 
     ''' <summary>
-    ''' Puts the commander in squad slot tag (5 to 7); GetLevel then returns it.
+    ''' Puts the commander in the given squad slot (5 to 7); GetSquadSlot then returns it.
     ''' </summary>
-    Public Sub ConsumeItem(ByVal tag As Integer)
-        level = tag
+    Public Sub SetSquadSlot(ByVal slot As Integer)
+        squadSlot = slot
     End Sub
 
     Public Function GetKills() As Integer
         Return kills
     End Function
-    ' レベル取得
-    Public Function GetLevel() As Integer
-        Return level
+    ' 部隊スロット取得
+    Public Function GetSquadSlot() As Integer
+        Return squadSlot
     End Function
-    'レベル表示名取得
+    '指揮官名取得
     Public Function GetName() As String
-        Return levelName
+        Return commanderName
     End Function
     '補正後の基本値取得
-    Public Function GetTotalScore() As Double
+    Public Function GetAtpRate() As Double
         '基本値格納
-        Dim total As Double = baseScores(index)
-        For Each value As Double In scoreBonuses
+        Dim total As Double = atpRates(levelIndex)
+        For Each value As Double In atpBonuses
             total += value
         Next
         Return total
     End Function
     '補正データ追加
-    Public Sub SetScoreBonus(ByVal slot As Integer, ByVal value As Double)
-        scoreBonuses(slot) = value
+    Public Sub SetAtpBonus(ByVal slot As Integer, ByVal value As Double)
+        atpBonuses(slot) = value
     End Sub
-    ' トレードオフ防御力取得
-    Public Function GetRating() As Integer
+    ' MoveUp (スキル13) の加算値取得
+    Public Function GetMoveRateBonus() As Integer
         Dim product As Double = Math.Round(GetIntervalRate(), 9)
         If product <= 0.6 Then
             Dim rating As Integer = Convert.ToInt32(Math.Floor(Math.Round((0.7 - product) / 0.1, 9)))
@@ -195,28 +195,28 @@ Structure BattleState
         Return 0
     End Function
 
-    Public Function GetTotalWeight() As Double
-        Dim total As Double = baseWeights(index)
-        For Each value As Double In weightBonuses
+    Public Function GetExpRate() As Double
+        Dim total As Double = expRates(levelIndex)
+        For Each value As Double In expBonuses
             total += value
         Next
         Return total
     End Function
 
-    Public Sub SetWeightBonus(ByVal slot As Integer, ByVal value As Double)
-        weightBonuses(slot) = value
+    Public Sub SetExpBonus(ByVal slot As Integer, ByVal value As Double)
+        expBonuses(slot) = value
     End Sub
 
-    Public Function GetTotalCost() As Double
-        Dim total As Double = baseCosts(index)
-        For Each value As Double In costBonuses
+    Public Function GetGoldRate() As Double
+        Dim total As Double = goldRates(levelIndex)
+        For Each value As Double In goldBonuses
             total += value
         Next
         Return total
     End Function
 
-    Public Sub SetCostBonus(ByVal slot As Integer, ByVal value As Double)
-        costBonuses(slot) = value
+    Public Sub SetGoldBonus(ByVal slot As Integer, ByVal value As Double)
+        goldBonuses(slot) = value
     End Sub
 
     Public Function GetBonusTotal() As Integer
@@ -227,26 +227,26 @@ Structure BattleState
         Return total
     End Function
 
-    Public Function GetIndex() As Integer
-        Return index
+    Public Function GetLevelIndex() As Integer
+        Return levelIndex
     End Function
 
-    Public Function GetTurnCount() As Integer
-        Return turnCount
+    Public Function GetExperience() As Integer
+        Return experience
     End Function
 
-    Public Function GetNextSequenceValue() As Integer
-        If sequenceValues.Length > (index + 1) Then
-            Return sequenceValues(index + 1)
+    Public Function GetNextLevelCost() As Integer
+        If levelCosts.Length > (levelIndex + 1) Then
+            Return levelCosts(levelIndex + 1)
         Else
             Return 0
         End If
     End Function
 
-    ' スキル必要レベル取得
-    Public Function GetSequenceValue(ByVal position As Integer) As Integer
-        If sequenceValues.Length > position Then
-            Return sequenceValues(position)
+    ' LVUP の値取得
+    Public Function GetLevelCost(ByVal position As Integer) As Integer
+        If levelCosts.Length > position Then
+            Return levelCosts(position)
         Else
             Return 0
         End If

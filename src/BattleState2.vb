@@ -891,10 +891,10 @@ Friend Structure BattleState2
                     If characters(member).IsDeployed() AndAlso characters(member).IsMoving() = False AndAlso characters(member).GetHealth() < characters(member).GetMaxHealth() Then
 
                         ' The heal per member is (max HP / 100 × t + t) ×
-                        ' GetAttackMultiplier() × GetTotalScore(), where t = GetTotal(8). The
+                        ' GetAttackMultiplier() × GetAtpRate(), where t = GetTotal(8). The
                         ' / is floating, so max HP 150 with t 10 and both factors 1 gives 1.5
                         ' × 10 + 10 = 25.
-                        amount = System.Convert.ToInt32((characters(member).GetMaxHealth() / 100 * attacker.GetTotal(8) + attacker.GetTotal(8)) * attacker.GetAttackMultiplier() * state.GetTotalScore())
+                        amount = System.Convert.ToInt32((characters(member).GetMaxHealth() / 100 * attacker.GetTotal(8) + attacker.GetTotal(8)) * attacker.GetAttackMultiplier() * state.GetAtpRate())
                         characters(member).AdjustHealth(amount, attacker.GetTotal(8))
                         ShowHeal(characters(member), amount)
 
@@ -1072,7 +1072,7 @@ Friend Structure BattleState2
                 ' It therefore counts in _hpHealed, not _displayHp.
                 If attacker.CanUseSkill(11) Then
 
-                    Dim drained As Integer = monsters(index).ConsumePendingDamage(Convert.ToInt32(Math.Floor(attacker.GetTotal(11) * state.GetTotalCost())))
+                    Dim drained As Integer = monsters(index).ConsumePendingDamage(Convert.ToInt32(Math.Floor(attacker.GetTotal(11) * state.GetGoldRate())))
 
                     If drained > 0 Then
                         ApplyHeal(drained)
@@ -1081,7 +1081,7 @@ Friend Structure BattleState2
                     End If
                 End If
 
-                ' Skill 12 scales the value by GetTotalCost() after fetching it. A value that
+                ' Skill 12 scales the value by GetGoldRate() after fetching it. A value that
                 ' floors to 0 is dropped.
                 If attacker.CanUseSkill(12) Then
 
@@ -1089,7 +1089,7 @@ Friend Structure BattleState2
 
                     If gained > 0 Then
 
-                        gained = Convert.ToInt32(Math.Floor(gained * state.GetTotalCost()))
+                        gained = Convert.ToInt32(Math.Floor(gained * state.GetGoldRate()))
 
                         If gained > 0 Then
                             ApplyHeal(gained)
@@ -1197,7 +1197,7 @@ Friend Structure BattleState2
 
                     Dim experience As Integer
                     ' CInt rounds halves to even: 2.5 becomes 2 and 3.5 becomes 4.
-                    experience = CInt(monsters(index).GetExperience() * state.GetTotalWeight())
+                    experience = CInt(monsters(index).GetExperience() * state.GetExpRate())
 
                     ' The team gains twice the experience value as action points. This happens
                     ' before any level-up recomputes experience.
@@ -1205,8 +1205,8 @@ Friend Structure BattleState2
 
                     If state.GainExperience(experience) Then
                         ' This is recomputed after a team level-up. If GainExperience changes
-                        ' GetTotalWeight, the attacker's share below uses the new value.
-                        experience = CInt(monsters(index).GetExperience() * state.GetTotalWeight())
+                        ' GetExpRate, the attacker's share below uses the new value.
+                        experience = CInt(monsters(index).GetExperience() * state.GetExpRate())
 
                         ' The result is a comma-separated list: "COMLVUP" for a team level-up,
                         ' plus the DeathEventLine of each defeated monster whose DeathEventLine is 0 or
@@ -1229,7 +1229,7 @@ Friend Structure BattleState2
 
                     ' Drain on defeat goes through RestoreHp, so it counts in _displayHp.
                     ' Action points rise by twice the amount.
-                    drain = CInt(monsters(index).GetReward() * state.GetTotalCost())
+                    drain = CInt(monsters(index).GetReward() * state.GetGoldRate())
                     RestoreHp(drain)
 
                     GainAp(drain * 2)
@@ -1388,13 +1388,13 @@ Friend Structure BattleState2
             tiles(monster.GetColumn(), monster.GetRow()).RemoveOccupant(monster)
 
             Dim experience As Integer
-            experience = CInt(monster.GetExperience() * state.GetTotalWeight())
+            experience = CInt(monster.GetExperience() * state.GetExpRate())
 
             GainAp(experience * 2)
 
             If state.GainExperience(experience) Then
 
-                experience = CInt(monster.GetExperience() * state.GetTotalWeight())
+                experience = CInt(monster.GetExperience() * state.GetExpRate())
 
                 If result.Length > 0 Then
                     result += ","
@@ -1410,7 +1410,7 @@ Friend Structure BattleState2
             End If
 
             Dim drain As Integer
-            drain = CInt(monster.GetReward() * state.GetTotalCost())
+            drain = CInt(monster.GetReward() * state.GetGoldRate())
             RestoreHp(drain)
 
             GainAp(drain * 2)
@@ -1958,7 +1958,7 @@ Friend Structure BattleState2
     End Sub
 
     Public Sub UseItem(ByRef state As BattleState, ByRef value As Integer)
-        state.ConsumeItem(value)
+        state.SetSquadSlot(value)
         ' value names the slot, and only 5–7 are stored by SetSlotValue. _rowsA must have an
         ' entry at _subIndex.
         SetSlotValue(value, _rowsA(_subIndex))
@@ -2087,10 +2087,10 @@ Friend Structure BattleState2
 
         Dim py As New Point(84, 50)
 
-        ' The queue number is state.GetLevel(), which must be one of the queues Initialize set
+        ' The queue number is state.GetSquadSlot(), which must be one of the queues Initialize set
         ' up, because QueueEffect indexes the queue arrays with it.
-        QueueEffect(102, 0, 10, py, New Point(0, 0), state.GetLevel())
-        QueueTextEffect(90, "レベルアップ！", 10, py, New Point(0, -200), state.GetLevel())
+        QueueEffect(102, 0, 10, py, New Point(0, 0), state.GetSquadSlot())
+        QueueTextEffect(90, "レベルアップ！", 10, py, New Point(0, -200), state.GetSquadSlot())
 
     End Sub
 

@@ -388,12 +388,12 @@ Partial Friend Structure Unit
     ''' </summary>
     Public Function ComputeDamage(ByVal state As BattleState) As Integer()
         If _buffLevels(1) > 0 Then
-            _damage = CInt(Math.Floor(_attackPowers(0) * (state.GetTotalScore() - 1 + GetStreakBonus() * (1 - _buffLevels(1) * 0.05))))
+            _damage = CInt(Math.Floor(_attackPowers(0) * (state.GetAtpRate() - 1 + GetStreakBonus() * (1 - _buffLevels(1) * 0.05))))
             If _damage < 0 Then
                 _damage = 0
             End If
         Else
-            _damage = CInt(Math.Floor(_attackPowers(0) * (state.GetTotalScore() - 1 + GetStreakBonus())))
+            _damage = CInt(Math.Floor(_attackPowers(0) * (state.GetAtpRate() - 1 + GetStreakBonus())))
         End If
         Dim result As Integer() = New Integer(2) {}
         For i As Integer = 0 To 2
@@ -647,13 +647,13 @@ Partial Friend Structure Unit
 
     ''' <summary>
     ''' Row 0 is divided by 100 in integer division, then the bonus is added, so 250 gives 2 plus
-    ''' the bonus. Id 13 also adds the rating. GetSkillLevels() must return at least 20 entries.
+    ''' the bonus. Id 13 also adds GetMoveRateBonus. GetSkillLevels() must return at least 20 entries.
     ''' </summary>
     Public Sub RecomputeTotals(ByVal state As BattleState)
         Dim bonuses() As Integer = state.GetSkillLevels()
         For i As Integer = 0 To 19
             If i = 13 Then
-                _totals(i) = CInt(Math.Truncate(_trails(0)(i) \ 100 + bonuses(i) + state.GetRating()))
+                _totals(i) = CInt(Math.Truncate(_trails(0)(i) \ 100 + bonuses(i) + state.GetMoveRateBonus()))
             Else
                 _totals(i) = CInt(Math.Truncate(_trails(0)(i) \ 100 + bonuses(i)))
             End If

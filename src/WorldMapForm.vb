@@ -1327,28 +1327,28 @@ Public Class WorldMapForm
             If commanders(unitNo).GetLevelText().CompareTo("MAX") <> 0 Then
                 TextEffects.DrawText(g, "Lv:" & commanders(unitNo).GetLevelText().PadLeft(3, " "c) & _
                             " EXP:" & _
-                            commanders(unitNo).GetTurnCount().ToString.PadLeft(4, " "c) & "/" & _
-                            commanders(unitNo).GetNextSequenceValue().ToString.PadLeft(4, " "c), textFont, Color.White, baseX + indent, baseY + (lineHeight * line))
+                            commanders(unitNo).GetExperience().ToString.PadLeft(4, " "c) & "/" & _
+                            commanders(unitNo).GetNextLevelCost().ToString.PadLeft(4, " "c), textFont, Color.White, baseX + indent, baseY + (lineHeight * line))
             Else
                 ' "Lv:MAX EXP:" has the same 11 characters as "Lv:nnn EXP:", and padding to 9
                 ' matches the 4 + "/" + 4 of the normal line, so both rows line up.
                 TextEffects.DrawText(g, "Lv:MAX EXP:" & _
-                            commanders(unitNo).GetTurnCount().ToString.PadLeft(9, " "c), textFont, Color.White, baseX + indent, baseY + (lineHeight * line))
+                            commanders(unitNo).GetExperience().ToString.PadLeft(9, " "c), textFont, Color.White, baseX + indent, baseY + (lineHeight * line))
             End If
 
             line += 1
             'ATP / ATI
             TextEffects.DrawText(g, _
-                  "ATP:" & ("x" & Format(commanders(unitNo).GetTotalScore(), "0.0")).ToString.PadLeft(5, " "c) & _
+                  "ATP:" & ("x" & Format(commanders(unitNo).GetAtpRate(), "0.0")).ToString.PadLeft(5, " "c) & _
                   "  " & _
                   "ATI:" & ("x" & commanders(unitNo).GetIntervalRate().ToString("0.0")).PadLeft(5, " "c), _
                   textFont, Color.White, baseX + indent, baseY + (lineHeight * line))
             line += 1
             'EXP / Gold
             TextEffects.DrawText(g, _
-                  "EXP:" & ("x" & Format(commanders(unitNo).GetTotalWeight(), "0.0")).ToString.PadLeft(5, " "c) & _
+                  "EXP:" & ("x" & Format(commanders(unitNo).GetExpRate(), "0.0")).ToString.PadLeft(5, " "c) & _
                   " " & _
-                  goldName & ":" & ("x" & commanders(unitNo).GetTotalCost().ToString("0.0")).PadLeft(5, " "c), _
+                  goldName & ":" & ("x" & commanders(unitNo).GetGoldRate().ToString("0.0")).PadLeft(5, " "c), _
                   textFont, Color.White, baseX + indent, baseY + (lineHeight * line))
             line += 1
 

@@ -55,7 +55,7 @@ Public Class StageLoaderTests
         Assert.Equal(2, Field(Of String())(form, "_pendingLines").Length)
         Assert.Equal(10, ControllerOf(form).GetGauge())
         Assert.Equal(100, ControllerOf(form).GetHp())
-        Assert.Equal(1, Field(Of BattleState())(form, "_activeTemplates")(1).GetLevel() - 5)
+        Assert.Equal(1, Field(Of BattleState())(form, "_activeTemplates")(1).GetSquadSlot() - 5)
 
         StartPlaying()
         SummonSword()
