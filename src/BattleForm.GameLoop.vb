@@ -446,7 +446,7 @@ Partial Public Class BattleForm
                                     Me._controller.PlayHitSound(soundLevel)
 
                                     Me._controller.AdvanceGauge(Me._controller.DefeatCount)
-                                    Me._controller.ShowHpDelta(-Me._controller.DefeatCount)
+                                    Me._controller.ShowGaugeDelta(-Me._controller.DefeatCount)
                                 End If
 
                                 ' At gauge zero the stage ends only when no script is running. If
@@ -473,7 +473,7 @@ Partial Public Class BattleForm
                                     End If
                                     Me._controller.PlayHitSound(soundLevel)
                                     Me._controller.AdvanceGauge(Me._controller.DefeatCount)
-                                    Me._controller.ShowHpDelta(-Me._controller.DefeatCount)
+                                    Me._controller.ShowGaugeDelta(-Me._controller.DefeatCount)
                                 End If
 
                                 If Me._controller.GetGauge() = 0 Then
@@ -502,7 +502,7 @@ Partial Public Class BattleForm
 
                                 Next
                                 If hasReadyUnit = False Then
-                                    If Me._animator._statements Is Nothing AndAlso Me._controller.HasBlockingUnits() Then
+                                    If Me._animator._statements Is Nothing AndAlso Me._controller.AreMessagesFinished() Then
                                         If Not Me._isAutoMode Then
                                             If Me._animator._statements Is Nothing Then
                                                 Me._isInputBlocked = True
@@ -522,8 +522,8 @@ Partial Public Class BattleForm
 
                             Call Me._controller.AdvanceFrame()
 
-                            If Me._controller.IsSoundPending() Then
-                                Me._controller.TickSoundLevel()
+                            If Me._controller.IsShaking() Then
+                                Me._controller.TickShake()
 
                             End If
 
@@ -631,8 +631,8 @@ Partial Public Class BattleForm
                             Me._controller.CompactQueues()
                             Call Me._controller.AdvanceFrame()
 
-                            If Me._controller.IsSoundPending() Then
-                                Me._controller.TickSoundLevel()
+                            If Me._controller.IsShaking() Then
+                                Me._controller.TickShake()
 
                             End If
 
@@ -776,9 +776,9 @@ Partial Public Class BattleForm
                                 End If
                                 Exit Sub
                             Else
-                                If Me._controller.IsWaiting2() Then
+                                If Me._controller.IsClassUpOpen() Then
                                     If Me._controller.GetSubIndex() = -1 Then
-                                        Me._controller.SetWaiting(False)
+                                        Me._controller.SetClassUpOpen(False)
                                     Else
                                         Me._controller.SetSubIndex(-1)
                                     End If
@@ -924,8 +924,8 @@ Partial Public Class BattleForm
                                             For j As Integer = 0 To Me._unitPool.Length - 1
                                                 If Me._unitPool(j).GetNextLevelCost() > 0 Then
                                                     ' A pool unit is listed only when its attack is
-                                                    ' above zero and its index appears in Log.
-                                                    If Me._controller.Log.IndexOf(j) > -1 Then
+                                                    ' above zero and its index appears in AllowedUnits.
+                                                    If Me._controller.AllowedUnits.IndexOf(j) > -1 Then
                                                         candidates.Add(Me._unitPool(j).GetIndex())
                                                     End If
                                                 End If
@@ -989,7 +989,7 @@ Partial Public Class BattleForm
                             ElseIf Me._controller.TestWidgetHit(20, cmdPoint) AndAlso Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())).GetNextLevelCost() <= Me._controller.GetHp() Then
                                 If Me._controller.TryConsumeHp(Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())).GetNextLevelCost()) Then
                                     '行動力を減らして、スロットにユニットを設定
-                                    Me._controller.ShowApDelta(-Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())).GetNextLevelCost())
+                                    Me._controller.ShowHpDelta(-Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())).GetNextLevelCost())
 
                                     ' The sub-phase holds the panel tag (5, 6 or 7) chosen on
                                     ' entry, and it selects which slot's template the unit is
@@ -1017,7 +1017,7 @@ Partial Public Class BattleForm
                                 Me._controller.SetSubIndex(-1)
                             End If
                         Else
-                            If Me._controller.IsWaiting2() Then
+                            If Me._controller.IsClassUpOpen() Then
                                 If Me._controller.GetSubIndex() = -1 Then
                                     If Me._controller.TestWidgetHit(29, cmdPoint) AndAlso Me._controller.GetRowsB().Length >= 1 Then
                                         Me._controller.SetSubIndex(0)
@@ -1033,7 +1033,7 @@ Partial Public Class BattleForm
                                         Me._controller.SetSubIndex(5)
                                     ElseIf Me._controller.TestWidgetHit(21, cmdPoint) Then
                                         'キャンセル
-                                        Me._controller.SetWaiting(False)
+                                        Me._controller.SetClassUpOpen(False)
                                     End If
                                 ElseIf Me._controller.TestWidgetHit(18, cmdPoint) Then
                                     Me._controller.SetSubIndex(Me._controller.GetSubIndex() - 1)
@@ -1042,8 +1042,8 @@ Partial Public Class BattleForm
                                     Me._controller.SetSubIndex(Me._controller.GetSubIndex() + 1)
                                     If Me._controller.GetSubIndex() >= Me._controller.GetRowsB().Length Then Me._controller.SetSubIndex(0)
                                 ElseIf Me._controller.TestWidgetHit(20, cmdPoint) Then
-                                    Me._controller.MoveUnit(Me._cellGrid, Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())), Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCommanderIndex()))
-                                    Me._controller.SetWaiting(False)
+                                    Me._controller.ClassUpUnit(Me._cellGrid, Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())), Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCommanderIndex()))
+                                    Me._controller.SetClassUpOpen(False)
                                 ElseIf Me._controller.TestWidgetHit(21, cmdPoint) Then
                                     Me._controller.SetSubIndex(-1)
                                 End If
@@ -1057,7 +1057,7 @@ Partial Public Class BattleForm
                                             If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).AddExperience(levelUpCost) Then Exit Sub
                                             Me._activeUnits2(Me._controller.GetSelectedIndex()).UpdateState(Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCommanderIndex()), Me._cellGrid)
                                             Me._controller.ShowLevelUpUnit(Me._activeUnits2(Me._controller.GetSelectedIndex()))
-                                            Me._controller.ShowApDelta(-levelUpCost)
+                                            Me._controller.ShowHpDelta(-levelUpCost)
                                             Exit Sub
                                         Else
                                             Me._controller.SetPhase(0)
@@ -1071,7 +1071,7 @@ Partial Public Class BattleForm
                                         If Me._activeUnits2(Me._controller.GetSelectedIndex()).GetLevel() >= 19 Then
                                             Me._controller.SetRowsB(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetTiers())
                                             Me._controller.SetSubIndex(-1)
-                                            Me._controller.SetWaiting(True)
+                                            Me._controller.SetClassUpOpen(True)
                                         End If
                                     End If
                                 End If
@@ -1089,11 +1089,11 @@ Partial Public Class BattleForm
                             If Me._controller.TryConsumeHp(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())).GetLevelCost(0)) Then
                                 Select Case Me._controller.GetSubPhase()
                                     Case 5
-                                        Me._controller.UseItem(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())), 5)
+                                        Me._controller.AssignCommander(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())), 5)
                                     Case 6
-                                        Me._controller.UseItem(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())), 6)
+                                        Me._controller.AssignCommander(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())), 6)
                                     Case 7
-                                        Me._controller.UseItem(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())), 7)
+                                        Me._controller.AssignCommander(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())), 7)
                                 End Select
                                 Me._controller.SetPhase(0)
                                 Exit Sub
@@ -1205,7 +1205,7 @@ Partial Public Class BattleForm
                         Dim candidates As System.Collections.ArrayList = New System.Collections.ArrayList()
                         For i As Integer = 0 To Me._unitPool.Length - 1
                             If Me._unitPool(i).GetNextLevelCost() > 0 Then
-                                If Me._controller.Log.IndexOf(i) > -1 Then
+                                If Me._controller.AllowedUnits.IndexOf(i) > -1 Then
                                     candidates.Add(Me._unitPool(i).GetIndex())
                                 End If
                             End If
@@ -1250,9 +1250,9 @@ Partial Public Class BattleForm
         ' Over the game window the cell under the mouse, mapped as a click maps it, is the hover
         ' cell DrawStage previews; elsewhere there is no preview.
         If tag = 2 Then
-            Me._controller.SetOrigin(New Point(CType(Math.Abs((cmdPoint.X - 16) / 32), Integer), CType(Math.Abs((cmdPoint.Y - 16) / 32), Integer)))
+            Me._controller.SetHoverCell(New Point(CType(Math.Abs((cmdPoint.X - 16) / 32), Integer), CType(Math.Abs((cmdPoint.Y - 16) / 32), Integer)))
         End If
-        Me._controller.SetLocked(tag = 2)
+        Me._controller.SetMouseOverMap(tag = 2)
 
     End Sub
 

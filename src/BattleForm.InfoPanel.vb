@@ -12,9 +12,9 @@ Partial Public Class BattleForm
             Case 1
             Case 2
                 Dim unitId As Integer = _controller.GetSelectedIndex()
-                ' This branch runs for a live unit when IsWaiting2 is false. A dead unit falls to
-                ' the candidate list in summon mode, and IsWaiting2 shows the class-up list.
-                If _activeUnits2(unitId).IsDeployed() = True AndAlso _controller.IsWaiting2() = False Then
+                ' This branch runs for a live unit when IsClassUpOpen is false. A dead unit falls to
+                ' the candidate list in summon mode, and IsClassUpOpen shows the class-up list.
+                If _activeUnits2(unitId).IsDeployed() = True AndAlso _controller.IsClassUpOpen() = False Then
 
                     Dim textBrush As Drawing.SolidBrush
                     Dim textBackBrush As Drawing.SolidBrush
@@ -200,7 +200,7 @@ Partial Public Class BattleForm
                         skillColor = textBrush.Color
                     End If
 
-                    Dim s1() As String = _activeUnits2(unitId).GetSkillNames(_controller.LabelList, _controller.Base36Digits)
+                    Dim s1() As String = _activeUnits2(unitId).GetSkillNames(_controller.SkillLabels, _controller.Base36Digits)
                     If s1.Length > 0 Then
                         Dim s2 As String = ""
                         Dim s3 As String = "SKL:   "
@@ -216,10 +216,10 @@ Partial Public Class BattleForm
                         For j = 0 To s1.Length - 1
                             ' Each skill name goes into exactly one of two strings drawn at the
                             ' same spot: s3 in the skill colour, or s4 in light red when the name
-                            ' contains LabelList(19). The other string gets spaces equal to the
+                            ' contains SkillLabels(19). The other string gets spaces equal to the
                             ' name's Shift-JIS byte count, so full-width characters take two
                             ' columns and both strings keep the same column positions.
-                            If s1(j).IndexOf(_controller.LabelList(19)) > -1 Then
+                            If s1(j).IndexOf(_controller.SkillLabels(19)) > -1 Then
                                 s3 = s3 & "".PadLeft(ShiftJisText.ByteCountShiftJis(s1(j)), " ")
                                 s4 = s4 & s1(j)
                             Else
@@ -271,7 +271,7 @@ Partial Public Class BattleForm
                     textBackBrush.Dispose()
                 Else
                     Dim selectUnitIndexTemp味 As Integer = _controller.GetSelectedIndex()
-                    Dim isClassUp As Boolean = _controller.IsWaiting2()
+                    Dim isClassUp As Boolean = _controller.IsClassUpOpen()
                     Dim baseMaxHp, baseAttack, baseInterval As Integer
                     Dim skillBonus() As Integer
                     ' In class-up mode, candidate figures are shown relative to the selected unit.
@@ -301,7 +301,7 @@ Partial Public Class BattleForm
                         Dim i取消水請求可上限 As Integer = 0
                         Dim height_setu As Integer = Convert.ToInt32(64 / _cursorTile.Width)
                         Dim ax_font As Font = New Drawing.Font("ＭＳ ゴシック", 8, FontStyle.Regular)
-                        If _controller.IsWaiting2() = False Then
+                        If _controller.IsClassUpOpen() = False Then
                             Call TextEffects.DrawText(g, "召喚可能ユニット一覧", ax_font, Color.White, 44, 2)
                             Call _controller.DrawWidget(g, 21, "取消")
 
@@ -332,7 +332,7 @@ Partial Public Class BattleForm
                             Dim skillRow As Integer = 1
                             ' Same two-string skill layout as the unit panel, with 6 px rows
                             ' starting at skillRow 1.
-                            Dim s1() As String = _unitPool(poolIndex).GetSkillNames(_controller.LabelList, _controller.Base36Digits, skillBonus)
+                            Dim s1() As String = _unitPool(poolIndex).GetSkillNames(_controller.SkillLabels, _controller.Base36Digits, skillBonus)
                             If s1.Length > 0 Then
                                 Dim s2 As String = ""
                                 Dim s3 As String = "SKL:   "
@@ -340,7 +340,7 @@ Partial Public Class BattleForm
                                 Dim ct As Integer = 1
                                 Dim j As Integer
                                 For j = 0 To s1.Length - 1
-                                    If s1(j).IndexOf(_controller.LabelList(19)) > -1 Then
+                                    If s1(j).IndexOf(_controller.SkillLabels(19)) > -1 Then
                                         s3 = s3 & "".PadLeft(ShiftJisText.ByteCountShiftJis(s1(j)), " ")
                                         s4 = s4 & s1(j)
                                     Else
@@ -366,7 +366,7 @@ Partial Public Class BattleForm
                                 Next
                             End If
                             ''skill End
-                            If _controller.IsWaiting2() = False Then Call TextEffects.DrawText(g, "Cost:" & _unitPool(poolIndex).GetNextLevelCost().ToString.PadLeft(4) & " " & _pathKey, ax_font, Color.White, cellX + 0, cellY + 40)
+                            If _controller.IsClassUpOpen() = False Then Call TextEffects.DrawText(g, "Cost:" & _unitPool(poolIndex).GetNextLevelCost().ToString.PadLeft(4) & " " & _pathKey, ax_font, Color.White, cellX + 0, cellY + 40)
                             rc += 1
                             If rc Mod 3 = 0 Then wc += 1
                         Next
@@ -385,7 +385,7 @@ Partial Public Class BattleForm
                             Call _controller.DrawWidget(g, 18, "前")
                             Call _controller.DrawWidget(g, 19, "次")
                         End If
-                        If _controller.IsWaiting2() = False Then
+                        If _controller.IsClassUpOpen() = False Then
                             ' The summon button appears only when the cost is no more than
                             ' _controller.GetHp(). The class-up confirm button is always shown.
                             If _unitPool(poolIndex).GetNextLevelCost() <= _controller.GetHp() Then Call _controller.DrawWidget(g, 20, "召喚")
@@ -438,7 +438,7 @@ Partial Public Class BattleForm
 
                         ' Same skill layout, with the prefix moved to "   SKL:" and the rows drawn
                         ' 18 px left of the value column.
-                        Dim s1() As String = _unitPool(poolIndex).GetSkillNames(_controller.LabelList, _controller.Base36Digits, skillBonus)
+                        Dim s1() As String = _unitPool(poolIndex).GetSkillNames(_controller.SkillLabels, _controller.Base36Digits, skillBonus)
                         If s1.Length > 0 Then
                             Dim s2 As String = ""
                             Dim s3 As String = "   SKL:"
@@ -446,7 +446,7 @@ Partial Public Class BattleForm
                             Dim ct As Integer = 1
                             Dim j As Integer
                             For j = 0 To s1.Length - 1
-                                If s1(j).IndexOf(_controller.LabelList(19)) > -1 Then
+                                If s1(j).IndexOf(_controller.SkillLabels(19)) > -1 Then
                                     s3 = s3 & "".PadLeft(ShiftJisText.ByteCountShiftJis(s1(j)), " ")
                                     s4 = s4 & s1(j)
                                 Else
@@ -472,7 +472,7 @@ Partial Public Class BattleForm
                             Next
                         End If
 
-                        If _controller.IsWaiting2() = False Then
+                        If _controller.IsClassUpOpen() = False Then
                             ax_font = New Drawing.Font("ＭＳ ゴシック", 10, FontStyle.Bold)
                             ' The cost is placed 15 px above button 20, so it follows that
                             ' button's position.

@@ -116,7 +116,7 @@ Partial Public Class BattleForm
         ' The shake offset is applied only while redrawing and shaking, and only when
         ' animating or when input is not blocked. A paused frame draws the background
         ' unshifted.
-        If _isRedrawing AndAlso _controller.IsSoundPending() Then
+        If _isRedrawing AndAlso _controller.IsShaking() Then
             If _isAnimating OrElse Not _isInputBlocked Then
                 TextEffects.DrawTexture(g, _spawnTiles(_currentLevel), _controller.GetShakeOffset())
             Else
@@ -134,7 +134,7 @@ Partial Public Class BattleForm
 
             markerFont = New Font("ＭＳ ゴシック", 10, FontStyle.Bold)
 
-            For Each marker As StatusCode In _controller.Effects
+            For Each marker As StatusCode In _controller.Markers
 
                 If Not marker.Tertiary = 0 AndAlso Not marker.Tertiary = 4 Then
                     If marker.Tertiary = 1 Then
@@ -592,18 +592,18 @@ Partial Public Class BattleForm
 
         End If
 
-        If _controller.IsLocked2() Then
+        If _controller.IsMouseOverMap() Then
             dragBrush = New SolidBrush(Color.FromArgb(_cursorX, GameSettings.HighlightColor))
             If _controller.GetPhase() = 2 Then
                 dragUnitId = _controller.GetSelectedIndex()
                 If _activeUnits2(dragUnitId).IsDeployed() Then
                     ' The hover cell counts if it is revealed, or if it has terrain 6 owned by
                     ' the dragged unit. It must also be unlocked or locked by the selected
-                    ' unit. GetOrigin must lie inside _cellGrid.
-                    If _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).Placeable OrElse (_cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).GetTerrain() = 6 AndAlso _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).GetSourceId() = dragUnitId) Then
-                        If Not _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).IsLocked() OrElse _cellGrid(_controller.GetOrigin().X, _controller.GetOrigin().Y).GetSourceId() = _controller.GetSelectedIndex() Then
-                            TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetOrigin().X * 32 + 5, _controller.GetOrigin().Y * 32 + 5, 22, 22))
-                            For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_controller.GetOrigin(), _cellGrid)
+                    ' unit. GetHoverCell must lie inside _cellGrid.
+                    If _cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).Placeable OrElse (_cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).GetTerrain() = 6 AndAlso _cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).GetSourceId() = dragUnitId) Then
+                        If Not _cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).IsLocked() OrElse _cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).GetSourceId() = _controller.GetSelectedIndex() Then
+                            TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetHoverCell().X * 32 + 5, _controller.GetHoverCell().Y * 32 + 5, 22, 22))
+                            For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_controller.GetHoverCell(), _cellGrid)
                                 TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
                             Next cell
                             ' Skips the fallback below, which would otherwise draw move cells
@@ -613,7 +613,7 @@ Partial Public Class BattleForm
                     End If
                     ' When the hover cell is refused, the preview falls back to the unit's
                     ' current cell.
-                    TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetOrigin().X * 32 + 5, _controller.GetOrigin().Y * 32 + 5, 22, 22))
+                    TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetHoverCell().X * 32 + 5, _controller.GetHoverCell().Y * 32 + 5, 22, 22))
                     For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_activeUnits2(dragUnitId).GetPosition(), _cellGrid)
                         TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
                     Next cell
@@ -625,14 +625,14 @@ fin:
                 dragEnemyId = _controller.GetSelectedIndex()
                 ' Enemies show a drag preview only while alive and with moves left.
                 If _activeUnits(dragEnemyId).IsAlive() AndAlso _activeUnits(dragEnemyId).GetAttackRange() > 0 Then
-                    TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetOrigin().X * 32 + 5, _controller.GetOrigin().Y * 32 + 5, 22, 22))
+                    TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetHoverCell().X * 32 + 5, _controller.GetHoverCell().Y * 32 + 5, 22, 22))
                     For Each cell As Point In _activeUnits(dragEnemyId).GetNearbyTiles()
                         TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
                     Next cell
                 End If
 
             Else
-                TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetOrigin().X * 32 + 5, _controller.GetOrigin().Y * 32 + 5, 22, 22))
+                TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetHoverCell().X * 32 + 5, _controller.GetHoverCell().Y * 32 + 5, 22, 22))
             End If
 
         Else
@@ -706,7 +706,7 @@ fin:
 
                 If _fadeLevel <= 127 Then
                     overlayFont = New Font("ＭＳ ゴシック", 10, FontStyle.Bold)
-                    For Each overlayMarker As StatusCode In _controller.Effects
+                    For Each overlayMarker As StatusCode In _controller.Markers
                         If overlayMarker.Tertiary <> 0 Then
                             If overlayMarker.Tertiary = 4 Then
                                 TextEffects.DrawTwoToneOutlinedText(g, "護衛", overlayFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), overlayMarker.Primary * 32 - 1, overlayMarker.Secondary * 32 + 1)
@@ -858,7 +858,7 @@ fin:
                     TextEffects.DrawText(g, "　" & _helpText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_helpText), " "c) & "＋" & StrConv((totalKills * 2).ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
 
                     row += 1
-                    TextEffects.DrawText(g, "　" & _nameInput & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_nameInput), " "c) & "＋" & StrConv((_controller.GetDisplayHp() * 2).ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    TextEffects.DrawText(g, "　" & _nameInput & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_nameInput), " "c) & "＋" & StrConv((_controller.GetHpRestored() * 2).ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
 
                     If _isDebugMode Then
                         row += 1
@@ -885,14 +885,14 @@ fin:
                     End If
 
                     row += 1
-                    TextEffects.DrawText(g, "　" & _footerText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_footerText), " "c) & "＝" & StrConv(_controller.GetApSpent().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    TextEffects.DrawText(g, "　" & _footerText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_footerText), " "c) & "＝" & StrConv(_controller.GetApGained().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
                     row += 1
                     ' The combo multiplier is shown only with no penalty and a positive score;
                     ' otherwise the penalty is shown.
-                    If _controller.GetDamageDealt() = 0 AndAlso _controller.GetAp() > 0 Then
+                    If _controller.GetApLost() = 0 AndAlso _controller.GetAp() > 0 Then
                         TextEffects.DrawText(g, "　" & _goldText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_goldText), " "c) & "×" & StrConv(_comboRate.ToString().PadLeft(12, " "c), VbStrConv.Wide) & "倍", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
                     Else
-                        TextEffects.DrawText(g, "　" & _scoreText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_scoreText), " "c) & "－" & StrConv(_controller.GetDamageDealt().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                        TextEffects.DrawText(g, "　" & _scoreText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_scoreText), " "c) & "－" & StrConv(_controller.GetApLost().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
                     End If
 
                     ' The row advances even when the multiplier line is hidden, so the total

@@ -40,17 +40,17 @@ Partial Public Class BattleForm
         Me._controller.SetPhase(0)
         Me._controller.SetTarget(New Point(0, 0), 1)
         Me._controller.ShakeStrength = 0
-        Me._controller.Effects = New StatusCode() {}
-        Me._controller.Log = New ArrayList
+        Me._controller.Markers = New StatusCode() {}
+        Me._controller.AllowedUnits = New ArrayList
 
         ' All twenty unit skill labels: the world map's keys and defaults, plus 1, 18 and 19.
         Dim skillKeys() As String = {"SkillArea", "SkillPierce", "SkillPower", "SkillChase", "SkillPoison", "SkillCurse", "SkillSlow", "SkillSeal", "SkillCure", "SkillParry", _
                                      "SkillGuard", "SkillTrade", "SkillSteal", "SkillMoveUp", "SkillATP", "SkillATI", "SkillEXP", "SkillGold", "SkillTrain", "SkillFrail"}
         Dim skillNames() As String = {"範囲", "貫通", "溜撃", "連撃", "毒化", "浄化", "鈍化", "封魔", "治癒", "受流", _
                                       "防御", "商人", "根刮", "移動", "攻UP", "速UP", "経UP", "金UP", "鍛錬", "虚弱"}
-        Me._controller.LabelList = New String(19) {}
+        Me._controller.SkillLabels = New String(19) {}
         For i As Integer = 0 To 19
-            Me._controller.LabelList(i) = RecordCache.GetValue("ItemName", skillKeys(i), skillNames(i), worldMapFile)
+            Me._controller.SkillLabels(i) = RecordCache.GetValue("ItemName", skillKeys(i), skillNames(i), worldMapFile)
         Next
         Me._pathKey = RecordCache.GetValue("ItemName", "StatusGold", "Gold", worldMapFile)
 
@@ -128,7 +128,7 @@ Partial Public Class BattleForm
         For Each marker As String In Split(RecordCache.GetValue("StageInfo", "Marker", "", stageFile), "/")
             Dim values() As Integer = Me.ToIntegers(marker)
             If values.Length = 3 Then
-                Me._controller.AddEffect(values(0), values(1), values(2))
+                Me._controller.AddMarker(values(0), values(1), values(2))
             End If
         Next
 
@@ -146,7 +146,7 @@ Partial Public Class BattleForm
 
         ' The pool units this stage allows.
         For Each unitNo As Integer In Me.ToIntegers(RecordCache.GetValue("StageInfo", "UnitList", "", stageFile))
-            Me._controller.Log.Add(unitNo)
+            Me._controller.AllowedUnits.Add(unitNo)
         Next
 
         '================================================================================

@@ -220,7 +220,7 @@ Partial Public Class BattleForm
                         ' equal to its max HP.
                         If _cellGrid(Masu.X, Masu.Y).GetTerrain = 5 AndAlso Not _activeUnits(i).HasExtraTurn Then
                             If _activeUnits(i).GetBaseDamage > 0 Then
-                                If _controller.FindEffect(Masu.X, Masu.Y).Tertiary <> 0 Then
+                                If _controller.FindMarker(Masu.X, Masu.Y).Tertiary <> 0 Then
                                     ' Damage here only sets the hit sound: 2 plus 2 per defence
                                     ' point, capped at 30. For example, defence 5 gives 12, and
                                     ' defence 14 or more gives 30.
@@ -233,7 +233,7 @@ Partial Public Class BattleForm
                                     ' The gauge and the HP display are fed the defence value, not
                                     ' Damage.
                                     _controller.AdvanceGauge(_activeUnits(i).GetBaseDamage)
-                                    _controller.ShowHpDelta(-_activeUnits(i).GetBaseDamage)
+                                    _controller.ShowGaugeDelta(-_activeUnits(i).GetBaseDamage)
                                 End If
                             End If
                             _activeUnits(i).TakeFlatDamage(_activeUnits(i).GetMaxHp)

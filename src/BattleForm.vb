@@ -105,9 +105,9 @@ Partial Public Class BattleForm
             Else
                 _controller.GainAp(Math.Floor(_controller.GetGauge / _controller.GetGaugeMax * 100) * 500)
             End If
-            ' When GetDamageDealt is 0, the whole running total, HP and gauge bonuses included, is
+            ' When GetApLost is 0, the whole running total, HP and gauge bonuses included, is
             ' multiplied by 1.5 and floored.
-            If _controller.GetDamageDealt = 0 Then
+            If _controller.GetApLost = 0 Then
                 _comboRate = 1.5
                 _controller.SetAp(Math.Floor(_controller.GetAp * _comboRate))
             Else

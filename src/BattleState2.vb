@@ -18,7 +18,7 @@ Friend Structure BattleState2
 
     Private _soundEnabled As Boolean
 
-    Friend LabelList() As String
+    Friend SkillLabels() As String
 
     ''' <summary>
     ''' 元の配置時の位置グリッド座標
@@ -32,7 +32,7 @@ Friend Structure BattleState2
     ''' <remarks></remarks>
     Friend Anchor As Point
 
-    Friend Effects() As StatusCode
+    Friend Markers() As StatusCode
 
     ''' <summary>
     ''' チームの現在の生命力
@@ -46,7 +46,7 @@ Friend Structure BattleState2
     ''' <remarks></remarks>
     Private _maxHp As Integer
 
-    Private _displayHp As Integer
+    Private _hpRestored As Integer
 
     Private _hpSpent As Integer
 
@@ -60,7 +60,7 @@ Friend Structure BattleState2
 
     Private _apGained As Integer
 
-    Private _damageDealt As Integer
+    Private _apLost As Integer
 
     ''' <summary>
     ''' 武器MPの現在数値
@@ -80,19 +80,19 @@ Friend Structure BattleState2
     Private _selectedIndex As Integer
     Private _subPhase As Integer
     Private _subIndex As Integer
-    Private _waiting As Boolean
+    Private _classUpOpen As Boolean
 
     Private _rowsA() As Integer
 
     Private _rowsB() As Integer
 
-    Public Log As ArrayList
+    Public AllowedUnits As ArrayList
 
     Public SlotIndices() As Integer
 
     Public SlotPositions() As Point
-    Private _locked2 As Boolean
-    Private _origin As Point
+    Private _mouseOverMap As Boolean
+    Private _hoverCell As Point
     Private _targetPosition As Point
     Private _targetValue As Integer
 
@@ -167,7 +167,7 @@ Friend Structure BattleState2
             ' resets the team stats and clears the slots. The branch depends on whether
             ' _effectSlots exists, not on its size, and the queue bounds are kept.
             If _effectSlots Is Nothing Then
-                ReDim Effects(-1)
+                ReDim Markers(-1)
                 ReDim _effectSlots(299)
                 For i As Integer = 0 To _effectSlots.Length - 1
                     With _effectSlots(i)
@@ -222,7 +222,7 @@ Friend Structure BattleState2
                 ReDim SlotIndices(14)
                 ReDim SlotPositions(14)
 
-                Log = New ArrayList
+                AllowedUnits = New ArrayList
 
             Else
                 _hp = _maxHp
@@ -230,11 +230,11 @@ Friend Structure BattleState2
                 _gauge = _gaugeMax
 
                 _ap = 0
-                _displayHp = 0
+                _hpRestored = 0
                 _hpSpent = 0
                 _hpHealed = 0
                 _apGained = 0
-                _damageDealt = 0
+                _apLost = 0
 
                 _counter = CounterReset
 
@@ -246,7 +246,7 @@ Friend Structure BattleState2
                 _subIndex = 0
                 _subPhase = 0
 
-                _waiting = False
+                _classUpOpen = False
                 For i As Integer = 0 To _effectSlots.Length - 1
                     _effectSlots(i).Clear()
                 Next i
@@ -658,7 +658,7 @@ Friend Structure BattleState2
     ''' </summary>
     ''' <returns></returns>
     ''' <remarks></remarks>
-    Friend Function AreAllUnitsInactive() As Boolean
+    Friend Function AreAllEffectsFinished() As Boolean
         ' Checks every slot, not just the part of each range below its _queueEnd.
         For gx As Integer = 0 To _effectSlots.Length - 1
             If _effectSlots(gx).IsValid() Then
@@ -671,7 +671,7 @@ Friend Structure BattleState2
     ''' <summary>
     ''' True unless a live slot holds id 990, 991 or 992; other live effects do not count.
     ''' </summary>
-    Friend Function HasBlockingUnits() As Boolean
+    Friend Function AreMessagesFinished() As Boolean
         For gx As Integer = 0 To _effectSlots.Length - 1
             If _effectSlots(gx).IsValid() Then
                 If _effectSlots(gx).GetIndex() = 990 OrElse _effectSlots(gx).GetIndex() = 991 OrElse _effectSlots(gx).GetIndex() = 992 Then
@@ -683,11 +683,11 @@ Friend Structure BattleState2
     End Function
 
     ''' <summary>
-    ''' 回復エフェクト
+    ''' 拠点ゲージの増減エフェクト
     ''' </summary>
-    ''' <param name="amount">回復量</param>
+    ''' <param name="amount">増減量</param>
     ''' <remarks></remarks>
-    Friend Sub ShowHpDelta(ByVal amount As Integer)
+    Friend Sub ShowGaugeDelta(ByVal amount As Integer)
         If amount > 0 Then
 
             ' Right-aligned in 3 characters, so 7 becomes "＋   7"; larger numbers simply run
@@ -702,14 +702,14 @@ Friend Structure BattleState2
     End Sub
 
     ''' <summary>
-    ''' 回復エフェクト
+    ''' HP の増減エフェクト
     ''' </summary>
-    ''' <param name="amount">回復量</param>
+    ''' <param name="amount">増減量</param>
     ''' <remarks></remarks>
-    Friend Sub ShowApDelta(ByVal amount As Integer)
+    Friend Sub ShowHpDelta(ByVal amount As Integer)
         If amount > 0 Then
 
-            ' Padded to 7 characters at X 174, so AP changes line up further to the right.
+            ' Padded to 7 characters at X 174, so HP changes line up further to the right.
             QueueTextEffect(91, "＋ " + amount.ToString().PadLeft(7, " "c), 10, New Point(174, 5), New Point(0, -100), 4)
 
         ElseIf amount < 0 Then
@@ -820,7 +820,7 @@ Friend Structure BattleState2
             End If
         End If
 
-        Dim defeated As Boolean
+        Dim attackerDefeated As Boolean
         Dim result As String
         Dim damages() As Integer
         Dim hitList As System.Collections.ArrayList
@@ -960,7 +960,7 @@ Friend Structure BattleState2
             attacker.SetTimer(0)
         End If
 
-        defeated = False
+        attackerDefeated = False
         If attacker.CanUseSkill(3) Then
             damages = attacker.GetCounters()
         Else
@@ -1031,7 +1031,7 @@ Friend Structure BattleState2
                     _soundEnabled = True
                 End If
 
-                Dim reflected As Boolean = False
+                Dim monsterDefeated As Boolean = False
 
                 Dim offset As Point = New Point((monsters(index).GetAimPoint().X * 100) - (attacker.GetPosX() * 32 + 16), (monsters(index).GetAimPoint().Y * 100) - (attacker.GetPosY() * 32 + 16))
 
@@ -1042,7 +1042,7 @@ Friend Structure BattleState2
                 ' When TakeDamage returns True the monster goes down the defeat branch below.
                 ' A False result with ReflectedDamage above 0 sends damage back to the
                 ' attacker instead.
-                reflected = monsters(index).TakeDamage(damages, attacker.GetPosition())
+                monsterDefeated = monsters(index).TakeDamage(damages, attacker.GetPosition())
 
                 If attacker.GetKind() = 0 Then
                     If attacker.CanUseSkill(0) Then
@@ -1069,7 +1069,7 @@ Friend Structure BattleState2
                 End If
 
                 ' For skill 11, the amount from ConsumePendingDamage is added with ApplyHeal.
-                ' It therefore counts in _hpHealed, not _displayHp.
+                ' It therefore counts in _hpHealed, not _hpRestored.
                 If attacker.CanUseSkill(11) Then
 
                     Dim drained As Integer = monsters(index).ConsumePendingDamage(Convert.ToInt32(Math.Floor(attacker.GetTotal(11) * state.GetGoldRate())))
@@ -1077,7 +1077,7 @@ Friend Structure BattleState2
                     If drained > 0 Then
                         ApplyHeal(drained)
                         QueueEffect(113, 0, 8, monsters(index).GetAimPoint(), New Point(0, 0), 2)
-                        ShowApDelta(drained)
+                        ShowHpDelta(drained)
                     End If
                 End If
 
@@ -1094,7 +1094,7 @@ Friend Structure BattleState2
                         If gained > 0 Then
                             ApplyHeal(gained)
                             QueueEffect(112, 0, 8, monsters(index).GetAimPoint(), New Point(0, 0), 2)
-                            ShowApDelta(gained)
+                            ShowHpDelta(gained)
                         End If
                     End If
                 End If
@@ -1156,7 +1156,7 @@ Friend Structure BattleState2
 
                 If attacker.GetAttackPower() > 0 Then
 
-                    If monsters(index).ReflectedDamage > 0 And reflected = False Then
+                    If monsters(index).ReflectedDamage > 0 And monsterDefeated = False Then
                         QueueTextEffect(90, "反射！", 10, monsters(index).GetAimPoint(), New Point(0, -500), 2)
                     End If
 
@@ -1175,7 +1175,7 @@ Friend Structure BattleState2
 
                 End If
 
-                If reflected Then
+                If monsterDefeated Then
                     ' The defeated monster is about to leave its tile, so a phase-3 selection
                     ' pointing at it is cleared.
                     If _phase = 3 AndAlso _selectedIndex = index Then
@@ -1216,7 +1216,7 @@ Friend Structure BattleState2
                         End If
                         result += "COMLVUP"
 
-                        ShowLevelUpItem(state)
+                        ShowCommanderLevelUp(state)
                     End If
 
                     If attacker.AddExperience(experience) Then
@@ -1227,14 +1227,14 @@ Friend Structure BattleState2
                     'ドレイン
                     Dim drain As Integer
 
-                    ' Drain on defeat goes through RestoreHp, so it counts in _displayHp.
+                    ' Drain on defeat goes through RestoreHp, so it counts in _hpRestored.
                     ' Action points rise by twice the amount.
                     drain = CInt(monsters(index).GetReward() * state.GetGoldRate())
                     RestoreHp(drain)
 
                     GainAp(drain * 2)
 
-                    ShowApDelta(drain)
+                    ShowHpDelta(drain)
 
                     If monsters(index).DeathEventLine >= 0 Then
                         If result.Length > 0 Then
@@ -1293,8 +1293,8 @@ Friend Structure BattleState2
                     If attacker.GetHealth() > 0 Then
                         attacker.ReceiveDamage(monsters(index).ReflectedDamage, 0)
 
-                        If attacker.GetHealth() <= 0 AndAlso defeated = False Then
-                            defeated = True
+                        If attacker.GetHealth() <= 0 AndAlso attackerDefeated = False Then
+                            attackerDefeated = True
                             DefeatCount += 1
                         End If
                     End If
@@ -1401,7 +1401,7 @@ Friend Structure BattleState2
                 End If
                 result += "COMLVUP"
 
-                ShowLevelUpItem(state)
+                ShowCommanderLevelUp(state)
             End If
 
             If attacker.AddExperience(experience) Then
@@ -1415,7 +1415,7 @@ Friend Structure BattleState2
 
             GainAp(drain * 2)
 
-            ShowApDelta(drain)
+            ShowHpDelta(drain)
 
             If monster.DeathEventLine >= 0 Then
                 If result.Length > 0 Then
@@ -1528,39 +1528,39 @@ Friend Structure BattleState2
     ''' 座標の配列にデータ追加
     ''' </summary>
     ''' <remarks></remarks>
-    Public Sub AddEffect(ByVal primary As Integer, ByVal secondary As Integer, ByVal tertiary As Integer)
-        ' Grows Effects by one, copying it each time. Effects must already exist; Initialize
+    Public Sub AddMarker(ByVal primary As Integer, ByVal secondary As Integer, ByVal tertiary As Integer)
+        ' Grows Markers by one, copying it each time. Markers must already exist; Initialize
         ' with kind 2 sets it to an empty array.
-        Dim count As Integer = Effects.Length
+        Dim count As Integer = Markers.Length
 
-        ReDim Preserve Effects(count)
+        ReDim Preserve Markers(count)
 
-        Effects(count).Primary = primary
-        Effects(count).Secondary = secondary
-        Effects(count).Tertiary = tertiary
+        Markers(count).Primary = primary
+        Markers(count).Secondary = secondary
+        Markers(count).Tertiary = tertiary
     End Sub
 
     ''' <summary>
     ''' A point is stored as Primary = X and Secondary = Y, with Tertiary 1.
     ''' </summary>
-    Public Sub AddEffect(ByVal point As Point)
-        Dim count As Integer = Effects.Length
+    Public Sub AddMarker(ByVal point As Point)
+        Dim count As Integer = Markers.Length
 
-        ReDim Preserve Effects(count)
+        ReDim Preserve Markers(count)
 
-        Effects(count).Primary = point.X
-        Effects(count).Secondary = point.Y
-        Effects(count).Tertiary = 1
+        Markers(count).Primary = point.X
+        Markers(count).Secondary = point.Y
+        Markers(count).Tertiary = 1
     End Sub
 
     ''' <summary>
     ''' Returns the first match. With no match it returns Primary and Secondary -1 and Tertiary
     ''' 0, so callers test Primary for -1.
     ''' </summary>
-    Public Function FindEffect(ByVal primary As Integer, ByVal secondary As Integer) As StatusCode
+    Public Function FindMarker(ByVal primary As Integer, ByVal secondary As Integer) As StatusCode
         Dim notFound As StatusCode
 
-        For Each item As StatusCode In Effects
+        For Each item As StatusCode In Markers
             If item.Primary = primary AndAlso item.Secondary = secondary Then
                 Return item
             End If
@@ -1593,10 +1593,10 @@ Friend Structure BattleState2
     ''' <param name="value"></param>
     ''' <remarks></remarks>
     Public Sub RestoreHp(ByVal value As Integer)
-        ' Counts in _displayHp, the restored term of the IsHpConsistent equation; ApplyHeal
+        ' Counts in _hpRestored, the restored term of the IsHpConsistent equation; ApplyHeal
         ' counts in _hpHealed instead.
         _hp += value
-        _displayHp += value
+        _hpRestored += value
     End Sub
 
     Public Sub ApplyHeal(ByVal value As Integer)
@@ -1607,9 +1607,9 @@ Friend Structure BattleState2
     End Sub
 
     Public Function IsHpConsistent() As Boolean
-        ' Holds when every change went through the HP methods: _hp = _displayHp + _hpHealed -
+        ' Holds when every change went through the HP methods: _hp = _hpRestored + _hpHealed -
         ' _hpSpent + _maxHp. Max 100 with 30 spent, 10 healed and 5 restored gives 85.
-        If _hp = _displayHp + _hpHealed - _hpSpent + _maxHp Then
+        If _hp = _hpRestored + _hpHealed - _hpSpent + _maxHp Then
             Return True
         End If
         Return False
@@ -1618,7 +1618,7 @@ Friend Structure BattleState2
     Public Function DescribeStatus(ByVal experience As Integer) As String
         ' With the numbers above, 40 AP gained, 12 dealt, gauge 300 of 500 and experience 7,
         ' this gives "G:85:5+10-30+100,AS:40,DP:12,Lf:300/500,Exp:7".
-        Return "G:" + _hp.ToString + ":" + _displayHp.ToString + "+" + _hpHealed.ToString + "-" + _hpSpent.ToString + "+" + _maxHp.ToString + ",AS:" + _apGained.ToString + ",DP:" + _damageDealt.ToString + ",Lf:" + _gauge.ToString + "/" + _gaugeMax.ToString + ",Exp:" + experience.ToString
+        Return "G:" + _hp.ToString + ":" + _hpRestored.ToString + "+" + _hpHealed.ToString + "-" + _hpSpent.ToString + "+" + _maxHp.ToString + ",AS:" + _apGained.ToString + ",DP:" + _apLost.ToString + ",Lf:" + _gauge.ToString + "/" + _gaugeMax.ToString + ",Exp:" + experience.ToString
 
     End Function
 
@@ -1666,17 +1666,17 @@ Friend Structure BattleState2
         Return _ap
     End Function
 
-    Public Function GetApSpent() As Integer
+    Public Function GetApGained() As Integer
         ' Returns the running total added through GainAp.
         Return _apGained
     End Function
 
-    Public Function GetDamageDealt() As Integer
-        Return _damageDealt
+    Public Function GetApLost() As Integer
+        Return _apLost
     End Function
 
-    Public Function GetDisplayHp() As Integer
-        Return _displayHp
+    Public Function GetHpRestored() As Integer
+        Return _hpRestored
     End Function
 
     Public Sub SetGauge(ByVal value As Integer)
@@ -1705,7 +1705,7 @@ Friend Structure BattleState2
             amount = _ap
         End If
 
-        _damageDealt += amount
+        _apLost += amount
         _ap -= amount
 
         ' Returns True once the gauge is used up; the gauge is clamped at 0 and never left
@@ -1756,7 +1756,7 @@ Friend Structure BattleState2
             _subPhase = 0
 
             'フラグを消す
-            _waiting = False
+            _classUpOpen = False
         End If
 
     End Sub
@@ -1791,20 +1791,20 @@ Friend Structure BattleState2
         Return _subIndex
     End Function
 
-    Public Sub SetWaiting(ByVal value As Boolean)
-        _waiting = value
+    Public Sub SetClassUpOpen(ByVal value As Boolean)
+        _classUpOpen = value
     End Sub
 
-    Public Function IsWaiting2() As Boolean
-        Return _waiting
+    Public Function IsClassUpOpen() As Boolean
+        Return _classUpOpen
     End Function
 
-    Public Function IsLocked2() As Boolean
-        Return _locked2
+    Public Function IsMouseOverMap() As Boolean
+        Return _mouseOverMap
     End Function
 
-    Public Sub SetLocked(ByVal value As Boolean)
-        _locked2 = value
+    Public Sub SetMouseOverMap(ByVal value As Boolean)
+        _mouseOverMap = value
     End Sub
 
     Public Sub SetTarget(ByVal position As Point, ByVal value As Integer)
@@ -1815,13 +1815,13 @@ Friend Structure BattleState2
 
     End Sub
 
-    Public Function GetOrigin() As Point
-        Return _origin
+    Public Function GetHoverCell() As Point
+        Return _hoverCell
     End Function
 
     ''' <summary>The map cell under the mouse, which the battle's hover preview draws.</summary>
-    Public Sub SetOrigin(ByVal cell As Point)
-        _origin = cell
+    Public Sub SetHoverCell(ByVal cell As Point)
+        _hoverCell = cell
     End Sub
 
     Public Function GetTargetPosition() As Point
@@ -1926,18 +1926,18 @@ Friend Structure BattleState2
 
     End Function
 
-    Public Sub MoveUnit(ByRef tiles As Tile2(,), ByRef unit As Unit, ByVal target As Unit, ByRef state As BattleState)
+    Public Sub ClassUpUnit(ByRef tiles As Tile2(,), ByRef unit As Unit, ByVal newClass As Unit, ByRef state As BattleState)
 
-        ' The step value is read before ChangeClass so the experience below uses the value from
-        ' before the move.
-        Dim stepValue As Integer = unit.GetExperience()
+        ' The experience is read before ChangeClass so the amount added below is the one from
+        ' before the class change.
+        Dim experience As Integer = unit.GetExperience()
 
-        '元座標から目的座標へ
-        unit.ChangeClass(target)
+        'クラスチェンジ
+        unit.ChangeClass(newClass)
 
         ShowClassUp(unit)
 
-        If unit.AddExperience(stepValue) Then
+        If unit.AddExperience(experience) Then
             unit.UpdateState(state, tiles)
 
             ShowLevelUpUnit(unit)
@@ -1957,11 +1957,11 @@ Friend Structure BattleState2
         End If
     End Sub
 
-    Public Sub UseItem(ByRef state As BattleState, ByRef value As Integer)
-        state.SetSquadSlot(value)
-        ' value names the slot, and only 5–7 are stored by SetSlotValue. _rowsA must have an
+    Public Sub AssignCommander(ByRef state As BattleState, ByRef slot As Integer)
+        state.SetSquadSlot(slot)
+        ' Only slots 5–7 are stored by SetSlotValue. _rowsA must have an
         ' entry at _subIndex.
-        SetSlotValue(value, _rowsA(_subIndex))
+        SetSlotValue(slot, _rowsA(_subIndex))
     End Sub
 
     Public Sub SetWidgetRect(ByVal index As Integer, ByVal bounds As Rectangle, ByVal style As Integer)
@@ -2004,7 +2004,7 @@ Friend Structure BattleState2
     ''' Scans a square of side 2 × range + 1 around center, clipped to the map, row by row from
     ''' the top. A range of 0 or less returns an empty list.
     ''' </summary>
-    Public Function CollectTargets(ByVal tiles As Tile2(,), ByVal units As Unit(), ByVal center As Point, ByVal range As Integer, ByVal nearestOnly As Boolean) As ArrayList
+    Public Function CollectTargets(ByVal tiles As Tile2(,), ByVal units As Unit(), ByVal center As Point, ByVal range As Integer, ByVal weakestOnly As Boolean) As ArrayList
         Dim id, best, bestHealth As Integer
         Dim result As New ArrayList
 
@@ -2024,10 +2024,10 @@ Friend Structure BattleState2
             Next ty
 
         End If
-        ' nearestOnly keeps one unit: the one with the lowest health above 0 among those
+        ' weakestOnly keeps one unit: the one with the lowest health above 0 among those
         ' without buff 0. On a tie the first one found stays, and if none qualifies the list
         ' comes back empty.
-        If nearestOnly AndAlso result.Count > 0 Then
+        If weakestOnly AndAlso result.Count > 0 Then
             best = -1
             bestHealth = -1
             For Each candidate As Integer In result
@@ -2083,7 +2083,7 @@ Friend Structure BattleState2
     ''' </summary>
     ''' <param name="state"></param>
     ''' <remarks></remarks>
-    Public Sub ShowLevelUpItem(ByVal state As BattleState)
+    Public Sub ShowCommanderLevelUp(ByVal state As BattleState)
 
         Dim py As New Point(84, 50)
 
@@ -2117,7 +2117,7 @@ Friend Structure BattleState2
 
         ' A third copy goes to the detail panel only while this unit is selected in phase 2
         ' and not waiting.
-        If _selectedIndex = unit.GetSlotId() AndAlso _phase = 2 AndAlso Not _waiting Then
+        If _selectedIndex = unit.GetSlotId() AndAlso _phase = 2 AndAlso Not _classUpOpen Then
             lk = New Point(70, 100)
 
             QueueEffect(102, 0, 10, lk, New Point(0, 0), 3)
@@ -2133,7 +2133,7 @@ Friend Structure BattleState2
 
         QueueTextEffect(921, "－" + StrConv(amount.ToString(), VbStrConv.Wide, 0), 10, lk, New Point(0, -200), unit.GetSquadSlot())
 
-        If _selectedIndex = unit.GetSlotId() AndAlso _phase = 2 AndAlso Not _waiting Then
+        If _selectedIndex = unit.GetSlotId() AndAlso _phase = 2 AndAlso Not _classUpOpen Then
             lk = New Point(70, 100)
 
             QueueTextEffect(92, "－" + StrConv(amount.ToString(), VbStrConv.Wide, 0), 10, lk, New Point(0, -200), 3)
@@ -2149,7 +2149,7 @@ Friend Structure BattleState2
 
         QueueTextEffect(931, "＋" + StrConv(amount.ToString(), VbStrConv.Wide, 0), 10, lk, New Point(0, -200), unit.GetSquadSlot())
 
-        If _selectedIndex = unit.GetSlotId() AndAlso _phase = 2 AndAlso Not _waiting Then
+        If _selectedIndex = unit.GetSlotId() AndAlso _phase = 2 AndAlso Not _classUpOpen Then
             lk = New Point(70, 100)
 
             QueueTextEffect(93, "＋" + StrConv(amount.ToString(), VbStrConv.Wide, 0), 10, lk, New Point(0, -200), 3)
@@ -2797,7 +2797,7 @@ Friend Structure BattleState2
             Return
         End If
 
-        If IsSoundPending() Then
+        If IsShaking() Then
 
             If ShakeStrength < level Then
 
@@ -2821,7 +2821,7 @@ Friend Structure BattleState2
 
     End Sub
 
-    Public Function IsSoundPending() As Boolean
+    Public Function IsShaking() As Boolean
         If ShakeStrength > 0 Then
             Return True
         Else
@@ -2830,9 +2830,9 @@ Friend Structure BattleState2
         End If
     End Function
 
-    Public Function TickSoundLevel() As Boolean
+    Public Function TickShake() As Boolean
         ' Returns True only on the step that reaches 0, then parks the value at -1. Further
-        ' calls keep lowering it, and IsSoundPending stays False for any value of 0 or less.
+        ' calls keep lowering it, and IsShaking stays False for any value of 0 or less.
         ShakeStrength -= 1
 
         If ShakeStrength = 0 Then

@@ -70,28 +70,28 @@ Public Class WorldMapForm
             Dim lastFile As String = ""
 
             'Skill names
-            selector.LabelList = New String(19) {}
+            selector.SkillLabels = New String(19) {}
 
             ' Twenty label slots are allocated. Indexes 0 and 2 to 17 are filled below, and 1,
             ' 18 and 19 stay unset. Each name goes to a fixed index, not in call order, and
             ' the array is later passed with Base36Digits to GetSkillNames in DrawUnitPanel.
-            selector.LabelList(6) = RecordCache.GetValue("ItemName", "SkillSlow", "鈍化", stageFilePath)
-            selector.LabelList(5) = RecordCache.GetValue("ItemName", "SkillCurse", "浄化", stageFilePath)
-            selector.LabelList(4) = RecordCache.GetValue("ItemName", "SkillPoison", "毒化", stageFilePath)
-            selector.LabelList(11) = RecordCache.GetValue("ItemName", "SkillTrade", "商人", stageFilePath)
-            selector.LabelList(12) = RecordCache.GetValue("ItemName", "SkillSteal", "根刮", stageFilePath)
-            selector.LabelList(0) = RecordCache.GetValue("ItemName", "SkillArea", "範囲", stageFilePath)
-            selector.LabelList(2) = RecordCache.GetValue("ItemName", "SkillPower", "溜撃", stageFilePath)
-            selector.LabelList(3) = RecordCache.GetValue("ItemName", "SkillChase", "連撃", stageFilePath)
-            selector.LabelList(7) = RecordCache.GetValue("ItemName", "SkillSeal", "封魔", stageFilePath)
-            selector.LabelList(8) = RecordCache.GetValue("ItemName", "SkillCure", "治癒", stageFilePath)
-            selector.LabelList(14) = RecordCache.GetValue("ItemName", "SkillATP", "攻UP", stageFilePath)
-            selector.LabelList(15) = RecordCache.GetValue("ItemName", "SkillATI", "速UP", stageFilePath)
-            selector.LabelList(16) = RecordCache.GetValue("ItemName", "SkillEXP", "経UP", stageFilePath)
-            selector.LabelList(17) = RecordCache.GetValue("ItemName", "SkillGold", "金UP", stageFilePath)
-            selector.LabelList(13) = RecordCache.GetValue("ItemName", "SkillMoveUp", "移動", stageFilePath)
-            selector.LabelList(9) = RecordCache.GetValue("ItemName", "SkillParry", "受流", stageFilePath)
-            selector.LabelList(10) = RecordCache.GetValue("ItemName", "SkillGuard", "防御", stageFilePath)
+            selector.SkillLabels(6) = RecordCache.GetValue("ItemName", "SkillSlow", "鈍化", stageFilePath)
+            selector.SkillLabels(5) = RecordCache.GetValue("ItemName", "SkillCurse", "浄化", stageFilePath)
+            selector.SkillLabels(4) = RecordCache.GetValue("ItemName", "SkillPoison", "毒化", stageFilePath)
+            selector.SkillLabels(11) = RecordCache.GetValue("ItemName", "SkillTrade", "商人", stageFilePath)
+            selector.SkillLabels(12) = RecordCache.GetValue("ItemName", "SkillSteal", "根刮", stageFilePath)
+            selector.SkillLabels(0) = RecordCache.GetValue("ItemName", "SkillArea", "範囲", stageFilePath)
+            selector.SkillLabels(2) = RecordCache.GetValue("ItemName", "SkillPower", "溜撃", stageFilePath)
+            selector.SkillLabels(3) = RecordCache.GetValue("ItemName", "SkillChase", "連撃", stageFilePath)
+            selector.SkillLabels(7) = RecordCache.GetValue("ItemName", "SkillSeal", "封魔", stageFilePath)
+            selector.SkillLabels(8) = RecordCache.GetValue("ItemName", "SkillCure", "治癒", stageFilePath)
+            selector.SkillLabels(14) = RecordCache.GetValue("ItemName", "SkillATP", "攻UP", stageFilePath)
+            selector.SkillLabels(15) = RecordCache.GetValue("ItemName", "SkillATI", "速UP", stageFilePath)
+            selector.SkillLabels(16) = RecordCache.GetValue("ItemName", "SkillEXP", "経UP", stageFilePath)
+            selector.SkillLabels(17) = RecordCache.GetValue("ItemName", "SkillGold", "金UP", stageFilePath)
+            selector.SkillLabels(13) = RecordCache.GetValue("ItemName", "SkillMoveUp", "移動", stageFilePath)
+            selector.SkillLabels(9) = RecordCache.GetValue("ItemName", "SkillParry", "受流", stageFilePath)
+            selector.SkillLabels(10) = RecordCache.GetValue("ItemName", "SkillGuard", "防御", stageFilePath)
 
             'Name of the gold
             goldName = RecordCache.GetValue("ItemName", "StatusGold", "Gold", stageFilePath)
@@ -308,7 +308,7 @@ Public Class WorldMapForm
 
 
         InitFrameTiming()
-        selector.SetLocked(True)
+        selector.SetMouseOverMap(True)
         RefreshDisplay()
     End Sub
 
@@ -369,7 +369,7 @@ Public Class WorldMapForm
                     blinkAlpha = selector.GetAnimationValue()
                     selector.CompactQueues()
                     selector.AdvanceFrame()
-                    If selector.IsSoundPending() Then selector.TickSoundLevel()
+                    If selector.IsShaking() Then selector.TickShake()
 
                     If fadingFromBlack Then
                         ' A fade in from 255 at 8 per frame reaches -1 after 32 frames, about
@@ -1030,7 +1030,7 @@ Public Class WorldMapForm
     ''' <remarks></remarks>
     Public Sub DrawMap(ByRef g As Graphics)
         'Background
-        If redrawForFps AndAlso selector.IsSoundPending() Then
+        If redrawForFps AndAlso selector.IsShaking() Then
             If selector.GetPhase() <> 0 Then
                 TextEffects.DrawTexture(g, backgrounds(0), selector.GetShakeOffset())
             Else
@@ -1354,7 +1354,7 @@ Public Class WorldMapForm
 
             'Skill - two per line
             '-------------------------------------------------------
-            Dim skills As String() = commanders(unitNo).GetSkillNames(selector.LabelList, selector.Base36Digits)
+            Dim skills As String() = commanders(unitNo).GetSkillNames(selector.SkillLabels, selector.Base36Digits)
             Dim prefix As String = "SKL: "
             Dim lineText As String = ""
             Dim newLine As Boolean

@@ -43,14 +43,14 @@ Public Class BattleFormTests
     Public Sub MouseMoveHoversInRegionCoordinatesExceptDuringFades()
         ' Over the game window (12, 12) the cell under the mouse is the map preview's hover cell.
         Raise(form, "OnCanvasMouseMove", New MouseEventArgs(MouseButtons.None, 0, 12 + 3 * 32 + 20, 12 + 5 * 32 + 2, 0))
-        Assert.True(ControllerOf(form).IsLocked2())
-        Assert.Equal(New Point(3, 5), ControllerOf(form).GetOrigin())
+        Assert.True(ControllerOf(form).IsMouseOverMap())
+        Assert.Equal(New Point(3, 5), ControllerOf(form).GetHoverCell())
 
         ' Panel 2 starts at (594, 148); off the map there is no preview.
         Raise(form, "OnCanvasMouseMove", New MouseEventArgs(MouseButtons.None, 0, 624, 238, 0))
         Assert.Equal(6, ControllerOf(form).GetTargetValue())
         Assert.Equal(New Point(30, 90), ControllerOf(form).GetTargetPosition())
-        Assert.False(ControllerOf(form).IsLocked2())
+        Assert.False(ControllerOf(form).IsMouseOverMap())
 
         SetField(form, "_isFadingFromBlack", True)
         Raise(form, "OnCanvasMouseMove", New MouseEventArgs(MouseButtons.None, 0, 100, 100, 0))
@@ -59,15 +59,15 @@ Public Class BattleFormTests
 
     ''' <summary>
     ''' The first step of a summon: a click on an empty unit button of panel 2 selects that unit
-    ''' and lists the pool units with a cost above zero that the stage allows (controller Log).
+    ''' and lists the pool units with a cost above zero that the stage allows (controller AllowedUnits).
     ''' </summary>
     <Fact>
     Public Sub PanelClickOnEmptyUnitListsSummonableUnits()
         SkipEffectSheet()
         Dim controller As BattleState2 = ControllerOf(form)
         controller.Initialize(2)
-        controller.Log.Add(0)
-        controller.Log.Add(2)
+        controller.AllowedUnits.Add(0)
+        controller.AllowedUnits.Add(2)
         SetField(form, "_controller", controller)
         SetField(form, "_cellGrid", New Tile2(17, 17) {})
         SetField(form, "_activeUnits2", New Unit(14) {})

@@ -23,10 +23,10 @@ Public Class BattleState2Tests
         Assert.Equal(100, c.GetHp())
         Assert.True(c.TryConsumeHp(100))
         Assert.Equal(0, c.GetHp())
-        ' A kill's drain is the result screen's GetDisplayHp line; heals count apart from it.
+        ' A kill's drain is the result screen's GetHpRestored line; heals count apart from it.
         c.RestoreHp(5)
         c.ApplyHeal(10)
-        Assert.Equal(5, c.GetDisplayHp())
+        Assert.Equal(5, c.GetHpRestored())
         Assert.True(c.IsHpConsistent())
     End Sub
 
@@ -38,11 +38,11 @@ Public Class BattleState2Tests
         ' 600 / (2000 - 1600) x Sqrt(16) x 50 = 300 points are lost.
         Assert.False(c.AdvanceGauge(16))
         Assert.Equal(300, c.GetAp())
-        Assert.Equal(300, c.GetDamageDealt())
+        Assert.Equal(300, c.GetApLost())
         ' The rest of the gauge ends the stage at 0, and subtotal - penalty stays the score.
         Assert.True(c.AdvanceGauge(5000))
         Assert.Equal(0, c.GetGauge())
-        Assert.Equal(c.GetApSpent(), c.GetAp() + c.GetDamageDealt())
+        Assert.Equal(c.GetApGained(), c.GetAp() + c.GetApLost())
     End Sub
 
     <Fact>
@@ -85,18 +85,18 @@ Public Class BattleState2Tests
         c.CompactQueues()
         ' 5 pixels up per frame.
         Assert.Equal(start - 10, TopRow(c))
-        Assert.False(c.AreAllUnitsInactive())
+        Assert.False(c.AreAllEffectsFinished())
         For i As Integer = 1 To 8
             c.CompactQueues()
         Next
-        Assert.True(c.AreAllUnitsInactive())
+        Assert.True(c.AreAllEffectsFinished())
         Assert.Equal(-1, TopRow(c))
 
         c.QueueTextEffect(990, "msg", 2, New Point(0, 0), New Point(0, 0), 2)
         c.CompactQueues()
-        Assert.False(c.HasBlockingUnits())
+        Assert.False(c.AreMessagesFinished())
         c.CompactQueues()
-        Assert.True(c.HasBlockingUnits())
+        Assert.True(c.AreMessagesFinished())
     End Sub
 
 End Class

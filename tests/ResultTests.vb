@@ -98,8 +98,8 @@ Public Class ResultTests
         EndBattle("", 10, 10, 50, 2000, True, 0, 5, 10)
 
         Dim controller As BattleState2 = ControllerOf(form)
-        Assert.True(controller.GetDamageDealt() > 0)
-        Assert.Equal(2000 - controller.GetDamageDealt() + 50 + 100000, controller.GetAp())
+        Assert.True(controller.GetApLost() > 0)
+        Assert.Equal(2000 - controller.GetApLost() + 50 + 100000, controller.GetAp())
     End Sub
 
     ''' <summary>
