@@ -22,7 +22,7 @@ Partial Public Class BattleForm
 
 #Region "画面初期化"
 
-    Private Sub OnFormLoad(ByVal first As Object, ByVal mea As EventArgs) Handles Me.Load
+    Private Sub OnFormLoad(ByVal sender As Object, ByVal mea As EventArgs) Handles Me.Load
 
         Location = GlobalData.ActiveSession.WindowLocation
         PB_Canvas.Visible = False
@@ -32,7 +32,7 @@ Partial Public Class BattleForm
     ''' <summary>
     ''' If the constructor already forced a close, the battle is not started here.
     ''' </summary>
-    Private Sub OnFormShown(ByVal first As Object, ByVal mea As EventArgs) Handles Me.Shown
+    Private Sub OnFormShown(ByVal sender As Object, ByVal mea As EventArgs) Handles Me.Shown
 
         Call GlobalData.ActiveBattle.ApplyLayout(Me, P_Base)
         If _isForcedClose Then
@@ -50,14 +50,14 @@ Partial Public Class BattleForm
         ' Blocks the UI thread for 600 ms while the world map is still shown.
         Thread.Sleep(600)
 
-        _parentMenu.Hide()
+        _worldMap.Hide()
 
         Call StartBattle()
 
-        ' One logic step per slot, from the first entry of the speed list (_highScore indexes
+        ' One logic step per slot, from the first entry of the speed list (_speedIndex indexes
         ' GameSpeeds; Space in OnCanvasKeyUp moves it on).
-        _coins = 1
-        _highScore = 0
+        _gameSpeed = 1
+        _speedIndex = 0
 
         ' Timers start only after StartBattle, so their first ticks see the new battle.
         SpsTimer.Enabled = True
@@ -71,7 +71,7 @@ Partial Public Class BattleForm
 
         'ウインドウ関連のフラグを初期化
         _isInputBlocked = False
-        _isPaused = True
+        _isInGameLoop = True
         _isRedrawing = False
     End Sub
 
@@ -81,11 +81,11 @@ Partial Public Class BattleForm
 
     ''' <summary>
     ''' Writes the ranking back and returns to the world map. A forced close skips the write, since
-    ''' the constructor may exit before _commandArgs is set.
+    ''' the constructor may exit before _rankingEntries is set.
     ''' </summary>
     Private Sub SaveAndClose()
 
-        _hasRecord = False
+        _isLeaving = False
 
         TopMost = True
 
@@ -94,18 +94,18 @@ Partial Public Class BattleForm
             Dim joined As String = ""
             ' Joins from index 1 because index 0 is the empty entry created by the leading comma.
             ' For example, {"", "a", "b"} gives "a,b".
-            For i As Integer = 1 To _commandArgs.Length - 1
+            For i As Integer = 1 To _rankingEntries.Length - 1
                 If i > 1 Then
                     joined &= ","
                 End If
-                joined &= _commandArgs(i)
+                joined &= _rankingEntries(i)
             Next
             If joined.Length > 0 Then
                 ' The entry key is the stage number padded to two digits, for example 3 gives
-                ' "03", under the _dataSlot section. The file is saved only when the joined text
+                ' "03", under the _areaNo section. The file is saved only when the joined text
                 ' differs from the stored one.
-                If joined.CompareTo(RecordCache.GetValue(_dataSlot.ToString, _stageNo.ToString.PadLeft(2, "0"c), "", GameSettings.RankingFilePath)) <> 0 Then
-                    Call RecordCache.SetValue(_dataSlot.ToString, _stageNo.ToString.PadLeft(2, "0"c), joined, GameSettings.RankingFilePath, False)
+                If joined.CompareTo(RecordCache.GetValue(_areaNo.ToString, _stageNo.ToString.PadLeft(2, "0"c), "", GameSettings.RankingFilePath)) <> 0 Then
+                    Call RecordCache.SetValue(_areaNo.ToString, _stageNo.ToString.PadLeft(2, "0"c), joined, GameSettings.RankingFilePath, False)
                     changed = True
                 End If
             End If
@@ -116,20 +116,20 @@ Partial Public Class BattleForm
         If Not GlobalData.ActiveSession.UseFullScreen Then
             GlobalData.ActiveSession.WindowLocation = Me.Location
         End If
-        _parentMenu.LoadStageEntries()
-        _parentMenu.RefreshDisplay()
+        _worldMap.LoadStageEntries()
+        _worldMap.RefreshDisplay()
 
         ' The world map is shown and raised above this form before it closes, so the switch does
         ' not expose other windows. The sleeps block the UI thread for 300 ms each.
-        _parentMenu.Visible = True
-        _parentMenu.Update()
+        _worldMap.Visible = True
+        _worldMap.Update()
         Thread.Sleep(300)
         TopMost = False
-        _parentMenu.TopMost = True
+        _worldMap.TopMost = True
 
         Thread.Sleep(300)
         Me.Close()
-        _parentMenu.TopMost = False
+        _worldMap.TopMost = False
         Me.Dispose()
 
     End Sub
@@ -150,9 +150,9 @@ Partial Public Class BattleForm
         'フェードアウト
         _isFadingFromBlack = False
         _isFadingToBlack = True
-        Call RefreshPanel()
+        Call RepaintCanvas()
 
-        If _hasRecord Then
+        If _isLeaving Then
             AudioPlayer.PlayBgm(-3)
         End If
     End Sub
@@ -162,7 +162,7 @@ Partial Public Class BattleForm
 #Region "コンストラクタ"
 
     'コンストラクタ
-    Public Sub New(ByRef ptApp As WorldMapForm, ByVal ptStageNumber As Integer, ByVal ptUnitNumber As Integer)
+    Public Sub New(ByRef ptWorldMap As WorldMapForm, ByVal ptAreaNumber As Integer, ByVal ptStageNumber As Integer)
 
         ' フレームの発生を厳密制御するためのタイマー
         _frameClock = New System.Diagnostics.Stopwatch
@@ -172,10 +172,10 @@ Partial Public Class BattleForm
         Me._isForcedClose = False
         Me._fadeHoldCount = 0
         Me._fadeLevel = 255
-        Me._cursorX = 0
+        Me._blinkAlpha = 0
 
-        Me._idleCounterA = 0
-        Me._idleCounterB = 0
+        Me._readyUnitLeft = 0
+        Me._readyUnitRight = 0
 
         Me._scrollOffset = 0
         Me._scrollStep = 1
@@ -190,7 +190,7 @@ Partial Public Class BattleForm
 
         Call InitializeComponent()
 
-        Me._parentMenu = ptApp
+        Me._worldMap = ptWorldMap
 
         '描画領域
         Me._panelWindow = New RectHolder()
@@ -199,7 +199,7 @@ Partial Public Class BattleForm
         Me._panelSlot1 = New RectHolder()
         Me._panelSlot2 = New RectHolder()
         Me._panelSlot3 = New RectHolder()
-        Me._host = New RectHolder()
+        Me._panelGauge = New RectHolder()
         Me._panelMessage = New RectHolder()
 
         'エリア情報を更新
@@ -208,62 +208,62 @@ Partial Public Class BattleForm
         Call Me._panelSlot1.SetBounds(594, 12, 200, 132)
         Call Me._panelSlot2.SetBounds(594, 148, 200, 132)
         Call Me._panelSlot3.SetBounds(594, 284, 200, 132)
-        Call Me._host.SetBounds(594, 420, 200, 20)
+        Call Me._panelGauge.SetBounds(594, 420, 200, 20)
         Call Me._panelMessage.SetBounds(594, 444, 200, 144)
 
         'ステージ情報
-        Me._chapterNo = 1
+        Me._gameNo = 1
 
-        Me._dataSlot = ptStageNumber
-        Me._stageNo = ptUnitNumber
+        Me._areaNo = ptAreaNumber
+        Me._stageNo = ptStageNumber
 
-        ' Stage number followed by the two-digit unit number. For example, 1 and 5 give "105",
+        ' Area number followed by the two-digit stage number. For example, 1 and 5 give "105",
         ' which selects Stage105.sgf.
-        Me._lastMessage = ptStageNumber.ToString & ptUnitNumber.ToString.PadLeft(2, "0"c)
+        Me._stageKey = ptAreaNumber.ToString & ptStageNumber.ToString.PadLeft(2, "0"c)
 
         'ステージ情報ファイル
-        Me._stageFilePath = Path.Combine(GameSettings.DataFolder, "Stage" & Me._lastMessage & ".sgf")
+        Me._stageFilePath = Path.Combine(GameSettings.DataFolder, "Stage" & Me._stageKey & ".sgf")
 
         Dim rankingList As System.Collections.ArrayList
         Dim savedRanking As String
 
-        Dim err As String = ""
+        Dim missingFiles As String = ""
 
         'ファイルが存在しない場合
         If System.IO.File.Exists(Me._stageFilePath) = False Then
-            err &= "ステージファイル　" & Me._stageFilePath & vbCrLf
+            missingFiles &= "ステージファイル　" & Me._stageFilePath & vbCrLf
         End If
 
         If System.IO.File.Exists(GameSettings.CommanderFilePath) = False Then
-            err &= "コマンダーファイル　" & GameSettings.CommanderFilePath & vbCrLf
+            missingFiles &= "コマンダーファイル　" & GameSettings.CommanderFilePath & vbCrLf
         End If
 
         If System.IO.File.Exists(GameSettings.UnitFilePath) = False Then
-            err &= "ユニットファイル" & GameSettings.UnitFilePath & vbCrLf
+            missingFiles &= "ユニットファイル" & GameSettings.UnitFilePath & vbCrLf
         End If
 
         ' All missing files are reported in one message. The constructor stops before the ranking
         ' and frame settings are set, and the form closes once it is shown.
-        If err.Length > 0 Then
-            MessageBox.Show("ゲームを構成するファイルが見つかりません" & vbCrLf & vbCrLf & err, "エラー：ファイルが存在しません", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
+        If missingFiles.Length > 0 Then
+            MessageBox.Show("ゲームを構成するファイルが見つかりません" & vbCrLf & vbCrLf & missingFiles, "エラー：ファイルが存在しません", System.Windows.Forms.MessageBoxButtons.OK, System.Windows.Forms.MessageBoxIcon.Error)
             _isForcedClose = True
             Exit Sub
         End If
 
         ' A leading comma is added so that, after Split, index i holds rank i. An empty record
         ' gives a single empty entry and no ranks.
-        savedRanking = RecordCache.GetValue(Me._dataSlot.ToString, Me._stageNo.ToString.PadLeft(2, "0"c), "", GameSettings.RankingFilePath)
+        savedRanking = RecordCache.GetValue(Me._areaNo.ToString, Me._stageNo.ToString.PadLeft(2, "0"c), "", GameSettings.RankingFilePath)
         If savedRanking.Length = 0 Then
             savedRanking = ""
         Else
             savedRanking = "," & savedRanking
         End If
 
-        Me._commandArgs = Split(savedRanking, ",")
+        Me._rankingEntries = Split(savedRanking, ",")
 
         rankingList = New System.Collections.ArrayList
-        For i As Integer = 1 To _commandArgs.Length - 1
-            Dim fields As String() = Split(_commandArgs(i), "/")
+        For i As Integer = 1 To _rankingEntries.Length - 1
+            Dim fields As String() = Split(_rankingEntries(i), "/")
 
             Dim score As Integer = 0
             ' Entries with a missing, non-numeric or non-positive score are not shown. The rank
@@ -295,11 +295,11 @@ Partial Public Class BattleForm
             'フレームレートが30以上の場合、常に30とする
             GlobalData.ActiveSession.FrameRate = 30
             GlobalData.ActiveSession.FrameRate = 30
-            Me._bonusRate = 33.333333333333336
+            Me._msPerDraw = 33.333333333333336
 
         Else
             GlobalData.ActiveSession.FrameRate = GlobalData.ActiveSession.FrameRate
-            Me._bonusRate = 1000 / GlobalData.ActiveSession.FrameRate
+            Me._msPerDraw = 1000 / GlobalData.ActiveSession.FrameRate
         End If
 
     End Sub
@@ -311,13 +311,13 @@ Partial Public Class BattleForm
     Private Function ComputeSaveHash() As String
 
         Dim suffix As String = "00"
-        If Me._isDebugMode = True Then
+        If Me._isStageCleared = True Then
             suffix = "99"
         End If
 
         ' Integers passed to CStr become digit text. Chapter 1 adds "01" and 250 from GetAp adds
-        ' "0000000250"; debug mode only changes the last two digits.
-        Dim source As String = CStr(39) & CStr(39) & Me._chapterNo.ToString.PadLeft(2, "0"c) & Me._controller.GetAp().ToString.PadLeft(10, "0"c) & Me._lastMessage & CStr(46) & CStr(49) & suffix
+        ' "0000000250"; a win changes only the last two digits.
+        Dim source As String = CStr(39) & CStr(39) & Me._gameNo.ToString.PadLeft(2, "0"c) & Me._controller.GetAp().ToString.PadLeft(10, "0"c) & Me._stageKey & CStr(46) & CStr(49) & suffix
 
         Dim sha As SHA512Managed = New SHA512Managed()
 
@@ -335,7 +335,7 @@ Partial Public Class BattleForm
     End Function
 
     'キャンバスを初期化する
-    Private Sub RefreshPanel()
+    Private Sub RepaintCanvas()
         ' Refresh invalidates and paints immediately, so the caller waits for the paint to finish.
         PB_Canvas.Refresh()
     End Sub
@@ -378,7 +378,7 @@ Partial Public Class BattleForm
             ' passes 1000 ms and the flags are cleared.
             If frameIndex < 30 AndAlso GlobalData.ActiveSession.SteppedSlots(frameIndex) = False Then
 
-                Me._isPaused = True
+                Me._isInGameLoop = True
 
                 If Not P_Base.Visible Then P_Base.Visible = True
 
@@ -406,13 +406,13 @@ Partial Public Class BattleForm
                 ' being dropped.
                 For catchUp As Integer = 0 To skippedFrames
 
-                    ' _coins sets how many logic steps one slot performs; it is 1 once the form is
+                    ' _gameSpeed sets how many logic steps one slot performs; it is 1 once the form is
                     ' shown.
-                    For stepNo As Integer = 1 To Me._coins
+                    For stepNo As Integer = 1 To Me._gameSpeed
 
-                        ' The battle itself only advances while input is not blocked and _isDirty
+                        ' The battle itself only advances while input is not blocked and _isBattleRunning
                         ' is set, which first happens when the opening fade-in reaches zero.
-                        If Me._isInputBlocked = False AndAlso Me._isDirty Then
+                        If Me._isInputBlocked = False AndAlso Me._isBattleRunning Then
 
                             ' Per-step counters are cleared before the event script runs, so
                             ' DefeatCount and the played sounds cover this step only.
@@ -424,14 +424,14 @@ Partial Public Class BattleForm
                             Call Me._controller.CompactQueues()
 
                             If Me._controller.GetGauge() > 0 Then
-                                Call Me.UpdateUnits()
+                                Call Me.UpdateSquadUnits()
                                 Call Me.ApplyPlacementEffects()
 
-                                Call Me.UpdateUnits(-1)
+                                Call Me.UpdateEnemies(-1)
                                 Call Me.ApplyCommanderBonuses()
                             End If
 
-                            If Me._gridWidth >= 0 Then
+                            If Me._waveIndex >= 0 Then
                                 If Me._controller.GetGauge() > 0 Then
                                     Call Me.AdvanceWave()
                                 End If
@@ -450,18 +450,18 @@ Partial Public Class BattleForm
                                 End If
 
                                 ' At gauge zero the stage ends only when no script is running. If
-                                ' _isLoaded is set, the _primaryDelay script is loaded once
+                                ' _hasLoseEvent is set, the _loseEventLine script is loaded once
                                 ' instead and the flag is cleared, so the end waits for that
                                 ' script.
                                 If Me._controller.GetGauge() = 0 Then
-                                    If Not Me._isLoaded Then
-                                        If Me._animator._statements Is Nothing Then
+                                    If Not Me._hasLoseEvent Then
+                                        If Me._eventScript._statements Is Nothing Then
                                             Me._isInputBlocked = True
-                                            Call Me.SaveRecord()
+                                            Call Me.FinishBattle()
                                         End If
                                     Else
-                                        Me._animator.LoadLine(Me._primaryDelay)
-                                        Me._isLoaded = False
+                                        Me._eventScript.LoadLine(Me._loseEventLine)
+                                        Me._hasLoseEvent = False
                                     End If
                                 End If
                             Else
@@ -477,14 +477,14 @@ Partial Public Class BattleForm
                                 End If
 
                                 If Me._controller.GetGauge() = 0 Then
-                                    If Not Me._isLoaded Then
-                                        If Me._animator._statements Is Nothing Then
+                                    If Not Me._hasLoseEvent Then
+                                        If Me._eventScript._statements Is Nothing Then
                                             Me._isInputBlocked = True
-                                            Call Me.SaveRecord()
+                                            Call Me.FinishBattle()
                                         End If
                                     Else
-                                        Me._animator.LoadLine(Me._primaryDelay)
-                                        Me._isLoaded = False
+                                        Me._eventScript.LoadLine(Me._loseEventLine)
+                                        Me._hasLoseEvent = False
                                     End If
                                 End If
 
@@ -492,9 +492,9 @@ Partial Public Class BattleForm
                                 ' blocking units remain and no script runs, the stage ends, or in
                                 ' auto mode the queued wave script is loaded once.
                                 Dim hasReadyUnit As Boolean = False
-                                For i As Integer = 0 To Me._activeUnits.Length - 1
-                                    If Me._activeUnits(i).IsAlive() Then
-                                        If Me._activeUnits(i).IsReady Then
+                                For i As Integer = 0 To Me._enemies.Length - 1
+                                    If Me._enemies(i).IsAlive() Then
+                                        If Me._enemies(i).IsReady Then
                                             hasReadyUnit = True
                                             Exit For
                                         End If
@@ -502,15 +502,15 @@ Partial Public Class BattleForm
 
                                 Next
                                 If hasReadyUnit = False Then
-                                    If Me._animator._statements Is Nothing AndAlso Me._controller.AreMessagesFinished() Then
-                                        If Not Me._isAutoMode Then
-                                            If Me._animator._statements Is Nothing Then
+                                    If Me._eventScript._statements Is Nothing AndAlso Me._controller.AreMessagesFinished() Then
+                                        If Not Me._hasClearEvent Then
+                                            If Me._eventScript._statements Is Nothing Then
                                                 Me._isInputBlocked = True
-                                                Call Me.SaveRecord()
+                                                Call Me.FinishBattle()
                                             End If
                                         Else
-                                            Me._animator.LoadLine(Me._queuedWaves)
-                                            Me._isAutoMode = False
+                                            Me._eventScript.LoadLine(Me._clearEventLine)
+                                            Me._hasClearEvent = False
                                         End If
 
 
@@ -518,7 +518,7 @@ Partial Public Class BattleForm
                                 End If
                             End If
 
-                            Me._cursorX = Me._controller.GetAnimationValue()
+                            Me._blinkAlpha = Me._controller.GetAnimationValue()
 
                             Call Me._controller.AdvanceFrame()
 
@@ -532,11 +532,11 @@ Partial Public Class BattleForm
                         ' Cross-fade between levels: _levelStep rises by 8 per step until it
                         ' passes 255 (32 steps), then the level switches and the step falls back
                         ' by 8 to 0.
-                        If Me._currentLevel <> Me._cellSize Then
+                        If Me._currentLevel <> Me._targetLevel Then
                             Me._levelStep += 8
                             If Me._levelStep > 255 Then
                                 Me._levelStep = 255
-                                Me._currentLevel = Me._cellSize
+                                Me._currentLevel = Me._targetLevel
                             End If
                         Else
                             If Me._levelStep > 0 Then
@@ -551,7 +551,7 @@ Partial Public Class BattleForm
                         ' 127 after 16 steps, where it holds before the battle starts until a
                         ' click moves it on.
                         If Me._isFadingFromBlack Then
-                            If Me._isDirty = False AndAlso Me._fadeLevel = 127 Then
+                            If Me._isBattleRunning = False AndAlso Me._fadeLevel = 127 Then
                                 If Me._scrollOffset >= 177 Then
                                     Me._scrollOffset = 177
                                 End If
@@ -560,25 +560,25 @@ Partial Public Class BattleForm
                                 Me._fadeLevel -= 8
                             End If
 
-                            ' Below zero the fade-in ends, the battle starts running (_isDirty)
+                            ' Below zero the fade-in ends, the battle starts running (_isBattleRunning)
                             ' and the level is clamped to 0.
                             If Me._fadeLevel < 0 Then
                                 Me._isFadingFromBlack = False
-                                Me._isDirty = True
+                                Me._isBattleRunning = True
 
                                 Me._fadeLevel = 0
                                 Call AudioPlayer.PlayBgm(-2)
 
                             End If
                         ElseIf Me._isFadingToBlack Then
-                            ' Fade-out raises _fadeLevel by 8 up to 255. When leaving (_hasRecord),
+                            ' Fade-out raises _fadeLevel by 8 up to 255. When leaving (_isLeaving),
                             ' it then waits at least 30 steps and until no audio plays before
                             ' returning to the world map.
                             Me._fadeLevel += 8
                             If Me._fadeLevel > 255 Then
                                 Me._fadeLevel = 255
 
-                                If Me._hasRecord Then
+                                If Me._isLeaving Then
                                     Me._fadeHoldCount += 1
                                     If Me._fadeHoldCount >= 30 AndAlso AudioPlayer.GetPlayingCount() = 0 Then
                                         Call Me.SaveAndClose()
@@ -595,7 +595,7 @@ Partial Public Class BattleForm
 
                         ' While the battle has not started, _bobPhase ping-pongs 0, 1, 2, 1, 0, …
                         ' and changes every 8 steps.
-                        If Me._isDirty = False Then
+                        If Me._isBattleRunning = False Then
 
                             Me._bobCounter += 1
                             If Me._bobCounter >= 8 Then
@@ -627,7 +627,7 @@ Partial Public Class BattleForm
                         End If
 
 
-                        If Me._isAnimating Then
+                        If Me._isResultScreen Then
                             Me._controller.CompactQueues()
                             Call Me._controller.AdvanceFrame()
 
@@ -639,7 +639,7 @@ Partial Public Class BattleForm
                         End If
 
                         Me._framesThisSecond += 1
-                        Me._currentFrames += 1
+                        Me._stepsThisSecond += 1
                     Next
                     ' Marks the current slot done on every catch-up pass, so a later tick in the
                     ' same slot does nothing.
@@ -648,7 +648,7 @@ Partial Public Class BattleForm
             End If
             ' Cleared on every tick that reaches here, including ticks whose slot was already
             ' done.
-            Me._isPaused = False
+            Me._isInGameLoop = False
         End If
 
     End Sub
@@ -666,16 +666,16 @@ Partial Public Class BattleForm
 
         Else
             '次に描画可能な時間がきていれば描画する
-            Dim frameIndex As Integer = CType(Me._fpsClock.ElapsedMilliseconds / Me._bonusRate, Integer)
+            Dim frameIndex As Integer = CType(Me._fpsClock.ElapsedMilliseconds / Me._msPerDraw, Integer)
             If frameIndex < GlobalData.ActiveSession.FrameRate AndAlso GlobalData.ActiveSession.DrawnSlots(frameIndex) = False Then
 
                 '描画中フラグ
                 Me._isRedrawing = True
-                Call Me.RefreshPanel()
+                Call Me.RepaintCanvas()
                 Me._isRedrawing = False
 
                 Call AudioPlayer.UpdateBgm()
-                Me._pendingFrames += 1
+                Me._drawsThisSecond += 1
 
                 GlobalData.ActiveSession.DrawnSlots(frameIndex) = True
             End If
@@ -703,8 +703,8 @@ Partial Public Class BattleForm
         ElseIf Me._panelSlot3.Bounds.Contains(mea.Location) Then
             cmdPoint = New Point(mea.X - Me._panelSlot3.Bounds.X, mea.Y - Me._panelSlot3.Bounds.Y)
             tag = 7
-        ElseIf Me._host.Bounds.Contains(mea.Location) Then
-            cmdPoint = New Point(mea.X - Me._host.Bounds.X, mea.Y - Me._host.Bounds.Y)
+        ElseIf Me._panelGauge.Bounds.Contains(mea.Location) Then
+            cmdPoint = New Point(mea.X - Me._panelGauge.Bounds.X, mea.Y - Me._panelGauge.Bounds.Y)
             tag = 4
         ElseIf Me._panelMessage.Bounds.Contains(mea.Location) Then
             cmdPoint = New Point(mea.X - Me._panelMessage.Bounds.X, mea.Y - Me._panelMessage.Bounds.Y)
@@ -717,7 +717,7 @@ Partial Public Class BattleForm
         Return cmdPoint
     End Function
 
-    Private Sub OnBoardMouseUp(ByVal first As Object, ByVal mea As System.Windows.Forms.MouseEventArgs)
+    Private Sub OnBoardMouseUp(ByVal sender As Object, ByVal mea As System.Windows.Forms.MouseEventArgs)
 
         'クリック位置を調べる
         Dim tag As Integer
@@ -727,7 +727,7 @@ Partial Public Class BattleForm
         ' Every other click is swallowed.
         If Me._isFadingFromBlack OrElse Me._isFadingToBlack Then
 
-            If Not Me._isDirty Then
+            If Not Me._isBattleRunning Then
                 If Me._controller.TestWidgetHit(27, cmdPoint) Then
                     ' The first skip click jumps to the hold level. Later clicks lower the fade
                     ' and size _scrollStep so the scroll reaches 576 as the fade reaches zero. For
@@ -751,7 +751,7 @@ Partial Public Class BattleForm
                     ' during the fade.
                     Call CloseRankingBrowser()
 
-                    Me._hasRecord = True
+                    Me._isLeaving = True
                     Call BeginFadeOut()
                     Me.Enabled = False
                     Exit Sub
@@ -768,7 +768,7 @@ Partial Public Class BattleForm
                 Case 3
                     Select Case _controller.GetPhase()
                         Case 2
-                            If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).IsDeployed() Then
+                            If Not Me._squadUnits(Me._controller.GetSelectedIndex()).IsDeployed() Then
                                 If Me._controller.GetSubIndex() = -1 Then
                                     Me._controller.SetPhase(0)
                                 Else
@@ -799,8 +799,8 @@ Partial Public Class BattleForm
                 ' Input is blocked on the end screen, so game-window clicks only hit the
                 ' end-screen widgets.
                 If Me._isInputBlocked Then
-                    If Me._hasSubMenu = True Then
-                        If Me._isBoss = True Then
+                    If Me._isBattleOver = True Then
+                        If Me._isRankingPage = True Then
 
                             If Me._canShowRanking AndAlso GlobalData.ActiveSession.EnableNetConnect AndAlso Me._controller.TestWidgetHit(26, cmdPoint) Then
 
@@ -818,14 +818,14 @@ Partial Public Class BattleForm
                             ElseIf Me._controller.TestWidgetHit(25, cmdPoint) Then
                                 Call CloseRankingBrowser()
 
-                                Me._hasRecord = True
+                                Me._isLeaving = True
                                 Me._fadeLevel = 180
                                 Call BeginFadeOut()
                                 Exit Sub
                             End If
                         Else
                             If Me._controller.TestWidgetHit(26, cmdPoint) Then
-                                Me._isBoss = True
+                                Me._isRankingPage = True
                                 If Me._canShowRanking Then
                                     ' With ranking available, widget 24 moves 92 px left and 25
                                     ' and 26 are placed 180 px apart from it with the same size.
@@ -857,7 +857,7 @@ Partial Public Class BattleForm
                         ElseIf Me._controller.TestWidgetHit(25, cmdPoint) Then
                             Call CloseRankingBrowser()
 
-                            Me._hasRecord = True
+                            Me._isLeaving = True
                             Me._fadeLevel = 180
                             Call BeginFadeOut()
                             Me.Enabled = False
@@ -879,19 +879,19 @@ Partial Public Class BattleForm
                     ' non-negative.
                     If cellX < Me._cellGrid.GetLength(0) Then
                         If cellY < Me._cellGrid.GetLength(1) Then
-                            If Me._controller.GetPhase() = 2 AndAlso Me._activeUnits2(Me._controller.GetSelectedIndex()).IsDeployed() Then
-                                If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).HasBuff(0) Then
-                                    If Me._controller.TryTargetCell(Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCommanderIndex()), Me._cellGrid, cellX, cellY) Then
+                            If Me._controller.GetPhase() = 2 AndAlso Me._squadUnits(Me._controller.GetSelectedIndex()).IsDeployed() Then
+                                If Not Me._squadUnits(Me._controller.GetSelectedIndex()).HasBuff(0) Then
+                                    If Me._controller.TryTargetCell(Me._squadUnits(Me._controller.GetSelectedIndex()), Me._commanders(Me._squadUnits(Me._controller.GetSelectedIndex()).GetCommanderIndex()), Me._cellGrid, cellX, cellY) Then
                                         Me._controller.SetPhase(0)
                                     End If
                                 Else
                                     ' The buff timer is counted in 300-tick turns, rounded up. For
                                     ' example, 750 gives 3 and is allowed, while 901 gives 4 and
                                     ' is refused.
-                                    Dim remainingTurns As Integer = CType(Math.Ceiling(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetBuffTimer(0) / 300), Integer)
+                                    Dim remainingTurns As Integer = CType(Math.Ceiling(Me._squadUnits(Me._controller.GetSelectedIndex()).GetBuffTimer(0) / 300), Integer)
                                     If remainingTurns <= 3 Then
-                                        If Me._controller.TryTargetCell(Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCommanderIndex()), Me._cellGrid, cellX, cellY) Then
-                                            Me._activeUnits2(Me._controller.GetSelectedIndex()).TryApplyStun(-1)
+                                        If Me._controller.TryTargetCell(Me._squadUnits(Me._controller.GetSelectedIndex()), Me._commanders(Me._squadUnits(Me._controller.GetSelectedIndex()).GetCommanderIndex()), Me._cellGrid, cellX, cellY) Then
+                                            Me._squadUnits(Me._controller.GetSelectedIndex()).TryApplyStun(-1)
                                             Me._controller.SetPhase(0)
                                         End If
                                     End If
@@ -903,7 +903,7 @@ Partial Public Class BattleForm
                             ' finished selects that unit; then an occupied cell selects a random
                             ' occupant; then a second click on the anchor cell cycles the unit
                             ' list.
-                            If Me._cellGrid(cellX, cellY).IsLocked() AndAlso Not Me._activeUnits2(Me._cellGrid(cellX, cellY).GetSourceId()).IsMoving() Then
+                            If Me._cellGrid(cellX, cellY).IsLocked() AndAlso Not Me._squadUnits(Me._cellGrid(cellX, cellY).GetSourceId()).IsMoving() Then
                                 Me._controller.SetPhase(2)
                                 Me._controller.SetSelectedIndex(Me._cellGrid(cellX, cellY).GetSourceId())
                             ElseIf Me._cellGrid(cellX, cellY).IsOccupied() Then
@@ -915,11 +915,11 @@ Partial Public Class BattleForm
                                     ' when not in phase 2 or past the end, and only the first
                                     ' undeployed unit found from there is offered.
                                     Dim startIndex As Integer = Me._controller.GetSelectedIndex() + 1
-                                    If Me._controller.GetPhase() <> 2 OrElse startIndex >= Me._activeUnits2.Length Then
+                                    If Me._controller.GetPhase() <> 2 OrElse startIndex >= Me._squadUnits.Length Then
                                         startIndex = 0
                                     End If
-                                    For i As Integer = startIndex To Me._activeUnits2.Length - 1
-                                        If Me._activeUnits2(i).IsDeployed() = False Then
+                                    For i As Integer = startIndex To Me._squadUnits.Length - 1
+                                        If Me._squadUnits(i).IsDeployed() = False Then
                                             Dim candidates As System.Collections.ArrayList = New System.Collections.ArrayList()
                                             For j As Integer = 0 To Me._unitPool.Length - 1
                                                 If Me._unitPool(j).GetNextLevelCost() > 0 Then
@@ -938,7 +938,7 @@ Partial Public Class BattleForm
                                                 Me._controller.SetSelectedIndex(i)
 
                                                 Me._controller.SetSubIndex(-1)
-                                                Me._controller.SetSubPhase(Me._activeUnits2(i).GetSquadSlot())
+                                                Me._controller.SetSubPhase(Me._squadUnits(i).GetSquadSlot())
                                                 Me._controller.SetRowsB(candidates.ToArray(GetType(Integer)))
                                                 Exit Sub
                                             Else
@@ -960,7 +960,7 @@ Partial Public Class BattleForm
                 End If
                 Select Case Me._controller.GetPhase()
                     Case 2
-                        If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).IsDeployed() Then
+                        If Not Me._squadUnits(Me._controller.GetSelectedIndex()).IsDeployed() Then
                             If Me._controller.GetSubIndex() = -1 Then
                                 ' Row widgets 29–34 pick rows 0–5, and only when that many rows
                                 ' exist.
@@ -996,11 +996,11 @@ Partial Public Class BattleForm
                                     ' placed with.
                                     Select Case Me._controller.GetSubPhase()
                                         Case 5
-                                            Me._controller.PlaceUnit(Me._cellGrid, Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())), Me._activeTemplates(Me._controller.GetSlotValue(5)))
+                                            Me._controller.PlaceUnit(Me._cellGrid, Me._squadUnits(Me._controller.GetSelectedIndex()), Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())), Me._commanders(Me._controller.GetSlotValue(5)))
                                         Case 6
-                                            Me._controller.PlaceUnit(Me._cellGrid, Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())), Me._activeTemplates(Me._controller.GetSlotValue(6)))
+                                            Me._controller.PlaceUnit(Me._cellGrid, Me._squadUnits(Me._controller.GetSelectedIndex()), Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())), Me._commanders(Me._controller.GetSlotValue(6)))
                                         Case 7
-                                            Me._controller.PlaceUnit(Me._cellGrid, Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())), Me._activeTemplates(Me._controller.GetSlotValue(7)))
+                                            Me._controller.PlaceUnit(Me._cellGrid, Me._squadUnits(Me._controller.GetSelectedIndex()), Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())), Me._commanders(Me._controller.GetSlotValue(7)))
                                     End Select
 
                                     ' Each unit ID is added to UsedUnitNumbers only once, and the
@@ -1042,7 +1042,7 @@ Partial Public Class BattleForm
                                     Me._controller.SetSubIndex(Me._controller.GetSubIndex() + 1)
                                     If Me._controller.GetSubIndex() >= Me._controller.GetRowsB().Length Then Me._controller.SetSubIndex(0)
                                 ElseIf Me._controller.TestWidgetHit(20, cmdPoint) Then
-                                    Me._controller.ClassUpUnit(Me._cellGrid, Me._activeUnits2(Me._controller.GetSelectedIndex()), Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())), Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCommanderIndex()))
+                                    Me._controller.ClassUpUnit(Me._cellGrid, Me._squadUnits(Me._controller.GetSelectedIndex()), Me._unitPool(Me._controller.GetRowsB()(Me._controller.GetSubIndex())), Me._commanders(Me._squadUnits(Me._controller.GetSelectedIndex()).GetCommanderIndex()))
                                     Me._controller.SetClassUpOpen(False)
                                 ElseIf Me._controller.TestWidgetHit(21, cmdPoint) Then
                                     Me._controller.SetSubIndex(-1)
@@ -1051,12 +1051,12 @@ Partial Public Class BattleForm
                                 If Me._controller.TestWidgetHit(22, cmdPoint) Then
                                     ' A level-up costs the difference between GetNextLevelCost and GetExperience,
                                     ' and applies only when that difference is positive.
-                                    Dim levelUpCost As Integer = Me._activeUnits2(Me._controller.GetSelectedIndex()).GetNextLevelCost() - Me._activeUnits2(Me._controller.GetSelectedIndex()).GetExperience()
+                                    Dim levelUpCost As Integer = Me._squadUnits(Me._controller.GetSelectedIndex()).GetNextLevelCost() - Me._squadUnits(Me._controller.GetSelectedIndex()).GetExperience()
                                     If levelUpCost > 0 Then
                                         If Me._controller.TryConsumeHp(levelUpCost) Then
-                                            If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).AddExperience(levelUpCost) Then Exit Sub
-                                            Me._activeUnits2(Me._controller.GetSelectedIndex()).UpdateState(Me._activeTemplates(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetCommanderIndex()), Me._cellGrid)
-                                            Me._controller.ShowLevelUpUnit(Me._activeUnits2(Me._controller.GetSelectedIndex()))
+                                            If Not Me._squadUnits(Me._controller.GetSelectedIndex()).AddExperience(levelUpCost) Then Exit Sub
+                                            Me._squadUnits(Me._controller.GetSelectedIndex()).UpdateState(Me._commanders(Me._squadUnits(Me._controller.GetSelectedIndex()).GetCommanderIndex()), Me._cellGrid)
+                                            Me._controller.ShowLevelUpUnit(Me._squadUnits(Me._controller.GetSelectedIndex()))
                                             Me._controller.ShowHpDelta(-levelUpCost)
                                             Exit Sub
                                         Else
@@ -1067,9 +1067,9 @@ Partial Public Class BattleForm
                                 If Me._controller.TestWidgetHit(23, cmdPoint) Then
                                     ' A tier list holding only −1 means no upgrade. Upgrading also
                                     ' requires the unit's state to be at least 19.
-                                    If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).GetTiers().Length = 1 OrElse Not Me._activeUnits2(Me._controller.GetSelectedIndex()).GetTiers()(0) = -1 Then
-                                        If Me._activeUnits2(Me._controller.GetSelectedIndex()).GetLevel() >= 19 Then
-                                            Me._controller.SetRowsB(Me._activeUnits2(Me._controller.GetSelectedIndex()).GetTiers())
+                                    If Not Me._squadUnits(Me._controller.GetSelectedIndex()).GetTiers().Length = 1 OrElse Not Me._squadUnits(Me._controller.GetSelectedIndex()).GetTiers()(0) = -1 Then
+                                        If Me._squadUnits(Me._controller.GetSelectedIndex()).GetLevel() >= 19 Then
+                                            Me._controller.SetRowsB(Me._squadUnits(Me._controller.GetSelectedIndex()).GetTiers())
                                             Me._controller.SetSubIndex(-1)
                                             Me._controller.SetClassUpOpen(True)
                                         End If
@@ -1085,15 +1085,15 @@ Partial Public Class BattleForm
                         ElseIf Me._controller.TestWidgetHit(19, cmdPoint) Then
                             Me._controller.SetSubIndex(Me._controller.GetSubIndex() + 1)
                             If Me._controller.GetSubIndex() >= Me._controller.GetRowsA().Length Then Me._controller.SetSubIndex(0)
-                        ElseIf Me._controller.TestWidgetHit(20, cmdPoint) AndAlso Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())).GetLevelCost(0) <= Me._controller.GetHp() Then
-                            If Me._controller.TryConsumeHp(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())).GetLevelCost(0)) Then
+                        ElseIf Me._controller.TestWidgetHit(20, cmdPoint) AndAlso Me._commanders(Me._controller.GetRowsA()(Me._controller.GetSubIndex())).GetLevelCost(0) <= Me._controller.GetHp() Then
+                            If Me._controller.TryConsumeHp(Me._commanders(Me._controller.GetRowsA()(Me._controller.GetSubIndex())).GetLevelCost(0)) Then
                                 Select Case Me._controller.GetSubPhase()
                                     Case 5
-                                        Me._controller.AssignCommander(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())), 5)
+                                        Me._controller.AssignCommander(Me._commanders(Me._controller.GetRowsA()(Me._controller.GetSubIndex())), 5)
                                     Case 6
-                                        Me._controller.AssignCommander(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())), 6)
+                                        Me._controller.AssignCommander(Me._commanders(Me._controller.GetRowsA()(Me._controller.GetSubIndex())), 6)
                                     Case 7
-                                        Me._controller.AssignCommander(Me._activeTemplates(Me._controller.GetRowsA()(Me._controller.GetSubIndex())), 7)
+                                        Me._controller.AssignCommander(Me._commanders(Me._controller.GetRowsA()(Me._controller.GetSubIndex())), 7)
                                 End Select
                                 Me._controller.SetPhase(0)
                                 Exit Sub
@@ -1152,8 +1152,8 @@ Partial Public Class BattleForm
                         End Select
                         '生産
                         Dim producible As System.Collections.ArrayList = New System.Collections.ArrayList()
-                        For i As Integer = 0 To Me._activeTemplates.Length - 1
-                            If Me._activeTemplates(i).GetSquadSlot() = 0 Then
+                        For i As Integer = 0 To Me._commanders.Length - 1
+                            If Me._commanders(i).GetSquadSlot() = 0 Then
                                 producible.Add(i)
                             End If
                         Next
@@ -1195,7 +1195,7 @@ Partial Public Class BattleForm
                     Me._controller.SetSelectedIndex(slotIndex * 5 + widgetIndex)
                     Me._controller.SetSubPhase(tag)
 
-                    If Not Me._activeUnits2(Me._controller.GetSelectedIndex()).IsDeployed() Then
+                    If Not Me._squadUnits(Me._controller.GetSelectedIndex()).IsDeployed() Then
                         ' A new unit cannot be chosen while the anchor cell is locked.
                         If Me._cellGrid(Me._controller.GetAnchor().X, Me._controller.GetAnchor().Y).IsLocked() Then
 
@@ -1221,7 +1221,7 @@ Partial Public Class BattleForm
 
 
                     Else
-                        If Me._activeUnits2(Me._controller.GetSelectedIndex()).IsMoving() Then
+                        If Me._squadUnits(Me._controller.GetSelectedIndex()).IsMoving() Then
                             Me._controller.SetPhase(0)
                         End If
                     End If
@@ -1238,7 +1238,7 @@ Partial Public Class BattleForm
     ''' controller, whose widgets and panels show the hover from them. Nothing happens during a
     ''' fade.
     ''' </summary>
-    Private Sub OnCanvasMouseMove(ByVal first As Object, ByVal mea As System.Windows.Forms.MouseEventArgs)
+    Private Sub OnCanvasMouseMove(ByVal sender As Object, ByVal mea As System.Windows.Forms.MouseEventArgs)
 
         If Me._isFadingFromBlack OrElse Me._isFadingToBlack Then Exit Sub
 
@@ -1257,14 +1257,14 @@ Partial Public Class BattleForm
     End Sub
 
     ''' <summary>
-    ''' Space switches the game speed (ゲーム速度はSpaceキーで切り替わります): _highScore moves to the next
-    ''' positive entry of GameSpeeds, trying at most five entries and wrapping to 0, and _coins,
+    ''' Space switches the game speed (ゲーム速度はSpaceキーで切り替わります): _speedIndex moves to the next
+    ''' positive entry of GameSpeeds, trying at most five entries and wrapping to 0, and _gameSpeed,
     ''' the logic steps per slot, takes its value; with none found the speed is 1. This is the
     ''' search MenuForm.InitFrameTiming makes. Escape enters the pause screen, as the "PAUSE"
     ''' command does. Keys do nothing during a fade (the ready screen included) or while input is
     ''' blocked (pause and result screens).
     ''' </summary>
-    Private Sub OnCanvasKeyUp(ByVal first As Object, ByVal kea As System.Windows.Forms.KeyEventArgs)
+    Private Sub OnCanvasKeyUp(ByVal sender As Object, ByVal kea As System.Windows.Forms.KeyEventArgs)
 
         If Me._isFadingFromBlack OrElse Me._isFadingToBlack OrElse Me._isInputBlocked Then Exit Sub
 
@@ -1272,19 +1272,19 @@ Partial Public Class BattleForm
             Case Keys.Space
                 Dim tries As Integer = 5
                 Do While tries > 0
-                    Me._highScore += 1
-                    If Me._highScore >= GlobalData.ActiveSession.GameSpeeds.Length Then Me._highScore = 0
+                    Me._speedIndex += 1
+                    If Me._speedIndex >= GlobalData.ActiveSession.GameSpeeds.Length Then Me._speedIndex = 0
 
-                    If GlobalData.ActiveSession.GameSpeeds(Me._highScore) > 0 Then
+                    If GlobalData.ActiveSession.GameSpeeds(Me._speedIndex) > 0 Then
                         Exit Do
                     End If
                     tries -= 1
                 Loop
 
                 If tries = 0 Then
-                    Me._coins = 1
+                    Me._gameSpeed = 1
                 Else
-                    Me._coins = GlobalData.ActiveSession.GameSpeeds(Me._highScore)
+                    Me._gameSpeed = GlobalData.ActiveSession.GameSpeeds(Me._speedIndex)
                 End If
             Case Keys.Escape
                 Me._isInputBlocked = True
@@ -1299,14 +1299,14 @@ Partial Public Class BattleForm
     ''' fade, uses up the current logic slot so OnGameTick skips that slot's step, as
     ''' MenuForm.Canvas_Paint does; when the slot is already taken nothing is painted.
     ''' </summary>
-    Private Sub OnCanvasPaint(ByVal first As Object, ByVal pea As System.Windows.Forms.PaintEventArgs)
+    Private Sub OnCanvasPaint(ByVal sender As Object, ByVal pea As System.Windows.Forms.PaintEventArgs)
 
         If Not Me._isRedrawing AndAlso Not Me._isFadingFromBlack AndAlso Not Me._isFadingToBlack Then
             Dim frameIndex As Integer = CType(Me._frameClock.ElapsedMilliseconds / Me._msPerTick, Integer)
 
             If frameIndex < 30 AndAlso GlobalData.ActiveSession.SteppedSlots(frameIndex) = False Then
                 GlobalData.ActiveSession.SteppedSlots(frameIndex) = True
-                Me._pendingFrames += 1
+                Me._drawsThisSecond += 1
             Else
                 Exit Sub
             End If
@@ -1322,8 +1322,8 @@ Partial Public Class BattleForm
         Call Me.DrawUnitPanel(g, Me._panelSlot3.Bounds, 7)
 
         ' Each region draws from its own origin and is clipped to its size.
-        g.TranslateTransform(Me._host.Bounds.X, Me._host.Bounds.Y)
-        g.SetClip(New Rectangle(0, 0, Me._host.Bounds.Width, Me._host.Bounds.Height))
+        g.TranslateTransform(Me._panelGauge.Bounds.X, Me._panelGauge.Bounds.Y)
+        g.SetClip(New Rectangle(0, 0, Me._panelGauge.Bounds.Width, Me._panelGauge.Bounds.Height))
         Call Me.DrawGauge(g)
         g.ResetClip()
         g.ResetTransform()
@@ -1340,18 +1340,18 @@ Partial Public Class BattleForm
         Call Me.DrawStage(g)
         g.ResetTransform()
 
-        ' Drawn frames (_lastPendingFrames) and logic steps (_kills) of the last second, counted by
+        ' Drawn frames (_lastDrawRate) and logic steps (_lastStepRate) of the last second, counted by
         ' FrameTimerTick, in the free strip under the game window.
         If Me.SpsCheckTimer.Enabled AndAlso Me._fpsStopwatch.IsRunning Then
             Dim rateFont As New Font("ＭＳ ゴシック", 8.5, FontStyle.Bold)
-            TextEffects.DrawOutlinedText(g, "フレームレート：" & StrConv(Me._lastPendingFrames.ToString.PadLeft(3, " "c), VbStrConv.Wide, 0) & "　システムレート：" & StrConv(Me._kills.ToString.PadLeft(3, " "c), VbStrConv.Wide, 0), rateFont, Color.White, Me._gameWindow.Bounds.X, Me._gameWindow.Bounds.Bottom)
+            TextEffects.DrawOutlinedText(g, "フレームレート：" & StrConv(Me._lastDrawRate.ToString.PadLeft(3, " "c), VbStrConv.Wide, 0) & "　システムレート：" & StrConv(Me._lastStepRate.ToString.PadLeft(3, " "c), VbStrConv.Wide, 0), rateFont, Color.White, Me._gameWindow.Bounds.X, Me._gameWindow.Bounds.Bottom)
         End If
 
     End Sub
 
     ''' <summary>
     ''' One unit panel (tag 5, 6 or 7) in its region: the commander of the panel's slot at widget
-    ''' 15 with name, level and experience, the squad's five units (_activeUnits2 from (tag − 5) ×
+    ''' 15 with name, level and experience, the squad's five units (_squadUnits from (tag − 5) ×
     ''' 5) on widgets 0–4, and the panel's effect queue, which has the tag's number, on top. The
     ''' hover from OnCanvasMouseMove and the selection of OnBoardMouseUp are outlined.
     ''' </summary>
@@ -1365,7 +1365,7 @@ Partial Public Class BattleForm
 
         Dim isHoverPanel As Boolean = Me._controller.GetTargetValue() = tag
         Dim hoverPoint As Point = Me._controller.GetTargetPosition()
-        Dim selectPen As New Pen(Color.FromArgb(Me._cursorX, GameSettings.LightYellowColor), 2)
+        Dim selectPen As New Pen(Color.FromArgb(Me._blinkAlpha, GameSettings.LightYellowColor), 2)
 
         '指揮官
         Dim faceRect As Rectangle = Me._controller.GetWidgetRect(15)
@@ -1375,14 +1375,14 @@ Partial Public Class BattleForm
             TextEffects.DrawTexture(g, GlobalData.TileRecords(0, commander), faceRect.Location)
 
             Dim nameFont As New Font("ＭＳ ゴシック", 10, FontStyle.Bold)
-            TextEffects.DrawOutlinedText(g, Me._activeTemplates(commander).GetName(), nameFont, Color.White, faceRect.Right + 6, faceRect.Y + 2)
+            TextEffects.DrawOutlinedText(g, Me._commanders(commander).GetName(), nameFont, Color.White, faceRect.Right + 6, faceRect.Y + 2)
             ' "Lv:MAX" has no next value, so the experience alone fills the "nnnn/nnnn" width.
-            If Me._activeTemplates(commander).GetLevelText().CompareTo("MAX") <> 0 Then
-                TextEffects.DrawOutlinedText(g, "Lv:" & Me._activeTemplates(commander).GetLevelText().PadLeft(3, " "c), textFont, Color.White, faceRect.Right + 6, faceRect.Y + 22)
-                TextEffects.DrawOutlinedText(g, "EXP:" & Me._activeTemplates(commander).GetExperience().ToString.PadLeft(4, " "c) & "/" & Me._activeTemplates(commander).GetNextLevelCost().ToString.PadLeft(4, " "c), textFont, Color.White, faceRect.Right + 6, faceRect.Y + 37)
+            If Me._commanders(commander).GetLevelText().CompareTo("MAX") <> 0 Then
+                TextEffects.DrawOutlinedText(g, "Lv:" & Me._commanders(commander).GetLevelText().PadLeft(3, " "c), textFont, Color.White, faceRect.Right + 6, faceRect.Y + 22)
+                TextEffects.DrawOutlinedText(g, "EXP:" & Me._commanders(commander).GetExperience().ToString.PadLeft(4, " "c) & "/" & Me._commanders(commander).GetNextLevelCost().ToString.PadLeft(4, " "c), textFont, Color.White, faceRect.Right + 6, faceRect.Y + 37)
             Else
                 TextEffects.DrawOutlinedText(g, "Lv:MAX", textFont, Color.White, faceRect.Right + 6, faceRect.Y + 22)
-                TextEffects.DrawOutlinedText(g, "EXP:" & Me._activeTemplates(commander).GetExperience().ToString.PadLeft(9, " "c), textFont, Color.White, faceRect.Right + 6, faceRect.Y + 37)
+                TextEffects.DrawOutlinedText(g, "EXP:" & Me._commanders(commander).GetExperience().ToString.PadLeft(9, " "c), textFont, Color.White, faceRect.Right + 6, faceRect.Y + 37)
             End If
         Else
             ' An empty slot: a click on widget 15 opens the list of free commanders.
@@ -1401,16 +1401,16 @@ Partial Public Class BattleForm
             Dim unitIndex As Integer = (tag - 5) * 5 + widgetIndex
 
             TextEffects.FillRect(g, Color.Black, unitRect)
-            If Me._activeUnits2(unitIndex).IsDeployed() Then
-                TextEffects.DrawTexture(g, GlobalData.StageRecords(Me._activeUnits2(unitIndex).GetIndex()), New Point(unitRect.X + 3, unitRect.Y + 4))
+            If Me._squadUnits(unitIndex).IsDeployed() Then
+                TextEffects.DrawTexture(g, GlobalData.StageRecords(Me._squadUnits(unitIndex).GetIndex()), New Point(unitRect.X + 3, unitRect.Y + 4))
                 ' A downed unit (buff 0) is shaded until it stands up again.
-                If Me._activeUnits2(unitIndex).HasBuff(0) Then
+                If Me._squadUnits(unitIndex).HasBuff(0) Then
                     TextEffects.FillRect(g, GameSettings.DarkOverlayColor, unitRect)
                 End If
 
                 ' Health bar under the button: red behind, green for the health left.
                 TextEffects.FillRect(g, GameSettings.RedColor, New Rectangle(unitRect.X, unitRect.Bottom + 1, unitRect.Width, 3))
-                TextEffects.FillRect(g, GameSettings.GreenColor, New Rectangle(unitRect.X, unitRect.Bottom + 1, unitRect.Width * Me._activeUnits2(unitIndex).GetHealth() \ Me._activeUnits2(unitIndex).GetMaxHealth(), 3))
+                TextEffects.FillRect(g, GameSettings.GreenColor, New Rectangle(unitRect.X, unitRect.Bottom + 1, unitRect.Width * Me._squadUnits(unitIndex).GetHealth() \ Me._squadUnits(unitIndex).GetMaxHealth(), 3))
             End If
             g.DrawRectangle(Pens.Gray, unitRect)
 

@@ -4,7 +4,7 @@ Partial Public Class BattleForm
     'グローバル変数の宣言部
 
     Public Sub DrawGauge(ByRef G As Graphics)
-        TextEffects.FillRect(G, Color.Black, New Rectangle(0, 0, _host.Bounds.Width, _host.Bounds.Height)) 'バックバッファクリア
+        TextEffects.FillRect(G, Color.Black, New Rectangle(0, 0, _panelGauge.Bounds.Width, _panelGauge.Bounds.Height)) 'バックバッファクリア
 
         G.DrawRectangle(Pens.Gray, New Rectangle(1, 1, 97, 17))
         G.DrawRectangle(Pens.Gray, New Rectangle(101, 1, 97, 17))

@@ -14,19 +14,19 @@ Partial Public Class BattleForm
                 Dim unitId As Integer = _controller.GetSelectedIndex()
                 ' This branch runs for a live unit when IsClassUpOpen is false. A dead unit falls to
                 ' the candidate list in summon mode, and IsClassUpOpen shows the class-up list.
-                If _activeUnits2(unitId).IsDeployed() = True AndAlso _controller.IsClassUpOpen() = False Then
+                If _squadUnits(unitId).IsDeployed() = True AndAlso _controller.IsClassUpOpen() = False Then
 
                     Dim textBrush As Drawing.SolidBrush
                     Dim textBackBrush As Drawing.SolidBrush
 
-                    If _activeUnits2(unitId).HasBuff(1) = True Then
+                    If _squadUnits(unitId).HasBuff(1) = True Then
                         textBrush = New Drawing.SolidBrush(GameSettings.PinkColor)
-                        ' _cursorX is used as an alpha value, and Color.FromArgb throws unless it
+                        ' _blinkAlpha is used as an alpha value, and Color.FromArgb throws unless it
                         ' is between 0 and 255. The same rule applies to the badge colours below.
-                        textBackBrush = New Drawing.SolidBrush(Drawing.Color.FromArgb(_cursorX, GameSettings.PinkColor))
+                        textBackBrush = New Drawing.SolidBrush(Drawing.Color.FromArgb(_blinkAlpha, GameSettings.PinkColor))
                     Else
                         textBrush = New Drawing.SolidBrush(GameSettings.HighlightColor)
-                        textBackBrush = New Drawing.SolidBrush(Drawing.Color.FromArgb(_cursorX, GameSettings.HighlightColor))
+                        textBackBrush = New Drawing.SolidBrush(Drawing.Color.FromArgb(_blinkAlpha, GameSettings.HighlightColor))
                     End If
 
                     ''共通
@@ -41,65 +41,65 @@ Partial Public Class BattleForm
                     Dim portraitScale As Integer = CInt(64 / _cursorTile.Width)
 
                     ''顔描写
-                    TextEffects.DrawTexture(g, GlobalData.MapLayerRecords(_activeUnits2(unitId).GetHits(), _activeUnits2(unitId).GetFacing(), _activeUnits2(unitId).GetIndex()), _
+                    TextEffects.DrawTexture(g, GlobalData.MapLayerRecords(_squadUnits(unitId).GetAnimFrame(), _squadUnits(unitId).GetFacing(), _squadUnits(unitId).GetIndex()), _
                                         New Drawing.Point(6, 40))
                     ''クラス描写
-                    TextEffects.DrawTexture(g, GlobalData.UnitRecords(_activeUnits2(unitId).GetCommanderIndex()), New Drawing.Point(37 + status_x, status_y + width_space * rowNo))
+                    TextEffects.DrawTexture(g, GlobalData.UnitRecords(_squadUnits(unitId).GetCommanderIndex()), New Drawing.Point(37 + status_x, status_y + width_space * rowNo))
                     Dim statusCount As Integer = 0
-                    If _activeUnits2(unitId).HasBuff(3) = True Then
+                    If _squadUnits(unitId).HasBuff(3) = True Then
                         ' All ailment icons share one position, so later ones cover earlier ones,
                         ' and the stun icon, drawn last, ends on top.
-                        TextEffects.DrawTexture(g, _mapTilesBackup(_activeUnits2(unitId).GetHits(), 3), New Drawing.Point(6 - 2 * portraitScale, 40 - 7 * portraitScale))
+                        TextEffects.DrawTexture(g, _statusIconsLarge(_squadUnits(unitId).GetAnimFrame(), 3), New Drawing.Point(6 - 2 * portraitScale, 40 - 7 * portraitScale))
                         statusCount += 1
                     End If
-                    If _activeUnits2(unitId).HasBuff(4) = True Then
+                    If _squadUnits(unitId).HasBuff(4) = True Then
                         Dim tmpFont As Font = New Font("ＭＳ ゴシック", 16 * portraitScale, FontStyle.Bold)
-                        ' The cached badge key holds both _cursorX and portraitScale because the badge's
+                        ' The cached badge key holds both _blinkAlpha and portraitScale because the badge's
                         ' alpha and size depend on them. Anything else that changes its look must
                         ' also go into the key, or a stale image is drawn. On a miss, the badge is
                         ' rendered into the cache under the same key and then drawn.
-                        If Not TextEffects.DrawCachedImage(g, "封技:" & _cursorX.ToString & "," & portraitScale, New Rectangle(-4, 62, 32 * portraitScale + 20, 32 * portraitScale + 20)) Then
+                        If Not TextEffects.DrawCachedImage(g, "封技:" & _blinkAlpha.ToString & "," & portraitScale, New Rectangle(-4, 62, 32 * portraitScale + 20, 32 * portraitScale + 20)) Then
                             Dim cacheGraphics As Graphics = TextEffects.BeginCachedImage()
-                            TextEffects.FillRoundedRect(cacheGraphics, New Rectangle(10, 10, 32 * portraitScale, 32 * portraitScale), 10, Color.FromArgb(_cursorX, 255, 0, 0))
+                            TextEffects.FillRoundedRect(cacheGraphics, New Rectangle(10, 10, 32 * portraitScale, 32 * portraitScale), 10, Color.FromArgb(_blinkAlpha, 255, 0, 0))
                             ' This black copy is offset by 2 px to act as a shadow under the two
                             ' glyphs drawn at (13, 21).
-                            Call TextEffects.DrawText(cacheGraphics, "封", tmpFont, Color.FromArgb(_cursorX, 0, 0, 0), 15, 23)
-                            Call TextEffects.DrawText(cacheGraphics, "封", tmpFont, Color.FromArgb(_cursorX, 255, 0, 0), 13, 21)
-                            Call TextEffects.DrawText(cacheGraphics, "封", tmpFont, Color.FromArgb(_cursorX, GameSettings.HighlightColor), 13, 21)
-                            TextEffects.StoreCachedImage("封技:" & _cursorX.ToString & "," & portraitScale)
-                            TextEffects.DrawCachedImage(g, "封技:" & _cursorX.ToString & "," & portraitScale, New Rectangle(-4, 62, 32 * portraitScale + 20, 32 * portraitScale + 20))
+                            Call TextEffects.DrawText(cacheGraphics, "封", tmpFont, Color.FromArgb(_blinkAlpha, 0, 0, 0), 15, 23)
+                            Call TextEffects.DrawText(cacheGraphics, "封", tmpFont, Color.FromArgb(_blinkAlpha, 255, 0, 0), 13, 21)
+                            Call TextEffects.DrawText(cacheGraphics, "封", tmpFont, Color.FromArgb(_blinkAlpha, GameSettings.HighlightColor), 13, 21)
+                            TextEffects.StoreCachedImage("封技:" & _blinkAlpha.ToString & "," & portraitScale)
+                            TextEffects.DrawCachedImage(g, "封技:" & _blinkAlpha.ToString & "," & portraitScale, New Rectangle(-4, 62, 32 * portraitScale + 20, 32 * portraitScale + 20))
                         End If
                         tmpFont.Dispose()
-                        TextEffects.DrawTexture(g, _mapTilesBackup(_activeUnits2(unitId).GetHits(), 2), New Drawing.Point(6 - 2 * portraitScale, 40 - 7 * portraitScale))
+                        TextEffects.DrawTexture(g, _statusIconsLarge(_squadUnits(unitId).GetAnimFrame(), 2), New Drawing.Point(6 - 2 * portraitScale, 40 - 7 * portraitScale))
                         statusCount += 1
                     End If
-                    If _activeUnits2(unitId).HasBuff(2) = True Then
+                    If _squadUnits(unitId).HasBuff(2) = True Then
                         ' This icon's frame comes from the tick count, not GetAnimFrame. It steps
                         ' through frames 0 to 2, 8 ticks each, and the unit index offsets the
                         ' phase. Index 5 at StartTicks 100 gives 105 Mod 24 = 9, and 9 \ 8 = 1.
-                        TextEffects.DrawTexture(g, _mapTilesBackup(Convert.ToInt32(((unitId + GlobalData.StartTicks) Mod 24) \ 8), 4), New Drawing.Point(6 - 2 * portraitScale, 40 - 7 * portraitScale))
+                        TextEffects.DrawTexture(g, _statusIconsLarge(Convert.ToInt32(((unitId + GlobalData.StartTicks) Mod 24) \ 8), 4), New Drawing.Point(6 - 2 * portraitScale, 40 - 7 * portraitScale))
                         statusCount += 1
                     End If
-                    If _activeUnits2(unitId).HasBuff(1) = True Then
-                        TextEffects.DrawTexture(g, _mapTilesBackup(_activeUnits2(unitId).GetHits(), 1), New Drawing.Point(6 - 2 * portraitScale, 40 - 7 * portraitScale))
+                    If _squadUnits(unitId).HasBuff(1) = True Then
+                        TextEffects.DrawTexture(g, _statusIconsLarge(_squadUnits(unitId).GetAnimFrame(), 1), New Drawing.Point(6 - 2 * portraitScale, 40 - 7 * portraitScale))
                         statusCount += 1
                     End If
-                    If _activeUnits2(unitId).HasBuff(0) = True Then
-                        TextEffects.DrawTexture(g, _mapTilesBackup(_activeUnits2(unitId).GetHits(), 0), New Drawing.Point(6 - 2 * portraitScale, 40 - 7 * portraitScale))
+                    If _squadUnits(unitId).HasBuff(0) = True Then
+                        TextEffects.DrawTexture(g, _statusIconsLarge(_squadUnits(unitId).GetAnimFrame(), 0), New Drawing.Point(6 - 2 * portraitScale, 40 - 7 * portraitScale))
 
                         Dim timerValue As Integer
                         ' Remaining stun time in steps of 300, rounded up: 301 gives 2 and 300
                         ' gives 1. Above 9 is red, 4 to 9 is yellow, 3 or less is pale blue. The
                         ' digits are made full-width, and a single digit is padded to two
                         ' characters.
-                        timerValue = Convert.ToInt32(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300))
+                        timerValue = Convert.ToInt32(Math.Ceiling(_squadUnits(unitId).GetBuffTimer(0) / 300))
                         Dim timerFont As Drawing.Font = New Drawing.Font("ＭＳ ゴシック", 18, FontStyle.Bold)
                         If timerValue > 9 Then
-                            Call TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), timerFont, GameSettings.LightRedColor, 9, 38)
+                            Call TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_squadUnits(unitId).GetBuffTimer(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), timerFont, GameSettings.LightRedColor, 9, 38)
                         ElseIf timerValue > 3 Then
-                            Call TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), timerFont, GameSettings.LightYellowColor, 9, 38)
+                            Call TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_squadUnits(unitId).GetBuffTimer(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), timerFont, GameSettings.LightYellowColor, 9, 38)
                         Else
-                            Call TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), timerFont, GameSettings.PaleBlueColor, 9, 38)
+                            Call TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_squadUnits(unitId).GetBuffTimer(0) / 300).ToString, VbStrConv.Wide, 0).PadLeft(2, " "), timerFont, GameSettings.PaleBlueColor, 9, 38)
                         End If
                         timerFont.Dispose()
                         statusCount += 1
@@ -117,24 +117,24 @@ Partial Public Class BattleForm
                         statusCount = 0
                         Call TextEffects.DrawOutlinedText(g, " 状態異常 ", ax_font, textBrush.Color, status_x, listTop + statusCount * width_space)
                         statusCount += 1
-                        If _activeUnits2(unitId).HasBuff(1) = True Then
-                            Call TextEffects.DrawOutlinedText(g, " 毒  Lv:" & _activeUnits2(unitId).GetBuffLevel(1).ToString.PadLeft(2, " "), ax_font, textBrush.Color, status_x, listTop + statusCount * width_space)
+                        If _squadUnits(unitId).HasBuff(1) = True Then
+                            Call TextEffects.DrawOutlinedText(g, " 毒  Lv:" & _squadUnits(unitId).GetBuffLevel(1).ToString.PadLeft(2, " "), ax_font, textBrush.Color, status_x, listTop + statusCount * width_space)
                             statusCount += 1
                         End If
-                        If _activeUnits2(unitId).HasBuff(2) = True Then
-                            Call TextEffects.DrawOutlinedText(g, "脆化 Lv:" & _activeUnits2(unitId).GetBuffLevel(2).ToString.PadLeft(2, " "), ax_font, textBrush.Color, status_x, listTop + statusCount * width_space)
+                        If _squadUnits(unitId).HasBuff(2) = True Then
+                            Call TextEffects.DrawOutlinedText(g, "脆化 Lv:" & _squadUnits(unitId).GetBuffLevel(2).ToString.PadLeft(2, " "), ax_font, textBrush.Color, status_x, listTop + statusCount * width_space)
                             statusCount += 1
                         End If
-                        If _activeUnits2(unitId).HasBuff(3) = True Then
-                            Call TextEffects.DrawOutlinedText(g, "鈍足 Lv:" & _activeUnits2(unitId).GetBuffLevel(3).ToString.PadLeft(2, " "), ax_font, textBrush.Color, status_x, listTop + statusCount * width_space)
+                        If _squadUnits(unitId).HasBuff(3) = True Then
+                            Call TextEffects.DrawOutlinedText(g, "鈍足 Lv:" & _squadUnits(unitId).GetBuffLevel(3).ToString.PadLeft(2, " "), ax_font, textBrush.Color, status_x, listTop + statusCount * width_space)
                             statusCount += 1
                         End If
-                        If _activeUnits2(unitId).HasBuff(4) = True Then
-                            Call TextEffects.DrawOutlinedText(g, "封技 Lv:" & _activeUnits2(unitId).GetBuffLevel(4).ToString.PadLeft(2, " "), ax_font, textBrush.Color, status_x, listTop + statusCount * width_space)
+                        If _squadUnits(unitId).HasBuff(4) = True Then
+                            Call TextEffects.DrawOutlinedText(g, "封技 Lv:" & _squadUnits(unitId).GetBuffLevel(4).ToString.PadLeft(2, " "), ax_font, textBrush.Color, status_x, listTop + statusCount * width_space)
                             statusCount += 1
                         End If
-                        If _activeUnits2(unitId).HasBuff(0) = True Then
-                            Call TextEffects.DrawOutlinedText(g, "気絶 Lv:" & _activeUnits2(unitId).GetBuffLevel(0).ToString.PadLeft(2, " "), ax_font, textBrush.Color, status_x, listTop + statusCount * width_space)
+                        If _squadUnits(unitId).HasBuff(0) = True Then
+                            Call TextEffects.DrawOutlinedText(g, "気絶 Lv:" & _squadUnits(unitId).GetBuffLevel(0).ToString.PadLeft(2, " "), ax_font, textBrush.Color, status_x, listTop + statusCount * width_space)
                             statusCount += 1
                         End If
                     End If
@@ -142,12 +142,12 @@ Partial Public Class BattleForm
 
                     ' Arithmetic binds tighter than &, so the slot shows as (slot Mod 5) + 1: slot
                     ' 7 shows "No: 3". This text shares row 0 with the class image drawn above.
-                    Call TextEffects.DrawText(g, "所属:　 " & _activeTemplates(_activeUnits2(unitId).GetCommanderIndex()).GetName() & "部隊  No: " & _activeUnits2(unitId).GetSlotId() Mod 5 + 1, ax_font, textBrush.Color, status_x, status_y + width_space * rowNo)
+                    Call TextEffects.DrawText(g, "所属:　 " & _commanders(_squadUnits(unitId).GetCommanderIndex()).GetName() & "部隊  No: " & _squadUnits(unitId).GetSlotId() Mod 5 + 1, ax_font, textBrush.Color, status_x, status_y + width_space * rowNo)
                     rowNo += 1
 
                     ' Medal icons are placed right to left from x 183, 13 px apart, with entry 2
                     ' rightmost. GetMedals must return at least three entries.
-                    Dim medals() As Integer = _activeUnits2(unitId).GetMedals()
+                    Dim medals() As Integer = _squadUnits(unitId).GetMedals()
                     Dim i As Integer = 0
                     If medals(2) > 0 Then
                         TextEffects.DrawTexture(g, _markedTile, New Drawing.Point(status_x + lead_size + 111, status_y + width_space * rowNo - 1))
@@ -162,45 +162,45 @@ Partial Public Class BattleForm
                         i += 1
                     End If
 
-                    Call TextEffects.DrawText(g, "クラス: " & _activeUnits2(unitId).GetName(), ax_font, textBrush.Color, status_x, status_y + width_space * rowNo)
+                    Call TextEffects.DrawText(g, "クラス: " & _squadUnits(unitId).GetName(), ax_font, textBrush.Color, status_x, status_y + width_space * rowNo)
                     rowNo += 1
                     ' With "MAX" there is no next value, so EXP is padded to 9 to fill the same
                     ' width as "nnnn/nnnn". "MAX" has three characters, so the Lv field keeps its
                     ' width.
-                    If _activeUnits2(unitId).GetLevelText().CompareTo("MAX") <> 0 Then
-                        Call TextEffects.DrawText(g, "Lv:" & _activeUnits2(unitId).GetLevelText().PadLeft(3) & "  EXP:" & _activeUnits2(unitId).GetExperience().ToString.PadLeft(4) & "/" & _activeUnits2(unitId).GetNextLevelCost().ToString.PadLeft(4), ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
+                    If _squadUnits(unitId).GetLevelText().CompareTo("MAX") <> 0 Then
+                        Call TextEffects.DrawText(g, "Lv:" & _squadUnits(unitId).GetLevelText().PadLeft(3) & "  EXP:" & _squadUnits(unitId).GetExperience().ToString.PadLeft(4) & "/" & _squadUnits(unitId).GetNextLevelCost().ToString.PadLeft(4), ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
                     Else
-                        Call TextEffects.DrawText(g, "Lv:" & _activeUnits2(unitId).GetLevelText() & "  EXP:" & _activeUnits2(unitId).GetExperience().ToString.PadLeft(9), ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
+                        Call TextEffects.DrawText(g, "Lv:" & _squadUnits(unitId).GetLevelText() & "  EXP:" & _squadUnits(unitId).GetExperience().ToString.PadLeft(9), ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
                     End If
                     rowNo += 1
-                    Call TextEffects.DrawText(g, "HP: " & _activeUnits2(unitId).GetHealth().ToString.PadLeft(5) & "/" & _activeUnits2(unitId).GetMaxHealth().ToString.PadLeft(5), ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
+                    Call TextEffects.DrawText(g, "HP: " & _squadUnits(unitId).GetHealth().ToString.PadLeft(5) & "/" & _squadUnits(unitId).GetMaxHealth().ToString.PadLeft(5), ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
                     rowNo += 1
-                    Dim attackValue As Integer = GlobalData.LimitStat(_activeUnits2(unitId).GetAttack(_activeTemplates(_activeUnits2(unitId).GetCommanderIndex())))
+                    Dim attackValue As Integer = GlobalData.LimitStat(_squadUnits(unitId).GetAttack(_commanders(_squadUnits(unitId).GetCommanderIndex())))
                     ' LimitStat results of six or more characters are shown as 99999 to keep the
                     ' field at five columns. The length includes a minus sign.
                     If attackValue.ToString.Length >= 6 Then
                         ' The attack multiplier adds the template rate minus 1 to the unit's
                         ' bonus: rate 2.0 and bonus 0.5 show "x1.5".
-                        Call TextEffects.DrawText(g, "ATP:99999" & ("(" & _activeUnits2(unitId).GetAttackPower().ToString.PadLeft(4)).PadLeft(6) & ("x" & (_activeTemplates(_activeUnits2(unitId).GetCommanderIndex()).GetAtpRate() - 1 + _activeUnits2(unitId).GetAttackMultiplier()).ToString("0.0")).PadLeft(5) & ")", ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
+                        Call TextEffects.DrawText(g, "ATP:99999" & ("(" & _squadUnits(unitId).GetAttackPower().ToString.PadLeft(4)).PadLeft(6) & ("x" & (_commanders(_squadUnits(unitId).GetCommanderIndex()).GetAtpRate() - 1 + _squadUnits(unitId).GetAttackMultiplier()).ToString("0.0")).PadLeft(5) & ")", ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
                     Else
-                        Call TextEffects.DrawText(g, "ATP:" & attackValue.ToString.PadLeft(5) & ("(" & _activeUnits2(unitId).GetAttackPower().ToString.PadLeft(4)).PadLeft(6) & ("x" & (_activeTemplates(_activeUnits2(unitId).GetCommanderIndex()).GetAtpRate() - 1 + _activeUnits2(unitId).GetAttackMultiplier()).ToString("0.0")).PadLeft(5) & ")", ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
+                        Call TextEffects.DrawText(g, "ATP:" & attackValue.ToString.PadLeft(5) & ("(" & _squadUnits(unitId).GetAttackPower().ToString.PadLeft(4)).PadLeft(6) & ("x" & (_commanders(_squadUnits(unitId).GetCommanderIndex()).GetAtpRate() - 1 + _squadUnits(unitId).GetAttackMultiplier()).ToString("0.0")).PadLeft(5) & ")", ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
                     End If
                     rowNo += 1
                     ' Unlike attack, the interval multiplier is the product of the template rate
                     ' and the unit rate: 1.2 and 0.5 show "x0.6".
-                    Call TextEffects.DrawText(g, "ATI: " & _activeUnits2(unitId).ComputeInterval(_activeTemplates(_activeUnits2(unitId).GetCommanderIndex())).ToString.PadLeft(4) & " (" & _activeUnits2(unitId).GetBaseInterval().ToString.PadLeft(4) & ("x" & (_activeTemplates(_activeUnits2(unitId).GetCommanderIndex()).GetIntervalRate() * _activeUnits2(unitId).GetIntervalRate()).ToString("0.0")).PadLeft(5) & ")", ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
+                    Call TextEffects.DrawText(g, "ATI: " & _squadUnits(unitId).ComputeInterval(_commanders(_squadUnits(unitId).GetCommanderIndex())).ToString.PadLeft(4) & " (" & _squadUnits(unitId).GetBaseInterval().ToString.PadLeft(4) & ("x" & (_commanders(_squadUnits(unitId).GetCommanderIndex()).GetIntervalRate() * _squadUnits(unitId).GetIntervalRate()).ToString("0.0")).PadLeft(5) & ")", ax_font, textBrush.Color, status_x + lead_size, status_y + width_space * rowNo)
                     rowNo += 1
 
                     Dim skillColor As Drawing.Color
                     ' Skill text is grey while status 4 is set, or purple if status 1 is also set.
                     ' Otherwise it uses the row colour, which is already pink under status 1.
-                    If _activeUnits2(unitId).HasBuff(4) = True Then
-                        If _activeUnits2(unitId).HasBuff(1) = True Then skillColor = GameSettings.PurpleColor Else skillColor = Drawing.Color.DarkGray
+                    If _squadUnits(unitId).HasBuff(4) = True Then
+                        If _squadUnits(unitId).HasBuff(1) = True Then skillColor = GameSettings.PurpleColor Else skillColor = Drawing.Color.DarkGray
                     Else
                         skillColor = textBrush.Color
                     End If
 
-                    Dim s1() As String = _activeUnits2(unitId).GetSkillNames(_controller.SkillLabels, _controller.Base36Digits)
+                    Dim s1() As String = _squadUnits(unitId).GetSkillNames(_controller.SkillLabels, _controller.Base36Digits)
                     If s1.Length > 0 Then
                         Dim s2 As String = ""
                         Dim s3 As String = "SKL:   "
@@ -245,22 +245,22 @@ Partial Public Class BattleForm
                         Next
                     End If
 
-                    If _activeUnits2(unitId).GetNextLevelCost() > 0 Then   '次LevelUPまでの経験値
-                        Dim expToNext As Integer = _activeUnits2(unitId).GetNextLevelCost() - _activeUnits2(unitId).GetExperience()
+                    If _squadUnits(unitId).GetNextLevelCost() > 0 Then   '次LevelUPまでの経験値
+                        Dim expToNext As Integer = _squadUnits(unitId).GetNextLevelCost() - _squadUnits(unitId).GetExperience()
                         ' The LvUP button appears only when the experience still needed is no more
                         ' than _controller.GetHp(). Next 500 with EXP 380 shows "LvUP: 120". A
                         ' next value of 0 or less never shows it.
                         If expToNext <= _controller.GetHp() Then
                             Call _controller.DrawWidget(g, _
                                      22, _
-                                        "LvUP:" & expToNext.ToString.PadLeft(4) & " " & _pathKey & " ")
+                                        "LvUP:" & expToNext.ToString.PadLeft(4) & " " & _currencyName & " ")
                         End If
                     End If
                     ' The OrElse order matters: an empty target array already passes the length
                     ' test, so the (0) index is never read on it. Only a one-entry array holding
                     ' -1 hides the CLASS UP button.
-                    If _activeUnits2(unitId).GetTiers().Length <> 1 OrElse _activeUnits2(unitId).GetTiers()(0) <> -1 Then
-                        If _activeUnits2(unitId).GetLevel() >= 19 Then
+                    If _squadUnits(unitId).GetTiers().Length <> 1 OrElse _squadUnits(unitId).GetTiers()(0) <> -1 Then
+                        If _squadUnits(unitId).GetLevel() >= 19 Then
                             Call _controller.DrawWidget(g, 23, "CLASS UP")
                         End If
                     End If
@@ -278,10 +278,10 @@ Partial Public Class BattleForm
                     ' HP and ATP are added to its own values, ATI is its base interval minus the
                     ' candidate's, and its skill bonuses go to GetSkillNames.
                     If isClassUp Then
-                        baseMaxHp = _activeUnits2(selectUnitIndexTemp味).GetMaxHealth()
-                        baseAttack = _activeUnits2(selectUnitIndexTemp味).GetAttackPower()
-                        baseInterval = _activeUnits2(selectUnitIndexTemp味).GetBaseInterval()
-                        skillBonus = _activeUnits2(selectUnitIndexTemp味).GetTotals()
+                        baseMaxHp = _squadUnits(selectUnitIndexTemp味).GetMaxHealth()
+                        baseAttack = _squadUnits(selectUnitIndexTemp味).GetAttackPower()
+                        baseInterval = _squadUnits(selectUnitIndexTemp味).GetBaseInterval()
+                        skillBonus = _squadUnits(selectUnitIndexTemp味).GetTotals()
                     Else
                         baseMaxHp = 0
                         baseAttack = 0
@@ -366,7 +366,7 @@ Partial Public Class BattleForm
                                 Next
                             End If
                             ''skill End
-                            If _controller.IsClassUpOpen() = False Then Call TextEffects.DrawText(g, "Cost:" & _unitPool(poolIndex).GetNextLevelCost().ToString.PadLeft(4) & " " & _pathKey, ax_font, Color.White, cellX + 0, cellY + 40)
+                            If _controller.IsClassUpOpen() = False Then Call TextEffects.DrawText(g, "Cost:" & _unitPool(poolIndex).GetNextLevelCost().ToString.PadLeft(4) & " " & _currencyName, ax_font, Color.White, cellX + 0, cellY + 40)
                             rc += 1
                             If rc Mod 3 = 0 Then wc += 1
                         Next
@@ -476,14 +476,14 @@ Partial Public Class BattleForm
                             ax_font = New Drawing.Font("ＭＳ ゴシック", 10, FontStyle.Bold)
                             ' The cost is placed 15 px above button 20, so it follows that
                             ' button's position.
-                            Call TextEffects.DrawText(g, "Cost:" & _unitPool(poolIndex).GetNextLevelCost().ToString.PadLeft(4) & " " & _pathKey, ax_font, Color.White, leftX + valueX, _controller.GetWidgetRect(20).Y - 15)
+                            Call TextEffects.DrawText(g, "Cost:" & _unitPool(poolIndex).GetNextLevelCost().ToString.PadLeft(4) & " " & _currencyName, ax_font, Color.White, leftX + valueX, _controller.GetWidgetRect(20).Y - 15)
                         End If
 
                     End If
                 End If
             Case 3
                 Dim enemyId As Integer = _controller.GetSelectedIndex()
-                If _activeUnits(enemyId).IsAlive() = True Then
+                If _enemies(enemyId).IsAlive() = True Then
                     Dim leftX As Integer = 8
                     Dim topY As Integer = 5
                     Dim valueX As Integer = 64
@@ -491,22 +491,22 @@ Partial Public Class BattleForm
                     Dim rowNo As Integer = 0
                     Dim fontNormal As Font = New Drawing.Font("ＭＳ ゴシック", 8.5)
                     Dim fontSmall As Font = New Drawing.Font("ＭＳ ゴシック", 7.5)
-                    Dim drive As Double = 64 / _layerTiles(_activeUnits(enemyId).GetImageKind(), _activeUnits(enemyId).ActionType, _activeUnits(enemyId).GetAnimFrame()).Width
-                    TextEffects.DrawTexture(g, _snapshotTiles(_activeUnits(enemyId).GetImageKind(), _activeUnits(enemyId).ActionType, _activeUnits(enemyId).GetAnimFrame()), _
+                    Dim drive As Double = 64 / _enemySprites(_enemies(enemyId).GetImageKind(), _enemies(enemyId).ActionType, _enemies(enemyId).GetAnimFrame()).Width
+                    TextEffects.DrawTexture(g, _enemyPortraits(_enemies(enemyId).GetImageKind(), _enemies(enemyId).ActionType, _enemies(enemyId).GetAnimFrame()), _
                                         New Drawing.Point(6, 40))
-                    Call TextEffects.DrawText(g, "Name: " & _activeUnits(enemyId).GetName(), fontNormal, Color.White, leftX, topY + lineHeight * rowNo)
+                    Call TextEffects.DrawText(g, "Name: " & _enemies(enemyId).GetName(), fontNormal, Color.White, leftX, topY + lineHeight * rowNo)
                     rowNo += 1
                     ' The padding before the maximum shrinks by one space for every two digits: 4
                     ' digits give 2 spaces and 9 digits give 0. A ten-digit maximum would give a
                     ' width of -1, which String.PadLeft rejects with an exception.
-                    Call TextEffects.DrawText(g, "HP:" & _activeUnits(enemyId).GetHp().ToString.PadLeft(9) & "/" & "".PadLeft(4 - _activeUnits(enemyId).GetMaxHp().ToString.Length \ 2, " ") & _activeUnits(enemyId).GetMaxHp().ToString, fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
+                    Call TextEffects.DrawText(g, "HP:" & _enemies(enemyId).GetHp().ToString.PadLeft(9) & "/" & "".PadLeft(4 - _enemies(enemyId).GetMaxHp().ToString.Length \ 2, " ") & _enemies(enemyId).GetMaxHp().ToString, fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
                     rowNo += 1
                     TextEffects.DrawTexture(g, _hoverTile, New Drawing.Point(leftX + valueX + 28, topY + lineHeight * rowNo - 1))
                     TextEffects.DrawTexture(g, _selectedTile, New Drawing.Point(leftX + valueX + 91, topY + lineHeight * rowNo))
 
                     ' Attack and "(Rn)" are padded to 11 columns before the interval: 350 at range
                     ' 2 gives "   350(R2) " followed by "    40".
-                    Call TextEffects.DrawOutlinedText(g, "ATP:" & (_activeUnits(enemyId).GetBaseAttack().ToString.PadLeft(6) & "(R" & _activeUnits(enemyId).GetAttackRange().ToString & ")").PadRight(11) & _activeUnits(enemyId).GetAttackInterval().ToString.PadLeft(6), fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
+                    Call TextEffects.DrawOutlinedText(g, "ATP:" & (_enemies(enemyId).GetBaseAttack().ToString.PadLeft(6) & "(R" & _enemies(enemyId).GetAttackRange().ToString & ")").PadRight(11) & _enemies(enemyId).GetAttackInterval().ToString.PadLeft(6), fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
                     rowNo += 1
 
                     Call TextEffects.DrawText(g, "DF:", fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
@@ -516,7 +516,7 @@ Partial Public Class BattleForm
                     ' shown as their absolute value in green. -1000 and below are shown as -value
                     ' - 1000 in pink, so -25 shows green 25 and -1030 shows pink 30. GetElementRates
                     ' must hold at least three entries.
-                    Dim defenceValue As Integer = _activeUnits(enemyId).GetElementRates()(0)
+                    Dim defenceValue As Integer = _enemies(enemyId).GetElementRates()(0)
                     Dim valueBrush As Drawing.SolidBrush
                     If defenceValue >= 0 Then
                         valueBrush = New Drawing.SolidBrush(GameSettings.HighlightColor)
@@ -531,7 +531,7 @@ Partial Public Class BattleForm
                     valueBrush.Dispose()
                     width_space += 18
                     TextEffects.DrawTexture(g, _nextTile, New Drawing.Point(leftX + valueX + width_space, topY + lineHeight * rowNo - 1))
-                    defenceValue = _activeUnits(enemyId).GetElementRates()(1)
+                    defenceValue = _enemies(enemyId).GetElementRates()(1)
                     If defenceValue >= 0 Then
                         valueBrush = New Drawing.SolidBrush(GameSettings.HighlightColor)
                     ElseIf defenceValue >= -999 Then
@@ -546,7 +546,7 @@ Partial Public Class BattleForm
 
                     width_space += 18
                     TextEffects.DrawTexture(g, _targetTile, New Drawing.Point(leftX + valueX + width_space, topY + lineHeight * rowNo - 1))
-                    defenceValue = _activeUnits(enemyId).GetElementRates()(2)
+                    defenceValue = _enemies(enemyId).GetElementRates()(2)
                     If defenceValue >= 0 Then
                         valueBrush = New Drawing.SolidBrush(GameSettings.HighlightColor)
                     ElseIf defenceValue >= -999 Then
@@ -561,18 +561,18 @@ Partial Public Class BattleForm
                     width_space += 24
 
                     ' Move speeds of 1000 or more are shown as 999 to keep three columns.
-                    If _activeUnits(enemyId).GetMaxGaugeRounded() < 1000 Then
-                        Call TextEffects.DrawText(g, "MI:" & _activeUnits(enemyId).GetMaxGaugeRounded().ToString.PadLeft(3), fontNormal, Color.White, leftX + valueX + width_space, topY + lineHeight * rowNo)
+                    If _enemies(enemyId).GetMaxGaugeRounded() < 1000 Then
+                        Call TextEffects.DrawText(g, "MI:" & _enemies(enemyId).GetMaxGaugeRounded().ToString.PadLeft(3), fontNormal, Color.White, leftX + valueX + width_space, topY + lineHeight * rowNo)
                     Else
                         Call TextEffects.DrawText(g, "MI:999", fontNormal, Color.White, leftX + valueX + width_space, topY + lineHeight * rowNo)
                     End If
 
                     rowNo += 1
-                    Call TextEffects.DrawText(g, "EXP:" & _activeUnits(enemyId).GetExperience().ToString.PadLeft(6) & " " & _pathKey & ":" & _activeUnits(enemyId).GetReward().ToString.PadLeft(5), fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
+                    Call TextEffects.DrawText(g, "EXP:" & _enemies(enemyId).GetExperience().ToString.PadLeft(6) & " " & _currencyName & ":" & _enemies(enemyId).GetReward().ToString.PadLeft(5), fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
                     rowNo += 1
 
                     Dim font_list As Font = fontNormal
-                    Dim skinum As Integer = _activeUnits(enemyId).CountAbilities()
+                    Dim skinum As Integer = _enemies(enemyId).CountAbilities()
                     If skinum > 0 Then
                         Dim tempS1, s2, tempS3 As String
                         tempS1 = "SKL:"
@@ -583,7 +583,7 @@ Partial Public Class BattleForm
                         Dim xline, tempi As Integer
                         Dim ct As Integer = 0
                         s2 = ""
-                        For Each tempString As String In _activeUnits(enemyId).BuildAbilityLabels(_leftovers, _controller.Base36Digits, False)
+                        For Each tempString As String In _enemies(enemyId).BuildAbilityLabels(_enemyAbilityLabels, _controller.Base36Digits, False)
                             ct += 1
                             If ct >= 7 Then
                                 s2 &= tempString
@@ -617,7 +617,7 @@ Partial Public Class BattleForm
 
                         ' Under status 3, the names are drawn grey and then overlaid in light red
                         ' by a second pass with True.
-                        If _activeUnits(enemyId).HasStatus(3) = True Then
+                        If _enemies(enemyId).HasStatus(3) = True Then
                             If skinum >= 5 Then TextEffects.DrawOutlinedText(g, "SKL:" & s2, font_list, Color.DarkGray, leftX + valueX + xline, topY + lineHeight * (rowNo - 1) + tempi)
                             TextEffects.DrawOutlinedText(g, tempS1, font_list, Color.DarkGray, leftX + valueX + xline, topY + lineHeight * rowNo + tempi)
                             ' Four spaces match the width of "SKL:", so the red pass starts in the
@@ -627,8 +627,8 @@ Partial Public Class BattleForm
                             s2 = ""
                             ct = 0
 
-                            For Each tempString As String In _activeUnits(enemyId).BuildAbilityLabels( _
-                                    _leftovers, _
+                            For Each tempString As String In _enemies(enemyId).BuildAbilityLabels( _
+                                    _enemyAbilityLabels, _
                                     _controller.Base36Digits, _
                                      True)
 
@@ -651,26 +651,26 @@ Partial Public Class BattleForm
                     End If
                     ' The header is skipped when four ailments are listed, keeping the list to
                     ' four rows. Only statuses 1, 2, 0 and 3 are listed here.
-                    If _activeUnits(enemyId).CountStatuses() > 0 Then
-                        If _activeUnits(enemyId).CountStatuses() < 4 Then
+                    If _enemies(enemyId).CountStatuses() > 0 Then
+                        If _enemies(enemyId).CountStatuses() < 4 Then
                             rowNo += 1
                             Call TextEffects.DrawText(g, "状態異常一覧 ", fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
                         End If
-                        If _activeUnits(enemyId).HasStatus(1) = True Then
+                        If _enemies(enemyId).HasStatus(1) = True Then
                             rowNo += 1
-                            Call TextEffects.DrawText(g, _pointText & _activeUnits(enemyId).GetStatusLevel(1).ToString.PadLeft(2), fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
+                            Call TextEffects.DrawText(g, _poisonLabel & _enemies(enemyId).GetStatusLevel(1).ToString.PadLeft(2), fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
                         End If
-                        If _activeUnits(enemyId).HasStatus(2) = True Then
+                        If _enemies(enemyId).HasStatus(2) = True Then
                             rowNo += 1
-                            Call TextEffects.DrawText(g, _logText & _activeUnits(enemyId).GetStatusLevel(2).ToString.PadLeft(2), fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
+                            Call TextEffects.DrawText(g, _frailLabel & _enemies(enemyId).GetStatusLevel(2).ToString.PadLeft(2), fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
                         End If
-                        If _activeUnits(enemyId).HasStatus(0) = True Then
+                        If _enemies(enemyId).HasStatus(0) = True Then
                             rowNo += 1
-                            Call TextEffects.DrawText(g, _rankText & _activeUnits(enemyId).GetStatusLevel(0).ToString.PadLeft(2), fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
+                            Call TextEffects.DrawText(g, _slowLabel & _enemies(enemyId).GetStatusLevel(0).ToString.PadLeft(2), fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
                         End If
-                        If _activeUnits(enemyId).HasStatus(3) = True Then
+                        If _enemies(enemyId).HasStatus(3) = True Then
                             rowNo += 1
-                            Call TextEffects.DrawText(g, _coinText & _activeUnits(enemyId).GetStatusLevel(3).ToString.PadLeft(2), fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
+                            Call TextEffects.DrawText(g, _sealLabel & _enemies(enemyId).GetStatusLevel(3).ToString.PadLeft(2), fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
                         End If
                     End If
                 End If

@@ -8,9 +8,9 @@ Partial Public Class BattleForm
         ' Only one ranking browser exists at a time. CloseRankingBrowser clears the field so a new
         ' one can be made.
         If _browser IsNot Nothing Then Return
-        ' With a sub-menu, the ranking only appears on a boss stage. A sub-menu on a non-boss
-        ' stage shows nothing, because the Else branch needs _hasSubMenu to be False.
-        If _hasSubMenu AndAlso _isBoss Then
+        ' After a battle, the ranking appears only on the ranking page (after 次へ). The result
+        ' breakdown shows nothing, because the Else branch needs _isBattleOver to be False.
+        If _isBattleOver AndAlso _isRankingPage Then
             If _canShowRanking Then
 
                 ' 「空」オブジェクトを作成
@@ -30,8 +30,8 @@ Partial Public Class BattleForm
                 ' スクリプトエラーを表示しない
                 _browser.ScriptErrorsSuppressed = True
                 ' The chapter is padded to two digits, so chapter 3 opens "Ranking03" followed by
-                ' _lastMessage and ".html".
-                _browser.Navigate("http://www.ranking.example/Ranking" & _chapterNo.ToString.PadLeft(2, "0") & _lastMessage & ".html")
+                ' _stageKey and ".html".
+                _browser.Navigate("http://www.ranking.example/Ranking" & _gameNo.ToString.PadLeft(2, "0") & _stageKey & ".html")
                 ' 上記の設定をフォームに適用
                 Controls.Add(_browser)
                 ' 表示の優先順位を一番上に設定
@@ -39,13 +39,13 @@ Partial Public Class BattleForm
 
                 If _isRankUp Then
                     'ランキングに参加する処理
-                    Dim sc As String = ""
-                    ' _isDebugMode picks both the shown label here and the "Win" value sent below
+                    Dim resultLabel As String = ""
+                    ' _isStageCleared picks both the shown label here and the "Win" value sent below
                     ' ("99" or "00").
-                    If _isDebugMode Then
-                        sc = "(勝利)"
+                    If _isStageCleared Then
+                        resultLabel = "(勝利)"
                     Else
-                        sc = "(敗北)"
+                        resultLabel = "(敗北)"
                     End If
                     If GlobalData.ActiveSession.RankingName Is Nothing Then GlobalData.ActiveSession.RankingName = ""
                     Dim name As String = GlobalData.ActiveSession.RankingName
@@ -53,7 +53,7 @@ Partial Public Class BattleForm
                     ' i counts failed submissions, so the player gets at most five tries.
                     ' Declining the cancel prompt asks again without using up a try.
                     Do While i < 5
-                        name = InputBox("ステージ：" & StrConv(_stageNo.ToString.PadLeft(2, "0"), VbStrConv.Wide) & sc & vbCrLf & "スコア　 ：" & StrConv(_controller.GetAp().ToString(), VbStrConv.Wide) & "点" & vbCrLf & vbCrLf & "名前を入力して下さい(１０文字まで有効)" & vbCrLf & "※ネット上に公開されますのでハンドルネームをオススメします。" & vbCrLf & "　また公序良俗に反する名前や相手を不快にさせるような名前での登録は削除対象になります。", "ランキングに参加する", name, -1, -1)
+                        name = InputBox("ステージ：" & StrConv(_stageNo.ToString.PadLeft(2, "0"), VbStrConv.Wide) & resultLabel & vbCrLf & "スコア　 ：" & StrConv(_controller.GetAp().ToString(), VbStrConv.Wide) & "点" & vbCrLf & vbCrLf & "名前を入力して下さい(１０文字まで有効)" & vbCrLf & "※ネット上に公開されますのでハンドルネームをオススメします。" & vbCrLf & "　また公序良俗に反する名前や相手を不快にさせるような名前での登録は削除対象になります。", "ランキングに参加する", name, -1, -1)
                         ' InputBox returns an empty string when the player cancels. Any non-zero
                         ' length converts to True and is treated as a name.
                         If name.Length Then
@@ -62,16 +62,16 @@ Partial Public Class BattleForm
                             Dim data As New System.Collections.Specialized.NameValueCollection
                             Dim result As String = ""
                             Dim res As Byte()
-                            data.Add("Game", _chapterNo.ToString.PadLeft(2, "0"))
+                            data.Add("Game", _gameNo.ToString.PadLeft(2, "0"))
                             data.Add("Version", GameSettings.VersionText)
-                            data.Add("Stage", _lastMessage)
+                            data.Add("Stage", _stageKey)
                             ' Cuts the name to the ten characters promised in the prompt.
                             If name.Length > 10 Then name = name.Substring(0, 10)
                             ' The score is padded to ten digits, so 1234 is sent as "0000001234".
                             data.Add("Score", _controller.GetAp().ToString.PadLeft(10, "0"))
                             data.Add("Name", name)
                             data.Add("KeyCode", GlobalData.ActiveSession.RankingKeyCode)
-                            If _isDebugMode Then
+                            If _isStageCleared Then
                                 data.Add("Win", "99")
                             Else
                                 data.Add("Win", "00")
@@ -92,8 +92,8 @@ Partial Public Class BattleForm
                                 i = 0
                                 Do While i < 5
                                     data.Clear()
-                                    data.Add("Game", _chapterNo.ToString.PadLeft(2, "0"))
-                                    data.Add("Stage", _lastMessage)
+                                    data.Add("Game", _gameNo.ToString.PadLeft(2, "0"))
+                                    data.Add("Stage", _stageKey)
                                     data.Add("Version", GameSettings.VersionText)
                                     Try
                                         wc.Dispose()
@@ -154,8 +154,8 @@ Partial Public Class BattleForm
 
             End If
         Else
-            ' Without a sub-menu, the fixed page is shown only when both session checks pass.
-            If _hasSubMenu = False Then
+            ' On the pause screen, the fixed page is shown only when both session checks pass.
+            If _isBattleOver = False Then
                 If Not GlobalData.ActiveSession.EnableNetConnect Then Return
                 If GlobalData.CheckSiteReachable() = False Then Return
                 ' 「空」オブジェクトを作成
@@ -210,14 +210,14 @@ Partial Public Class BattleForm
     Private Sub FrameTimerTick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles SpsCheckTimer.Tick
         If _fpsStopwatch.IsRunning = False Then
             _fpsStopwatch.Start()
-            _currentFrames = 0
-            _pendingFrames = 0
+            _stepsThisSecond = 0
+            _drawsThisSecond = 0
         End If
         If _fpsStopwatch.ElapsedMilliseconds >= 1000 Then
-            _kills = _currentFrames
-            _currentFrames = 0
-            _lastPendingFrames = _pendingFrames
-            _pendingFrames = 0
+            _lastStepRate = _stepsThisSecond
+            _stepsThisSecond = 0
+            _lastDrawRate = _drawsThisSecond
+            _drawsThisSecond = 0
             _fpsStopwatch.Reset()
             _fpsStopwatch.Start()
         End If
@@ -235,25 +235,25 @@ Partial Public Class BattleForm
                     AudioPlayer.CloseAllEffects()
                     AudioPlayer.CloseAllMusic()
 
-                    Dim p As Boolean = False
-                    Dim r As String = ""
+                    Dim changed As Boolean = False
+                    Dim joined As String = ""
                     Dim i As Integer = 1
                     ' Index 0 is skipped and the rest are joined with commas, so {"x","a","b"}
                     ' gives "a,b".
-                    Do While i <= _commandArgs.Length - 1
-                        If i > 1 Then r &= ","
-                        r &= _commandArgs(i)
+                    Do While i <= _rankingEntries.Length - 1
+                        If i > 1 Then joined &= ","
+                        joined &= _rankingEntries(i)
                         i += 1
                     Loop
-                    If r.Length > 0 Then
-                        ' Writes only when the joined value differs from the stored one. p makes
+                    If joined.Length > 0 Then
+                        ' Writes only when the joined value differs from the stored one. changed makes
                         ' sure the file is saved only after a change.
-                        If r.CompareTo(RecordCache.GetValue(_dataSlot.ToString(), _stageNo.ToString.PadLeft(2, "0"), "", GameSettings.RankingFilePath)) <> 0 Then
-                            RecordCache.SetValue(_dataSlot.ToString, _stageNo.ToString.PadLeft(2, "0"), r, GameSettings.RankingFilePath, False)
-                            p = True
+                        If joined.CompareTo(RecordCache.GetValue(_areaNo.ToString(), _stageNo.ToString.PadLeft(2, "0"), "", GameSettings.RankingFilePath)) <> 0 Then
+                            RecordCache.SetValue(_areaNo.ToString, _stageNo.ToString.PadLeft(2, "0"), joined, GameSettings.RankingFilePath, False)
+                            changed = True
                         End If
                     End If
-                    If p Then RecordCache.SaveEncryptedIni(GameSettings.RankingFilePath)
+                    If changed Then RecordCache.SaveEncryptedIni(GameSettings.RankingFilePath)
                     GlobalData.ActiveSession.SaveSettings(_isForcedClose, Location)
 
                     Call Thread.Sleep(1000)

@@ -15,8 +15,8 @@ Partial Public Class BattleForm
 
         Dim textFont As Font
 
-        Dim kind As Integer
-        Dim frame As Integer
+        Dim walkFrame As Integer
+        Dim spriteNo As Integer
         Dim drawX As Integer
         Dim drawY As Integer
 
@@ -117,20 +117,20 @@ Partial Public Class BattleForm
         ' animating or when input is not blocked. A paused frame draws the background
         ' unshifted.
         If _isRedrawing AndAlso _controller.IsShaking() Then
-            If _isAnimating OrElse Not _isInputBlocked Then
-                TextEffects.DrawTexture(g, _spawnTiles(_currentLevel), _controller.GetShakeOffset())
+            If _isResultScreen OrElse Not _isInputBlocked Then
+                TextEffects.DrawTexture(g, _backgrounds(_currentLevel), _controller.GetShakeOffset())
             Else
-                TextEffects.DrawTexture(g, _spawnTiles(_currentLevel), New Point(0, 0))
+                TextEffects.DrawTexture(g, _backgrounds(_currentLevel), New Point(0, 0))
             End If
         Else
-            TextEffects.DrawTexture(g, _spawnTiles(_currentLevel), New Point(0, 0))
+            TextEffects.DrawTexture(g, _backgrounds(_currentLevel), New Point(0, 0))
         End If
 
-        ' Defence markers are drawn here only while _isDirty. Tertiary 0 and 4 are skipped
+        ' Defence markers are drawn here only while _isBattleRunning. Tertiary 0 and 4 are skipped
         ' here; 4 appears only in the fade overlay as an escort label. " 線 " is padded with a
         ' half-width space on each side to match the two full-width characters of the other
         ' labels.
-        If _isDirty Then
+        If _isBattleRunning Then
 
             markerFont = New Font("ＭＳ ゴシック", 10, FontStyle.Bold)
 
@@ -198,15 +198,15 @@ Partial Public Class BattleForm
 
                     If pass = 20 OrElse pass = 21 Then
 
-                        ' _cursorX serves as an alpha value here and throughout, so it must
+                        ' _blinkAlpha serves as an alpha value here and throughout, so it must
                         ' stay within 0 to 255.
-                        highlightBrush = New SolidBrush(Color.FromArgb(_cursorX, GameSettings.HighlightColor))
+                        highlightBrush = New SolidBrush(Color.FromArgb(_blinkAlpha, GameSettings.HighlightColor))
 
                         ' Pass 20 draws the unit that owns a locked cell, unless that unit is
                         ' moving. Pass 21 draws each unit listed in the cell's targets. Every
                         ' other case skips the cell, so a moving unit appears only if some
                         ' cell lists it in pass 21.
-                        If pass = 20 AndAlso _cellGrid(col, row).IsLocked() AndAlso Not _activeUnits2(_cellGrid(col, row).GetSourceId()).IsMoving() Then
+                        If pass = 20 AndAlso _cellGrid(col, row).IsLocked() AndAlso Not _squadUnits(_cellGrid(col, row).GetSourceId()).IsMoving() Then
                         ElseIf pass = 21 AndAlso _cellGrid(col, row).HasTargets() Then
                         Else
                             highlightBrush.Dispose()
@@ -225,44 +225,44 @@ Partial Public Class BattleForm
 
                         For Each unitId As Integer In unitIds
 
-                            If _activeUnits2(unitId).IsDeployed() Then
+                            If _squadUnits(unitId).IsDeployed() Then
 
-                                frame = _activeUnits2(unitId).GetIndex()
-                                kind = _activeUnits2(unitId).GetHits()
+                                spriteNo = _squadUnits(unitId).GetIndex()
+                                walkFrame = _squadUnits(unitId).GetAnimFrame()
 
                                 ' Sprites are centred on the 32 px cell and bottom-aligned to
                                 ' it. For example, a 48x64 frame gives offsetX -8 and offsetY
                                 ' -32. CInt rounds halves to even, so a 33 px wide frame gives
-                                ' -0.5, which becomes 0. Pose 1 also lifts the sprite by
-                                ' facing: 4 lifts 4 px, 3 lifts 7, 2 lifts 9, 1 lifts 5, and
-                                ' other facings are not lifted.
-                                Select Case _activeUnits2(unitId).GetKind()
+                                ' -0.5, which becomes 0. Pose 1 also lifts the sprite by the
+                                ' pose frames left: 4 lifts 4 px, 3 lifts 7, 2 lifts 9, 1 lifts
+                                ' 5, and other counts are not lifted.
+                                Select Case _squadUnits(unitId).GetPose()
                                     Case 1
-                                        dir = _activeUnits2(unitId).GetFacing()
-                                        offsetX = CInt((GlobalData.MapCellRecords(kind, dir, frame).Width - 32) / -2)
-                                        offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1
+                                        dir = _squadUnits(unitId).GetFacing()
+                                        offsetX = CInt((GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Width - 32) / -2)
+                                        offsetY = (GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height - 32) * -1
 
-                                        Select Case _activeUnits2(unitId).GetPoseFrames()
+                                        Select Case _squadUnits(unitId).GetPoseFrames()
                                             Case 4
-                                                offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1 - 4
+                                                offsetY = (GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height - 32) * -1 - 4
                                             Case 3
-                                                offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1 - 7
+                                                offsetY = (GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height - 32) * -1 - 7
                                             Case 2
-                                                offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1 - 9
+                                                offsetY = (GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height - 32) * -1 - 9
                                             Case 1
-                                                offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1 - 5
+                                                offsetY = (GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height - 32) * -1 - 5
                                         End Select
 
                                     ' Offsets come from the direction-3 frame whatever
-                                    ' direction is then chosen. Facing pairs map to
+                                    ' direction is then chosen. Pose frames left map to
                                     ' directions: 7/8 to 4, 5/6 to 1, 3/4 to 2, and 1/2 to 3.
-                                    ' A facing outside 1 to 8 leaves dir at the value it last
+                                    ' A count outside 1 to 8 leaves dir at the value it last
                                     ' held.
                                     Case 2
-                                        offsetX = CInt((GlobalData.MapCellRecords(kind, 3, frame).Width - 32) / -2)
-                                        offsetY = (GlobalData.MapCellRecords(kind, 3, frame).Height - 32) * -1
+                                        offsetX = CInt((GlobalData.MapCellRecords(walkFrame, 3, spriteNo).Width - 32) / -2)
+                                        offsetY = (GlobalData.MapCellRecords(walkFrame, 3, spriteNo).Height - 32) * -1
 
-                                        Select Case _activeUnits2(unitId).GetPoseFrames()
+                                        Select Case _squadUnits(unitId).GetPoseFrames()
                                             Case 7, 8
                                                 dir = 4
                                             Case 5, 6
@@ -274,17 +274,17 @@ Partial Public Class BattleForm
                                         End Select
 
                                     Case Else
-                                        dir = _activeUnits2(unitId).GetFacing()
-                                        offsetX = CInt((GlobalData.MapCellRecords(kind, dir, frame).Width - 32) / -2)
-                                        offsetY = (GlobalData.MapCellRecords(kind, dir, frame).Height - 32) * -1
+                                        dir = _squadUnits(unitId).GetFacing()
+                                        offsetX = CInt((GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Width - 32) / -2)
+                                        offsetY = (GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height - 32) * -1
                                 End Select
 
-                                If _activeUnits2(unitId).HasBuff(1) Then
+                                If _squadUnits(unitId).HasBuff(1) Then
                                     mainBrush = New SolidBrush(GameSettings.PinkColor)
-                                    fadeBrush = New SolidBrush(Color.FromArgb(_cursorX, GameSettings.PinkColor))
+                                    fadeBrush = New SolidBrush(Color.FromArgb(_blinkAlpha, GameSettings.PinkColor))
                                 Else
                                     mainBrush = New SolidBrush(GameSettings.HighlightColor)
-                                    fadeBrush = New SolidBrush(Color.FromArgb(_cursorX, GameSettings.HighlightColor))
+                                    fadeBrush = New SolidBrush(Color.FromArgb(_blinkAlpha, GameSettings.HighlightColor))
                                 End If
 
                                 ' A moving unit's position is interpolated as cell*32 +
@@ -292,122 +292,122 @@ Partial Public Class BattleForm
                                 ' progress 0.5 and offsetX -8 give 96 + 16 - 8 = 104. Only the
                                 ' small pad at the origin cell is drawn, and no shot or charge
                                 ' ring.
-                                If _activeUnits2(unitId).IsMoving() Then
+                                If _squadUnits(unitId).IsMoving() Then
 
-                                    drawX = CInt(_activeUnits2(unitId).GetPosX() * 32 + _activeUnits2(unitId).GetRatio() * _activeUnits2(unitId).GetMana() + offsetX)
-                                    drawY = CInt(_activeUnits2(unitId).GetPosY() * 32 + _activeUnits2(unitId).GetScale() * _activeUnits2(unitId).GetMana() + offsetY)
-                                    TextEffects.FillRoundedRect(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 + 6, _activeUnits2(unitId).GetPosY() * 32 + 16, 20, 13), 0, highlightBrush.Color)
+                                    drawX = CInt(_squadUnits(unitId).GetPosX() * 32 + _squadUnits(unitId).GetRatio() * _squadUnits(unitId).GetMana() + offsetX)
+                                    drawY = CInt(_squadUnits(unitId).GetPosY() * 32 + _squadUnits(unitId).GetScale() * _squadUnits(unitId).GetMana() + offsetY)
+                                    TextEffects.FillRoundedRect(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 + 6, _squadUnits(unitId).GetPosY() * 32 + 16, 20, 13), 0, highlightBrush.Color)
 
                                 Else
-                                    drawX = _activeUnits2(unitId).GetPosX() * 32 + offsetX
-                                    drawY = _activeUnits2(unitId).GetPosY() * 32 + offsetY
+                                    drawX = _squadUnits(unitId).GetPosX() * 32 + offsetX
+                                    drawY = _squadUnits(unitId).GetPosY() * 32 + offsetY
 
                                     ' In state 2 with a charge level above 1, a full circle is
                                     ' drawn whose colour darkens by 20 per level, clamped at
                                     ' 0. For example, level 5 gives 155, and level 13 or
                                     ' higher gives 0. Pink units fade toward black and the
                                     ' others go from white toward red.
-                                    If _activeUnits2(unitId).CanUseSkill(2) Then
-                                        If _activeUnits2(unitId).GetStreakBonus() > 1 Then
-                                            shade = 255 - _activeUnits2(unitId).GetStreakBonus() * 20
+                                    If _squadUnits(unitId).CanUseSkill(2) Then
+                                        If _squadUnits(unitId).GetStreakBonus() > 1 Then
+                                            shade = 255 - _squadUnits(unitId).GetStreakBonus() * 20
                                             If shade < 0 Then shade = 0
-                                            If _activeUnits2(unitId).HasBuff(1) Then
-                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, 360, Color.FromArgb(GameSettings.MaxPercent, shade, 0, shade))
+                                            If _squadUnits(unitId).HasBuff(1) Then
+                                                TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, 360, Color.FromArgb(GameSettings.MaxPercent, shade, 0, shade))
                                             Else
-                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, 360, Color.FromArgb(GameSettings.MaxPercent, 255, shade, shade))
+                                                TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, 360, Color.FromArgb(GameSettings.MaxPercent, 255, shade, shade))
                                             End If
                                         Else
                                             ' The arc starts at -90 degrees, the top, and sweeps
-                                            ' shots/maxShots of a full turn. For example, 3 of 4
-                                            ' shots sweeps 270 degrees. GetMaxShots must not
+                                            ' GetTimer/ComputeInterval of a full turn. For example, 3
+                                            ' of 4 sweeps 270 degrees. ComputeInterval must not
                                             ' return 0, since the infinite or NaN quotient makes
                                             ' CInt throw.
-                                            TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetTimer() / _activeUnits2(unitId).ComputeInterval(_activeTemplates(_activeUnits2(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.MaxPercent, mainBrush.Color))
+                                            TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_squadUnits(unitId).GetTimer() / _squadUnits(unitId).ComputeInterval(_commanders(_squadUnits(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.MaxPercent, mainBrush.Color))
                                         End If
 
-                                        If _activeUnits2(unitId).GetCombo() > 0 Then
-                                            chargeShade = 255 - (_activeUnits2(unitId).GetStreakBonus() + 1) * 20
+                                        If _squadUnits(unitId).GetCombo() > 0 Then
+                                            chargeShade = 255 - (_squadUnits(unitId).GetStreakBonus() + 1) * 20
                                             If chargeShade < 0 Then chargeShade = 0
                                             ' The charge arc is coloured by the next charge
                                             ' level, one step darker on the same 20-per-level
                                             ' scale than the ring beneath it.
-                                            If _activeUnits2(unitId).HasBuff(1) Then
+                                            If _squadUnits(unitId).HasBuff(1) Then
                                                 ' The charge arc is drawn over the level ring, so
-                                                ' its sweep of chargeCount/maxShots shows on top.
-                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetCombo() / _activeUnits2(unitId).ComputeInterval(_activeTemplates(_activeUnits2(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.MaxPercent, chargeShade, 0, chargeShade))
+                                                ' its sweep of GetCombo/ComputeInterval shows on top.
+                                                TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_squadUnits(unitId).GetCombo() / _squadUnits(unitId).ComputeInterval(_commanders(_squadUnits(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.MaxPercent, chargeShade, 0, chargeShade))
                                             Else
-                                                TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetCombo() / _activeUnits2(unitId).ComputeInterval(_activeTemplates(_activeUnits2(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.MaxPercent, 255, chargeShade, chargeShade))
+                                                TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_squadUnits(unitId).GetCombo() / _squadUnits(unitId).ComputeInterval(_commanders(_squadUnits(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.MaxPercent, 255, chargeShade, chargeShade))
                                             End If
                                         End If
                                     Else
-                                        TextEffects.DrawArc(g, New Rectangle(_activeUnits2(unitId).GetPosX() * 32 - 8, _activeUnits2(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_activeUnits2(unitId).GetTimer() / _activeUnits2(unitId).ComputeInterval(_activeTemplates(_activeUnits2(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.MaxPercent, mainBrush.Color))
+                                        TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_squadUnits(unitId).GetTimer() / _squadUnits(unitId).ComputeInterval(_commanders(_squadUnits(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.MaxPercent, mainBrush.Color))
                                     End If
                                 End If
 
                                 ' The sprite is drawn after the rings so it sits on top of
                                 ' them.
-                                TextEffects.DrawTexture(g, GlobalData.MapCellRecords(kind, dir, frame), New Point(drawX, drawY))
+                                TextEffects.DrawTexture(g, GlobalData.MapCellRecords(walkFrame, dir, spriteNo), New Point(drawX, drawY))
 
-                                ' Each flag picks a column of _mapTiles: flag 3 uses 3, flag 4
+                                ' Each flag picks a column of _statusIcons: flag 3 uses 3, flag 4
                                 ' uses 2, flag 1 uses 1 and flag 0 uses 0. The row is the
-                                ' unit's grade, so GetHits must be a valid row.
-                                If _activeUnits2(unitId).HasBuff(3) Then
-                                    TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetHits(), 3), New Point(drawX - 2, drawY - 7))
+                                ' unit's walking frame, so GetAnimFrame must be a valid row.
+                                If _squadUnits(unitId).HasBuff(3) Then
+                                    TextEffects.DrawTexture(g, _statusIcons(_squadUnits(unitId).GetAnimFrame(), 3), New Point(drawX - 2, drawY - 7))
                                 End If
 
-                                If _activeUnits2(unitId).HasBuff(4) Then
+                                If _squadUnits(unitId).HasBuff(4) Then
                                     sealFont = New Font("ＭＳ ゴシック", 16, FontStyle.Bold)
 
                                     ' The seal icon is cached under a key that includes
-                                    ' _cursorX, because that alpha is baked into the image.
+                                    ' _blinkAlpha, because that alpha is baked into the image.
                                     ' Each distinct alpha is built once and reused on later
                                     ' frames. Anything else added to the image must also go
                                     ' into the key.
-                                    If Not TextEffects.DrawCachedImage(g, "封技:" & _cursorX.ToString(), New Rectangle(drawX - 10, drawY, 52, 52)) Then
+                                    If Not TextEffects.DrawCachedImage(g, "封技:" & _blinkAlpha.ToString(), New Rectangle(drawX - 10, drawY, 52, 52)) Then
                                         cacheGraphics = TextEffects.BeginCachedImage()
-                                        TextEffects.FillRoundedRect(cacheGraphics, New Rectangle(10, 16, 32, 32), 10, Color.FromArgb(_cursorX, 255, 0, 0))
+                                        TextEffects.FillRoundedRect(cacheGraphics, New Rectangle(10, 16, 32, 32), 10, Color.FromArgb(_blinkAlpha, 255, 0, 0))
                                         ' Drawn in order: a black copy offset by 1 px as a
                                         ' shadow, then red, then the highlight colour at the
                                         ' same spot over the red.
-                                        TextEffects.DrawText(cacheGraphics, "封", sealFont, Color.FromArgb(_cursorX, 0, 0, 0), 12, 24)
-                                        TextEffects.DrawText(cacheGraphics, "封", sealFont, Color.FromArgb(_cursorX, 255, 0, 0), 11, 23)
-                                        TextEffects.DrawText(cacheGraphics, "封", sealFont, Color.FromArgb(_cursorX, GameSettings.HighlightColor), 11, 23)
-                                        TextEffects.StoreCachedImage("封技:" & _cursorX.ToString())
-                                        TextEffects.DrawCachedImage(g, "封技:" & _cursorX.ToString(), New Rectangle(drawX - 10, drawY, 52, 52))
+                                        TextEffects.DrawText(cacheGraphics, "封", sealFont, Color.FromArgb(_blinkAlpha, 0, 0, 0), 12, 24)
+                                        TextEffects.DrawText(cacheGraphics, "封", sealFont, Color.FromArgb(_blinkAlpha, 255, 0, 0), 11, 23)
+                                        TextEffects.DrawText(cacheGraphics, "封", sealFont, Color.FromArgb(_blinkAlpha, GameSettings.HighlightColor), 11, 23)
+                                        TextEffects.StoreCachedImage("封技:" & _blinkAlpha.ToString())
+                                        TextEffects.DrawCachedImage(g, "封技:" & _blinkAlpha.ToString(), New Rectangle(drawX - 10, drawY, 52, 52))
                                     End If
                                     sealFont.Dispose()
 
-                                    TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetHits(), 2), New Point(drawX - 2, drawY))
+                                    TextEffects.DrawTexture(g, _statusIcons(_squadUnits(unitId).GetAnimFrame(), 2), New Point(drawX - 2, drawY))
                                 End If
 
-                                If _activeUnits2(unitId).HasBuff(2) Then
+                                If _squadUnits(unitId).HasBuff(2) Then
                                     ' The row cycles 0, 1, 2 as (unitId + StartTicks) mod 24
                                     ' runs through 0-7, 8-15 and 16-23. Adding unitId staggers
                                     ' units against each other. For example, unitId 5 and
                                     ' StartTicks 100 give 105 mod 24 = 9, which is row 1.
-                                    TextEffects.DrawTexture(g, _mapTiles(CInt(((unitId + GlobalData.StartTicks) Mod 24) \ 8), 4), New Point(drawX - 2, drawY))
+                                    TextEffects.DrawTexture(g, _statusIcons(CInt(((unitId + GlobalData.StartTicks) Mod 24) \ 8), 4), New Point(drawX - 2, drawY))
                                 End If
 
-                                If _activeUnits2(unitId).HasBuff(1) Then
-                                    TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetHits(), 1), New Point(drawX - 2, drawY))
+                                If _squadUnits(unitId).HasBuff(1) Then
+                                    TextEffects.DrawTexture(g, _statusIcons(_squadUnits(unitId).GetAnimFrame(), 1), New Point(drawX - 2, drawY))
                                 End If
 
-                                If _activeUnits2(unitId).HasBuff(0) Then
-                                    TextEffects.DrawTexture(g, _mapTiles(_activeUnits2(unitId).GetHits(), 0), New Point(drawX - 2, drawY - 7))
+                                If _squadUnits(unitId).HasBuff(0) Then
+                                    TextEffects.DrawTexture(g, _statusIcons(_squadUnits(unitId).GetAnimFrame(), 0), New Point(drawX - 2, drawY - 7))
 
                                     ' The countdown is ceiling(timer/300). Above 9 it shows
                                     ' light red, 4 to 9 light yellow, and 3 or less pale blue.
                                     ' For example, 2701 gives 10 (red) and 900 gives 3 (blue).
                                     ' Digits are widened and padded to two characters, so 3
                                     ' becomes " ３".
-                                    timerValue = CInt(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300))
+                                    timerValue = CInt(Math.Ceiling(_squadUnits(unitId).GetBuffTimer(0) / 300))
                                     Dim timerFont As Font = New Font("ＭＳ ゴシック", 9, FontStyle.Bold)
                                     If timerValue > 9 Then
-                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), timerFont, GameSettings.LightRedColor, drawX + 1, drawY + 13)
+                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_squadUnits(unitId).GetBuffTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), timerFont, GameSettings.LightRedColor, drawX + 1, drawY + 13)
                                     ElseIf timerValue > 3 Then
-                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), timerFont, GameSettings.LightYellowColor, drawX + 1, drawY + 13)
+                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_squadUnits(unitId).GetBuffTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), timerFont, GameSettings.LightYellowColor, drawX + 1, drawY + 13)
                                     Else
-                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_activeUnits2(unitId).GetBuffTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), timerFont, GameSettings.PaleBlueColor, drawX + 1, drawY + 13)
+                                        TextEffects.DrawOutlinedText(g, StrConv(Math.Ceiling(_squadUnits(unitId).GetBuffTimer(0) / 300).ToString(), VbStrConv.Wide).PadLeft(2, " "c), timerFont, GameSettings.PaleBlueColor, drawX + 1, drawY + 13)
                                     End If
                                     timerFont.Dispose()
 
@@ -419,16 +419,16 @@ Partial Public Class BattleForm
 
                                 TextEffects.FillRect(g, Color.FromArgb(80, 0, 0, 0), New Rectangle(drawX, drawY + 40, 32, 12))
 
-                                TextEffects.DrawTexture(g, GlobalData.UnitRecords(_activeUnits2(unitId).GetCommanderIndex()), New Point(drawX, drawY - 5))
-                                ' Rank is shown as (rank mod 5) + 1, so it cycles 1 to 5. For
-                                ' example, rank 7 shows 3.
-                                TextEffects.DrawText(g, (_activeUnits2(unitId).GetSlotId() Mod 5 + 1).ToString(), smallFont, mainBrush.Color, drawX + 12, drawY - 5)
+                                TextEffects.DrawTexture(g, GlobalData.UnitRecords(_squadUnits(unitId).GetCommanderIndex()), New Point(drawX, drawY - 5))
+                                ' The slot id is shown as (slot mod 5) + 1, so it cycles 1 to 5.
+                                ' For example, slot 7 shows 3.
+                                TextEffects.DrawText(g, (_squadUnits(unitId).GetSlotId() Mod 5 + 1).ToString(), smallFont, mainBrush.Color, drawX + 12, drawY - 5)
 
                                 ' Only the exact text "MAX" gets the "LvMAX" form, shifted 1
                                 ' px right. Other values are padded to two characters, as in
                                 ' "Lv: 7".
-                                If _activeUnits2(unitId).GetLevelText().CompareTo("MAX") <> 0 Then
-                                    TextEffects.DrawText(g, "Lv:" & _activeUnits2(unitId).GetLevelText().PadLeft(2, " "c), smallFont, mainBrush.Color, drawX, drawY + 40)
+                                If _squadUnits(unitId).GetLevelText().CompareTo("MAX") <> 0 Then
+                                    TextEffects.DrawText(g, "Lv:" & _squadUnits(unitId).GetLevelText().PadLeft(2, " "c), smallFont, mainBrush.Color, drawX, drawY + 40)
                                 Else
                                     TextEffects.DrawText(g, "LvMAX", smallFont, mainBrush.Color, drawX + 1, drawY + 40)
                                 End If
@@ -442,24 +442,24 @@ Partial Public Class BattleForm
                                 ' CInt rounds to 6. At MAX (no next value) the gauge is full.
                                 gaugeBrush = New SolidBrush(GameSettings.RedColor)
 
-                                gaugeX = drawX + CInt((GlobalData.MapCellRecords(kind, dir, frame).Width - 22) / 2)
-                                gaugeWidth = If(_activeUnits2(unitId).GetNextLevelCost() > 0, CInt(_activeUnits2(unitId).GetExperience() / _activeUnits2(unitId).GetNextLevelCost() * 22), 22)
-                                TextEffects.FillRect(g, Color.Black, New Rectangle(gaugeX - 1, drawY + GlobalData.MapCellRecords(kind, dir, frame).Height + 3 - 1, 24, 7))
+                                gaugeX = drawX + CInt((GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Width - 22) / 2)
+                                gaugeWidth = If(_squadUnits(unitId).GetNextLevelCost() > 0, CInt(_squadUnits(unitId).GetExperience() / _squadUnits(unitId).GetNextLevelCost() * 22), 22)
+                                TextEffects.FillRect(g, Color.Black, New Rectangle(gaugeX - 1, drawY + GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height + 3 - 1, 24, 7))
 
-                                TextEffects.FillRect(g, gaugeBrush.Color, New Rectangle(gaugeX, drawY + GlobalData.MapCellRecords(kind, dir, frame).Height + 3, 22, 5))
+                                TextEffects.FillRect(g, gaugeBrush.Color, New Rectangle(gaugeX, drawY + GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height + 3, 22, 5))
 
-                                If _activeUnits2(unitId).HasBuff(1) Then
-                                    TextEffects.FillRect(g, GameSettings.DarkPurpleColor, New Rectangle(gaugeX, drawY + GlobalData.MapCellRecords(kind, dir, frame).Height + 3, gaugeWidth, 5))
+                                If _squadUnits(unitId).HasBuff(1) Then
+                                    TextEffects.FillRect(g, GameSettings.DarkPurpleColor, New Rectangle(gaugeX, drawY + GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height + 3, gaugeWidth, 5))
                                 Else
-                                    TextEffects.FillRect(g, GameSettings.BlueColor, New Rectangle(gaugeX, drawY + GlobalData.MapCellRecords(kind, dir, frame).Height + 3, gaugeWidth, 5))
+                                    TextEffects.FillRect(g, GameSettings.BlueColor, New Rectangle(gaugeX, drawY + GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height + 3, gaugeWidth, 5))
                                 End If
 
                                 ' Selection kind 2 means the selected id indexes
-                                ' _activeUnits2, and kind 3 means it indexes _activeUnits. The
+                                ' _squadUnits, and kind 3 means it indexes _enemies. The
                                 ' three rings are drawn with widths 2, 10 and 1.
                                 If _controller.GetPhase() = 2 AndAlso _controller.GetSelectedIndex() = unitId Then
                                     ringRect = New Rectangle(drawX - 8, drawY + 2, 48, 48)
-                                    TextEffects.DrawEllipses(g, {ringRect, ringRect, ringRect}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(_cursorX, 0, 0, 255), GameSettings.HighlightColor})
+                                    TextEffects.DrawEllipses(g, {ringRect, ringRect, ringRect}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(_blinkAlpha, 0, 0, 255), GameSettings.HighlightColor})
                                 End If
 
                             End If
@@ -476,31 +476,31 @@ Partial Public Class BattleForm
                         ' SelectTargets receives the pass and row, so each pass picks its own
                         ' subset of the cell's enemies. A single -1 means there are none to
                         ' draw.
-                        enemyIds = _cellGrid(col, row).SelectTargets(_activeUnits, pass, row)
+                        enemyIds = _cellGrid(col, row).SelectTargets(_enemies, pass, row)
 
                         If enemyIds.Length = 1 AndAlso enemyIds(0) = -1 Then
                         Else
                             For Each enemyId As Integer In enemyIds
 
-                                If _activeUnits(enemyId).IsAlive() Then
+                                If _enemies(enemyId).IsAlive() Then
 
-                                    enemyFrame = _activeUnits(enemyId).GetAnimFrame()
-                                    enemyDir = _activeUnits(enemyId).ActionType
-                                    enemyKind = _activeUnits(enemyId).GetImageKind()
+                                    enemyFrame = _enemies(enemyId).GetAnimFrame()
+                                    enemyDir = _enemies(enemyId).ActionType
+                                    enemyKind = _enemies(enemyId).GetImageKind()
 
-                                    TextEffects.DrawTexture(g, _layerTiles(enemyKind, enemyDir, enemyFrame), New Point(_activeUnits(enemyId).PosX, _activeUnits(enemyId).PosY + _activeUnits(enemyId).GetSpriteOffset(enemyDir)))
+                                    TextEffects.DrawTexture(g, _enemySprites(enemyKind, enemyDir, enemyFrame), New Point(_enemies(enemyId).PosX, _enemies(enemyId).PosY + _enemies(enemyId).GetSpriteOffset(enemyDir)))
 
-                                    If _activeUnits(enemyId).ShowGauge Then
-                                        TextEffects.FillRect(g, Color.Black, New Rectangle(_activeUnits(enemyId).PosX + CInt((_layerTiles(enemyKind, enemyDir, enemyFrame).Width - 22) / 2) - 1, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3 - 1, 24, 7))
-                                        TextEffects.FillRect(g, redBrush.Color, New Rectangle(_activeUnits(enemyId).PosX + CInt((_layerTiles(enemyKind, enemyDir, enemyFrame).Width - 22) / 2), _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3, 22, 5))
-                                        hpX = _activeUnits(enemyId).PosX + CInt((_layerTiles(enemyKind, enemyDir, enemyFrame).Width - 22) / 2)
+                                    If _enemies(enemyId).ShowGauge Then
+                                        TextEffects.FillRect(g, Color.Black, New Rectangle(_enemies(enemyId).PosX + CInt((_enemySprites(enemyKind, enemyDir, enemyFrame).Width - 22) / 2) - 1, _enemies(enemyId).PosY + _enemySprites(enemyKind, enemyDir, enemyFrame).Height + 3 - 1, 24, 7))
+                                        TextEffects.FillRect(g, redBrush.Color, New Rectangle(_enemies(enemyId).PosX + CInt((_enemySprites(enemyKind, enemyDir, enemyFrame).Width - 22) / 2), _enemies(enemyId).PosY + _enemySprites(enemyKind, enemyDir, enemyFrame).Height + 3, 22, 5))
+                                        hpX = _enemies(enemyId).PosX + CInt((_enemySprites(enemyKind, enemyDir, enemyFrame).Width - 22) / 2)
                                         ' HP fill is hp/maxHp*22 px. For example, 50/100 gives
                                         ' 11. GetMaxHp must not return 0.
-                                        hpWidth = CInt(_activeUnits(enemyId).GetHp() / _activeUnits(enemyId).GetMaxHp() * 22)
-                                        If _activeUnits(enemyId).HasStatus(1) Then
-                                            TextEffects.FillRect(g, purpleBrush.Color, New Rectangle(hpX, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3, hpWidth, 5))
+                                        hpWidth = CInt(_enemies(enemyId).GetHp() / _enemies(enemyId).GetMaxHp() * 22)
+                                        If _enemies(enemyId).HasStatus(1) Then
+                                            TextEffects.FillRect(g, purpleBrush.Color, New Rectangle(hpX, _enemies(enemyId).PosY + _enemySprites(enemyKind, enemyDir, enemyFrame).Height + 3, hpWidth, 5))
                                         Else
-                                            TextEffects.FillRect(g, greenBrush.Color, New Rectangle(hpX, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3, hpWidth, 5))
+                                            TextEffects.FillRect(g, greenBrush.Color, New Rectangle(hpX, _enemies(enemyId).PosY + _enemySprites(enemyKind, enemyDir, enemyFrame).Height + 3, hpWidth, 5))
                                         End If
                                     End If
 
@@ -510,18 +510,18 @@ Partial Public Class BattleForm
                                 ' -30. The alive test ensures the kind, direction and frame
                                 ' used below were set for this enemy. A selected enemy shows
                                 ' its HP gauge even when ShowGauge is off.
-                                If _controller.GetPhase() = 3 AndAlso _controller.GetSelectedIndex() = enemyId AndAlso _activeUnits(enemyId).IsAlive() Then
-                                    enemyRing = New Rectangle(_activeUnits(enemyId).GetAimPoint().X - 16 - 8, _activeUnits(enemyId).GetAimPoint().Y - 32 + 2, 48, 48)
-                                    TextEffects.DrawEllipses(g, {enemyRing, enemyRing, enemyRing}, {2, 10, 1}, {GameSettings.LightRedColor, Color.FromArgb(_cursorX, 255, 0, 0), GameSettings.HighlightColor})
-                                    If Not _activeUnits(enemyId).ShowGauge Then
-                                        TextEffects.FillRect(g, Color.Black, New Rectangle(_activeUnits(enemyId).PosX + CInt((_layerTiles(enemyKind, enemyDir, enemyFrame).Width - 22) / 2) - 1, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3 - 1, 24, 7))
-                                        TextEffects.FillRect(g, redBrush.Color, New Rectangle(_activeUnits(enemyId).PosX + CInt((_layerTiles(enemyKind, enemyDir, enemyFrame).Width - 22) / 2), _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3, 22, 5))
-                                        hpX2 = _activeUnits(enemyId).PosX + CInt((_layerTiles(enemyKind, enemyDir, enemyFrame).Width - 22) / 2)
-                                        hpWidth2 = CInt(_activeUnits(enemyId).GetHp() / _activeUnits(enemyId).GetMaxHp() * 22)
-                                        If _activeUnits(enemyId).HasStatus(1) Then
-                                            TextEffects.FillRect(g, purpleBrush.Color, New Rectangle(hpX2, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3, hpWidth2, 5))
+                                If _controller.GetPhase() = 3 AndAlso _controller.GetSelectedIndex() = enemyId AndAlso _enemies(enemyId).IsAlive() Then
+                                    enemyRing = New Rectangle(_enemies(enemyId).GetAimPoint().X - 16 - 8, _enemies(enemyId).GetAimPoint().Y - 32 + 2, 48, 48)
+                                    TextEffects.DrawEllipses(g, {enemyRing, enemyRing, enemyRing}, {2, 10, 1}, {GameSettings.LightRedColor, Color.FromArgb(_blinkAlpha, 255, 0, 0), GameSettings.HighlightColor})
+                                    If Not _enemies(enemyId).ShowGauge Then
+                                        TextEffects.FillRect(g, Color.Black, New Rectangle(_enemies(enemyId).PosX + CInt((_enemySprites(enemyKind, enemyDir, enemyFrame).Width - 22) / 2) - 1, _enemies(enemyId).PosY + _enemySprites(enemyKind, enemyDir, enemyFrame).Height + 3 - 1, 24, 7))
+                                        TextEffects.FillRect(g, redBrush.Color, New Rectangle(_enemies(enemyId).PosX + CInt((_enemySprites(enemyKind, enemyDir, enemyFrame).Width - 22) / 2), _enemies(enemyId).PosY + _enemySprites(enemyKind, enemyDir, enemyFrame).Height + 3, 22, 5))
+                                        hpX2 = _enemies(enemyId).PosX + CInt((_enemySprites(enemyKind, enemyDir, enemyFrame).Width - 22) / 2)
+                                        hpWidth2 = CInt(_enemies(enemyId).GetHp() / _enemies(enemyId).GetMaxHp() * 22)
+                                        If _enemies(enemyId).HasStatus(1) Then
+                                            TextEffects.FillRect(g, purpleBrush.Color, New Rectangle(hpX2, _enemies(enemyId).PosY + _enemySprites(enemyKind, enemyDir, enemyFrame).Height + 3, hpWidth2, 5))
                                         Else
-                                            TextEffects.FillRect(g, greenBrush.Color, New Rectangle(hpX2, _activeUnits(enemyId).PosY + _layerTiles(enemyKind, enemyDir, enemyFrame).Height + 3, hpWidth2, 5))
+                                            TextEffects.FillRect(g, greenBrush.Color, New Rectangle(hpX2, _enemies(enemyId).PosY + _enemySprites(enemyKind, enemyDir, enemyFrame).Height + 3, hpWidth2, 5))
                                         End If
                                     End If
                                 End If
@@ -544,17 +544,17 @@ Partial Public Class BattleForm
         TextEffects.FillRect(g, GameSettings.ShadowColor, New Rectangle(0, 0, 245, 17))
         ' The header reads END once _spawnCounter reaches the number of pending lines. The score
         ' is padded to seven characters.
-        If _spawnCounter = _pendingLines.Length Then
+        If _spawnCounter = _waveLines.Length Then
             TextEffects.DrawText(g, "敵群:    END　 SCORE:" & _controller.GetAp().ToString().PadLeft(7, " "c), textFont, Color.White, 2, 1)
         Else
-            TextEffects.DrawText(g, "敵群: " & _spawnCounter.ToString().PadLeft(2, " "c) & "/ " & _pendingLines.Length.ToString().PadLeft(2, " "c) & "　 SCORE:" & _controller.GetAp().ToString().PadLeft(7, " "c), textFont, Color.White, 2, 1)
+            TextEffects.DrawText(g, "敵群: " & _spawnCounter.ToString().PadLeft(2, " "c) & "/ " & _waveLines.Length.ToString().PadLeft(2, " "c) & "　 SCORE:" & _controller.GetAp().ToString().PadLeft(7, " "c), textFont, Color.White, 2, 1)
         End If
 
-        ' The banner is right-aligned and 32 px per character. For example, _coins 2 gives
+        ' The banner is right-aligned and 32 px per character. For example, _gameSpeed 2 gives
         ' "▶▶２倍速", five characters in a 160 px box.
-        If _coins > 1 Then
+        If _gameSpeed > 1 Then
             textFont = New Font("ＭＳ ゴシック", 22, FontStyle.Bold)
-            speedText = "▶▶" & StrConv("" & _coins.ToString(), VbStrConv.Wide) & "倍速"
+            speedText = "▶▶" & StrConv("" & _gameSpeed.ToString(), VbStrConv.Wide) & "倍速"
             TextEffects.FillRect(g, GameSettings.ShadowColor, New Rectangle(_gameWindow.Bounds.Width - speedText.Length * 32, 0, speedText.Length * 32, 32))
             TextEffects.DrawText(g, speedText, textFont, Color.White, _gameWindow.Bounds.Width - speedText.Length * 32 + 16, 2)
         End If
@@ -565,17 +565,17 @@ Partial Public Class BattleForm
         ' use the reach colour only once the countdown is 3 or less, the same
         ' ceiling(timer/300) threshold that turns the badge pale blue; otherwise they are
         ' drawn black.
-        If _controller.GetPhase() = 2 AndAlso _activeUnits2(_controller.GetSelectedIndex()).IsDeployed() Then
-            reachBrush = New SolidBrush(Color.FromArgb(_cursorX, 80, 80, 255))
-            blockedBrush = New SolidBrush(Color.FromArgb(_cursorX, 0, 0, 0))
+        If _controller.GetPhase() = 2 AndAlso _squadUnits(_controller.GetSelectedIndex()).IsDeployed() Then
+            reachBrush = New SolidBrush(Color.FromArgb(_blinkAlpha, 80, 80, 255))
+            blockedBrush = New SolidBrush(Color.FromArgb(_blinkAlpha, 0, 0, 0))
 
             For row = 0 To _cellGrid.GetLength(1) - 1
 
                 For col = 0 To _cellGrid.GetLength(0) - 1
 
                     If _cellGrid(col, row).Placeable AndAlso Not _cellGrid(col, row).IsLocked() Then
-                        If _activeUnits2(_controller.GetSelectedIndex()).HasBuff(0) Then
-                            remaining = CInt(Math.Ceiling(_activeUnits2(_controller.GetSelectedIndex()).GetBuffTimer(0) / 300))
+                        If _squadUnits(_controller.GetSelectedIndex()).HasBuff(0) Then
+                            remaining = CInt(Math.Ceiling(_squadUnits(_controller.GetSelectedIndex()).GetBuffTimer(0) / 300))
                             If remaining <= 3 Then
                                 TextEffects.FillRect(g, reachBrush.Color, New Rectangle(col * 32 + 5, row * 32 + 5, 22, 22))
                             Else
@@ -593,18 +593,18 @@ Partial Public Class BattleForm
         End If
 
         If _controller.IsMouseOverMap() Then
-            dragBrush = New SolidBrush(Color.FromArgb(_cursorX, GameSettings.HighlightColor))
+            dragBrush = New SolidBrush(Color.FromArgb(_blinkAlpha, GameSettings.HighlightColor))
             If _controller.GetPhase() = 2 Then
                 dragUnitId = _controller.GetSelectedIndex()
-                If _activeUnits2(dragUnitId).IsDeployed() Then
+                If _squadUnits(dragUnitId).IsDeployed() Then
                     ' The hover cell counts if it is revealed, or if it has terrain 6 owned by
                     ' the dragged unit. It must also be unlocked or locked by the selected
                     ' unit. GetHoverCell must lie inside _cellGrid.
                     If _cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).Placeable OrElse (_cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).GetTerrain() = 6 AndAlso _cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).GetSourceId() = dragUnitId) Then
                         If Not _cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).IsLocked() OrElse _cellGrid(_controller.GetHoverCell().X, _controller.GetHoverCell().Y).GetSourceId() = _controller.GetSelectedIndex() Then
                             TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetHoverCell().X * 32 + 5, _controller.GetHoverCell().Y * 32 + 5, 22, 22))
-                            For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_controller.GetHoverCell(), _cellGrid)
-                                TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
+                            For Each cell As Point In _squadUnits(dragUnitId).GetMoveCells(_controller.GetHoverCell(), _cellGrid)
+                                TextEffects.FillRect(g, Color.FromArgb(_blinkAlpha, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
                             Next cell
                             ' Skips the fallback below, which would otherwise draw move cells
                             ' from the unit's current cell as well.
@@ -614,8 +614,8 @@ Partial Public Class BattleForm
                     ' When the hover cell is refused, the preview falls back to the unit's
                     ' current cell.
                     TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetHoverCell().X * 32 + 5, _controller.GetHoverCell().Y * 32 + 5, 22, 22))
-                    For Each cell As Point In _activeUnits2(dragUnitId).GetMoveCells(_activeUnits2(dragUnitId).GetPosition(), _cellGrid)
-                        TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
+                    For Each cell As Point In _squadUnits(dragUnitId).GetMoveCells(_squadUnits(dragUnitId).GetPosition(), _cellGrid)
+                        TextEffects.FillRect(g, Color.FromArgb(_blinkAlpha, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
                     Next cell
 fin:
                 End If
@@ -624,10 +624,10 @@ fin:
 
                 dragEnemyId = _controller.GetSelectedIndex()
                 ' Enemies show a drag preview only while alive and with moves left.
-                If _activeUnits(dragEnemyId).IsAlive() AndAlso _activeUnits(dragEnemyId).GetAttackRange() > 0 Then
+                If _enemies(dragEnemyId).IsAlive() AndAlso _enemies(dragEnemyId).GetAttackRange() > 0 Then
                     TextEffects.FillRect(g, dragBrush.Color, New Rectangle(_controller.GetHoverCell().X * 32 + 5, _controller.GetHoverCell().Y * 32 + 5, 22, 22))
-                    For Each cell As Point In _activeUnits(dragEnemyId).GetNearbyTiles()
-                        TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
+                    For Each cell As Point In _enemies(dragEnemyId).GetNearbyTiles()
+                        TextEffects.FillRect(g, Color.FromArgb(_blinkAlpha, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
                     Next cell
                 End If
 
@@ -637,12 +637,12 @@ fin:
 
         Else
             If _controller.GetPhase() = 2 Then
-                idleBrush = New SolidBrush(Color.FromArgb(_cursorX, GameSettings.HighlightColor))
+                idleBrush = New SolidBrush(Color.FromArgb(_blinkAlpha, GameSettings.HighlightColor))
 
                 idleUnitId = _controller.GetSelectedIndex()
-                If _activeUnits2(idleUnitId).IsDeployed() Then
-                    For Each cell As Point In _activeUnits2(idleUnitId).GetMoveCells(_activeUnits2(idleUnitId).GetPosition(), _cellGrid)
-                        TextEffects.FillRect(g, Color.FromArgb(_cursorX, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
+                If _squadUnits(idleUnitId).IsDeployed() Then
+                    For Each cell As Point In _squadUnits(idleUnitId).GetMoveCells(_squadUnits(idleUnitId).GetPosition(), _cellGrid)
+                        TextEffects.FillRect(g, Color.FromArgb(_blinkAlpha, GameSettings.CrimsonColor), New Rectangle(cell.X * 32 + 5, cell.Y * 32 + 5, 22, 22))
                     Next cell
                 End If
 
@@ -651,14 +651,14 @@ fin:
 
         ' A selected unit that has died keeps its ring, placed at the stored selected cell
         ' instead of at a sprite.
-        If _controller.GetPhase() = 2 AndAlso Not _activeUnits2(_controller.GetSelectedIndex()).IsDeployed() Then
+        If _controller.GetPhase() = 2 AndAlso Not _squadUnits(_controller.GetSelectedIndex()).IsDeployed() Then
             deadRing = New Rectangle(_controller.GetPosition().X * 32 - 8, _controller.GetPosition().Y * 32 - 15, 48, 48)
-            TextEffects.DrawEllipses(g, {deadRing, deadRing, deadRing}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(_cursorX, 0, 0, 255), GameSettings.HighlightColor})
+            TextEffects.DrawEllipses(g, {deadRing, deadRing, deadRing}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(_blinkAlpha, 0, 0, 255), GameSettings.HighlightColor})
         End If
 
         If _isFadingFromBlack OrElse _isFadingToBlack Then
 
-            If Not _hasRecord Then
+            If Not _isLeaving Then
 
                 ' Moves the origin back by the game window's position while the panel-sized
                 ' fill is drawn. The second translate must stay paired with the first, since g
@@ -669,32 +669,32 @@ fin:
 
             End If
 
-            If Not _isDirty Then
+            If Not _isBattleRunning Then
 
                 ' Offsets up to 177 and above 178 give the same layout. Exactly 178 turns both
                 ' figures to direction 3. The left x is offset-32 and the right x is
                 ' 576-offset, so at 178 they stand at 146 and 398.
                 If _scrollOffset <= 177 Then
-                    _origin.X = _scrollOffset - 32
+                    _readyLeftPos.X = _scrollOffset - 32
                     leftDir = 2
-                    _dragStart.X = 576 - _scrollOffset
+                    _readyRightPos.X = 576 - _scrollOffset
                     rightDir = 4
                 ElseIf _scrollOffset = 178 Then
-                    _origin.X = _scrollOffset - 32
+                    _readyLeftPos.X = _scrollOffset - 32
                     leftDir = 3
-                    _dragStart.X = 576 - _scrollOffset
+                    _readyRightPos.X = 576 - _scrollOffset
                     rightDir = 3
                 Else
-                    _origin.X = _scrollOffset - 32
+                    _readyLeftPos.X = _scrollOffset - 32
                     leftDir = 2
-                    _dragStart.X = 576 - _scrollOffset
+                    _readyRightPos.X = 576 - _scrollOffset
                     rightDir = 4
                 End If
 
-                ' _bobPhase is used as the sprite kind index for both figures.
+                ' _bobPhase is used as the walking frame index for both figures.
                 If GlobalData.ActiveSession.UsedUnitNumbers.Length > 0 Then
-                    TextEffects.DrawTexture(g, GlobalData.MapCellRecords(_bobPhase, leftDir, _idleCounterA), New Point(_origin.X, _origin.Y))
-                    TextEffects.DrawTexture(g, GlobalData.MapCellRecords(_bobPhase, rightDir, _idleCounterB), New Point(_dragStart.X, _dragStart.Y))
+                    TextEffects.DrawTexture(g, GlobalData.MapCellRecords(_bobPhase, leftDir, _readyUnitLeft), New Point(_readyLeftPos.X, _readyLeftPos.Y))
+                    TextEffects.DrawTexture(g, GlobalData.MapCellRecords(_bobPhase, rightDir, _readyUnitRight), New Point(_readyRightPos.X, _readyRightPos.Y))
                 End If
 
                 ' The ready and back commands appear only at a fade level of exactly 127.
@@ -735,9 +735,9 @@ fin:
                 End If
             End If
 
-            ' With a record, the fade is drawn after the figures and commands and covers them.
-            ' Without one, it is drawn before them.
-            If _hasRecord Then
+            ' When leaving, the fade is drawn after the figures and commands and covers them.
+            ' Otherwise it is drawn before them.
+            If _isLeaving Then
                 g.TranslateTransform(-_gameWindow.Bounds.X, -_gameWindow.Bounds.Y)
                 TextEffects.FillRect(g, Color.FromArgb(_fadeLevel, 0, 0, 0), _panelWindow.Bounds)
                 g.TranslateTransform(_gameWindow.Bounds.X, _gameWindow.Bounds.Y)
@@ -749,8 +749,8 @@ fin:
             g.TranslateTransform(_gameWindow.Bounds.X, _gameWindow.Bounds.Y)
             textFont = New Font("ＭＳ ゴシック", 24, FontStyle.Bold)
 
-            ' _isAnimating selects the result screen; otherwise this is the pause screen.
-            If _isAnimating Then
+            ' _isResultScreen selects the result screen; otherwise this is the pause screen.
+            If _isResultScreen Then
 
                 ' bestKills starts at -1, so the first slot wins even with zero kills. Ties
                 ' keep the earlier slot because the comparison is strict. totalKills sums all
@@ -761,18 +761,18 @@ fin:
 
                 For Each slot As Integer In New Integer() {5, 6, 7}
 
-                    If bestKills < _activeTemplates(_controller.GetSlotValue(slot)).GetKills() Then
+                    If bestKills < _commanders(_controller.GetSlotValue(slot)).GetKills() Then
                         bestId = _controller.GetSlotValue(slot)
-                        bestKills = _activeTemplates(_controller.GetSlotValue(slot)).GetKills()
+                        bestKills = _commanders(_controller.GetSlotValue(slot)).GetKills()
                     End If
 
-                    totalKills += _activeTemplates(_controller.GetSlotValue(slot)).GetKills()
+                    totalKills += _commanders(_controller.GetSlotValue(slot)).GetKills()
 
                 Next slot
 
-                ' _isDebugMode selects overlay row 0 with "STAGE CLEAR!" or row 1 with "STAGE
+                ' _isStageCleared selects overlay row 0 with "STAGE CLEAR!" or row 1 with "STAGE
                 ' FAILED". Both are positioned from command 25's bounds.
-                If _isDebugMode Then
+                If _isStageCleared Then
 
                     TextEffects.DrawTexture(g, GlobalData.TileOverlayRecords(0, bestId), New Point(_panelWindow.Bounds.Right - GlobalData.TileOverlayRecords(0, bestId).Width - 30, _gameWindow.Bounds.Height - GlobalData.TileOverlayRecords(0, bestId).Height))
                     TextEffects.DrawText(g, "STAGE CLEAR!", textFont, Color.White, 199, _controller.GetWidgetRect(25).Y - 125)
@@ -783,7 +783,7 @@ fin:
                 End If
 
                 textFont = New Font("ＭＳ ゴシック", 20, FontStyle.Bold)
-                If _isBoss Then
+                If _isRankingPage Then
                     If _isRankUp Then
                         TextEffects.DrawText(g, "ハイスコア更新：" & StrConv(_controller.GetAp().ToString().PadLeft(7, " "c), VbStrConv.Wide) & "点", textFont, Color.White, 30, _controller.GetWidgetRect(25).Y - 80)
                     Else
@@ -830,7 +830,7 @@ fin:
                     _controller.DrawWidget(g, 24, "再 挑 戦")
                     _controller.DrawWidget(g, 25, "ステージ選択 ")
 
-                ElseIf _hasSubMenu Then
+                ElseIf _isBattleOver Then
 
                     ' Breakdown rows are 30 px apart from y 70. Row 0 holds the title and the
                     ' first sum sits on row 2.
@@ -841,10 +841,10 @@ fin:
                     col = 0
                     row = 0
 
-                    If _isDebugMode Then
-                        TextEffects.DrawText(g, " " & _titleText, textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    If _isStageCleared Then
+                        TextEffects.DrawText(g, " " & _winTitle, textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
                     Else
-                        TextEffects.DrawText(g, " " & _subtitleText, textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                        TextEffects.DrawText(g, " " & _loseTitle, textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
                     End If
 
                     textFont = New Font("ＭＳ ゴシック", 14, FontStyle.Bold)
@@ -855,55 +855,55 @@ fin:
                     ' Labels are padded to 23 Shift-JIS bytes, so full-width characters count
                     ' double. For example, a 10-byte label gets 13 spaces. A label over 23
                     ' bytes makes PadLeft throw.
-                    TextEffects.DrawText(g, "　" & _helpText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_helpText), " "c) & "＋" & StrConv((totalKills * 2).ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    TextEffects.DrawText(g, "　" & _killBonusLabel & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_killBonusLabel), " "c) & "＋" & StrConv((totalKills * 2).ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
 
                     row += 1
-                    TextEffects.DrawText(g, "　" & _nameInput & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_nameInput), " "c) & "＋" & StrConv((_controller.GetHpRestored() * 2).ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    TextEffects.DrawText(g, "　" & _collectBonusLabel & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_collectBonusLabel), " "c) & "＋" & StrConv((_controller.GetHpRestored() * 2).ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
 
-                    If _isDebugMode Then
+                    If _isStageCleared Then
                         row += 1
-                        TextEffects.DrawText(g, "　" & _playerName & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_playerName), " "c) & "＋" & StrConv(_controller.GetHp().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                        TextEffects.DrawText(g, "　" & _remainingCurrencyLabel & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_remainingCurrencyLabel), " "c) & "＋" & StrConv(_controller.GetHp().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
 
                         row += 1
                         If _controller.GetGauge() = _controller.GetGaugeMax() Then
-                            rateLabel = _modeText & " x 1000"
-                            ' The rate score is floor(captured/total*100) times 1000 when
-                            ' everything is captured, else times 500. For example, 37/50 gives
-                            ' 74*500 = 37000, and full capture gives 100000. GetGaugeMax must
+                            rateLabel = _defenceRateLabel & " x 1000"
+                            ' The rate score is floor(gauge/max*100) times 1000 when the
+                            ' gauge is full, else times 500. For example, 37/50 gives
+                            ' 74*500 = 37000, and a full gauge gives 100000. GetGaugeMax must
                             ' not return 0.
                             rateScore = CInt(Math.Floor(_controller.GetGauge() / _controller.GetGaugeMax() * 100) * 1000)
                         Else
-                            rateLabel = _modeText & " x 500"
+                            rateLabel = _defenceRateLabel & " x 500"
                             rateScore = CInt(Math.Floor(_controller.GetGauge() / _controller.GetGaugeMax() * 100) * 500)
                         End If
 
                         TextEffects.DrawText(g, "　" & rateLabel & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(rateLabel), " "c) & "＋" & StrConv(rateScore.ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
                     Else
-                        ' Skips the two rows the _isDebugMode branch uses, so the subtotal
+                        ' Skips the two rows the _isStageCleared branch uses, so the subtotal
                         ' lands on the same row either way.
                         row += 2
                     End If
 
                     row += 1
-                    TextEffects.DrawText(g, "　" & _footerText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_footerText), " "c) & "＝" & StrConv(_controller.GetApGained().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    TextEffects.DrawText(g, "　" & _subtotalLabel & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_subtotalLabel), " "c) & "＝" & StrConv(_controller.GetApGained().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
                     row += 1
-                    ' The combo multiplier is shown only with no penalty and a positive score;
+                    ' The no-damage multiplier is shown only with no penalty and a positive score;
                     ' otherwise the penalty is shown.
                     If _controller.GetApLost() = 0 AndAlso _controller.GetAp() > 0 Then
-                        TextEffects.DrawText(g, "　" & _goldText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_goldText), " "c) & "×" & StrConv(_comboRate.ToString().PadLeft(12, " "c), VbStrConv.Wide) & "倍", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                        TextEffects.DrawText(g, "　" & _noDamageBonusLabel & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_noDamageBonusLabel), " "c) & "×" & StrConv(_noDamageRate.ToString().PadLeft(12, " "c), VbStrConv.Wide) & "倍", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
                     Else
-                        TextEffects.DrawText(g, "　" & _scoreText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_scoreText), " "c) & "－" & StrConv(_controller.GetApLost().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                        TextEffects.DrawText(g, "　" & _damageLabel & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_damageLabel), " "c) & "－" & StrConv(_controller.GetApLost().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
                     End If
 
                     ' The row advances even when the multiplier line is hidden, so the total
                     ' keeps its position.
                     row += 1
-                    If _isDebugMode AndAlso _multiplier > 1.0 Then
-                        TextEffects.DrawText(g, "　" & _stageName & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_stageName), " "c) & "×" & StrConv(_multiplier.ToString().PadLeft(12, " "c), VbStrConv.Wide) & "倍", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    If _isStageCleared AndAlso _squadBonusRate > 1.0 Then
+                        TextEffects.DrawText(g, "　" & _squadBonusLabel & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_squadBonusLabel), " "c) & "×" & StrConv(_squadBonusRate.ToString().PadLeft(12, " "c), VbStrConv.Wide) & "倍", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
                     End If
 
                     row += 1
-                    TextEffects.DrawText(g, "　" & _waveText & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_waveText), " "c) & "＝" & StrConv(_controller.GetAp().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
+                    TextEffects.DrawText(g, "　" & _totalLabel & "".PadLeft(23 - ShiftJisText.ByteCountShiftJis(_totalLabel), " "c) & "＝" & StrConv(_controller.GetAp().ToString().PadLeft(12, " "c), VbStrConv.Wide) & "点", textFont, Color.White, leftMargin2 + colWidth2 * col, topY2 + lineHeight2 * row)
 
                     _controller.DrawWidget(g, 26, "次 へ")
 

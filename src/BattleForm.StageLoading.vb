@@ -6,7 +6,7 @@ Partial Public Class BattleForm
 #Region "ステージ読み込み"
 
     ''' <summary>
-    ''' Enemy slots (_activeUnits, the controller's Monsters) a battle can have alive at once.
+    ''' Enemy slots (_enemies, the controller's Monsters) a battle can have alive at once.
     ''' </summary>
     Private Const EnemySlotCount As Integer = 100
 
@@ -24,7 +24,7 @@ Partial Public Class BattleForm
         Dim unitFile As String = GameSettings.UnitFilePath
         ' Skill and currency names come from the [ItemName] of the area's world map, as the map shows them.
         Dim worldMapFile As String = GameSettings.WorldMapPath & ".sgf"
-        If Me._dataSlot > 0 Then worldMapFile = GameSettings.WorldMapPath & Me._dataSlot.ToString & ".sgf"
+        If Me._areaNo > 0 Then worldMapFile = GameSettings.WorldMapPath & Me._areaNo.ToString & ".sgf"
 
         Call Me.CloseRankingBrowser()
 
@@ -52,27 +52,27 @@ Partial Public Class BattleForm
         For i As Integer = 0 To 19
             Me._controller.SkillLabels(i) = RecordCache.GetValue("ItemName", skillKeys(i), skillNames(i), worldMapFile)
         Next
-        Me._pathKey = RecordCache.GetValue("ItemName", "StatusGold", "Gold", worldMapFile)
+        Me._currencyName = RecordCache.GetValue("ItemName", "StatusGold", "Gold", worldMapFile)
 
         ' Enemy ability labels, in the slot order of Unit2.ParseAbilities (狩 防 瘴 脆 鈍 封 気 再 回 産).
-        Me._leftovers = New String() {"狩人", "防御", "瘴気", "脆化", "鈍足", "封技", "気絶", "再生", "回復", "召喚"}
+        Me._enemyAbilityLabels = New String() {"狩人", "防御", "瘴気", "脆化", "鈍足", "封技", "気絶", "再生", "回復", "召喚"}
         ' Enemy statuses 1, 2, 0 and 3 in the enemy panel.
-        Me._pointText = " 毒  Lv:"
-        Me._logText = "脆化 Lv:"
-        Me._rankText = "鈍足 Lv:"
-        Me._coinText = "封技 Lv:"
+        Me._poisonLabel = " 毒  Lv:"
+        Me._frailLabel = "脆化 Lv:"
+        Me._slowLabel = "鈍足 Lv:"
+        Me._sealLabel = "封技 Lv:"
         ' Result screen labels (at most 23 Shift-JIS bytes each).
-        Me._titleText = "戦闘結果：勝利"
-        Me._subtitleText = "戦闘結果：敗北"
-        Me._helpText = "撃破ボーナス"
-        Me._nameInput = "回収ボーナス"
-        Me._playerName = "残り" & Me._pathKey
-        Me._modeText = "防衛率"
-        Me._footerText = "小計"
-        Me._goldText = "無傷ボーナス"
-        Me._scoreText = "被害"
-        Me._stageName = "部隊ボーナス"
-        Me._waveText = "合計"
+        Me._winTitle = "戦闘結果：勝利"
+        Me._loseTitle = "戦闘結果：敗北"
+        Me._killBonusLabel = "撃破ボーナス"
+        Me._collectBonusLabel = "回収ボーナス"
+        Me._remainingCurrencyLabel = "残り" & Me._currencyName
+        Me._defenceRateLabel = "防衛率"
+        Me._subtotalLabel = "小計"
+        Me._noDamageBonusLabel = "無傷ボーナス"
+        Me._damageLabel = "被害"
+        Me._squadBonusLabel = "部隊ボーナス"
+        Me._totalLabel = "合計"
 
         '================================================================================
         'マップ
@@ -103,8 +103,8 @@ Partial Public Class BattleForm
                 col += 1
             Next
         Next
-        ' The road cells, whose enemies UpdateUnits re-sorts after every update.
-        Me._clickPoints = DirectCast(roads.ToArray(GetType(Point)), Point())
+        ' The road cells, whose enemies UpdateEnemies re-sorts after every update.
+        Me._roadCells = DirectCast(roads.ToArray(GetType(Point)), Point())
         Me._controller.SetAnchor(anchor)
         Me._controller.SetPosition(anchor)
 
@@ -116,11 +116,11 @@ Partial Public Class BattleForm
             points.Add(New Point(Integer.Parse(xy(0)), Integer.Parse(xy(1))))
         Loop
         Me._pointTable = DirectCast(points.ToArray(GetType(Point)), Point())
-        Me._groupTable = New ArrayList
+        Me._pointGroups = New ArrayList
         Do
-            Dim group As String = RecordCache.GetValue("Point", "G" & Me._groupTable.Count.ToString.PadLeft(2, "0"c), "", stageFile)
+            Dim group As String = RecordCache.GetValue("Point", "G" & Me._pointGroups.Count.ToString.PadLeft(2, "0"c), "", stageFile)
             If group.Length = 0 Then Exit Do
-            Me._groupTable.Add(Me.ToIntegers(group))
+            Me._pointGroups.Add(Me.ToIntegers(group))
         Loop
 
         ' Markers x,y,kind (1 拠点, 2 線, 3 対象, 4 護衛) joined by "/". Enemies that reach an exit
@@ -160,13 +160,13 @@ Partial Public Class BattleForm
                 Exit For
             End If
         Next
-        Me._activeTemplates = New BattleState(lastCommander) {}
+        Me._commanders = New BattleState(lastCommander) {}
         For no As Integer = 0 To lastCommander
             Dim key As String = no.ToString
             Dim slot As Integer = 0
             Dim squad As Integer = Array.IndexOf(GlobalData.ActiveSession.TeamComrades, no)
             If squad >= 0 Then slot = 5 + squad
-            Me._activeTemplates(no).Initialize(slot, RecordCache.GetValue(key, "Name", "名無し", commanderFile), _
+            Me._commanders(no).Initialize(slot, RecordCache.GetValue(key, "Name", "名無し", commanderFile), _
                 Array.ConvertAll(Of String, Double)(RecordCache.GetValue(key, "ATP", "1", commanderFile).Split(","c), AddressOf Double.Parse), _
                 Array.ConvertAll(Of String, Double)(RecordCache.GetValue(key, "ATI", "1", commanderFile).Split(","c), AddressOf Double.Parse), _
                 Array.ConvertAll(Of String, Double)(RecordCache.GetValue(key, "EXP", "1", commanderFile).Split(","c), AddressOf Double.Parse), _
@@ -209,10 +209,10 @@ Partial Public Class BattleForm
 
         ' Fifteen empty slots, five per squad: the slot id (GetSlotId) that cells are locked by,
         ' and the squad's panel tag (GetSquadSlot, 5 to 7).
-        Me._activeUnits2 = New Unit(14) {}
-        For i As Integer = 0 To Me._activeUnits2.Length - 1
-            Me._activeUnits2(i).SetSlotId(i)
-            Me._activeUnits2(i).SetSquadSlot(5 + i \ 5)
+        Me._squadUnits = New Unit(14) {}
+        For i As Integer = 0 To Me._squadUnits.Length - 1
+            Me._squadUnits(i).SetSlotId(i)
+            Me._squadUnits(i).SetSquadSlot(5 + i \ 5)
         Next
 
         '================================================================================
@@ -223,12 +223,12 @@ Partial Public Class BattleForm
         Do While RecordCache.GetValue("Enemy" & (lastEnemy + 1).ToString.PadLeft(2, "0"c), "Name", "", stageFile).Length > 0
             lastEnemy += 1
         Loop
-        Me._baseTemplates = New Unit2(lastEnemy) {}
+        Me._enemyTemplates = New Unit2(lastEnemy) {}
         For no As Integer = 0 To lastEnemy
             Dim section As String = "Enemy" & no.ToString.PadLeft(2, "0"c)
             Dim spriteSize() As Integer = Me.ToIntegers(RecordCache.GetValue(section, "IMGSize", "32,32", stageFile))
             Dim offsets() As Integer = Me.ToIntegers(RecordCache.GetValue(section, "Offset", "0,0,0,0", stageFile))
-            Me._baseTemplates(no).Initialize(RecordCache.GetValue(section, "Name", "", stageFile), _
+            Me._enemyTemplates(no).Initialize(RecordCache.GetValue(section, "Name", "", stageFile), _
                 Integer.Parse(RecordCache.GetValue(section, "HP", "10", stageFile)), _
                 Integer.Parse(RecordCache.GetValue(section, "ATP", "0", stageFile)), _
                 Integer.Parse(RecordCache.GetValue(section, "Damage", "1", stageFile)), _
@@ -251,14 +251,14 @@ Partial Public Class BattleForm
         Next
 
         ' Empty enemy slots; Kill(i) gives slot i the index its cells list it under.
-        Me._activeUnits = New Unit2(EnemySlotCount - 1) {}
-        For i As Integer = 0 To Me._activeUnits.Length - 1
-            Me._activeUnits(i).Kill(i)
+        Me._enemies = New Unit2(EnemySlotCount - 1) {}
+        For i As Integer = 0 To Me._enemies.Length - 1
+            Me._enemies(i).Kill(i)
         Next
 
-        Me._controller.Characters = Me._activeUnits2
-        Me._controller.Monsters = Me._activeUnits
-        Me._controller.Partners = Me._baseTemplates
+        Me._controller.Characters = Me._squadUnits
+        Me._controller.Monsters = Me._enemies
+        Me._controller.Partners = Me._enemyTemplates
 
         '================================================================================
         'ウェーブ・イベント
@@ -270,42 +270,42 @@ Partial Public Class BattleForm
             If line.Length = 0 Then Exit Do
             lines.Add(line)
         Loop
-        Me._pendingLines = DirectCast(lines.ToArray(GetType(String)), String())
+        Me._waveLines = DirectCast(lines.ToArray(GetType(String)), String())
 
-        Me._animator = New EventScript
+        Me._eventScript = New EventScript
         For no As Integer = 0 To 99
             Dim line As String = RecordCache.GetValue("Event", "E" & no.ToString.PadLeft(2, "0"c), "", stageFile)
             If line.Length = 0 Then Exit For
-            Me._animator.AddLine(line)
+            Me._eventScript.AddLine(line)
         Next
         ' The event line run once when the gauge runs out, and the one run once when the waves are
         ' beaten, before the battle ends; none when the key is missing.
-        Me._isLoaded = Integer.TryParse(RecordCache.GetValue("StageInfo", "LoseEvent", "", stageFile), Me._primaryDelay)
-        Me._isAutoMode = Integer.TryParse(RecordCache.GetValue("StageInfo", "ClearEvent", "", stageFile), Me._queuedWaves)
+        Me._hasLoseEvent = Integer.TryParse(RecordCache.GetValue("StageInfo", "LoseEvent", "", stageFile), Me._loseEventLine)
+        Me._hasClearEvent = Integer.TryParse(RecordCache.GetValue("StageInfo", "ClearEvent", "", stageFile), Me._clearEventLine)
 
         ' Wave 0 is split and its first line is read on the first AdvanceWave.
-        If Me._pendingLines.Length > 0 Then
-            Me._gridWidth = 0
-            Me._savedLines = Me._pendingLines(0).Split(","c)
+        If Me._waveLines.Length > 0 Then
+            Me._waveIndex = 0
+            Me._waveStatements = Me._waveLines(0).Split(","c)
         Else
-            Me._gridWidth = -1
-            Me._savedLines = New String() {}
+            Me._waveIndex = -1
+            Me._waveStatements = New String() {}
         End If
-        Me._entryIndex = -1
-        Me._turnCount = 0
-        Me._comboCount = -1
-        Me._deaths = 0
-        Me._maxCombo = 0
+        Me._waveStatementIndex = -1
+        Me._waveWait = 0
+        Me._spawnTemplate = -1
+        Me._spawnsLeft = 0
+        Me._spawnInterval = 0
         Me._spawnCounter = 0
         If Me._pointTable.Length > 0 Then
-            Me._pathPoints = New Point() {Me._pointTable(0)}
+            Me._currentSpawnPoints = New Point() {Me._pointTable(0)}
         Else
-            Me._pathPoints = New Point() {}
+            Me._currentSpawnPoints = New Point() {}
         End If
 
         '================================================================================
         '画像 (初回のみ)
-        If Me._spawnTiles Is Nothing Then
+        If Me._backgrounds Is Nothing Then
             Call Me.LoadBattleImages(stageFile)
         End If
 
@@ -316,21 +316,21 @@ Partial Public Class BattleForm
         ReDim GlobalData.ActiveSession.DrawnSlots(GlobalData.ActiveSession.FrameRate - 1)
         Me._msPerTick = 1000 / 30
 
-        Me._isDirty = False
-        Me._isAnimating = False
-        Me._hasSubMenu = False
-        Me._isBoss = False
-        Me._hasRecord = False
-        Me._isDebugMode = False
+        Me._isBattleRunning = False
+        Me._isResultScreen = False
+        Me._isBattleOver = False
+        Me._isRankingPage = False
+        Me._isLeaving = False
+        Me._isStageCleared = False
         Me._isRankUp = False
         Me._canShowRanking = False
-        Me._multiplier = 1
-        Me._comboRate = 1
+        Me._squadBonusRate = 1
+        Me._noDamageRate = 1
 
         Me._currentLevel = 0
-        Me._cellSize = 0
+        Me._targetLevel = 0
         Me._levelStep = 0
-        Me._cursorX = 0
+        Me._blinkAlpha = 0
 
         ' The opening fade from black down to the ready screen (held at 127 until 準備ＯＫ？).
         Me._fadeLevel = 255
@@ -346,11 +346,11 @@ Partial Public Class BattleForm
         ' The two figures that walk in on the ready screen: used units, picked as the title does,
         ' standing on the 準備ＯＫ？ button.
         If GlobalData.ActiveSession.UsedUnitNumbers.Length > 0 Then
-            Me._idleCounterA = GlobalData.ActiveSession.UsedUnitNumbers(Me._controller.Random.Next(GlobalData.ActiveSession.UsedUnitNumbers.Length))
-            Me._idleCounterB = GlobalData.ActiveSession.UsedUnitNumbers(Me._controller.Random.Next(GlobalData.ActiveSession.UsedUnitNumbers.Length))
+            Me._readyUnitLeft = GlobalData.ActiveSession.UsedUnitNumbers(Me._controller.Random.Next(GlobalData.ActiveSession.UsedUnitNumbers.Length))
+            Me._readyUnitRight = GlobalData.ActiveSession.UsedUnitNumbers(Me._controller.Random.Next(GlobalData.ActiveSession.UsedUnitNumbers.Length))
         End If
-        Me._origin = New Point(0, Me._controller.GetWidgetRect(27).Y - 48)
-        Me._dragStart = New Point(0, Me._controller.GetWidgetRect(27).Y - 48)
+        Me._readyLeftPos = New Point(0, Me._controller.GetWidgetRect(27).Y - 48)
+        Me._readyRightPos = New Point(0, Me._controller.GetWidgetRect(27).Y - 48)
 
         If PB_Canvas.Visible = False Then PB_Canvas.Visible = True
 
@@ -392,32 +392,32 @@ Partial Public Class BattleForm
         Me._cursorTile.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(0, 36, 32, 32)))
         Dim scale As Integer = 64 \ Me._cursorTile.Width
 
-        Me._mapTiles = New TextEffects.CachedTexture(2, 4) {}
-        Me._mapTilesBackup = New TextEffects.CachedTexture(2, 4) {}
+        Me._statusIcons = New TextEffects.CachedTexture(2, 4) {}
+        Me._statusIconsLarge = New TextEffects.CachedTexture(2, 4) {}
         For frame As Integer = 0 To 2
             For status As Integer = 0 To 4
                 Dim icon As Bitmap = TextEffects.CropBitmap(sheet, New Rectangle(36 * status, 68 + 36 * frame, 36, 36))
-                Me._mapTiles(frame, status).BuildTexture(icon)
+                Me._statusIcons(frame, status).BuildTexture(icon)
                 Dim large As New Bitmap(36 * scale, 36 * scale, Imaging.PixelFormat.Format32bppArgb)
                 Dim largeGraphics As Graphics = Graphics.FromImage(large)
                 TextEffects.SetQualityHints(largeGraphics)
                 largeGraphics.DrawImage(icon, 0, 0, large.Width, large.Height)
-                Me._mapTilesBackup(frame, status).BuildTexture(large)
+                Me._statusIconsLarge(frame, status).BuildTexture(large)
             Next
         Next
 
         Dim backgrounds() As String = RecordCache.GetValue("StageInfo", "IMGBackground", "", stageFile).Split(","c)
-        Me._spawnTiles = New TextEffects.CachedTexture(backgrounds.Length - 1) {}
+        Me._backgrounds = New TextEffects.CachedTexture(backgrounds.Length - 1) {}
         For level As Integer = 0 To backgrounds.Length - 1
-            Me._spawnTiles(level).BuildTexture(TextEffects.CropBitmap(RecordCache.LoadBitmap(Path.Combine(GameSettings.ImageFolder, backgrounds(level))), New Rectangle(0, 0, 576, 576)))
+            Me._backgrounds(level).BuildTexture(TextEffects.CropBitmap(RecordCache.LoadBitmap(Path.Combine(GameSettings.ImageFolder, backgrounds(level))), New Rectangle(0, 0, 576, 576)))
         Next
 
         ' Directions 1 up, 2 right, 3 down and 4 left (ActionType) take sheet rows 3, 2, 0 and
         ' 1; 0 and 5 take the down row.
-        Me._layerTiles = New TextEffects.CachedTexture(Me._baseTemplates.Length - 1, 5, 2) {}
-        Me._snapshotTiles = New TextEffects.CachedTexture(Me._baseTemplates.Length - 1, 5, 2) {}
+        Me._enemySprites = New TextEffects.CachedTexture(Me._enemyTemplates.Length - 1, 5, 2) {}
+        Me._enemyPortraits = New TextEffects.CachedTexture(Me._enemyTemplates.Length - 1, 5, 2) {}
         Dim lastFile As String = ""
-        For kind As Integer = 0 To Me._baseTemplates.Length - 1
+        For kind As Integer = 0 To Me._enemyTemplates.Length - 1
             Dim section As String = "Enemy" & kind.ToString.PadLeft(2, "0"c)
             Dim file As String = RecordCache.GetValue(section, "IMGName", "", stageFile)
             If file.CompareTo(lastFile) <> 0 Then
@@ -425,7 +425,7 @@ Partial Public Class BattleForm
                 sheet = RecordCache.LoadBitmap(Path.Combine(GameSettings.ImageFolder, file))
             End If
             Dim origin() As Integer = Me.ToIntegers(RecordCache.GetValue(section, "IMGP", "0,0", stageFile))
-            Dim size As Size = Me._baseTemplates(kind).Footprint
+            Dim size As Size = Me._enemyTemplates(kind).Footprint
             For direction As Integer = 0 To 5
                 Dim row As Integer
                 Select Case direction
@@ -440,13 +440,13 @@ Partial Public Class BattleForm
                 End Select
                 For frame As Integer = 0 To 2
                     Dim cell As Bitmap = TextEffects.CropBitmap(sheet, New Rectangle(origin(0) + size.Width * frame, origin(1) + size.Height * row, size.Width, size.Height))
-                    Me._layerTiles(kind, direction, frame).BuildTexture(cell)
+                    Me._enemySprites(kind, direction, frame).BuildTexture(cell)
                     ' The info panel's portrait: the frame scaled to 64 px wide.
                     Dim portrait As New Bitmap(64, size.Height * 64 \ size.Width, Imaging.PixelFormat.Format32bppArgb)
                     Dim portraitGraphics As Graphics = Graphics.FromImage(portrait)
                     TextEffects.SetQualityHints(portraitGraphics)
                     portraitGraphics.DrawImage(cell, 0, 0, portrait.Width, portrait.Height)
-                    Me._snapshotTiles(kind, direction, frame).BuildTexture(portrait)
+                    Me._enemyPortraits(kind, direction, frame).BuildTexture(portrait)
                 Next
             Next
         Next

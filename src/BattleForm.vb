@@ -88,14 +88,14 @@ Partial Public Class BattleForm
 
 #Region "初期化・更新・終了　BackgroundWorker"
 
-    Private Sub SaveRecord()
-        _isAnimating = True
+    Private Sub FinishBattle()
+        _isResultScreen = True
         Me.SetControlsEnabled(False)
         _timestamp = Date.Now.ToString("yyyyMMddHHmmss")
         If _controller.GetGauge > 0 Then
             Call AudioPlayer.PlayResultJingle(1)
-            _isDebugMode = True
-            _hasSubMenu = True
+            _isStageCleared = True
+            _isBattleOver = True
             _controller.GainAp(_controller.GetHp)
             If _controller.GetGauge = _controller.GetGaugeMax Then
                 ' The gauge bonus is the whole percentage of gauge left, times 1000 when the gauge
@@ -108,10 +108,10 @@ Partial Public Class BattleForm
             ' When GetApLost is 0, the whole running total, HP and gauge bonuses included, is
             ' multiplied by 1.5 and floored.
             If _controller.GetApLost = 0 Then
-                _comboRate = 1.5
-                _controller.SetAp(Math.Floor(_controller.GetAp * _comboRate))
+                _noDamageRate = 1.5
+                _controller.SetAp(Math.Floor(_controller.GetAp * _noDamageRate))
             Else
-                _comboRate = 1
+                _noDamageRate = 1
             End If
             ' d counts the groups of five slots, up to three, that have at least one deployed
             ' unit. Exit For leaves only the inner loop. One group gives ×1.5, two give ×1.25, and
@@ -120,7 +120,7 @@ Partial Public Class BattleForm
             Dim d As Integer = 0
             For i As Integer = 0 To 2
                 For id As Integer = 0 To 4
-                    If _activeUnits2(i * 5 + id).IsDeployed Then
+                    If _squadUnits(i * 5 + id).IsDeployed Then
                         d += 1
                         Exit For
                     End If
@@ -128,13 +128,13 @@ Partial Public Class BattleForm
             Next
             Select Case d
                 Case 1
-                    _multiplier = 1.5
+                    _squadBonusRate = 1.5
                 Case 2
-                    _multiplier = 1.25
+                    _squadBonusRate = 1.25
                 Case Else
-                    _multiplier = 1
+                    _squadBonusRate = 1
             End Select
-            _controller.SetAp(Math.Floor(_controller.GetAp * _multiplier))
+            _controller.SetAp(Math.Floor(_controller.GetAp * _squadBonusRate))
 
             ' Only keys not already unlocked are added, so repeated wins add no duplicates.
             For Each stageKey As String In GlobalData.ActiveSession.PendingUnlocks
@@ -144,21 +144,21 @@ Partial Public Class BattleForm
             Next
         Else
             Call AudioPlayer.PlayResultJingle(2)
-            _isDebugMode = False
-            _hasSubMenu = True
-            _multiplier = 1
+            _isStageCleared = False
+            _isBattleOver = True
+            _squadBonusRate = 1
 
         End If
         For i As Integer = 0 To GlobalData.ActiveSession.TeamComrades.Length - 1
             Dim teamId As Integer = GlobalData.ActiveSession.TeamComrades(i)
             For id As Integer = 0 To 4
-                ' This assumes _activeUnits2 holds five slots for each entry of TeamComrades.
+                ' This assumes _squadUnits holds five slots for each entry of TeamComrades.
                 Dim unitSlot As Integer = i * 5 + id
-                If _activeUnits2(unitSlot).IsDeployed Then
-                    Dim unitIndex As Integer = _activeUnits2(unitSlot).GetIndex
+                If _squadUnits(unitSlot).IsDeployed Then
+                    Dim unitIndex As Integer = _squadUnits(unitSlot).GetIndex
                     ' A win adds one use per deployed unit, capped at 1000. A loss removes one,
                     ' floored at 0.
-                    If _isDebugMode Then
+                    If _isStageCleared Then
                         GlobalData.ActiveSession.UnitFidelity(teamId)(unitIndex) += 1
                         If GlobalData.ActiveSession.UnitFidelity(teamId)(unitIndex) > 1000 Then
                             GlobalData.ActiveSession.UnitFidelity(teamId)(unitIndex) = 1000
@@ -181,17 +181,17 @@ Partial Public Class BattleForm
             Next
         Next
 
-        If _isDebugMode Then
+        If _isStageCleared Then
             ' Padding the score to 10 digits lets the string sort below order entries by score,
             ' and equal scores by timestamp. Each entry reads "score/timestamp/mark", with a star
             ' for a win and a full-width space for a loss.
-            _commandArgs(0) = _controller.GetAp.ToString.PadLeft(10, "0"c) & "/" & _timestamp & "/" & "☆"
+            _rankingEntries(0) = _controller.GetAp.ToString.PadLeft(10, "0"c) & "/" & _timestamp & "/" & "☆"
         Else
-            _commandArgs(0) = _controller.GetAp.ToString.PadLeft(10, "0"c) & "/" & _timestamp & "/" & "　"
+            _rankingEntries(0) = _controller.GetAp.ToString.PadLeft(10, "0"c) & "/" & _timestamp & "/" & "　"
         End If
         ' A single element means only the new record exists, so any positive score counts as a
         ' rank-up.
-        If _commandArgs.Length = 1 Then
+        If _rankingEntries.Length = 1 Then
             If _controller.GetAp > 0 Then
                 _isRankUp = True
             Else
@@ -201,7 +201,7 @@ Partial Public Class BattleForm
             Dim Temp As Integer
             ' This compares against the entry at index 1, read before the new record is sorted in.
             ' A non-numeric score there means no rank-up.
-            If Integer.TryParse(Split(_commandArgs(1).ToString, "/")(0), Temp) Then
+            If Integer.TryParse(Split(_rankingEntries(1).ToString, "/")(0), Temp) Then
                 If _controller.GetAp > Temp Then
                     _isRankUp = True
                 Else
@@ -222,21 +222,21 @@ Partial Public Class BattleForm
         Else
             _canShowRanking = False
         End If
-        Array.Sort(Of String)(_commandArgs)
-        Array.Reverse(_commandArgs)
+        Array.Sort(Of String)(_rankingEntries)
+        Array.Reverse(_rankingEntries)
 
         Dim A As New ArrayList
-        ' Index 0 stays empty because the next SaveRecord writes the new record there. Ranked
+        ' Index 0 stays empty because the next FinishBattle writes the new record there. Ranked
         ' entries start at index 1.
         A.Add("")
-        A.Add(_commandArgs(0))
-        For i As Integer = 0 To _commandArgs.Length - 1
-            If i + 1 > _commandArgs.Length - 1 Then Exit For
+        A.Add(_rankingEntries(0))
+        For i As Integer = 0 To _rankingEntries.Length - 1
+            If i + 1 > _rankingEntries.Length - 1 Then Exit For
             ' Equal scores sit next to each other after the sort, so comparing each entry with its
             ' neighbour keeps only the first of each score. After the descending sort that is the
             ' one with the later timestamp. Every entry must be at least 10 characters long.
-            If _commandArgs(i).Substring(0, 10).CompareTo(_commandArgs(i + 1).Substring(0, 10)) <> 0 Then
-                A.Add(_commandArgs(i + 1))
+            If _rankingEntries(i).Substring(0, 10).CompareTo(_rankingEntries(i + 1).Substring(0, 10)) <> 0 Then
+                A.Add(_rankingEntries(i + 1))
             End If
             ' The loop stops after comparing index 8 with index 9. So at most the first ten sorted
             ' entries are kept, plus the empty slot at index 0.
@@ -244,10 +244,10 @@ Partial Public Class BattleForm
                 Exit For
             End If
         Next
-        _commandArgs = DirectCast(A.ToArray(GetType(String)), String())
+        _rankingEntries = DirectCast(A.ToArray(GetType(String)), String())
         A.Clear()
-        For i As Integer = 1 To _commandArgs.Length - 1
-            Dim tmp As String() = Split(_commandArgs(i), "/")
+        For i As Integer = 1 To _rankingEntries.Length - 1
+            Dim tmp As String() = Split(_rankingEntries(i), "/")
             Dim itmp As Integer
             ' Entries whose score is 0 or unparsable are not displayed, and an entry that fails to
             ' format is dropped by the Catch. The rank shown is the list position, so a dropped
@@ -266,22 +266,22 @@ Partial Public Class BattleForm
         BeginFadeOut()
     End Sub
 
-    Private Sub UpdateUnits()
+    Private Sub UpdateSquadUnits()
         ' Experience, poison and healing below run only when TickCounter converts to True.
         Dim isTick As Boolean = _controller.TickCounter
-        For neko As Integer = 0 To _activeUnits2.Length - 1
-            If _activeUnits2(neko).IsDeployed Then
-                If _activeUnits2(neko).IsMoving Then
+        For neko As Integer = 0 To _squadUnits.Length - 1
+            If _squadUnits(neko).IsDeployed Then
+                If _squadUnits(neko).IsMoving Then
                     ' When UpdateStatus returns True, the unit's range is cleared from its cell
                     ' before UpdateStatus runs again.
-                    If _activeUnits2(neko).UpdateStatus(_activeTemplates(_activeUnits2(neko).GetCommanderIndex), _cellGrid) Then
-                        _cellGrid(_activeUnits2(neko)._position.X, _activeUnits2(neko)._position.Y).RemoveTarget(_activeUnits2(neko).GetSlotId)
-                        _activeUnits2(neko).UpdateStatus(_activeTemplates(_activeUnits2(neko).GetCommanderIndex), _cellGrid)
+                    If _squadUnits(neko).UpdateStatus(_commanders(_squadUnits(neko).GetCommanderIndex), _cellGrid) Then
+                        _cellGrid(_squadUnits(neko)._position.X, _squadUnits(neko)._position.Y).RemoveTarget(_squadUnits(neko).GetSlotId)
+                        _squadUnits(neko).UpdateStatus(_commanders(_squadUnits(neko).GetCommanderIndex), _cellGrid)
                     End If
 
                 Else
-                    If _activeUnits2(neko).Advance(_activeTemplates(_activeUnits2(neko).GetCommanderIndex)) Then
-                        Dim result As String = _controller.ResolveAttacks(_cellGrid, _activeUnits2(neko), _activeUnits2, _activeTemplates(_activeUnits2(neko).GetCommanderIndex), _activeUnits)
+                    If _squadUnits(neko).Advance(_commanders(_squadUnits(neko).GetCommanderIndex)) Then
+                        Dim result As String = _controller.ResolveAttacks(_cellGrid, _squadUnits(neko), _squadUnits, _commanders(_squadUnits(neko).GetCommanderIndex), _enemies)
                         If result.Length > 0 Then
                             ' The result is a comma-separated list. COMLVUP and PAUSE are
                             ' commands, a number is passed to LoadLine, and anything else is
@@ -290,24 +290,24 @@ Partial Public Class BattleForm
                                 If command.CompareTo("COMLVUP") = 0 Then
                                     ' Power 5, 6 and 7 refresh the deployed units in slots 0–4,
                                     ' 5–9 and 10–14 respectively. Other powers refresh nothing.
-                                    Select Case _activeUnits2(neko).GetSquadSlot
+                                    Select Case _squadUnits(neko).GetSquadSlot
                                         Case 5
                                             For ik As Integer = 0 To 4
-                                                If _activeUnits2(ik).IsDeployed Then
-                                                    _activeUnits2(ik).UpdateStatus(_activeTemplates(_activeUnits2(ik).GetCommanderIndex), _cellGrid)
+                                                If _squadUnits(ik).IsDeployed Then
+                                                    _squadUnits(ik).UpdateStatus(_commanders(_squadUnits(ik).GetCommanderIndex), _cellGrid)
                                                 End If
                                             Next
 
                                         Case 6
                                             For ik As Integer = 5 To 9
-                                                If _activeUnits2(ik).IsDeployed Then
-                                                    _activeUnits2(ik).UpdateStatus(_activeTemplates(_activeUnits2(ik).GetCommanderIndex), _cellGrid)
+                                                If _squadUnits(ik).IsDeployed Then
+                                                    _squadUnits(ik).UpdateStatus(_commanders(_squadUnits(ik).GetCommanderIndex), _cellGrid)
                                                 End If
                                             Next
                                         Case 7
                                             For ik As Integer = 10 To 14
-                                                If _activeUnits2(ik).IsDeployed Then
-                                                    _activeUnits2(ik).UpdateStatus(_activeTemplates(_activeUnits2(ik).GetCommanderIndex), _cellGrid)
+                                                If _squadUnits(ik).IsDeployed Then
+                                                    _squadUnits(ik).UpdateStatus(_commanders(_squadUnits(ik).GetCommanderIndex), _cellGrid)
                                                 End If
                                             Next
                                         Case Else
@@ -318,7 +318,7 @@ Partial Public Class BattleForm
                                 Else
                                     Dim tmp As Integer
                                     If Integer.TryParse(command, tmp) Then
-                                        _animator.LoadLine(tmp)
+                                        _eventScript.LoadLine(tmp)
 
                                     End If
                                 End If
@@ -326,60 +326,60 @@ Partial Public Class BattleForm
                         End If
                     End If
                     If isTick Then
-                        If _activeUnits2(neko).CanUseSkill(18) Then
-                            If _activeUnits2(neko).GetLevel < 99 AndAlso _activeUnits2(neko).HasBuff(0) = False Then
+                        If _squadUnits(neko).CanUseSkill(18) Then
+                            If _squadUnits(neko).GetLevel < 99 AndAlso _squadUnits(neko).HasBuff(0) = False Then
                                 ' Experience per tick is (state + 11) \ 10. For example, state 0
                                 ' gives 1, state 9 gives 2 and state 98 gives 10. There is no gain
                                 ' once state reaches 99.
-                                If _activeUnits2(neko).AddExperience((_activeUnits2(neko).GetLevel + 11) \ 10) Then
-                                    _controller.ShowLevelUpUnit(_activeUnits2(neko))
-                                    _activeUnits2(neko).UpdateStatus(_activeTemplates(_activeUnits2(neko).GetCommanderIndex), _cellGrid)
+                                If _squadUnits(neko).AddExperience((_squadUnits(neko).GetLevel + 11) \ 10) Then
+                                    _controller.ShowLevelUpUnit(_squadUnits(neko))
+                                    _squadUnits(neko).UpdateStatus(_commanders(_squadUnits(neko).GetCommanderIndex), _cellGrid)
 
                                 End If
                             End If
                         End If
                         ' Poison and healing exclude each other within a tick, so a poisoned unit
                         ' with health above 0 does not heal.
-                        If _activeUnits2(neko).GetBuffLevel(1) > 0 AndAlso _activeUnits2(neko).GetHealth > 0 Then
-                            Dim wasBuffed As Boolean = _activeUnits2(neko).HasBuff(0)
-                            Dim damage As Integer = _activeUnits2(neko).ApplyPoison
+                        If _squadUnits(neko).GetBuffLevel(1) > 0 AndAlso _squadUnits(neko).GetHealth > 0 Then
+                            Dim wasBuffed As Boolean = _squadUnits(neko).HasBuff(0)
+                            Dim damage As Integer = _squadUnits(neko).ApplyPoison
                             ' DefeatCount grows only on the tick where the poison itself sets buff
                             ' 0, not when buff 0 was already set.
-                            If wasBuffed = False AndAlso _activeUnits2(neko).HasBuff(0) Then
-                                _controller.DefeatCount += 1 + (_activeUnits2(neko).GetDownCost)
+                            If wasBuffed = False AndAlso _squadUnits(neko).HasBuff(0) Then
+                                _controller.DefeatCount += 1 + (_squadUnits(neko).GetDownCost)
                             End If
-                            _controller.ShowDamage(_activeUnits2(neko), damage)
+                            _controller.ShowDamage(_squadUnits(neko), damage)
 
                         Else
-                            If _activeUnits2(neko).GetHealth < _activeUnits2(neko).GetMaxHealth Then
-                                If _activeUnits2(neko).CanUseSkill(18) Then
-                                    If _activeUnits2(neko).HasBuff(0) = False Then
+                            If _squadUnits(neko).GetHealth < _squadUnits(neko).GetMaxHealth Then
+                                If _squadUnits(neko).CanUseSkill(18) Then
+                                    If _squadUnits(neko).HasBuff(0) = False Then
                                         ' Heal per tick is bonus total × max health, divided by
                                         ' 750 or 1000 with skill 18 and by 1000 or 2000 without
                                         ' it. The smaller divisor applies when the timer has
                                         ' reached the interval, and the heal is at least 1. For
                                         ' example, bonus 30 and max health 500 give 20, 15 or 7.
                                         ' The product must fit in an Integer.
-                                        If _activeUnits2(neko).GetTimer >= _activeUnits2(neko).ComputeInterval(_activeTemplates(_activeUnits2(neko).GetCommanderIndex)) Then
-                                            Dim tmp As Integer = _activeTemplates(_activeUnits2(neko).GetCommanderIndex).GetBonusTotal * _activeUnits2(neko).GetMaxHealth \ 750
+                                        If _squadUnits(neko).GetTimer >= _squadUnits(neko).ComputeInterval(_commanders(_squadUnits(neko).GetCommanderIndex)) Then
+                                            Dim tmp As Integer = _commanders(_squadUnits(neko).GetCommanderIndex).GetBonusTotal * _squadUnits(neko).GetMaxHealth \ 750
                                             If tmp = 0 Then tmp = 1
-                                            _activeUnits2(neko).Heal(tmp)
+                                            _squadUnits(neko).Heal(tmp)
                                         Else
-                                            Dim tmp As Integer = _activeTemplates(_activeUnits2(neko).GetCommanderIndex).GetBonusTotal * _activeUnits2(neko).GetMaxHealth \ 1000
+                                            Dim tmp As Integer = _commanders(_squadUnits(neko).GetCommanderIndex).GetBonusTotal * _squadUnits(neko).GetMaxHealth \ 1000
                                             If tmp = 0 Then tmp = 1
-                                            _activeUnits2(neko).Heal(tmp)
+                                            _squadUnits(neko).Heal(tmp)
                                         End If
                                     End If
                                 Else
-                                    If _activeUnits2(neko).HasBuff(0) = False Then
-                                        If _activeUnits2(neko).GetTimer >= _activeUnits2(neko).ComputeInterval(_activeTemplates(_activeUnits2(neko).GetCommanderIndex)) Then
-                                            Dim tmp As Integer = _activeTemplates(_activeUnits2(neko).GetCommanderIndex).GetBonusTotal * _activeUnits2(neko).GetMaxHealth \ 1000
+                                    If _squadUnits(neko).HasBuff(0) = False Then
+                                        If _squadUnits(neko).GetTimer >= _squadUnits(neko).ComputeInterval(_commanders(_squadUnits(neko).GetCommanderIndex)) Then
+                                            Dim tmp As Integer = _commanders(_squadUnits(neko).GetCommanderIndex).GetBonusTotal * _squadUnits(neko).GetMaxHealth \ 1000
                                             If tmp = 0 Then tmp = 1
-                                            _activeUnits2(neko).Heal(tmp)
+                                            _squadUnits(neko).Heal(tmp)
                                         Else
-                                            Dim tmp As Integer = _activeTemplates(_activeUnits2(neko).GetCommanderIndex).GetBonusTotal * _activeUnits2(neko).GetMaxHealth \ 2000
+                                            Dim tmp As Integer = _commanders(_squadUnits(neko).GetCommanderIndex).GetBonusTotal * _squadUnits(neko).GetMaxHealth \ 2000
                                             If tmp = 0 Then tmp = 1
-                                            _activeUnits2(neko).Heal(tmp)
+                                            _squadUnits(neko).Heal(tmp)
                                         End If
                                     End If
                                 End If
@@ -388,20 +388,20 @@ Partial Public Class BattleForm
                     End If
                     ' This is a second Advance in the same tick. Its result is ignored, so no
                     ' attacks are resolved for it.
-                    If _activeUnits2(neko).GetTimer >= _activeUnits2(neko).ComputeInterval(_activeTemplates(_activeUnits2(neko).GetCommanderIndex)) Then
-                        If _activeUnits2(neko).CanUseSkill(2) Then
+                    If _squadUnits(neko).GetTimer >= _squadUnits(neko).ComputeInterval(_commanders(_squadUnits(neko).GetCommanderIndex)) Then
+                        If _squadUnits(neko).CanUseSkill(2) Then
 
-                            _activeUnits2(neko).Advance(_activeTemplates(_activeUnits2(neko).GetCommanderIndex))
+                            _squadUnits(neko).Advance(_commanders(_squadUnits(neko).GetCommanderIndex))
                         End If
                     End If
                 End If
                 ' Timers advance for every deployed unit, finished or not.
-                _activeUnits2(neko).UpdateTimers()
-                If _activeUnits2(neko).IsMoving OrElse _activeUnits2(neko).HasBuff(4) Then
-                    If _activeUnits2(neko).HasTotal(2) OrElse _activeUnits2(neko).HasTotal(3) Then
+                _squadUnits(neko).UpdateTimers()
+                If _squadUnits(neko).IsMoving OrElse _squadUnits(neko).HasBuff(4) Then
+                    If _squadUnits(neko).HasTotal(2) OrElse _squadUnits(neko).HasTotal(3) Then
 
-                        _activeUnits2(neko).ResetCombo()
-                        _activeUnits2(neko).ClearCounters()
+                        _squadUnits(neko).ResetCombo()
+                        _squadUnits(neko).ClearCounters()
                     End If
                 End If
             End If
@@ -417,33 +417,33 @@ Partial Public Class BattleForm
 #Region "メンバ変数"
 
 
-    Private _parentMenu As WorldMapForm
+    Private _worldMap As WorldMapForm
     Private _stageFilePath As String
     Private _rankingText As String
-    Private _chapterNo As Integer
+    Private _gameNo As Integer
 
 
     Private _stageNo As Integer
 
-    Private _dataSlot As Integer
-    Private _lastMessage As String
+    Private _areaNo As Integer
+    Private _stageKey As String
 
 
 
     Private _msPerTick As Double
     Private _framesThisSecond As Integer
     Private _spawnLimit As Integer
-    Private _bonusRate As Double
+    Private _msPerDraw As Double
 
-    Private _currentFrames As Integer
-    Private _kills As Integer
+    Private _stepsThisSecond As Integer
+    Private _lastStepRate As Integer
 
-    Private _pendingFrames As Integer
-    Private _lastPendingFrames As Integer
+    Private _drawsThisSecond As Integer
+    Private _lastDrawRate As Integer
 
 
-    Private _highScore As Integer
-    Private _coins As Integer
+    Private _speedIndex As Integer
+    Private _gameSpeed As Integer
 
 
     Private _frameClock As Stopwatch
@@ -451,13 +451,13 @@ Partial Public Class BattleForm
 
     Private _fpsClock As Stopwatch
     Private _isRedrawing As Boolean
-    Private _isPaused As Boolean
+    Private _isInGameLoop As Boolean
     Private _panelWindow As RectHolder
     Private _gameWindow As RectHolder
     Private _panelSlot1 As RectHolder
     Private _panelSlot2 As RectHolder
     Private _panelSlot3 As RectHolder
-    Private _host As RectHolder
+    Private _panelGauge As RectHolder
     Private _panelMessage As RectHolder
     Private _cursorTile As TextEffects.CachedTexture
     Private _hoverTile As TextEffects.CachedTexture
@@ -471,20 +471,20 @@ Partial Public Class BattleForm
     Private _markedTile As TextEffects.CachedTexture
     Private _targetTile As TextEffects.CachedTexture
     Private _cellGrid(,) As Tile2
-    Private _spawnTiles() As TextEffects.CachedTexture
-    Private _clickPoints() As Point
+    Private _backgrounds() As TextEffects.CachedTexture
+    Private _roadCells() As Point
     Private _controller As BattleState2
-    Private _animator As EventScript
-    Private _queuedWaves As Integer
-    Private _isAutoMode As Boolean
-    Private _primaryDelay As Integer
-    Private _isLoaded As Boolean
+    Private _eventScript As EventScript
+    Private _clearEventLine As Integer
+    Private _hasClearEvent As Boolean
+    Private _loseEventLine As Integer
+    Private _hasLoseEvent As Boolean
     Private _isInputBlocked As Boolean
-    Private _isDirty As Boolean
-    Private _isAnimating As Boolean
-    Private _hasSubMenu As Boolean
-    Private _isBoss As Boolean
-    Private _hasRecord As Boolean
+    Private _isBattleRunning As Boolean
+    Private _isResultScreen As Boolean
+    Private _isBattleOver As Boolean
+    Private _isRankingPage As Boolean
+    Private _isLeaving As Boolean
     Private _canShowRanking As Boolean
     Private _isForcedClose As Boolean
 
@@ -492,7 +492,7 @@ Partial Public Class BattleForm
     ''' <summary>
     ''' True after a win and False after a loss. It decides whether unit usage counts rise or fall.
     ''' </summary>
-    Private _isDebugMode As Boolean
+    Private _isStageCleared As Boolean
     Private _isRankUp As Boolean
 
 
@@ -500,55 +500,55 @@ Partial Public Class BattleForm
     Private _isFadingFromBlack As Boolean
     Private _isFadingToBlack As Boolean
     Private _fadeLevel As Integer
-    Private _cursorX As Integer
+    Private _blinkAlpha As Integer
 
 
     Private _currentLevel As Integer
-    Private _cellSize As Integer
+    Private _targetLevel As Integer
     Private _levelStep As Integer
 
     ''' <summary>
     ''' Ranking entries in the form "score/timestamp/mark". Index 0 holds the record being saved.
     ''' </summary>
-    Private _commandArgs() As String
+    Private _rankingEntries() As String
     Private _rankingLines() As String
     Private _timestamp As String
-    Private _savedLines() As String
-    Private _pendingLines() As String
+    Private _waveStatements() As String
+    Private _waveLines() As String
 
 
-    Private _gridWidth As Integer
-    Private _entryIndex As Integer
-    Private _turnCount As Integer
-    Private _comboCount As Integer
-    Private _maxCombo As Integer
-    Private _deaths As Integer
+    Private _waveIndex As Integer
+    Private _waveStatementIndex As Integer
+    Private _waveWait As Integer
+    Private _spawnTemplate As Integer
+    Private _spawnInterval As Integer
+    Private _spawnsLeft As Integer
     Private _stepCount As Integer
-    Private _pathPoints() As Point
+    Private _currentSpawnPoints() As Point
     Private _pointTable() As Point
 
 
-    Private _groupTable As ArrayList
+    Private _pointGroups As ArrayList
 
-    Private _baseTemplates() As Unit2
-    Private _activeUnits() As Unit2
-    Private _layerTiles(,,) As TextEffects.CachedTexture
-    Private _snapshotTiles(,,) As TextEffects.CachedTexture
+    Private _enemyTemplates() As Unit2
+    Private _enemies() As Unit2
+    Private _enemySprites(,,) As TextEffects.CachedTexture
+    Private _enemyPortraits(,,) As TextEffects.CachedTexture
     Private _unitPool() As Unit
-    Private _activeUnits2() As Unit
-    Private _mapTiles(,) As TextEffects.CachedTexture
-    Private _mapTilesBackup(,) As TextEffects.CachedTexture
+    Private _squadUnits() As Unit
+    Private _statusIcons(,) As TextEffects.CachedTexture
+    Private _statusIconsLarge(,) As TextEffects.CachedTexture
     Private _effects() As BattleState
-    Private _activeTemplates() As BattleState
+    Private _commanders() As BattleState
     Private _browser As WebBrowser
 
 
-    Private _idleCounterA As Integer
-    Private _idleCounterB As Integer
+    Private _readyUnitLeft As Integer
+    Private _readyUnitRight As Integer
 
 
-    Private _origin As Point
-    Private _dragStart As Point
+    Private _readyLeftPos As Point
+    Private _readyRightPos As Point
     Private _scrollOffset As Integer
 
     Private _scrollStep As Integer
@@ -557,26 +557,26 @@ Partial Public Class BattleForm
     Private _bobPhase As Integer
     Private _bobCounter As Integer
     Private _bobDirection As Boolean
-    Private _titleText As String
-    Private _subtitleText As String
-    Private _helpText As String
-    Private _nameInput As String
-    Private _playerName As String
-    Private _modeText As String
-    Private _stageName As String
-    Private _footerText As String
-    Private _scoreText As String
-    Private _goldText As String
-    Private _waveText As String
-    Private _multiplier As Double
-    Private _comboRate As Double
-    Private _pathKey As String
-    Private _logText As String
-    Private _rankText As String
-    Private _pointText As String
-    Private _coinText As String
+    Private _winTitle As String
+    Private _loseTitle As String
+    Private _killBonusLabel As String
+    Private _collectBonusLabel As String
+    Private _remainingCurrencyLabel As String
+    Private _defenceRateLabel As String
+    Private _squadBonusLabel As String
+    Private _subtotalLabel As String
+    Private _damageLabel As String
+    Private _noDamageBonusLabel As String
+    Private _totalLabel As String
+    Private _squadBonusRate As Double
+    Private _noDamageRate As Double
+    Private _currencyName As String
+    Private _frailLabel As String
+    Private _slowLabel As String
+    Private _poisonLabel As String
+    Private _sealLabel As String
 
-    Private _leftovers() As String
+    Private _enemyAbilityLabels() As String
 
 
 #End Region

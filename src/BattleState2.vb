@@ -1044,7 +1044,7 @@ Friend Structure BattleState2
                 ' attacker instead.
                 monsterDefeated = monsters(index).TakeDamage(damages, attacker.GetPosition())
 
-                If attacker.GetKind() = 0 Then
+                If attacker.GetPose() = 0 Then
                     If attacker.CanUseSkill(0) Then
                         attacker.SetAnimation(2, 8)
                     Else

@@ -27,7 +27,7 @@ Partial Friend Structure Unit
     Private _damageSplit() As Integer
     Private _weaponKind As Integer
     Private _effectFrames As Integer
-    Private _kind As Integer
+    Private _pose As Integer
     Private _poseFrames As Integer
     Private _grid(,) As Integer
     Private _baseRate As Double
@@ -47,10 +47,10 @@ Partial Friend Structure Unit
     Private _reviveTime As Integer
     Private _extra As Integer
     Private _active As Boolean
-    Private _hits As Integer
-    Private _hitLimit As Integer
-    Private _hitCount As Integer
-    Private _ready As Boolean
+    Private _animFrame As Integer
+    Private _animInterval As Integer
+    Private _animTimer As Integer
+    Private _animRising As Boolean
     Private _combo As Integer
     Private _streak As Integer
     Private _fatigue As Integer
@@ -96,13 +96,13 @@ Partial Friend Structure Unit
         _pierce = 0
         _extra = 0
         _reviveTime = reviveTime
-        _ready = True
-        _hitCount = 0
-        _hits = 0
-        _hitLimit = 6
+        _animRising = True
+        _animTimer = 0
+        _animFrame = 0
+        _animInterval = 6
         _moving = False
         ParseSkills(skillText)
-        _kind = 0
+        _pose = 0
         _poseFrames = 0
         ' An unknown weapon type gets the same kind and cost as 剣１.
         Select Case weaponType
@@ -202,10 +202,10 @@ Partial Friend Structure Unit
         _pierce = 0
         _extra = 0
         _reviveTime = source._reviveTime
-        _ready = True
-        _hitCount = 0
-        _hits = 0
-        _hitLimit = 6
+        _animRising = True
+        _animTimer = 0
+        _animFrame = 0
+        _animInterval = 6
         _moving = False
         ' Each trail row holds 20 entries, one per skill id used by GetTotal. Row 0 starts at
         ' zero, so adding the source row makes it an exact copy.
@@ -223,7 +223,7 @@ Partial Friend Structure Unit
             ' the bonuses.
             _totals(j) = CInt(Math.Truncate(source._trails(0)(j)))
         Next
-        _kind = 0
+        _pose = 0
         _poseFrames = 0
         _weaponKind = source._weaponKind
         _effectFrames = source._effectFrames
@@ -475,12 +475,12 @@ Partial Friend Structure Unit
         Return _pierce
     End Function
 
-    Public Function GetHits() As Integer
-        Return _hits
+    Public Function GetAnimFrame() As Integer
+        Return _animFrame
     End Function
 
-    Public Function GetKind() As Integer
-        Return _kind
+    Public Function GetPose() As Integer
+        Return _pose
     End Function
 
     Public Function GetPoseFrames() As Integer
@@ -811,39 +811,39 @@ Partial Friend Structure Unit
     ''' (GetPoseFrames) and then returns to pose 0.
     ''' </summary>
     Public Sub SetAnimation(ByVal pose As Integer, ByVal frames As Integer)
-        _kind = pose
+        _pose = pose
         _poseFrames = frames
     End Sub
 
     ''' <summary>
-    ''' Runs every step for a deployed unit. The walking frame (GetHits) steps 1, 2, 1, 0, 1, ...
-    ''' every _hitLimit steps, a pose counts down its frames, and the buff timers drop by 10, so
+    ''' Runs every step for a deployed unit. The walking frame (GetAnimFrame) steps 1, 2, 1, 0, 1, ...
+    ''' every _animInterval steps, a pose counts down its frames, and the buff timers drop by 10, so
     ''' 300 is one second at 30 steps. A buff that runs out is cleared; when the down (slot 0)
     ''' runs out at 0 health the unit gets up with 5% of max health and poison cleared, as in
     ''' AdjustHealth.
     ''' </summary>
     Public Sub UpdateTimers()
-        _hitCount += 1
-        If _hitCount >= _hitLimit Then
-            _hitCount = 0
-            If _ready Then
-                _hits += 1
-                If _hits >= 3 Then
-                    _ready = False
-                    _hits = 1
+        _animTimer += 1
+        If _animTimer >= _animInterval Then
+            _animTimer = 0
+            If _animRising Then
+                _animFrame += 1
+                If _animFrame >= 3 Then
+                    _animRising = False
+                    _animFrame = 1
                 End If
             Else
-                _hits -= 1
-                If _hits < 0 Then
-                    _ready = True
-                    _hits = 1
+                _animFrame -= 1
+                If _animFrame < 0 Then
+                    _animRising = True
+                    _animFrame = 1
                 End If
             End If
         End If
         If _poseFrames > 0 Then
             _poseFrames -= 1
             If _poseFrames = 0 Then
-                _kind = 0
+                _pose = 0
             End If
         End If
         For i As Integer = 0 To 4

@@ -795,7 +795,7 @@ Friend Partial Structure Unit2
         Return labels.ToArray(GetType(String))
     End Function
     ''' <summary>
-    ''' Fills a template (_baseTemplates, the same array as Partners) from one enemy entry of a
+    ''' Fills a template (_enemyTemplates, the same array as Partners) from one enemy entry of a
     ''' stage section; live enemies are made from it by CopyFrom. Parameters: name (info panel),
     ''' maxHp, attack (power shared by the targets in range), baseDamage (what the base loses when
     ''' the enemy reaches the exit), range (attack range in cells), moveInterval (ticks per cell, the

@@ -33,7 +33,7 @@ Public Class BattleFormTests
         Dim speeds As New List(Of Integer)
         For i As Integer = 1 To 3
             Raise(form, "OnCanvasKeyUp", New KeyEventArgs(Keys.Space))
-            speeds.Add(Field(Of Integer)(form, "_coins"))
+            speeds.Add(Field(Of Integer)(form, "_gameSpeed"))
         Next
         ' Zero entries are skipped, and past the end the list wraps to entry 0.
         Assert.Equal(New Integer() {2, 4, 1}, speeds.ToArray())
@@ -70,7 +70,7 @@ Public Class BattleFormTests
         controller.AllowedUnits.Add(2)
         SetField(form, "_controller", controller)
         SetField(form, "_cellGrid", New Tile2(17, 17) {})
-        SetField(form, "_activeUnits2", New Unit(14) {})
+        SetField(form, "_squadUnits", New Unit(14) {})
         SetField(form, "_unitPool", New Unit() {PoolUnit(10, 5), PoolUnit(11, 5), PoolUnit(12, 0)})
 
         ' Button 1 of panel 2: (594 + 47 + 16, 148 + 79 + 24).

@@ -19,7 +19,7 @@ Public Class RankingTests
         MyBase.Dispose()
     End Sub
 
-    ''' <summary>A won boss stage's result screen: the ranking button's name prompt and the posts.</summary>
+    ''' <summary>A won stage's ranking page: the ranking button's name prompt and the posts.</summary>
     <Fact>
     Public Sub WonScoreIsPostedFromTheResultScreen()
         UseEmptyBattleFiles()
@@ -27,7 +27,7 @@ Public Class RankingTests
         GlobalData.ActiveSession.RankingKeyCode = "0042"
         Dim boxes As Integer = 0
         Using form As New BattleForm(Nothing, 1, 1)
-            For Each flag As String In New String() {"_hasSubMenu", "_isBoss", "_canShowRanking", "_isRankUp", "_isDebugMode"}
+            For Each flag As String In New String() {"_isBattleOver", "_isRankingPage", "_canShowRanking", "_isRankUp", "_isStageCleared"}
                 SetField(form, flag, True)
             Next
             Dim state As BattleState2 = ControllerOf(form)

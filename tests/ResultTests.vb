@@ -1,7 +1,7 @@
 Imports System.Linq
 
 ''' <summary>
-''' The end of a battle: SaveRecord (Private, reached by reflection) on a form built over empty
+''' The end of a battle: FinishBattle (Private, reached by reflection) on a form built over empty
 ''' stage, commander and unit files, with the stage's saved ranking (Ranking.sgf, read by the
 ''' constructor) and the run's controller and squads set by hand.
 ''' </summary>
@@ -32,7 +32,7 @@ Public Class ResultTests
     ''' <summary>
     ''' Stage 101 with the saved ranking given (Ranking.sgf, section 1, key 01), then a battle
     ''' ended with the gauge at gauge of gaugeMax, hp gold left, ap points and damage lost, and
-    ''' sword units (pool index 4) deployed in the slots given; SaveRecord runs on that.
+    ''' sword units (pool index 4) deployed in the slots given; FinishBattle runs on that.
     ''' </summary>
     Private Sub EndBattle(ByVal ranking As String, ByVal gauge As Integer, ByVal gaugeMax As Integer, ByVal hp As Integer, ByVal ap As Integer, ByVal damage As Boolean, ByVal ParamArray slots() As Integer)
         RecordCache.SetValue("1", "01", ranking, GameSettings.RankingFilePath, False)
@@ -58,9 +58,9 @@ Public Class ResultTests
         For Each slot As Integer In slots
             units(slot).Initialize(slot, 4, "剣士", New Integer() {100}, New Integer() {10}, New Integer() {100, 0, 0}, New String() {"30"}, New Integer(0, 0) {}, 1, "", New Integer() {50}, New Integer() {-1}, 0, 1, "剣１")
         Next
-        SetField(form, "_activeUnits2", units)
+        SetField(form, "_squadUnits", units)
 
-        Invoke(form, "SaveRecord")
+        Invoke(form, "FinishBattle")
     End Sub
 
     ''' <summary>
@@ -74,10 +74,10 @@ Public Class ResultTests
 
         Dim score As Integer = CInt(Math.Floor(Math.Floor((320 + 130 + 75 * 500) * 1.5) * 1.5))
         Assert.Equal(score, ControllerOf(form).GetAp())
-        Assert.True(Field(Of Boolean)(form, "_isDebugMode"), "STAGE CLEAR")
+        Assert.True(Field(Of Boolean)(form, "_isStageCleared"), "STAGE CLEAR")
         Assert.True(Field(Of Boolean)(form, "_isRankUp"))
 
-        Dim entries() As String = Field(Of String())(form, "_commandArgs")
+        Dim entries() As String = Field(Of String())(form, "_rankingEntries")
         Assert.Equal(2, entries.Length)
         Assert.Equal("", entries(0))
         Assert.Matches("^" & score.ToString.PadLeft(10, "0"c) & "/\d{14}/☆$", entries(1))
@@ -111,9 +111,9 @@ Public Class ResultTests
         GlobalData.ActiveSession.UnitFidelity(2)(4) = 1
         EndBattle("", 0, 10, 80, 0, False, 0, 1)
 
-        Assert.False(Field(Of Boolean)(form, "_isDebugMode"), "STAGE FAILED")
+        Assert.False(Field(Of Boolean)(form, "_isStageCleared"), "STAGE FAILED")
         Assert.Equal(0, ControllerOf(form).GetAp())
-        Assert.Matches("^0000000000/\d{14}/　$", Field(Of String())(form, "_commandArgs")(1))
+        Assert.Matches("^0000000000/\d{14}/　$", Field(Of String())(form, "_rankingEntries")(1))
         ' A score of 0 is kept but not listed.
         Assert.Empty(Field(Of String())(form, "_rankingLines"))
         Assert.Equal(0, GlobalData.ActiveSession.UnitFidelity(2)(4))
@@ -135,7 +135,7 @@ Public Class ResultTests
         EndBattle(String.Join(",", saved), 0, 10, 0, 3000, False)
 
         Assert.False(Field(Of Boolean)(form, "_isRankUp"))
-        Dim entries() As String = Field(Of String())(form, "_commandArgs")
+        Dim entries() As String = Field(Of String())(form, "_rankingEntries")
         Assert.Equal("", entries(0))
         Assert.Equal(New String() {"0000009000", "0000008000", "0000007000", "0000006000", "0000005000", "0000004000", "0000003000", "0000002000", "0000001000"},
                      entries.Skip(1).Select(Function(e) e.Substring(0, 10)).ToArray())

@@ -2,7 +2,7 @@
 ''' StartBattle on the shipped stage 1 (data/Stage001.sgf, commanders and unit pool beside it),
 ''' played through the form's own handlers: 準備ＯＫ？ ends the opening fade, a panel click, a row
 ''' and 召喚 put a sword unit on the anchor, and OnGameTick runs the battle (StartBattle and the
-''' handlers are Private, so they are reached by reflection) until SaveRecord shows the result.
+''' handlers are Private, so they are reached by reflection) until FinishBattle shows the result.
 ''' </summary>
 Public Class StageLoaderTests
     Inherits GameStateTest
@@ -21,7 +21,7 @@ Public Class StageLoaderTests
         AudioPlayer.BgmTracks = New Integer() {0, 1, 2, 3}
         form = New BattleForm(Nothing, 0, 1)
         Invoke(form, "StartBattle")
-        SetField(form, "_coins", 40)
+        SetField(form, "_gameSpeed", 40)
     End Sub
 
     Public Overrides Sub Dispose()
@@ -38,7 +38,7 @@ Public Class StageLoaderTests
     Private Sub StartPlaying()
         Click(form, 300, 300)
         Click(form, 300, 300)
-        TickUntil(Function() Field(Of Boolean)(form, "_isDirty"))
+        TickUntil(Function() Field(Of Boolean)(form, "_isBattleRunning"))
     End Sub
 
     ''' <summary>Panel 1's first button, pool row 0 (剣士, cost 50) and 召喚.</summary>
@@ -52,20 +52,20 @@ Public Class StageLoaderTests
     Public Sub SwordUnitOnTheAnchorWinsTheStage()
         ' The stage as loaded: the map and its anchor, the two waves, the squads' commanders.
         Assert.Equal(New Point(9, 5), ControllerOf(form).GetAnchor())
-        Assert.Equal(2, Field(Of String())(form, "_pendingLines").Length)
+        Assert.Equal(2, Field(Of String())(form, "_waveLines").Length)
         Assert.Equal(10, ControllerOf(form).GetGauge())
         Assert.Equal(100, ControllerOf(form).GetHp())
-        Assert.Equal(1, Field(Of BattleState())(form, "_activeTemplates")(1).GetSquadSlot() - 5)
+        Assert.Equal(1, Field(Of BattleState())(form, "_commanders")(1).GetSquadSlot() - 5)
 
         StartPlaying()
         SummonSword()
-        Assert.True(Field(Of Unit())(form, "_activeUnits2")(0).IsDeployed())
+        Assert.True(Field(Of Unit())(form, "_squadUnits")(0).IsDeployed())
         Assert.Equal(50, ControllerOf(form).GetHp())
 
-        TickUntil(Function() Field(Of Boolean)(form, "_isAnimating"))
+        TickUntil(Function() Field(Of Boolean)(form, "_isResultScreen"))
 
-        Assert.True(Field(Of Boolean)(form, "_isDebugMode"), "STAGE CLEAR")
-        Assert.Equal(-1, Field(Of Integer)(form, "_gridWidth"))
+        Assert.True(Field(Of Boolean)(form, "_isStageCleared"), "STAGE CLEAR")
+        Assert.Equal(-1, Field(Of Integer)(form, "_waveIndex"))
         Assert.Equal(10, ControllerOf(form).GetGauge())
         Assert.True(ControllerOf(form).GetAp() > 0)
         Assert.Contains("002", GlobalData.ActiveSession.UnlockedStages.ToArray())
@@ -81,7 +81,7 @@ Public Class StageLoaderTests
         SummonSword()
 
         Click(form, 12 + 11 * 32 + 16, 12 + 4 * 32 + 16)
-        Dim sword As Func(Of Unit) = Function() Field(Of Unit())(form, "_activeUnits2")(0)
+        Dim sword As Func(Of Unit) = Function() Field(Of Unit())(form, "_squadUnits")(0)
         Assert.True(sword().IsMoving(), "walking")
         TickUntil(Function() Not sword().IsMoving())
 
@@ -112,7 +112,7 @@ Public Class StageLoaderTests
         Click(form, 631, 485)
         Click(form, 684, 579)
 
-        Dim knight As Unit = Field(Of Unit())(form, "_activeUnits2")(0)
+        Dim knight As Unit = Field(Of Unit())(form, "_squadUnits")(0)
         Assert.Equal("騎士", knight.GetName())
         Assert.Equal("1", knight.GetLevelText())
         Assert.Equal(50 + 19 * 5 + 60, knight.GetMaxHealth())
@@ -125,7 +125,7 @@ Public Class StageLoaderTests
     ''' </summary>
     <Fact>
     Public Sub EscapePausesTheBattleUntilPauseRelease()
-        Dim walk As Func(Of String) = Function() String.Join(";", Array.ConvertAll(Field(Of Unit2())(form, "_activeUnits"), Function(u) u.GetPosition().ToString()))
+        Dim walk As Func(Of String) = Function() String.Join(";", Array.ConvertAll(Field(Of Unit2())(form, "_enemies"), Function(u) u.GetPosition().ToString()))
         StartPlaying()
         Dim start As String = walk()
         TickUntil(Function() walk() <> start)
@@ -144,19 +144,19 @@ Public Class StageLoaderTests
     <Fact>
     Public Sub OpenRoadLosesTheStageAndRetryStartsAfresh()
         StartPlaying()
-        TickUntil(Function() Field(Of Boolean)(form, "_isAnimating"))
+        TickUntil(Function() Field(Of Boolean)(form, "_isResultScreen"))
 
-        Assert.False(Field(Of Boolean)(form, "_isDebugMode"), "STAGE FAILED")
+        Assert.False(Field(Of Boolean)(form, "_isStageCleared"), "STAGE FAILED")
         Assert.Equal(0, ControllerOf(form).GetGauge())
         Assert.Empty(GlobalData.ActiveSession.UnlockedStages)
 
         ' はい again: the same stage from the top, its enemies gone and the fade back at black.
         Invoke(form, "StartBattle")
         Assert.Equal(10, ControllerOf(form).GetGauge())
-        Assert.Equal(0, Field(Of Integer)(form, "_gridWidth"))
+        Assert.Equal(0, Field(Of Integer)(form, "_waveIndex"))
         Assert.Equal(255, Field(Of Integer)(form, "_fadeLevel"))
-        Assert.False(Field(Of Boolean)(form, "_isAnimating"))
-        Assert.DoesNotContain(Field(Of Unit2())(form, "_activeUnits"), Function(u) u.IsAlive())
+        Assert.False(Field(Of Boolean)(form, "_isResultScreen"))
+        Assert.DoesNotContain(Field(Of Unit2())(form, "_enemies"), Function(u) u.IsAlive())
     End Sub
 
 End Class

@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The enemy (Unit2) as the battle runs it: a wave line spawns it from its template through
-''' BattleForm.AdvanceWave, and BattleForm.UpdateUnits walks it one tick per call. Both are Private,
+''' BattleForm.AdvanceWave, and BattleForm.UpdateEnemies walks it one tick per call. Both are Private,
 ''' so they are reached by reflection on a bare BattleForm holding only the map, the slots, the
 ''' templates and the wave state they read. Slot i is made with Kill(i), which gives it the index
 ''' the cells list it under.
@@ -19,10 +19,10 @@ Public Class Unit2Tests
         For i As Integer = 0 To units.Length - 1
             units(i).Kill(i)
         Next
-        SetField(battle, "_activeUnits", units)
-        SetField(battle, "_baseTemplates", templates)
-        SetField(battle, "_activeUnits2", New Unit() {})
-        SetField(battle, "_clickPoints", New Point() {})
+        SetField(battle, "_enemies", units)
+        SetField(battle, "_enemyTemplates", templates)
+        SetField(battle, "_squadUnits", New Unit() {})
+        SetField(battle, "_roadCells", New Point() {})
     End Sub
 
     ''' <summary>rows(y) holds the terrain digits of row y.</summary>
@@ -38,20 +38,20 @@ Public Class Unit2Tests
 
     ''' <summary>One wave whose only line "0:1" spawns one enemy of template 0 at spawn.</summary>
     Private Sub SpawnWave(ByVal spawn As Point)
-        SetField(battle, "_pathPoints", New Point() {spawn})
-        SetField(battle, "_savedLines", New String() {"0:1"})
-        SetField(battle, "_pendingLines", New String() {"0:1"})
-        SetField(battle, "_entryIndex", -1)
-        SetField(battle, "_gridWidth", 0)
-        SetField(battle, "_turnCount", 0)
-        SetField(battle, "_comboCount", -1)
-        SetField(battle, "_deaths", 0)
-        SetField(battle, "_maxCombo", 0)
+        SetField(battle, "_currentSpawnPoints", New Point() {spawn})
+        SetField(battle, "_waveStatements", New String() {"0:1"})
+        SetField(battle, "_waveLines", New String() {"0:1"})
+        SetField(battle, "_waveStatementIndex", -1)
+        SetField(battle, "_waveIndex", 0)
+        SetField(battle, "_waveWait", 0)
+        SetField(battle, "_spawnTemplate", -1)
+        SetField(battle, "_spawnsLeft", 0)
+        SetField(battle, "_spawnInterval", 0)
         Invoke(battle, "AdvanceWave")
     End Sub
 
     Private Sub Tick()
-        Invoke(battle, "UpdateUnits", -1)
+        Invoke(battle, "UpdateEnemies", -1)
     End Sub
 
     <Fact>
@@ -116,7 +116,7 @@ Public Class Unit2Tests
         templates(0).Initialize("Caller", 100, 0, 0, 1, 4, 0, New Integer() {100, 100, 100}, "産", 0, New Size(32, 32), New Integer() {0, 0, 0, 0, 0, 0}, 5, 7, 30, 1, -1, -1, 1, 1, New Integer() {0})
         Dim lone(0) As Unit2
         lone(0).Kill(0)
-        SetField(battle, "_activeUnits", lone)
+        SetField(battle, "_enemies", lone)
         ' A summon queues its effect, so the controller's effect queues are made.
         SkipEffectSheet()
         Dim controller As New BattleState2

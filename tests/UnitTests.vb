@@ -1,6 +1,6 @@
 ''' <summary>
 ''' The player's unit (Unit) as the battle runs it: summoned from a pool entry by the controller's
-''' PlaceUnit, stepped by BattleForm.UpdateUnits and hit by a trap
+''' PlaceUnit, stepped by BattleForm.UpdateSquadUnits and hit by a trap
 ''' cell through BattleForm.ApplyPlacementEffects. Those two are Private, so they are reached by
 ''' reflection on a bare BattleForm holding only what they read. The map has the stages' 18 x 18
 ''' cells, all unusable ground but the top row's first four: the deployment cells (0, 0) and (2, 0),
@@ -46,9 +46,9 @@ Public Class UnitTests
         Next
         enemies(0).Kill(0)
         SetField(battle, "_cellGrid", grid)
-        SetField(battle, "_activeUnits2", slots)
-        SetField(battle, "_activeTemplates", commanders)
-        SetField(battle, "_activeUnits", enemies)
+        SetField(battle, "_squadUnits", slots)
+        SetField(battle, "_commanders", commanders)
+        SetField(battle, "_enemies", enemies)
     End Sub
 
     ''' <summary>Summons pool 0 into slot 1 the way the 召喚 button does.</summary>
@@ -70,7 +70,7 @@ Public Class UnitTests
     ''' <summary>One step of the player's units.</summary>
     Private Sub Tick(Optional ByVal count As Integer = 1)
         For n As Integer = 1 To count
-            Invoke(battle, "UpdateUnits")
+            Invoke(battle, "UpdateSquadUnits")
         Next
     End Sub
 
