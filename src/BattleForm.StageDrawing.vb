@@ -126,7 +126,7 @@ Partial Public Class BattleForm
             TextEffects.DrawTexture(g, _backgrounds(_currentLevel), New Point(0, 0))
         End If
 
-        ' Defence markers are drawn here only while _isBattleRunning. Tertiary 0 and 4 are skipped
+        ' Defence markers are drawn here only while _isBattleRunning. Kind 0 and 4 are skipped
         ' here; 4 appears only in the fade overlay as an escort label. " 線 " is padded with a
         ' half-width space on each side to match the two full-width characters of the other
         ' labels.
@@ -136,18 +136,18 @@ Partial Public Class BattleForm
 
             For Each marker As StatusCode In _controller.Markers
 
-                If Not marker.Tertiary = 0 AndAlso Not marker.Tertiary = 4 Then
-                    If marker.Tertiary = 1 Then
+                If Not marker.Kind = 0 AndAlso Not marker.Kind = 4 Then
+                    If marker.Kind = 1 Then
                         markerLabel = "拠点"
-                    ElseIf marker.Tertiary = 2 Then
+                    ElseIf marker.Kind = 2 Then
                         markerLabel = " 線 "
                     Else
                         markerLabel = "対象"
                     End If
                     ' The two label lines sit 16 px apart inside the 32 px cell, starting 1 px
                     ' down and 1 px left.
-                    TextEffects.DrawTwoToneOutlinedText(g, "防衛", markerFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), marker.Primary * 32 - 1, marker.Secondary * 32 + 1)
-                    TextEffects.DrawTwoToneOutlinedText(g, markerLabel, markerFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), marker.Primary * 32 - 1, marker.Secondary * 32 + 17)
+                    TextEffects.DrawTwoToneOutlinedText(g, "防衛", markerFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), marker.CellX * 32 - 1, marker.CellY * 32 + 1)
+                    TextEffects.DrawTwoToneOutlinedText(g, markerLabel, markerFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), marker.CellX * 32 - 1, marker.CellY * 32 + 17)
 
                 End If
 
@@ -707,27 +707,27 @@ fin:
                 If _fadeLevel <= 127 Then
                     overlayFont = New Font("ＭＳ ゴシック", 10, FontStyle.Bold)
                     For Each overlayMarker As StatusCode In _controller.Markers
-                        If overlayMarker.Tertiary <> 0 Then
-                            If overlayMarker.Tertiary = 4 Then
-                                TextEffects.DrawTwoToneOutlinedText(g, "護衛", overlayFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), overlayMarker.Primary * 32 - 1, overlayMarker.Secondary * 32 + 1)
-                                TextEffects.DrawTwoToneOutlinedText(g, "対象", overlayFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), overlayMarker.Primary * 32 - 1, overlayMarker.Secondary * 32 + 17)
+                        If overlayMarker.Kind <> 0 Then
+                            If overlayMarker.Kind = 4 Then
+                                TextEffects.DrawTwoToneOutlinedText(g, "護衛", overlayFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), overlayMarker.CellX * 32 - 1, overlayMarker.CellY * 32 + 1)
+                                TextEffects.DrawTwoToneOutlinedText(g, "対象", overlayFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), overlayMarker.CellX * 32 - 1, overlayMarker.CellY * 32 + 17)
 
-                                escortRect = New Rectangle(overlayMarker.Primary * 32 - 8, overlayMarker.Secondary * 32 - 8, 48, 48)
+                                escortRect = New Rectangle(overlayMarker.CellX * 32 - 8, overlayMarker.CellY * 32 - 8, 48, 48)
                                 ' Overlay rings use MaxPercent for alpha, so they do not blink
                                 ' as the labels do.
                                 TextEffects.DrawEllipses(g, {escortRect, escortRect, escortRect}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(GameSettings.MaxPercent, 0, 0, 255), GameSettings.HighlightColor})
                             Else
-                                If overlayMarker.Tertiary = 1 Then
+                                If overlayMarker.Kind = 1 Then
                                     overlayLabel = "拠点"
-                                ElseIf overlayMarker.Tertiary = 2 Then
+                                ElseIf overlayMarker.Kind = 2 Then
                                     overlayLabel = " 線 "
                                 Else
                                     overlayLabel = "対象"
                                 End If
-                                TextEffects.DrawTwoToneOutlinedText(g, "防衛", overlayFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), overlayMarker.Primary * 32 - 1, overlayMarker.Secondary * 32 + 1)
-                                TextEffects.DrawTwoToneOutlinedText(g, overlayLabel, overlayFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), overlayMarker.Primary * 32 - 1, overlayMarker.Secondary * 32 + 17)
+                                TextEffects.DrawTwoToneOutlinedText(g, "防衛", overlayFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), overlayMarker.CellX * 32 - 1, overlayMarker.CellY * 32 + 1)
+                                TextEffects.DrawTwoToneOutlinedText(g, overlayLabel, overlayFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), overlayMarker.CellX * 32 - 1, overlayMarker.CellY * 32 + 17)
 
-                                defendRect = New Rectangle(overlayMarker.Primary * 32 - 8, overlayMarker.Secondary * 32 - 8, 48, 48)
+                                defendRect = New Rectangle(overlayMarker.CellX * 32 - 8, overlayMarker.CellY * 32 - 8, 48, 48)
                                 TextEffects.DrawEllipses(g, {defendRect, defendRect, defendRect}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(GameSettings.MaxPercent, 0, 0, 255), GameSettings.HighlightColor})
                             End If
                         End If

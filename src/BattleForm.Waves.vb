@@ -220,7 +220,7 @@ Partial Public Class BattleForm
                         ' equal to its max HP.
                         If _cellGrid(Masu.X, Masu.Y).GetTerrain = 5 AndAlso Not _enemies(i).HasExtraTurn Then
                             If _enemies(i).GetBaseDamage > 0 Then
-                                If _controller.FindMarker(Masu.X, Masu.Y).Tertiary <> 0 Then
+                                If _controller.FindMarker(Masu.X, Masu.Y).Kind <> 0 Then
                                     ' Damage here only sets the hit sound: 2 plus 2 per defence
                                     ' point, capped at 30. For example, defence 5 gives 12, and
                                     ' defence 14 or more gives 30.

@@ -1528,47 +1528,47 @@ Friend Structure BattleState2
     ''' 座標の配列にデータ追加
     ''' </summary>
     ''' <remarks></remarks>
-    Public Sub AddMarker(ByVal primary As Integer, ByVal secondary As Integer, ByVal tertiary As Integer)
+    Public Sub AddMarker(ByVal x As Integer, ByVal y As Integer, ByVal kind As Integer)
         ' Grows Markers by one, copying it each time. Markers must already exist; Initialize
         ' with kind 2 sets it to an empty array.
         Dim count As Integer = Markers.Length
 
         ReDim Preserve Markers(count)
 
-        Markers(count).Primary = primary
-        Markers(count).Secondary = secondary
-        Markers(count).Tertiary = tertiary
+        Markers(count).CellX = x
+        Markers(count).CellY = y
+        Markers(count).Kind = kind
     End Sub
 
     ''' <summary>
-    ''' A point is stored as Primary = X and Secondary = Y, with Tertiary 1.
+    ''' A point is stored as CellX = X and CellY = Y, with Kind 1.
     ''' </summary>
     Public Sub AddMarker(ByVal point As Point)
         Dim count As Integer = Markers.Length
 
         ReDim Preserve Markers(count)
 
-        Markers(count).Primary = point.X
-        Markers(count).Secondary = point.Y
-        Markers(count).Tertiary = 1
+        Markers(count).CellX = point.X
+        Markers(count).CellY = point.Y
+        Markers(count).Kind = 1
     End Sub
 
     ''' <summary>
-    ''' Returns the first match. With no match it returns Primary and Secondary -1 and Tertiary
-    ''' 0, so callers test Primary for -1.
+    ''' Returns the first match. With no match it returns CellX and CellY -1 and Kind
+    ''' 0, so callers test CellX for -1.
     ''' </summary>
-    Public Function FindMarker(ByVal primary As Integer, ByVal secondary As Integer) As StatusCode
+    Public Function FindMarker(ByVal x As Integer, ByVal y As Integer) As StatusCode
         Dim notFound As StatusCode
 
         For Each item As StatusCode In Markers
-            If item.Primary = primary AndAlso item.Secondary = secondary Then
+            If item.CellX = x AndAlso item.CellY = y Then
                 Return item
             End If
         Next
         '見つからない場合は初期化した値を入れる
-        notFound.Primary = -1
-        notFound.Secondary = -1
-        notFound.Tertiary = 0
+        notFound.CellX = -1
+        notFound.CellY = -1
+        notFound.Kind = 0
 
         Return notFound
     End Function
@@ -2731,11 +2731,11 @@ Friend Structure BattleState2
 
             ' The For bound is evaluated once on entry and the walk goes upward, so only the
             ' top slot can be trimmed per call. A run of three free slots at the top takes
-            ' three calls to remove. IsPersistent steps each live effect by one frame; one whose
+            ' three calls to remove. StepFrame steps each live effect by one frame; one whose
             ' last frame has passed is unused from then on, and trimmed too if it is the top slot.
             For slot = _queueStart(queue) To _queueEnd(queue) - 1
                 If _effectSlots(slot).IsValid() Then
-                    If _effectSlots(slot).IsPersistent() = False Then
+                    If _effectSlots(slot).StepFrame() = False Then
                         If slot = _queueEnd(queue) - 1 Then
                             _queueEnd(queue) -= 1
                         End If

@@ -5,7 +5,7 @@ Structure ChargeCounter
 	Friend Charge As Integer						'現在の遺志力
 	Friend ChargeMax As Integer						'最大遺志力
 	Friend IsLoaded As Boolean	'Available
-	Friend Bonus As Integer                         '何ターン生きたか
+	Friend Bonus As Integer                         '召喚先のポイント番号 (SlotGroup5)
 
 	Friend Sub New(ByVal line As String)
 		'独自の必殺技遺志力をロード

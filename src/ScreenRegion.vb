@@ -3,8 +3,8 @@
 ''' </summary>
 Structure ScreenRegion
 
-	'上の基本価の場所 Rect
-	Private regionId As Integer 'RectTransformName
+	'この領域が応える画面 (キャンバスの Tag)
+	Private screenId As Integer
 	Private bounds As Rectangle
 
 	Public Sub SetBounds(ByVal rect As Rectangle)
@@ -15,7 +15,7 @@ Structure ScreenRegion
 	''' The style is the screen id (the canvas Tag) the region answers to in IsPressed.
 	''' </summary>
 	Public Sub SetStyle(ByVal style As Integer)
-		regionId = style
+		screenId = style
 	End Sub
 
 	Public Function GetBounds() As Rectangle
@@ -33,7 +33,7 @@ Structure ScreenRegion
 	''' True when the point is inside and was reported by the screen this region belongs to.
 	''' </summary>
 	Public Function IsPressed(ByVal pt As Point, ByVal style As Integer) As Boolean
-		Return regionId = style AndAlso bounds.Contains(pt)
+		Return screenId = style AndAlso bounds.Contains(pt)
 	End Function
 
 End Structure

@@ -49,29 +49,29 @@ Module ShiftJisText
 
 End Module
 
-''' Resource
+''' One effect slot: a sprite or text effect counting down its frames as it moves.
 Structure TargetInfo
-	Private shareId As Integer			'参照共有id
-	Private resourceId As Integer		'ResourceID
-	Private fileName As String			'Filename
-	Private argument As Integer			'Argument
-	Private manner As Integer			'Manner
-	Private storePosition As Point		'Resource_image保存座標
-	Private displayPosition As Point	'Window_image表示座標
+	Private effectId As Integer			'エフェクトID
+	Private effectCategory As Integer		'固定のフレーム番号 (向きなど)
+	Private effectText As String			'表示する文字
+	Private framesLeft As Integer			'残りフレーム数
+	Private totalFrames As Integer			'全フレーム数
+	Private startPosition As Point		'開始座標
+	Private displayPosition As Point	'表示座標
 	Private velocity As Point			'1フレームの移動量(×100)
 
 	''' <summary>
-	''' Starts a sprite effect: argument counts the frames left from duration down, and
-	''' manner keeps duration. Velocity is in hundredths of a pixel per frame, so (0, -200)
+	''' Starts a sprite effect: framesLeft counts the frames left from duration down, and
+	''' totalFrames keeps duration. Velocity is in hundredths of a pixel per frame, so (0, -200)
 	''' moves 2 pixels up each frame. Id -1 with duration 0 leaves the slot unused.
 	''' </summary>
 	Public Sub Start(ByVal id As Integer, ByVal category As Integer, ByVal duration As Integer, ByVal origin As Point, ByVal velocity As Point)
-		shareId = id
-		resourceId = category
-		fileName = ""
-		argument = duration
-		manner = duration
-		storePosition = origin
+		effectId = id
+		effectCategory = category
+		effectText = ""
+		framesLeft = duration
+		totalFrames = duration
+		startPosition = origin
 		displayPosition = origin
 		Me.velocity = velocity
 	End Sub
@@ -81,24 +81,24 @@ Structure TargetInfo
 	''' </summary>
 	Public Sub Start(ByVal id As Integer, ByVal text As String, ByVal duration As Integer, ByVal origin As Point, ByVal velocity As Point)
 		Start(id, 0, duration, origin, velocity)
-		fileName = text
+		effectText = text
 	End Sub
 
 	Public Sub Clear()
-		shareId = -1
-		argument = 0
+		effectId = -1
+		framesLeft = 0
 	End Sub
 
 	Public Function GetIndex() As Integer
-		Return shareId
+		Return effectId
 	End Function
 
 	Public Function GetCategory() As Integer
-		Return resourceId
+		Return effectCategory
 	End Function
 
 	Public Function GetCount() As Integer
-		Return manner
+		Return totalFrames
 	End Function
 
 	Public Function GetPosition() As Point
@@ -109,11 +109,11 @@ Structure TargetInfo
 	''' Frames left; it equals GetCount() on the first frame and is 1 on the last.
 	''' </summary>
 	Public Function GetFrame() As Integer
-		Return argument
+		Return framesLeft
 	End Function
 
 	Public Function GetText() As String
-		Return fileName
+		Return effectText
 	End Function
 
 	''' <summary>
@@ -121,19 +121,19 @@ Structure TargetInfo
 	''' origin plus velocity / 100 for every frame passed. Returns False once no frame is left,
 	''' and the slot is then unused (IsValid False).
 	''' </summary>
-	Public Function IsPersistent() As Boolean
-		argument -= 1
-		Dim passed As Integer = manner - argument
-		displayPosition = New Point(storePosition.X + velocity.X * passed \ 100, storePosition.Y + velocity.Y * passed \ 100)
-		Return argument > 0
+	Public Function StepFrame() As Boolean
+		framesLeft -= 1
+		Dim passed As Integer = totalFrames - framesLeft
+		displayPosition = New Point(startPosition.X + velocity.X * passed \ 100, startPosition.Y + velocity.Y * passed \ 100)
+		Return framesLeft > 0
 	End Function
 
 	''' <summary>
-	''' shareId -1 marks an unused slot, and argument must be positive.
+	''' effectId -1 marks an unused slot, and framesLeft must be positive.
 	''' </summary>
 	Public Function IsValid() As Boolean
-		'Resourceがuseされているか
-		If shareId = -1 OrElse argument <= 0 Then Return False
+		'スロットが使用中か
+		If effectId = -1 OrElse framesLeft <= 0 Then Return False
 		Return True
 	End Function
 

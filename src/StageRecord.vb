@@ -1,14 +1,12 @@
-''' スレッド一覧
+''' ワールドマップのステージ一つ
 Structure StageRecord
-    '＃ スレ一覧　Bug_部
-    '＃ {名前 スレid タイトル 本文 日付(ミリ秒) 参照元resid レート イベントtype EventArg ストラテジー アクション一覧\
     Friend Number As Integer
-    Friend Title As String		'#　スレッドタイトル
+    Friend Title As String		'ステージ名
     ''' <summary>
     ''' Array fields stay Nothing until assigned, so check before indexing.
     ''' </summary>
-    Friend Keys() As String		'* レス本文
-    Friend Values() As String	'! レス日時
-    Friend Sections() As String	'? 作者名
+    Friend Comments() As String		'説明文 (Comment1～4)
+    Friend RankingLines() As String	'ローカルランキングの行
+    Friend UnlockKeys() As String	'クリアで開放するステージ (StageUnLock)
 
 End Structure

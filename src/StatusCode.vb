@@ -1,8 +1,8 @@
 Structure StatusCode
-	'クライアントにおけるユーザー入力関連
-	Friend Primary As Integer	'スレッドID
-	Friend Secondary As Integer	'レスID
-	Friend Tertiary As Integer	'アクションSTATE
+	'ステージのマーカー
+	Friend CellX As Integer	'セルX
+	Friend CellY As Integer	'セルY
+	Friend Kind As Integer	'種類 (1 拠点, 2 線, 3 対象, 4 護衛, 0 なし)
 
 	Public Const [Single] As Integer = 1
 	Public Const [Double] As Integer = 2

@@ -1,4 +1,4 @@
-''' Information
+''' A form's windowed look, kept for switching out of full screen.
 Structure WindowLayout
 	''' <summary>
 	''' A new layout is Normal state, None border and empty size.

@@ -629,7 +629,7 @@ Public Class WorldMapForm
             If stages(stageNo).Title.Length > 0 Then
                 ' StageUnLock lists keys that are added as they are to the open list once this
                 ' stage is cleared. PendingUnlocks also receives this list when the stage is chosen.
-                stages(stageNo).Sections = Split(RecordCache.GetValue(stageNo.ToString.PadLeft(2, "0"c), "StageUnLock", "0", stageFilePath), ",")
+                stages(stageNo).UnlockKeys = Split(RecordCache.GetValue(stageNo.ToString.PadLeft(2, "0"c), "StageUnLock", "0", stageFilePath), ",")
                 stages(stageNo).Number = stageNo
 
                 'Comment1 ~ 4
@@ -637,7 +637,7 @@ Public Class WorldMapForm
                 For commentNo As Integer = 1 To 4
                     list.Add(RecordCache.GetValue(stageNo.ToString.PadLeft(2, "0"c), "Comment" & commentNo.ToString, "", stageFilePath))
                 Next
-                stages(stageNo).Keys = DirectCast(list.ToArray(GetType(String)), String())
+                stages(stageNo).Comments = DirectCast(list.ToArray(GetType(String)), String())
                 list.Clear()
 
 
@@ -685,7 +685,7 @@ Public Class WorldMapForm
                     If GlobalData.ActiveSession.ClearedStages.IndexOf(stageKey) > -1 Then
                         ' A clear found now, or one recorded earlier, opens every stage listed
                         ' in StageUnLock. The IndexOf checks keep UnlockedStages free of duplicates.
-                        For Each unlockKey As String In stages(stageNo).Sections
+                        For Each unlockKey As String In stages(stageNo).UnlockKeys
                             If GlobalData.ActiveSession.UnlockedStages.IndexOf(unlockKey) = -1 Then
                                 GlobalData.ActiveSession.UnlockedStages.Add(unlockKey)
                             End If
@@ -694,9 +694,9 @@ Public Class WorldMapForm
                 End If
 
 
-                ' Values is set for every titled stage, even when it is empty. DrawStageInfo
+                ' RankingLines is set for every titled stage, even when it is empty. DrawStageInfo
                 ' reads its length.
-                stages(stageNo).Values = DirectCast(list.ToArray(GetType(String)), String())
+                stages(stageNo).RankingLines = DirectCast(list.ToArray(GetType(String)), String())
             Else
                 '未知の領域
                 stages(stageNo).Number = 0
@@ -912,7 +912,7 @@ Public Class WorldMapForm
                             fadingToBattle = True
                             ' The stage's StageUnLock list is handed to the session before the
                             ' fade. The battle form itself is created once the fade ends.
-                            GlobalData.ActiveSession.PendingUnlocks = stages(selector.GetSelectedIndex()).Sections
+                            GlobalData.ActiveSession.PendingUnlocks = stages(selector.GetSelectedIndex()).UnlockKeys
                             BeginFadeOut()
                             ' Input stays off until the fade ends in a new screen or in a
                             ' failed battle start.
@@ -1180,10 +1180,10 @@ Public Class WorldMapForm
         If rankingBrowser Is Nothing Then
             ' The ranking box grows by 25 px per entry: 60 + (entries + 1) × 25, so 3 entries
             ' give a height of 160.
-            rankingArea = New Rectangle(34, 210, 400, 60 + ((stages(selector.GetSelectedIndex()).Values.Length + 1) * 25))
+            rankingArea = New Rectangle(34, 210, 400, 60 + ((stages(selector.GetSelectedIndex()).RankingLines.Length + 1) * 25))
         Else
             ' The box moves left while the ranking page is open.
-            rankingArea = New Rectangle(-18, 210, 400, 60 + ((stages(selector.GetSelectedIndex()).Values.Length + 1) * 25))
+            rankingArea = New Rectangle(-18, 210, 400, 60 + ((stages(selector.GetSelectedIndex()).RankingLines.Length + 1) * 25))
         End If
 
         TextEffects.DrawRoundRects(g, _
@@ -1219,7 +1219,7 @@ Public Class WorldMapForm
         line += 1
 
         'Comments of the stage
-        For Each comment As String In stages(selector.GetSelectedIndex()).Keys
+        For Each comment As String In stages(selector.GetSelectedIndex()).Comments
             TextEffects.DrawText(g, _
                   comment, _
                   textFont, _
@@ -1256,7 +1256,7 @@ Public Class WorldMapForm
         lineHeight = 25
         textFont.Dispose()
         textFont = New Font("ＭＳ ゴシック", 10, System.Drawing.FontStyle.Bold)
-        For Each entry As String In stages(selector.GetSelectedIndex()).Values
+        For Each entry As String In stages(selector.GetSelectedIndex()).RankingLines
             TextEffects.DrawText(g, _
                   entry, _
                   textFont, _

@@ -74,8 +74,8 @@ Public Class WorldMapTests
 
             Dim stages() As StageRecord = Field(Of StageRecord())(map, "stages")
             ' only entries with a score make a ranking line
-            Assert.Equal(2, stages(3).Values.Length)
-            Assert.Empty(stages(1).Values)
+            Assert.Equal(2, stages(3).RankingLines.Length)
+            Assert.Empty(stages(1).RankingLines)
         End Using
 
         GlobalData.ActiveSession.ClearedStages.Sort()
