@@ -34,7 +34,7 @@ Partial Public Class BattleForm
     ''' </summary>
     Private Sub OnFormShown(ByVal sender As Object, ByVal mea As EventArgs) Handles Me.Shown
 
-        Call GlobalData.ActiveBattle.ApplyLayout(Me, P_Base)
+        Call GlobalData.WindowedLayout.ApplyLayout(Me, P_Base)
         If _isForcedClose Then
             Call SaveAndClose()
             Exit Sub
@@ -1372,7 +1372,7 @@ Partial Public Class BattleForm
         Dim commander As Integer = Me._controller.GetSlotValue(tag)
         Dim textFont As New Font("ＭＳ ゴシック", 8.5, FontStyle.Regular)
         If commander >= 0 Then
-            TextEffects.DrawTexture(g, GlobalData.TileRecords(0, commander), faceRect.Location)
+            TextEffects.DrawTexture(g, GlobalData.CommanderFaces(0, commander), faceRect.Location)
 
             Dim nameFont As New Font("ＭＳ ゴシック", 10, FontStyle.Bold)
             TextEffects.DrawOutlinedText(g, Me._commanders(commander).GetName(), nameFont, Color.White, faceRect.Right + 6, faceRect.Y + 2)
@@ -1402,7 +1402,7 @@ Partial Public Class BattleForm
 
             TextEffects.FillRect(g, Color.Black, unitRect)
             If Me._squadUnits(unitIndex).IsDeployed() Then
-                TextEffects.DrawTexture(g, GlobalData.StageRecords(Me._squadUnits(unitIndex).GetIndex()), New Point(unitRect.X + 3, unitRect.Y + 4))
+                TextEffects.DrawTexture(g, GlobalData.UnitIcons(Me._squadUnits(unitIndex).GetIndex()), New Point(unitRect.X + 3, unitRect.Y + 4))
                 ' A downed unit (buff 0) is shaded until it stands up again.
                 If Me._squadUnits(unitIndex).HasBuff(0) Then
                     TextEffects.FillRect(g, GameSettings.DarkOverlayColor, unitRect)

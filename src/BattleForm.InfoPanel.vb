@@ -41,10 +41,10 @@ Partial Public Class BattleForm
                     Dim portraitScale As Integer = CInt(64 / _cursorTile.Width)
 
                     ''顔描写
-                    TextEffects.DrawTexture(g, GlobalData.MapLayerRecords(_squadUnits(unitId).GetAnimFrame(), _squadUnits(unitId).GetFacing(), _squadUnits(unitId).GetIndex()), _
+                    TextEffects.DrawTexture(g, GlobalData.UnitPortraits(_squadUnits(unitId).GetAnimFrame(), _squadUnits(unitId).GetFacing(), _squadUnits(unitId).GetIndex()), _
                                         New Drawing.Point(6, 40))
                     ''クラス描写
-                    TextEffects.DrawTexture(g, GlobalData.UnitRecords(_squadUnits(unitId).GetCommanderIndex()), New Drawing.Point(37 + status_x, status_y + width_space * rowNo))
+                    TextEffects.DrawTexture(g, GlobalData.CommanderIcons(_squadUnits(unitId).GetCommanderIndex()), New Drawing.Point(37 + status_x, status_y + width_space * rowNo))
                     Dim statusCount As Integer = 0
                     If _squadUnits(unitId).HasBuff(3) = True Then
                         ' All ailment icons share one position, so later ones cover earlier ones,
@@ -76,8 +76,8 @@ Partial Public Class BattleForm
                     If _squadUnits(unitId).HasBuff(2) = True Then
                         ' This icon's frame comes from the tick count, not GetAnimFrame. It steps
                         ' through frames 0 to 2, 8 ticks each, and the unit index offsets the
-                        ' phase. Index 5 at StartTicks 100 gives 105 Mod 24 = 9, and 9 \ 8 = 1.
-                        TextEffects.DrawTexture(g, _statusIconsLarge(Convert.ToInt32(((unitId + GlobalData.StartTicks) Mod 24) \ 8), 4), New Drawing.Point(6 - 2 * portraitScale, 40 - 7 * portraitScale))
+                        ' phase. Index 5 at FrameTicks 100 gives 105 Mod 24 = 9, and 9 \ 8 = 1.
+                        TextEffects.DrawTexture(g, _statusIconsLarge(Convert.ToInt32(((unitId + GlobalData.FrameTicks) Mod 24) \ 8), 4), New Drawing.Point(6 - 2 * portraitScale, 40 - 7 * portraitScale))
                         statusCount += 1
                     End If
                     If _squadUnits(unitId).HasBuff(1) = True Then
@@ -318,7 +318,7 @@ Partial Public Class BattleForm
                             ' (rc 4) lands at x 70, y 80. Nothing here limits the number of rows.
                             cellX = 8 + 62 * (rc Mod 3)
                             cellY = 22 + 58 * wc
-                            TextEffects.DrawTexture(g, GlobalData.StageRecords(_unitPool(poolIndex).GetIndex()), New Drawing.Point(cellX, cellY))
+                            TextEffects.DrawTexture(g, GlobalData.UnitIcons(_unitPool(poolIndex).GetIndex()), New Drawing.Point(cellX, cellY))
                             Call TextEffects.DrawText(g, _unitPool(poolIndex).GetName(), ax_font, Color.White, cellX + 0, cellY - 8)
                             Call TextEffects.DrawText(g, "HP: " & (_unitPool(poolIndex).GetMaxHealth() + baseMaxHp).ToString.PadLeft(4), ax_font, Color.White, cellX + 28, cellY + 0)
                             Call TextEffects.DrawText(g, "ATP:" & (_unitPool(poolIndex).GetAttackPower() + baseAttack).ToString.PadLeft(4), ax_font, Color.White, cellX + 28, cellY + 7)
@@ -394,7 +394,7 @@ Partial Public Class BattleForm
                         End If
                         Call _controller.DrawWidget(g, 21, "戻る")
 
-                        TextEffects.DrawTexture(g, GlobalData.MapLayerRecords(1, _unitPool(poolIndex).GetFacing(), _unitPool(poolIndex).GetIndex()), New Drawing.Point(20, 30))
+                        TextEffects.DrawTexture(g, GlobalData.UnitPortraits(1, _unitPool(poolIndex).GetFacing(), _unitPool(poolIndex).GetIndex()), New Drawing.Point(20, 30))
 
                         Dim ax_font As Drawing.Font = New Drawing.Font("ＭＳ ゴシック", 8.5)
                         Call TextEffects.DrawText(g, "クラス: " & _unitPool(poolIndex).GetName(), ax_font, Color.White, leftX + 10, topY + lineHeight * rowNo)

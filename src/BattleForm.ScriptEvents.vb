@@ -9,7 +9,7 @@ Partial Public Class BattleForm
     ''' which compares by the current culture, and an unknown kind does nothing.
     ''' </summary>
     Private Sub ProcessEvent()
-        If Me._eventScript.TryGetNextEvent(GlobalData.StartTicks, GlobalData.ActiveSession) Then
+        If Me._eventScript.TryGetNextEvent(GlobalData.FrameTicks, GlobalData.ActiveSession) Then
             If Me._eventScript._eventType.CompareTo("Com") = 0 Then
                 Dim msgAlpha As Integer = 0
                 ' This key includes _unitId, so the same text at different _unitId values is cached
@@ -380,7 +380,7 @@ Partial Public Class BattleForm
                                 ' A 48-pixel square offset by -8 centres the ring on the 32-pixel
                                 ' cell with 8 pixels of overhang on each side.
                                 Dim r As New Rectangle(i * 32 - 8, j * 32 - 8, 48, 48)
-                                TextEffects.DrawEllipses(ic, New Rectangle() {r, r, r}, New Integer() {2, 10, 1}, New Color() {GameSettings.LightBlueColor, Color.FromArgb(GameSettings.MaxPercent, 0, 0, 255), GameSettings.HighlightColor})
+                                TextEffects.DrawEllipses(ic, New Rectangle() {r, r, r}, New Integer() {2, 10, 1}, New Color() {GameSettings.LightBlueColor, Color.FromArgb(GameSettings.OverlayAlpha, 0, 0, 255), GameSettings.HighlightColor})
                             End If
                         Next i
                     Next j

@@ -239,18 +239,18 @@ Partial Public Class BattleForm
                                 Select Case _squadUnits(unitId).GetPose()
                                     Case 1
                                         dir = _squadUnits(unitId).GetFacing()
-                                        offsetX = CInt((GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Width - 32) / -2)
-                                        offsetY = (GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height - 32) * -1
+                                        offsetX = CInt((GlobalData.UnitSprites(walkFrame, dir, spriteNo).Width - 32) / -2)
+                                        offsetY = (GlobalData.UnitSprites(walkFrame, dir, spriteNo).Height - 32) * -1
 
                                         Select Case _squadUnits(unitId).GetPoseFrames()
                                             Case 4
-                                                offsetY = (GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height - 32) * -1 - 4
+                                                offsetY = (GlobalData.UnitSprites(walkFrame, dir, spriteNo).Height - 32) * -1 - 4
                                             Case 3
-                                                offsetY = (GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height - 32) * -1 - 7
+                                                offsetY = (GlobalData.UnitSprites(walkFrame, dir, spriteNo).Height - 32) * -1 - 7
                                             Case 2
-                                                offsetY = (GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height - 32) * -1 - 9
+                                                offsetY = (GlobalData.UnitSprites(walkFrame, dir, spriteNo).Height - 32) * -1 - 9
                                             Case 1
-                                                offsetY = (GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height - 32) * -1 - 5
+                                                offsetY = (GlobalData.UnitSprites(walkFrame, dir, spriteNo).Height - 32) * -1 - 5
                                         End Select
 
                                     ' Offsets come from the direction-3 frame whatever
@@ -259,8 +259,8 @@ Partial Public Class BattleForm
                                     ' A count outside 1 to 8 leaves dir at the value it last
                                     ' held.
                                     Case 2
-                                        offsetX = CInt((GlobalData.MapCellRecords(walkFrame, 3, spriteNo).Width - 32) / -2)
-                                        offsetY = (GlobalData.MapCellRecords(walkFrame, 3, spriteNo).Height - 32) * -1
+                                        offsetX = CInt((GlobalData.UnitSprites(walkFrame, 3, spriteNo).Width - 32) / -2)
+                                        offsetY = (GlobalData.UnitSprites(walkFrame, 3, spriteNo).Height - 32) * -1
 
                                         Select Case _squadUnits(unitId).GetPoseFrames()
                                             Case 7, 8
@@ -275,8 +275,8 @@ Partial Public Class BattleForm
 
                                     Case Else
                                         dir = _squadUnits(unitId).GetFacing()
-                                        offsetX = CInt((GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Width - 32) / -2)
-                                        offsetY = (GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height - 32) * -1
+                                        offsetX = CInt((GlobalData.UnitSprites(walkFrame, dir, spriteNo).Width - 32) / -2)
+                                        offsetY = (GlobalData.UnitSprites(walkFrame, dir, spriteNo).Height - 32) * -1
                                 End Select
 
                                 If _squadUnits(unitId).HasBuff(1) Then
@@ -312,9 +312,9 @@ Partial Public Class BattleForm
                                             shade = 255 - _squadUnits(unitId).GetStreakBonus() * 20
                                             If shade < 0 Then shade = 0
                                             If _squadUnits(unitId).HasBuff(1) Then
-                                                TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, 360, Color.FromArgb(GameSettings.MaxPercent, shade, 0, shade))
+                                                TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, 360, Color.FromArgb(GameSettings.OverlayAlpha, shade, 0, shade))
                                             Else
-                                                TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, 360, Color.FromArgb(GameSettings.MaxPercent, 255, shade, shade))
+                                                TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, 360, Color.FromArgb(GameSettings.OverlayAlpha, 255, shade, shade))
                                             End If
                                         Else
                                             ' The arc starts at -90 degrees, the top, and sweeps
@@ -322,7 +322,7 @@ Partial Public Class BattleForm
                                             ' of 4 sweeps 270 degrees. ComputeInterval must not
                                             ' return 0, since the infinite or NaN quotient makes
                                             ' CInt throw.
-                                            TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_squadUnits(unitId).GetTimer() / _squadUnits(unitId).ComputeInterval(_commanders(_squadUnits(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.MaxPercent, mainBrush.Color))
+                                            TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_squadUnits(unitId).GetTimer() / _squadUnits(unitId).ComputeInterval(_commanders(_squadUnits(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.OverlayAlpha, mainBrush.Color))
                                         End If
 
                                         If _squadUnits(unitId).GetCombo() > 0 Then
@@ -334,19 +334,19 @@ Partial Public Class BattleForm
                                             If _squadUnits(unitId).HasBuff(1) Then
                                                 ' The charge arc is drawn over the level ring, so
                                                 ' its sweep of GetCombo/ComputeInterval shows on top.
-                                                TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_squadUnits(unitId).GetCombo() / _squadUnits(unitId).ComputeInterval(_commanders(_squadUnits(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.MaxPercent, chargeShade, 0, chargeShade))
+                                                TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_squadUnits(unitId).GetCombo() / _squadUnits(unitId).ComputeInterval(_commanders(_squadUnits(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.OverlayAlpha, chargeShade, 0, chargeShade))
                                             Else
-                                                TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_squadUnits(unitId).GetCombo() / _squadUnits(unitId).ComputeInterval(_commanders(_squadUnits(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.MaxPercent, 255, chargeShade, chargeShade))
+                                                TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_squadUnits(unitId).GetCombo() / _squadUnits(unitId).ComputeInterval(_commanders(_squadUnits(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.OverlayAlpha, 255, chargeShade, chargeShade))
                                             End If
                                         End If
                                     Else
-                                        TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_squadUnits(unitId).GetTimer() / _squadUnits(unitId).ComputeInterval(_commanders(_squadUnits(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.MaxPercent, mainBrush.Color))
+                                        TextEffects.DrawArc(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 - 8, _squadUnits(unitId).GetPosY() * 32 - 8, 48, 48), -90, CInt(_squadUnits(unitId).GetTimer() / _squadUnits(unitId).ComputeInterval(_commanders(_squadUnits(unitId).GetCommanderIndex())) * 360), Color.FromArgb(GameSettings.OverlayAlpha, mainBrush.Color))
                                     End If
                                 End If
 
                                 ' The sprite is drawn after the rings so it sits on top of
                                 ' them.
-                                TextEffects.DrawTexture(g, GlobalData.MapCellRecords(walkFrame, dir, spriteNo), New Point(drawX, drawY))
+                                TextEffects.DrawTexture(g, GlobalData.UnitSprites(walkFrame, dir, spriteNo), New Point(drawX, drawY))
 
                                 ' Each flag picks a column of _statusIcons: flag 3 uses 3, flag 4
                                 ' uses 2, flag 1 uses 1 and flag 0 uses 0. The row is the
@@ -381,11 +381,11 @@ Partial Public Class BattleForm
                                 End If
 
                                 If _squadUnits(unitId).HasBuff(2) Then
-                                    ' The row cycles 0, 1, 2 as (unitId + StartTicks) mod 24
+                                    ' The row cycles 0, 1, 2 as (unitId + FrameTicks) mod 24
                                     ' runs through 0-7, 8-15 and 16-23. Adding unitId staggers
                                     ' units against each other. For example, unitId 5 and
-                                    ' StartTicks 100 give 105 mod 24 = 9, which is row 1.
-                                    TextEffects.DrawTexture(g, _statusIcons(CInt(((unitId + GlobalData.StartTicks) Mod 24) \ 8), 4), New Point(drawX - 2, drawY))
+                                    ' FrameTicks 100 give 105 mod 24 = 9, which is row 1.
+                                    TextEffects.DrawTexture(g, _statusIcons(CInt(((unitId + GlobalData.FrameTicks) Mod 24) \ 8), 4), New Point(drawX - 2, drawY))
                                 End If
 
                                 If _squadUnits(unitId).HasBuff(1) Then
@@ -419,7 +419,7 @@ Partial Public Class BattleForm
 
                                 TextEffects.FillRect(g, Color.FromArgb(80, 0, 0, 0), New Rectangle(drawX, drawY + 40, 32, 12))
 
-                                TextEffects.DrawTexture(g, GlobalData.UnitRecords(_squadUnits(unitId).GetCommanderIndex()), New Point(drawX, drawY - 5))
+                                TextEffects.DrawTexture(g, GlobalData.CommanderIcons(_squadUnits(unitId).GetCommanderIndex()), New Point(drawX, drawY - 5))
                                 ' The slot id is shown as (slot mod 5) + 1, so it cycles 1 to 5.
                                 ' For example, slot 7 shows 3.
                                 TextEffects.DrawText(g, (_squadUnits(unitId).GetSlotId() Mod 5 + 1).ToString(), smallFont, mainBrush.Color, drawX + 12, drawY - 5)
@@ -442,16 +442,16 @@ Partial Public Class BattleForm
                                 ' CInt rounds to 6. At MAX (no next value) the gauge is full.
                                 gaugeBrush = New SolidBrush(GameSettings.RedColor)
 
-                                gaugeX = drawX + CInt((GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Width - 22) / 2)
+                                gaugeX = drawX + CInt((GlobalData.UnitSprites(walkFrame, dir, spriteNo).Width - 22) / 2)
                                 gaugeWidth = If(_squadUnits(unitId).GetNextLevelCost() > 0, CInt(_squadUnits(unitId).GetExperience() / _squadUnits(unitId).GetNextLevelCost() * 22), 22)
-                                TextEffects.FillRect(g, Color.Black, New Rectangle(gaugeX - 1, drawY + GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height + 3 - 1, 24, 7))
+                                TextEffects.FillRect(g, Color.Black, New Rectangle(gaugeX - 1, drawY + GlobalData.UnitSprites(walkFrame, dir, spriteNo).Height + 3 - 1, 24, 7))
 
-                                TextEffects.FillRect(g, gaugeBrush.Color, New Rectangle(gaugeX, drawY + GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height + 3, 22, 5))
+                                TextEffects.FillRect(g, gaugeBrush.Color, New Rectangle(gaugeX, drawY + GlobalData.UnitSprites(walkFrame, dir, spriteNo).Height + 3, 22, 5))
 
                                 If _squadUnits(unitId).HasBuff(1) Then
-                                    TextEffects.FillRect(g, GameSettings.DarkPurpleColor, New Rectangle(gaugeX, drawY + GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height + 3, gaugeWidth, 5))
+                                    TextEffects.FillRect(g, GameSettings.DarkPurpleColor, New Rectangle(gaugeX, drawY + GlobalData.UnitSprites(walkFrame, dir, spriteNo).Height + 3, gaugeWidth, 5))
                                 Else
-                                    TextEffects.FillRect(g, GameSettings.BlueColor, New Rectangle(gaugeX, drawY + GlobalData.MapCellRecords(walkFrame, dir, spriteNo).Height + 3, gaugeWidth, 5))
+                                    TextEffects.FillRect(g, GameSettings.BlueColor, New Rectangle(gaugeX, drawY + GlobalData.UnitSprites(walkFrame, dir, spriteNo).Height + 3, gaugeWidth, 5))
                                 End If
 
                                 ' Selection kind 2 means the selected id indexes
@@ -693,8 +693,8 @@ fin:
 
                 ' _bobPhase is used as the walking frame index for both figures.
                 If GlobalData.ActiveSession.UsedUnitNumbers.Length > 0 Then
-                    TextEffects.DrawTexture(g, GlobalData.MapCellRecords(_bobPhase, leftDir, _readyUnitLeft), New Point(_readyLeftPos.X, _readyLeftPos.Y))
-                    TextEffects.DrawTexture(g, GlobalData.MapCellRecords(_bobPhase, rightDir, _readyUnitRight), New Point(_readyRightPos.X, _readyRightPos.Y))
+                    TextEffects.DrawTexture(g, GlobalData.UnitSprites(_bobPhase, leftDir, _readyUnitLeft), New Point(_readyLeftPos.X, _readyLeftPos.Y))
+                    TextEffects.DrawTexture(g, GlobalData.UnitSprites(_bobPhase, rightDir, _readyUnitRight), New Point(_readyRightPos.X, _readyRightPos.Y))
                 End If
 
                 ' The ready and back commands appear only at a fade level of exactly 127.
@@ -713,9 +713,9 @@ fin:
                                 TextEffects.DrawTwoToneOutlinedText(g, "対象", overlayFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), overlayMarker.CellX * 32 - 1, overlayMarker.CellY * 32 + 17)
 
                                 escortRect = New Rectangle(overlayMarker.CellX * 32 - 8, overlayMarker.CellY * 32 - 8, 48, 48)
-                                ' Overlay rings use MaxPercent for alpha, so they do not blink
+                                ' Overlay rings use OverlayAlpha for alpha, so they do not blink
                                 ' as the labels do.
-                                TextEffects.DrawEllipses(g, {escortRect, escortRect, escortRect}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(GameSettings.MaxPercent, 0, 0, 255), GameSettings.HighlightColor})
+                                TextEffects.DrawEllipses(g, {escortRect, escortRect, escortRect}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(GameSettings.OverlayAlpha, 0, 0, 255), GameSettings.HighlightColor})
                             Else
                                 If overlayMarker.Kind = 1 Then
                                     overlayLabel = "拠点"
@@ -728,7 +728,7 @@ fin:
                                 TextEffects.DrawTwoToneOutlinedText(g, overlayLabel, overlayFont, Color.White, Color.FromArgb(_controller.GetAnimationValue(), 255, 0, 0), overlayMarker.CellX * 32 - 1, overlayMarker.CellY * 32 + 17)
 
                                 defendRect = New Rectangle(overlayMarker.CellX * 32 - 8, overlayMarker.CellY * 32 - 8, 48, 48)
-                                TextEffects.DrawEllipses(g, {defendRect, defendRect, defendRect}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(GameSettings.MaxPercent, 0, 0, 255), GameSettings.HighlightColor})
+                                TextEffects.DrawEllipses(g, {defendRect, defendRect, defendRect}, {2, 10, 1}, {GameSettings.LightBlueColor, Color.FromArgb(GameSettings.OverlayAlpha, 0, 0, 255), GameSettings.HighlightColor})
                             End If
                         End If
                     Next overlayMarker
@@ -774,11 +774,11 @@ fin:
                 ' FAILED". Both are positioned from command 25's bounds.
                 If _isStageCleared Then
 
-                    TextEffects.DrawTexture(g, GlobalData.TileOverlayRecords(0, bestId), New Point(_panelWindow.Bounds.Right - GlobalData.TileOverlayRecords(0, bestId).Width - 30, _gameWindow.Bounds.Height - GlobalData.TileOverlayRecords(0, bestId).Height))
+                    TextEffects.DrawTexture(g, GlobalData.CommanderBodies(0, bestId), New Point(_panelWindow.Bounds.Right - GlobalData.CommanderBodies(0, bestId).Width - 30, _gameWindow.Bounds.Height - GlobalData.CommanderBodies(0, bestId).Height))
                     TextEffects.DrawText(g, "STAGE CLEAR!", textFont, Color.White, 199, _controller.GetWidgetRect(25).Y - 125)
 
                 Else
-                    TextEffects.DrawTexture(g, GlobalData.TileOverlayRecords(1, bestId), New Point(_panelWindow.Bounds.Right - GlobalData.TileOverlayRecords(1, bestId).Width - 30, _gameWindow.Bounds.Height - GlobalData.TileOverlayRecords(1, bestId).Height))
+                    TextEffects.DrawTexture(g, GlobalData.CommanderBodies(1, bestId), New Point(_panelWindow.Bounds.Right - GlobalData.CommanderBodies(1, bestId).Width - 30, _gameWindow.Bounds.Height - GlobalData.CommanderBodies(1, bestId).Height))
                     TextEffects.DrawText(g, "STAGE FAILED", textFont, Color.White, 199, _controller.GetWidgetRect(25).Y - 125)
                 End If
 

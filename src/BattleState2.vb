@@ -207,8 +207,8 @@ Friend Structure BattleState2
                 _queueEnd(3) = _queueStart(3)
 
                 'エフェクトグラフィック生成
-                If GlobalData.AllyRecords Is Nothing Then
-                    ' AllyRecords is the first table LoadEffectGraphics fills, so a value that
+                If GlobalData.Effect10Frames Is Nothing Then
+                    ' Effect10Frames is the first table LoadEffectGraphics fills, so a value that
                     ' is not Nothing means the shared sprite tables are already loaded.
                     LoadEffectGraphics()
                 End If
@@ -725,62 +725,62 @@ Friend Structure BattleState2
         ' count its effect id is queued with.
         Dim bm As System.Drawing.Bitmap = RecordCache.LoadBitmap(System.IO.Path.Combine(GameSettings.ImageFolder, "Effect.sgi"))
 
-        LoadEffectFrames(bm, GlobalData.AllyRecords, New Point(0, 0), New Size(48, 48), 5)
+        LoadEffectFrames(bm, GlobalData.Effect10Frames, New Point(0, 0), New Size(48, 48), 5)
 
-        LoadEffectFrames(bm, GlobalData.WeaponRecords, New Point(48 * 5, 0), New Size(48, 48), 7)
-        LoadEffectFrames(bm, GlobalData.MagicRecords, New Point(48 * 12, 0), New Size(48, 48), 7)
-        LoadEffectFrames(bm, GlobalData.ItemRecords, New Point(48 * 19, 0), New Size(48, 48), 8)
+        LoadEffectFrames(bm, GlobalData.Effect11Frames, New Point(48 * 5, 0), New Size(48, 48), 7)
+        LoadEffectFrames(bm, GlobalData.Effect12Frames, New Point(48 * 12, 0), New Size(48, 48), 7)
+        LoadEffectFrames(bm, GlobalData.Effect39Frames, New Point(48 * 19, 0), New Size(48, 48), 8)
 
-        LoadEffectFrames(bm, GlobalData.RewardRecords, New Point(0, 48 * 3), New Size(48, 48), 9)
+        LoadEffectFrames(bm, GlobalData.Effect19Frames, New Point(0, 48 * 3), New Size(48, 48), 9)
 
-        LoadEffectFrames(bm, GlobalData.SkillRecords, New Point(0, 48), New Size(48, 48), 8)
-        LoadEffectFrames(bm, GlobalData.TerrainRecords, New Point(48 * 8, 48), New Size(48, 48), 8)
+        LoadEffectFrames(bm, GlobalData.Effect20Frames, New Point(0, 48), New Size(48, 48), 8)
+        LoadEffectFrames(bm, GlobalData.Effect21Frames, New Point(48 * 8, 48), New Size(48, 48), 8)
 
-        LoadEffectFrames(bm, GlobalData.EventRecords, New Point(0, 48 * 2), New Size(48, 48), 5)
-        LoadEffectFrames(bm, GlobalData.DialogRecords, New Point(48 * 5, 48 * 2), New Size(48, 48), 5)
-        LoadEffectFrames(bm, GlobalData.ScenarioRecords, New Point(48 * 10, 48 * 2), New Size(48, 48), 5)
-        LoadEffectFrames(bm, GlobalData.ReinforcementRecords, New Point(48 * 15, 48 * 2), New Size(48, 48), 5)
+        LoadEffectFrames(bm, GlobalData.Effect30Frames, New Point(0, 48 * 2), New Size(48, 48), 5)
+        LoadEffectFrames(bm, GlobalData.Effect31Frames, New Point(48 * 5, 48 * 2), New Size(48, 48), 5)
+        LoadEffectFrames(bm, GlobalData.Effect32Frames, New Point(48 * 10, 48 * 2), New Size(48, 48), 5)
+        LoadEffectFrames(bm, GlobalData.Effect33Frames, New Point(48 * 15, 48 * 2), New Size(48, 48), 5)
 
-        LoadEffectFrames(bm, GlobalData.ObjectiveRecords, New Point(48 * 9, 48 * 3), New Size(48, 48), 7)
-        LoadEffectFrames(bm, GlobalData.TriggerRecords, New Point(48 * 16, 48 * 3), New Size(48, 48), 7)
+        LoadEffectFrames(bm, GlobalData.Effect34Frames, New Point(48 * 9, 48 * 3), New Size(48, 48), 7)
+        LoadEffectFrames(bm, GlobalData.Effect35Frames, New Point(48 * 16, 48 * 3), New Size(48, 48), 7)
 
-        LoadEffectFrames(bm, GlobalData.ShopRecords, New Point(0, 640), New Size(48 * 2 + 24, 48 * 5), 10)
-        LoadEffectFrames(bm, GlobalData.StatusRecords, New Point(48 * 25, 640), New Size(48 * 2 + 24, 48 * 5), 8)
+        LoadEffectFrames(bm, GlobalData.Effect100Frames, New Point(0, 640), New Size(48 * 2 + 24, 48 * 5), 10)
+        LoadEffectFrames(bm, GlobalData.Effect101Frames, New Point(48 * 25, 640), New Size(48 * 2 + 24, 48 * 5), 8)
 
-        LoadEffectFrames(bm, GlobalData.EffectRecords, New Point(0, 48 * 4), New Size(64, 64), 10)
+        LoadEffectFrames(bm, GlobalData.Effect102Frames, New Point(0, 48 * 4), New Size(64, 64), 10)
 
-        LoadEffectFrames(bm, GlobalData.FormationRecords, New Point(64 * 25, 64 * 5), New Size(64, 64), 5)
+        LoadEffectFrames(bm, GlobalData.Effect120Frames, New Point(64 * 25, 64 * 5), New Size(64, 64), 5)
 
-        LoadEffectFrames(bm, GlobalData.OptionRecords, New Point(0, 64 * 4), New Size(64, 64), 10)
-        LoadEffectFrames(bm, GlobalData.RaceRecords, New Point(0, 64 * 5), New Size(64, 64), 10)
-        LoadEffectFrames(bm, GlobalData.RankingRecords, New Point(64 * 10, 64 * 5), New Size(64, 64), 15)
+        LoadEffectFrames(bm, GlobalData.Effect110Frames, New Point(0, 64 * 4), New Size(64, 64), 10)
+        LoadEffectFrames(bm, GlobalData.Effect114Frames, New Point(0, 64 * 5), New Size(64, 64), 10)
+        LoadEffectFrames(bm, GlobalData.Effect106Frames, New Point(64 * 10, 64 * 5), New Size(64, 64), 15)
 
-        LoadEffectFrames(bm, GlobalData.DropRecords, New Point(64 * 13, 64 * 3), New Size(64, 64), 15)
+        LoadEffectFrames(bm, GlobalData.Effect116Frames, New Point(64 * 13, 64 * 3), New Size(64, 64), 15)
 
-        LoadEffectFrames(bm, GlobalData.SupplyRecords, New Point(64 * 20, 64 * 4), New Size(64, 64), 10)
+        LoadEffectFrames(bm, GlobalData.Effect125Frames, New Point(64 * 20, 64 * 4), New Size(64, 64), 10)
 
-        LoadEffectFrames(bm, GlobalData.AnimationRecords, New Point(1200, 880), New Size(64, 64), 12)
+        LoadEffectFrames(bm, GlobalData.Effect103Frames, New Point(1200, 880), New Size(64, 64), 12)
 
-        LoadEffectFrames(bm, GlobalData.SoundRecords, New Point(0, 64 * 17 + 32), New Size(64 * 5, 120), 9)
-        LoadEffectFrames(bm, GlobalData.ImageRecords, New Point(64 * 5, 64 * 21 + 16), New Size(64 * 5, 120), 7)
+        LoadEffectFrames(bm, GlobalData.Effect104Frames, New Point(0, 64 * 17 + 32), New Size(64 * 5, 120), 9)
+        LoadEffectFrames(bm, GlobalData.Effect105Frames, New Point(64 * 5, 64 * 21 + 16), New Size(64 * 5, 120), 7)
 
         '文字
-        LoadEffectFrames(bm, GlobalData.TeamRecords, New Point(64 * 5, 64 * 17 + 32), New Size(48, 48), 10)
-        LoadEffectFrames(bm, GlobalData.SaveRecords, New Point(64 * 12 + 32, 64 * 17 + 32), New Size(48, 48), 8)
+        LoadEffectFrames(bm, GlobalData.Effect109Frames, New Point(64 * 5, 64 * 17 + 32), New Size(48, 48), 10)
+        LoadEffectFrames(bm, GlobalData.Effect107Frames, New Point(64 * 12 + 32, 64 * 17 + 32), New Size(48, 48), 8)
 
-        LoadEffectFrames(bm, GlobalData.GrowthRecords, New Point(64 * 11, 64 * 18 + 16), New Size(48, 48), 8)
+        LoadEffectFrames(bm, GlobalData.Effect115Frames, New Point(64 * 11, 64 * 18 + 16), New Size(48, 48), 8)
 
-        LoadEffectFrames(bm, GlobalData.ResearchRecords, New Point(64 * 5, 64 * 18 + 16), New Size(48, 48), 8)
-        LoadEffectFrames(bm, GlobalData.LevelRecords, New Point(64 * 5, 1312), New Size(48, 48), 8)
-        LoadEffectFrames(bm, GlobalData.ClassRecords, New Point(64 * 5, 1264), New Size(48, 48), 8)
-        LoadEffectFrames(bm, GlobalData.BranchRecords, New Point(64 * 5, 64 * 19), New Size(48, 48), 13)
+        LoadEffectFrames(bm, GlobalData.Effect111Frames, New Point(64 * 5, 64 * 18 + 16), New Size(48, 48), 8)
+        LoadEffectFrames(bm, GlobalData.Effect112Frames, New Point(64 * 5, 1312), New Size(48, 48), 8)
+        LoadEffectFrames(bm, GlobalData.Effect113Frames, New Point(64 * 5, 1264), New Size(48, 48), 8)
+        LoadEffectFrames(bm, GlobalData.Effect121Frames, New Point(64 * 5, 64 * 19), New Size(48, 48), 13)
 
-        LoadEffectFrames(bm, GlobalData.CreditRecords, New Point(64 * 10, 64 * 4), New Size(64, 64), 10)
-        LoadEffectFrames(bm, GlobalData.MessageRecords, New Point(0, 64 * 6), New Size(64 * 2, 64 * 2), 15)
-        LoadEffectFrames(bm, GlobalData.RouteRecords, New Point(64 * 22, 64 * 8), New Size(64, 64), 9)
+        LoadEffectFrames(bm, GlobalData.Effect119Frames, New Point(64 * 10, 64 * 4), New Size(64, 64), 10)
+        LoadEffectFrames(bm, GlobalData.Effect117Frames, New Point(0, 64 * 6), New Size(64 * 2, 64 * 2), 15)
+        LoadEffectFrames(bm, GlobalData.Effect122Frames, New Point(64 * 22, 64 * 8), New Size(64, 64), 9)
 
-        LoadEffectFrames(bm, GlobalData.WindowRecords, New Point(0, 880), New Size(64 * 2 - 8, 64 * 4 - 16), 10)
-        LoadEffectFrames(bm, GlobalData.CursorRecords, New Point(0, 64 * 8), New Size(64 * 2, 64 * 2), 11)
+        LoadEffectFrames(bm, GlobalData.Effect123Frames, New Point(0, 880), New Size(64 * 2 - 8, 64 * 4 - 16), 10)
+        LoadEffectFrames(bm, GlobalData.Effect124Frames, New Point(0, 64 * 8), New Size(64 * 2, 64 * 2), 11)
 
     End Sub
 
@@ -794,7 +794,7 @@ Friend Structure BattleState2
     Private Sub LoadEffectFrames(ByRef bitmap As Bitmap, ByRef frames() As CachedTexture, ByVal origin As Point, ByVal frameSize As Size, ByVal count As Integer)
 
         ' frames is ByRef, so the new array replaces the caller's table. Frames run along X
-        ' from origin, or down Y when a frame is wider than tall. SoundRecords (320 × 120)
+        ' from origin, or down Y when a frame is wider than tall. Effect104Frames (320 × 120)
         ' stacks 9 frames at Y 1120, 1240 and on to 2080.
         ReDim frames(count - 1)
 
@@ -2289,50 +2289,50 @@ Friend Structure BattleState2
                     Case 10
                         ' The sprite index is GetCount() - GetFrame(). Each QueueEffect call
                         ' passes the frame count loaded for its table, for example 103 with 12
-                        ' for AnimationRecords, which keeps the index inside the table.
+                        ' for Effect103Frames, which keeps the index inside the table.
                         ' Sprites are centred on the position using frame 0's size.
-                        TextEffects.DrawTexture(g, GlobalData.AllyRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.AllyRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.AllyRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect10Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect10Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect10Frames(0).Height \ 2))
 
                     Case 11
-                        TextEffects.DrawTexture(g, GlobalData.WeaponRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.WeaponRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.WeaponRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect11Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect11Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect11Frames(0).Height \ 2))
 
                     Case 12
-                        TextEffects.DrawTexture(g, GlobalData.MagicRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.MagicRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.MagicRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect12Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect12Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect12Frames(0).Height \ 2))
 
                     Case 39
                         ' Kinds 20, 21 and 39 pick their frame with GetCategory(), the
                         ' direction passed to QueueEffect, not with the countdown.
-                        TextEffects.DrawTexture(g, GlobalData.ItemRecords(_effectSlots(slot).GetCategory()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.ItemRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.ItemRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect39Frames(_effectSlots(slot).GetCategory()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect39Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect39Frames(0).Height \ 2))
 
                     Case 19
-                        TextEffects.DrawTexture(g, GlobalData.RewardRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.RewardRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.RewardRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect19Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect19Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect19Frames(0).Height \ 2))
 
                     Case 20
-                        TextEffects.DrawTexture(g, GlobalData.SkillRecords(_effectSlots(slot).GetCategory()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.SkillRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.SkillRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect20Frames(_effectSlots(slot).GetCategory()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect20Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect20Frames(0).Height \ 2))
 
                     Case 21
-                        TextEffects.DrawTexture(g, GlobalData.TerrainRecords(_effectSlots(slot).GetCategory()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.TerrainRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.TerrainRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect21Frames(_effectSlots(slot).GetCategory()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect21Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect21Frames(0).Height \ 2))
 
                     Case 30
-                        TextEffects.DrawTexture(g, GlobalData.EventRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.EventRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.EventRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect30Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect30Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect30Frames(0).Height \ 2))
 
                     Case 31
-                        TextEffects.DrawTexture(g, GlobalData.DialogRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.DialogRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.DialogRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect31Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect31Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect31Frames(0).Height \ 2))
 
                     Case 32
-                        TextEffects.DrawTexture(g, GlobalData.ScenarioRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.ScenarioRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.ScenarioRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect32Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect32Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect32Frames(0).Height \ 2))
 
                     Case 33
-                        TextEffects.DrawTexture(g, GlobalData.ReinforcementRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.ReinforcementRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.ReinforcementRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect33Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect33Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect33Frames(0).Height \ 2))
 
                     Case 34
-                        TextEffects.DrawTexture(g, GlobalData.ObjectiveRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.ObjectiveRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.ObjectiveRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect34Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect34Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect34Frames(0).Height \ 2))
 
                     Case 35
-                        TextEffects.DrawTexture(g, GlobalData.TriggerRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.TriggerRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.TriggerRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect35Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect35Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect35Frames(0).Height \ 2))
 
                     Case 116
-                        TextEffects.DrawTexture(g, GlobalData.DropRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.DropRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.DropRecords(0).Height \ 2 - 5))
+                        TextEffects.DrawTexture(g, GlobalData.Effect116Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect116Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect116Frames(0).Height \ 2 - 5))
 
                     Case 90
                         ' Text stays fully opaque for the first half of its life and then
@@ -2571,76 +2571,76 @@ Friend Structure BattleState2
                         textFont.Dispose()
 
                     Case 122
-                        TextEffects.DrawTexture(g, GlobalData.RouteRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.RouteRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.RouteRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect122Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect122Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect122Frames(0).Height \ 2))
 
                     Case 100
                         ' These sprites are anchored at the bottom: the sprite's lower edge
                         ' sits 40 pixels below the position.
-                        TextEffects.DrawTexture(g, GlobalData.ShopRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.ShopRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.ShopRecords(0).Height + 40))
+                        TextEffects.DrawTexture(g, GlobalData.Effect100Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect100Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect100Frames(0).Height + 40))
 
                     Case 101
-                        TextEffects.DrawTexture(g, GlobalData.StatusRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.StatusRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.StatusRecords(0).Height + 40))
+                        TextEffects.DrawTexture(g, GlobalData.Effect101Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect101Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect101Frames(0).Height + 40))
 
                     Case 102
-                        TextEffects.DrawTexture(g, GlobalData.EffectRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.EffectRecords(0).Width \ 2 + 14, _effectSlots(slot).GetPosition().Y - GlobalData.EffectRecords(0).Height \ 2 - 10))
+                        TextEffects.DrawTexture(g, GlobalData.Effect102Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect102Frames(0).Width \ 2 + 14, _effectSlots(slot).GetPosition().Y - GlobalData.Effect102Frames(0).Height \ 2 - 10))
 
                     Case 120
                         'フラッシュ
-                        TextEffects.DrawTexture(g, GlobalData.FormationRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.FormationRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.FormationRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect120Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect120Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect120Frames(0).Height \ 2))
 
                     Case 110
-                        TextEffects.DrawTexture(g, GlobalData.OptionRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.OptionRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.OptionRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect110Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect110Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect110Frames(0).Height \ 2))
 
                     Case 114
-                        TextEffects.DrawTexture(g, GlobalData.RaceRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.RaceRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.RaceRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect114Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect114Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect114Frames(0).Height \ 2))
 
                     Case 125
-                        TextEffects.DrawTexture(g, GlobalData.SupplyRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.SupplyRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.SupplyRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect125Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect125Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect125Frames(0).Height \ 2))
 
                     Case 106
-                        TextEffects.DrawTexture(g, GlobalData.RankingRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.RankingRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.RankingRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect106Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect106Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect106Frames(0).Height \ 2))
 
                     Case 103
-                        TextEffects.DrawTexture(g, GlobalData.AnimationRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.AnimationRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.AnimationRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect103Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect103Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect103Frames(0).Height \ 2))
 
                     Case 104
-                        TextEffects.DrawTexture(g, GlobalData.SoundRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.SoundRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.SoundRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect104Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect104Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect104Frames(0).Height \ 2))
 
                     Case 105
-                        TextEffects.DrawTexture(g, GlobalData.ImageRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.ImageRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.ImageRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect105Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect105Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect105Frames(0).Height \ 2))
 
                     Case 109
-                        TextEffects.DrawTexture(g, GlobalData.TeamRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.TeamRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.TeamRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect109Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect109Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect109Frames(0).Height \ 2))
 
                     Case 107
-                        TextEffects.DrawTexture(g, GlobalData.SaveRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.SaveRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.SaveRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect107Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect107Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect107Frames(0).Height \ 2))
 
                     Case 115
-                        TextEffects.DrawTexture(g, GlobalData.GrowthRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.GrowthRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.GrowthRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect115Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect115Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect115Frames(0).Height \ 2))
 
                     Case 111
-                        TextEffects.DrawTexture(g, GlobalData.ResearchRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.ResearchRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.ResearchRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect111Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect111Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect111Frames(0).Height \ 2))
 
                     Case 112
-                        TextEffects.DrawTexture(g, GlobalData.LevelRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.LevelRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.LevelRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect112Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect112Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect112Frames(0).Height \ 2))
 
                     Case 113
-                        TextEffects.DrawTexture(g, GlobalData.ClassRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.ClassRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.ClassRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect113Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect113Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect113Frames(0).Height \ 2))
 
                     Case 121
-                        TextEffects.DrawTexture(g, GlobalData.BranchRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.BranchRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.BranchRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect121Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect121Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect121Frames(0).Height \ 2))
 
                     Case 117
-                        TextEffects.DrawTexture(g, GlobalData.MessageRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.MessageRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.MessageRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect117Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect117Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect117Frames(0).Height \ 2))
 
                     Case 119
-                        TextEffects.DrawTexture(g, GlobalData.CreditRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.CreditRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.CreditRecords(0).Height \ 2 - 5))
+                        TextEffects.DrawTexture(g, GlobalData.Effect119Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect119Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect119Frames(0).Height \ 2 - 5))
 
                     Case 123
-                        TextEffects.DrawTexture(g, GlobalData.WindowRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.WindowRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.WindowRecords(0).Height + 40))
+                        TextEffects.DrawTexture(g, GlobalData.Effect123Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect123Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect123Frames(0).Height + 40))
 
                     Case 124
-                        TextEffects.DrawTexture(g, GlobalData.CursorRecords(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.CursorRecords(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.CursorRecords(0).Height \ 2))
+                        TextEffects.DrawTexture(g, GlobalData.Effect124Frames(_effectSlots(slot).GetCount() - _effectSlots(slot).GetFrame()), New Point(_effectSlots(slot).GetPosition().X - GlobalData.Effect124Frames(0).Width \ 2, _effectSlots(slot).GetPosition().Y - GlobalData.Effect124Frames(0).Height \ 2))
 
                         '3点リーダー
                     Case 990
@@ -2757,7 +2757,7 @@ Friend Structure BattleState2
     Public Sub AdvanceFrame()
         ' Each call also advances the global tick and sweeps the stale TextEffects cache, so one call
         ' is one frame for them too.
-        GlobalData.StartTicks += 1
+        GlobalData.FrameTicks += 1
         TextEffects.DropStaleCache()
         'パレット番号
         _frameCounter += 1

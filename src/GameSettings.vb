@@ -420,7 +420,7 @@ Module GameSettings
     Public LightYellowColor As Color = Color.FromArgb(255, 255, 120)
     Public LightGreenColor As Color = Color.FromArgb(120, 255, 120)
 
-    Public MaxPercent As Integer = 100
+    Public OverlayAlpha As Integer = 100
 
     Public DarkGrayColor As Color = Color.FromArgb(255, 39, 39, 39)
     Public LightGrayColor As Color = Color.FromArgb(255, 200, 200, 200)

@@ -28,7 +28,7 @@ Structure GameSettings2
     ''' and a bad or missing value falls back to a default.
     ''' </summary>
     Friend Sub LoadSettings(ByRef Frm As Form)
-        GlobalData.ActiveBattle.GetScreenArea(CObj(Frm))
+        GlobalData.WindowedLayout.GetScreenArea(CObj(Frm))
         Dim teamList As ArrayList
         Dim unitList As ArrayList
         Dim centerPosition As Point
@@ -86,7 +86,7 @@ Structure GameSettings2
             If tempstr.Length = 7 Then
                 ReDim Preserve tempstr(tempstr.Length)
                 Frm.Location = New Point(0, 0)
-                centerPosition = GlobalData.ActiveBattle.GetCenterPosition(Frm)
+                centerPosition = GlobalData.WindowedLayout.GetCenterPosition(Frm)
                 tempstr(7) = centerPosition.X.ToString & "/" & centerPosition.Y.ToString
             End If
             If tempstr.Length = 8 Then
@@ -144,7 +144,7 @@ Structure GameSettings2
         ' centre coordinate.
         If positionParts.Length <> 2 Then
             Frm.Location = New Point(0, 0)
-            centerPosition = GlobalData.ActiveBattle.GetCenterPosition(Frm)
+            centerPosition = GlobalData.WindowedLayout.GetCenterPosition(Frm)
             tempstr(7) = centerPosition.X.ToString & "/" & centerPosition.Y.ToString
         Else
             If Not Integer.TryParse(positionParts(0), x) Then
@@ -154,8 +154,8 @@ Structure GameSettings2
                 y = 0
             End If
             Frm.Location = New Point(x, y)
-            centerPosition = GlobalData.ActiveBattle.GetCenterPosition(Frm)
-            screenArea = GlobalData.ActiveBattle.GetScreenArea(Frm)
+            centerPosition = GlobalData.WindowedLayout.GetCenterPosition(Frm)
+            screenArea = GlobalData.WindowedLayout.GetScreenArea(Frm)
             If x < screenArea.X OrElse screenArea.X + screenArea.Width < x + Frm.Size.Width Then
                 x = centerPosition.X
             End If
@@ -269,14 +269,14 @@ Structure GameSettings2
         End If
         positionParts = Split(tempstr(7), "/")
         If positionParts.Length <> 2 Then
-            WindowLocation = GlobalData.ActiveBattle.GetCenterPosition(Frm)
+            WindowLocation = GlobalData.WindowedLayout.GetCenterPosition(Frm)
         Else
             If Not Integer.TryParse(positionParts(0), WindowLocation.X) Then
-                screenArea = GlobalData.ActiveBattle.GetScreenArea(Frm)
+                screenArea = GlobalData.WindowedLayout.GetScreenArea(Frm)
                 WindowLocation.X = screenArea.X
             End If
             If Not Integer.TryParse(positionParts(1), WindowLocation.Y) Then
-                screenArea = GlobalData.ActiveBattle.GetScreenArea(Frm)
+                screenArea = GlobalData.WindowedLayout.GetScreenArea(Frm)
                 WindowLocation.Y = screenArea.Y
             End If
         End If

@@ -1,54 +1,54 @@
 Module GlobalData
-    Public MapCellRecords(,,) As TextEffects.CachedTexture
-    Public MapLayerRecords(,,) As TextEffects.CachedTexture
-    Public StageRecords() As TextEffects.CachedTexture
-    Public TileRecords(,) As TextEffects.CachedTexture
-    Public TileOverlayRecords(,) As TextEffects.CachedTexture
-    Public UnitRecords() As TextEffects.CachedTexture
-    Public CommanderRecord As TextEffects.CachedTexture
+    Public UnitSprites(,,) As TextEffects.CachedTexture
+    Public UnitPortraits(,,) As TextEffects.CachedTexture
+    Public UnitIcons() As TextEffects.CachedTexture
+    Public CommanderFaces(,) As TextEffects.CachedTexture
+    Public CommanderBodies(,) As TextEffects.CachedTexture
+    Public CommanderIcons() As TextEffects.CachedTexture
+    Public MapBackground As TextEffects.CachedTexture
     Public EnemyRecords() As TextEffects.CachedTexture
-    Public AllyRecords() As TextEffects.CachedTexture
-    Public WeaponRecords() As TextEffects.CachedTexture
-    Public MagicRecords() As TextEffects.CachedTexture
-    Public ItemRecords() As TextEffects.CachedTexture
-    Public SkillRecords() As TextEffects.CachedTexture
-    Public TerrainRecords() As TextEffects.CachedTexture
-    Public EventRecords() As TextEffects.CachedTexture
-    Public DialogRecords() As TextEffects.CachedTexture
-    Public ScenarioRecords() As TextEffects.CachedTexture
-    Public ReinforcementRecords() As TextEffects.CachedTexture
-    Public ObjectiveRecords() As TextEffects.CachedTexture
-    Public TriggerRecords() As TextEffects.CachedTexture
-    Public RewardRecords() As TextEffects.CachedTexture
-    Public ShopRecords() As TextEffects.CachedTexture
-    Public StatusRecords() As TextEffects.CachedTexture
-    Public EffectRecords() As TextEffects.CachedTexture
-    Public AnimationRecords() As TextEffects.CachedTexture
-    Public SoundRecords() As TextEffects.CachedTexture
-    Public ImageRecords() As TextEffects.CachedTexture
-    Public RankingRecords() As TextEffects.CachedTexture
-    Public SaveRecords() As TextEffects.CachedTexture
-    Public OptionRecords() As TextEffects.CachedTexture
-    Public TeamRecords() As TextEffects.CachedTexture
-    Public FormationRecords() As TextEffects.CachedTexture
-    Public SupplyRecords() As TextEffects.CachedTexture
-    Public ResearchRecords() As TextEffects.CachedTexture
-    Public LevelRecords() As TextEffects.CachedTexture
-    Public ClassRecords() As TextEffects.CachedTexture
-    Public RaceRecords() As TextEffects.CachedTexture
-    Public GrowthRecords() As TextEffects.CachedTexture
-    Public DropRecords() As TextEffects.CachedTexture
-    Public MessageRecords() As TextEffects.CachedTexture
+    Public Effect10Frames() As TextEffects.CachedTexture
+    Public Effect11Frames() As TextEffects.CachedTexture
+    Public Effect12Frames() As TextEffects.CachedTexture
+    Public Effect39Frames() As TextEffects.CachedTexture
+    Public Effect20Frames() As TextEffects.CachedTexture
+    Public Effect21Frames() As TextEffects.CachedTexture
+    Public Effect30Frames() As TextEffects.CachedTexture
+    Public Effect31Frames() As TextEffects.CachedTexture
+    Public Effect32Frames() As TextEffects.CachedTexture
+    Public Effect33Frames() As TextEffects.CachedTexture
+    Public Effect34Frames() As TextEffects.CachedTexture
+    Public Effect35Frames() As TextEffects.CachedTexture
+    Public Effect19Frames() As TextEffects.CachedTexture
+    Public Effect100Frames() As TextEffects.CachedTexture
+    Public Effect101Frames() As TextEffects.CachedTexture
+    Public Effect102Frames() As TextEffects.CachedTexture
+    Public Effect103Frames() As TextEffects.CachedTexture
+    Public Effect104Frames() As TextEffects.CachedTexture
+    Public Effect105Frames() As TextEffects.CachedTexture
+    Public Effect106Frames() As TextEffects.CachedTexture
+    Public Effect107Frames() As TextEffects.CachedTexture
+    Public Effect110Frames() As TextEffects.CachedTexture
+    Public Effect109Frames() As TextEffects.CachedTexture
+    Public Effect120Frames() As TextEffects.CachedTexture
+    Public Effect125Frames() As TextEffects.CachedTexture
+    Public Effect111Frames() As TextEffects.CachedTexture
+    Public Effect112Frames() As TextEffects.CachedTexture
+    Public Effect113Frames() As TextEffects.CachedTexture
+    Public Effect114Frames() As TextEffects.CachedTexture
+    Public Effect115Frames() As TextEffects.CachedTexture
+    Public Effect116Frames() As TextEffects.CachedTexture
+    Public Effect117Frames() As TextEffects.CachedTexture
     Public HintRecords() As TextEffects.CachedTexture
-    Public CreditRecords() As TextEffects.CachedTexture
-    Public BranchRecords() As TextEffects.CachedTexture
-    Public RouteRecords() As TextEffects.CachedTexture
-    Public WindowRecords() As TextEffects.CachedTexture
-    Public CursorRecords() As TextEffects.CachedTexture
+    Public Effect119Frames() As TextEffects.CachedTexture
+    Public Effect121Frames() As TextEffects.CachedTexture
+    Public Effect122Frames() As TextEffects.CachedTexture
+    Public Effect123Frames() As TextEffects.CachedTexture
+    Public Effect124Frames() As TextEffects.CachedTexture
 
-    Public ActiveBattle As WindowLayout
+    Public WindowedLayout As WindowLayout
     Public ActiveSession As GameSettings2
-    Public StartTicks As Long = 0
+    Public FrameTicks As Long = 0
     Public IsLoaded As Boolean = False
 
 

@@ -78,8 +78,8 @@ Public Class MenuForm
     End Sub
 
     Private Sub FormMenu_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Shown
-        GlobalData.ActiveBattle.CaptureLayout(Me)
-        GlobalData.ActiveBattle.ApplyLayout(Me, Me.BasePanel)
+        GlobalData.WindowedLayout.CaptureLayout(Me)
+        GlobalData.WindowedLayout.ApplyLayout(Me, Me.BasePanel)
 
         AddHandler Me.Canvas.Paint, AddressOf Canvas_Paint
         AddHandler Me.Canvas.MouseUp, AddressOf Canvas_MouseUp
@@ -304,11 +304,11 @@ Public Class MenuForm
                         End If
                     Else
                         ' Idle gestures play only with the sprites at rest, no dialog or help
-                        ' open, and the logic timer enabled. Times are in GlobalData.StartTicks
+                        ' open, and the logic timer enabled. Times are in GlobalData.FrameTicks
                         ' units, and 0 in nn_IdleStartTicks means not yet started.
                         If Not Me.b_ConfigClick AndAlso Not Me.b_ShowHelpClick AndAlso Me.SpsTimer.Enabled Then
                             If Me.nn_IdleStartTicks = 0 Then
-                                Me.nn_IdleStartTicks = GlobalData.StartTicks
+                                Me.nn_IdleStartTicks = GlobalData.FrameTicks
                             ElseIf Me.nn_IdleStartTicks > 0 Then
                                 ' A running gesture counts down its 32 steps before the idle time
                                 ' is checked again.
@@ -322,14 +322,14 @@ Public Class MenuForm
                                 Else
                                     ' After 900 the idle cycle restarts. From 600 gesture 3 plays
                                     ' and from 300 gesture 2, each for 32 steps.
-                                    If Me.nn_IdleStartTicks + 900 <= GlobalData.StartTicks Then
+                                    If Me.nn_IdleStartTicks + 900 <= GlobalData.FrameTicks Then
                                         Me.nn_IdleStartTicks = 0
                                         Me.nn_ButtonClicking = 0
                                         Me.nn_RI_ShadowEffectChanging = 0
-                                    ElseIf Me.nn_IdleStartTicks + 600 <= GlobalData.StartTicks Then
+                                    ElseIf Me.nn_IdleStartTicks + 600 <= GlobalData.FrameTicks Then
                                         Me.nn_RI_ShadowEffectChanging = 3
                                         Me.nn_ButtonClicking = 32
-                                    ElseIf Me.nn_IdleStartTicks + 300 <= GlobalData.StartTicks Then
+                                    ElseIf Me.nn_IdleStartTicks + 300 <= GlobalData.FrameTicks Then
                                         Me.nn_RI_ShadowEffectChanging = 2
                                         Me.nn_ButtonClicking = 32
                                     End If
@@ -504,7 +504,7 @@ Public Class MenuForm
                         formConfigResult = formConfig.ShowDialog()
 
                         If formConfigResult = Windows.Forms.DialogResult.OK Then
-                            GlobalData.ActiveBattle.ApplyLayout(Me, Me.BasePanel)
+                            GlobalData.WindowedLayout.ApplyLayout(Me, Me.BasePanel)
 
                             ' Rebuilds the slot tables so DrawnSlots matches a FrameRate changed in the
                             ' dialog, and restarts all timing.
@@ -828,13 +828,13 @@ Public Class MenuForm
             End If
 
             ' Three columns and five rows per unit; row 0 is never built.
-            GlobalData.MapCellRecords = New TextEffects.CachedTexture(2, 4, wnn_Count) {}
-            GlobalData.MapLayerRecords = New TextEffects.CachedTexture(2, 4, wnn_Count) {}
-            GlobalData.StageRecords = New TextEffects.CachedTexture(wnn_Count) {}
+            GlobalData.UnitSprites = New TextEffects.CachedTexture(2, 4, wnn_Count) {}
+            GlobalData.UnitPortraits = New TextEffects.CachedTexture(2, 4, wnn_Count) {}
+            GlobalData.UnitIcons = New TextEffects.CachedTexture(wnn_Count) {}
             Me.gs_RI_ShadowEffect = New TextEffects.CachedTexture(2, 4, 1) {}
 
             Dim ImgFileName As String = "Dummy.sgi"
-            For ii As Integer = 0 To GlobalData.MapCellRecords.GetLength(2) - 1
+            For ii As Integer = 0 To GlobalData.UnitSprites.GetLength(2) - 1
 
                 ' The sheet is reloaded only when IMGName changes, so consecutive units on one
                 ' sheet share a load. A unit without IMGName reuses the previous sheet.
@@ -868,7 +868,7 @@ Public Class MenuForm
                 End If
 
                 Try
-                    For y As Integer = 0 To GlobalData.MapCellRecords.GetLength(1) - 1
+                    For y As Integer = 0 To GlobalData.UnitSprites.GetLength(1) - 1
 
                         Dim wnn_Y_i As Integer
 
@@ -888,19 +888,19 @@ Public Class MenuForm
                         End Select
 
                         If 0 <= wnn_Y_i Then
-                            For x As Integer = 0 To GlobalData.MapCellRecords.GetLength(0) - 1
+                            For x As Integer = 0 To GlobalData.UnitSprites.GetLength(0) - 1
 
                                 Dim rct_ImgSrc As New Rectangle(point_ImgBase_1.X + x * size_os_ImgBase_1.Width, point_ImgBase_1.Y + wnn_Y_i, size_os_ImgBase_1.Width, size_os_ImgBase_1.Height)
 
                                 Dim wP As Bitmap = TextEffects.CropBitmap(ImgBase, rct_ImgSrc)
-                                GlobalData.MapCellRecords(x, y, ii).BuildTexture(wP)
+                                GlobalData.UnitSprites(x, y, ii).BuildTexture(wP)
 
                                 ' Each cell is also kept at 64x96, twice the default size.
                                 Dim wB As New Bitmap(64, 96, Imaging.PixelFormat.Format32bppArgb)
                                 Dim gr_ImgBase_1 As Graphics = Graphics.FromImage(wB)
                                 TextEffects.SetQualityHints(gr_ImgBase_1)
                                 gr_ImgBase_1.DrawImage(wP, 0, 0, 64, 96)
-                                GlobalData.MapLayerRecords(x, y, ii).BuildTexture(wB)
+                                GlobalData.UnitPortraits(x, y, ii).BuildTexture(wB)
 
                                 ' Column 1 of y 3 (sheet row 0) becomes the unit's 26x40 icon.
                                 If y = 3 AndAlso x = 1 Then
@@ -908,7 +908,7 @@ Public Class MenuForm
                                     gr_ImgBase_1 = Graphics.FromImage(wB)
                                     TextEffects.SetQualityHints(gr_ImgBase_1)
                                     gr_ImgBase_1.DrawImage(wP, 0, 0, 26, 40)
-                                    GlobalData.StageRecords(ii).BuildTexture(wB)
+                                    GlobalData.UnitIcons(ii).BuildTexture(wB)
                                 End If
                             Next
                         End If
@@ -939,19 +939,19 @@ Public Class MenuForm
             Me.nn_AllyCS = GlobalData.ActiveSession.UsedUnitNumbers(Me.obj_Select.Random.Next(GlobalData.ActiveSession.UsedUnitNumbers.Length))
 
             ' Starts at y 1, matching the rows built above.
-            For y As Integer = 1 To GlobalData.MapCellRecords.GetLength(1) - 1
-                For x As Integer = 0 To GlobalData.MapCellRecords.GetLength(0) - 1
+            For y As Integer = 1 To GlobalData.UnitSprites.GetLength(1) - 1
+                For x As Integer = 0 To GlobalData.UnitSprites.GetLength(0) - 1
 
                     Dim wB As New Bitmap(32, 48, Imaging.PixelFormat.Format32bppArgb)
                     Dim gr_ImgBase_1 As Graphics = Graphics.FromImage(wB)
                     TextEffects.SetQualityHints(gr_ImgBase_1)
-                    TextEffects.DrawTexture(gr_ImgBase_1, GlobalData.MapCellRecords(x, y, Me.nn_BattlerCS), New Point(0, 0))
+                    TextEffects.DrawTexture(gr_ImgBase_1, GlobalData.UnitSprites(x, y, Me.nn_BattlerCS), New Point(0, 0))
                     Me.gs_RI_ShadowEffect(x, y, 0).BuildTexture(TextEffects.CropBitmapWithShadow(wB, New Rectangle(0, 0, wB.Width, wB.Height), 5))
 
                     ' The bitmap is cleared before the second unit is drawn, so the two sprites do
                     ' not overlap.
                     TextEffects.ClearBitmap(wB, Color.FromArgb(0, 0, 0, 0))
-                    TextEffects.DrawTexture(gr_ImgBase_1, GlobalData.MapCellRecords(x, y, Me.nn_AllyCS), New Point(0, 0))
+                    TextEffects.DrawTexture(gr_ImgBase_1, GlobalData.UnitSprites(x, y, Me.nn_AllyCS), New Point(0, 0))
                     Me.gs_RI_ShadowEffect(x, y, 1).BuildTexture(TextEffects.CropBitmapWithShadow(wB, New Rectangle(0, 0, wB.Width, wB.Height), 5))
                     gr_ImgBase_1.Dispose()
                     wB.Dispose()

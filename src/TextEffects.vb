@@ -67,10 +67,10 @@ Module TextEffects
             文字文庫.BuildTexture(字画像)
             字画像.Dispose()
             文字参照.Add(Index, 文字文庫)
-            最終使用.Add(Index, GlobalData.StartTicks)
+            最終使用.Add(Index, GlobalData.FrameTicks)
         Else
             文字文庫 = CType(文字参照(Index), CachedTexture)
-            最終使用(Index) = GlobalData.StartTicks
+            最終使用(Index) = GlobalData.FrameTicks
         End If
 
         画面.TranslateTransform(X, Y)
@@ -110,10 +110,10 @@ Module TextEffects
             字画面.Dispose()
             文字文庫.BuildTexture(字画像)
             文字参照.Add(Index, 文字文庫)
-            最終使用.Add(Index, GlobalData.StartTicks)
+            最終使用.Add(Index, GlobalData.FrameTicks)
         Else
             文字文庫 = CType(文字参照(Index), CachedTexture)
-            最終使用(Index) = GlobalData.StartTicks
+            最終使用(Index) = GlobalData.FrameTicks
         End If
         画面.TranslateTransform(X, Y)
         文字文庫.Brush.ResetTransform()
@@ -146,7 +146,7 @@ Module TextEffects
     ''' </summary>
     Public Sub DrawCached(ByRef 画面 As System.Drawing.Graphics, ByVal 鍵 As String, ByVal 点 As Point)
         If 文字参照.ContainsKey(鍵) = False Then Exit Sub
-        最終使用(鍵) = GlobalData.StartTicks
+        最終使用(鍵) = GlobalData.FrameTicks
         DrawTexture(画面, CType(文字参照(鍵), CachedTexture), 点)
     End Sub
     ''' <summary>
@@ -309,7 +309,7 @@ Module TextEffects
         Dim 文字文庫 As CachedTexture = Nothing
         文字文庫.BuildTexture(作成中画像)
         文字参照(鍵) = 文字文庫
-        最終使用(鍵) = GlobalData.StartTicks
+        最終使用(鍵) = GlobalData.FrameTicks
     End Sub
     Public Function HasCache(ByVal 鍵 As String) As Boolean
         Return 文字参照.ContainsKey(鍵)
@@ -336,8 +336,8 @@ Module TextEffects
     ''' cannot be changed while it is being walked.
     ''' </summary>
     Public Sub DropStaleCache()
-        If GlobalData.StartTicks - 前回整理 < 寿命 Then Exit Sub
-        前回整理 = GlobalData.StartTicks
+        If GlobalData.FrameTicks - 前回整理 < 寿命 Then Exit Sub
+        前回整理 = GlobalData.FrameTicks
         For Each 鍵 As Object In 最終使用.Keys
             If 前回整理 - CLng(最終使用(鍵)) > 寿命 Then 削除候補(鍵) = 鍵
         Next

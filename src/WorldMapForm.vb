@@ -120,9 +120,9 @@ Public Class WorldMapForm
                     'The image is tiled over the stage screen
                     Dim tiled As New Bitmap(screenRect.Bounds.Width, screenRect.Bounds.Height)
                     Dim tiledGraphics As Graphics = Graphics.FromImage(tiled)
-                    GlobalData.CommanderRecord.BuildTextureWithWrap(TextEffects.CropBitmap(image, New Rectangle(srcX, srcY, srcWidth, srcHeight)), System.Drawing.Drawing2D.WrapMode.Tile)
-                    TextEffects.FillTexturedRect(tiledGraphics, GlobalData.CommanderRecord, screenRect.Bounds)
-                    GlobalData.CommanderRecord.BuildTexture(tiled)
+                    GlobalData.MapBackground.BuildTextureWithWrap(TextEffects.CropBitmap(image, New Rectangle(srcX, srcY, srcWidth, srcHeight)), System.Drawing.Drawing2D.WrapMode.Tile)
+                    TextEffects.FillTexturedRect(tiledGraphics, GlobalData.MapBackground, screenRect.Bounds)
+                    GlobalData.MapBackground.BuildTexture(tiled)
                 End If
 
             Catch ex As Exception
@@ -220,9 +220,9 @@ Public Class WorldMapForm
             If lastCommander < 0 Then FailAndExit() : Exit Sub
             ReDim commanders(lastCommander)
             ' Seven face cells and two full-body parts are kept per commander.
-            ReDim GlobalData.TileRecords(6, lastCommander)
-            ReDim GlobalData.TileOverlayRecords(1, lastCommander)
-            ReDim GlobalData.UnitRecords(lastCommander)
+            ReDim GlobalData.CommanderFaces(6, lastCommander)
+            ReDim GlobalData.CommanderBodies(1, lastCommander)
+            ReDim GlobalData.CommanderIcons(lastCommander)
 
             lastFile = "Dummy.sgi"
             For unitNo As Integer = 0 To commanders.Length - 1
@@ -273,13 +273,13 @@ Public Class WorldMapForm
                         smallGraphics.DrawImage(TextEffects.CropBitmap(image, New Rectangle(srcPos.X, srcPos.Y, cellSize.Width, cellSize.Height)), 0, 0, 10, 10)
                         smallGraphics.Dispose()
 
-                        GlobalData.UnitRecords(unitNo).BuildTexture(smallImage)
+                        GlobalData.CommanderIcons(unitNo).BuildTexture(smallImage)
                         '=====================================================================================
                         '概観画像 - 上下左右に変わる顔の 各
-                        For direction As Integer = 0 To GlobalData.TileRecords.GetLength(0) - 1
+                        For direction As Integer = 0 To GlobalData.CommanderFaces.GetLength(0) - 1
                             ' Face cells are stacked downward 64 px apart, so direction 3
                             ' starts at srcY + 192.
-                            GlobalData.TileRecords(direction, unitNo).BuildTexture(TextEffects.CropBitmap(image, New Rectangle(srcPos.X, srcPos.Y + (cellSize.Height * direction), cellSize.Width, cellSize.Height)))
+                            GlobalData.CommanderFaces(direction, unitNo).BuildTexture(TextEffects.CropBitmap(image, New Rectangle(srcPos.X, srcPos.Y + (cellSize.Height * direction), cellSize.Width, cellSize.Height)))
                         Next
 
 
@@ -288,10 +288,10 @@ Public Class WorldMapForm
 
                         '=====================================================================================
                         '全身画像
-                        For part As Integer = 0 To GlobalData.TileOverlayRecords.GetLength(0) - 1
+                        For part As Integer = 0 To GlobalData.CommanderBodies.GetLength(0) - 1
                             ' The two 220x450 body parts are stacked the same way, so part 1
                             ' starts at y + 450.
-                            GlobalData.TileOverlayRecords(part, unitNo).BuildTexture(TextEffects.CropBitmap(image, New Rectangle(srcPos.X, srcPos.Y + (cellSize.Height * part), cellSize.Width, cellSize.Height)))
+                            GlobalData.CommanderBodies(part, unitNo).BuildTexture(TextEffects.CropBitmap(image, New Rectangle(srcPos.X, srcPos.Y + (cellSize.Height * part), cellSize.Width, cellSize.Height)))
                         Next
 
                     Catch ex As Exception
@@ -478,7 +478,7 @@ Public Class WorldMapForm
     End Sub
 
     Private Sub WorldMapForm_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Shown
-        GlobalData.ActiveBattle.ApplyLayout(Me, P_Base)
+        GlobalData.WindowedLayout.ApplyLayout(Me, P_Base)
 
         'Set the mouse and keyboard events
         AddHandler PB_Canvas.Paint, AddressOf Me.Canvas_Paint
@@ -824,8 +824,8 @@ Public Class WorldMapForm
         TextEffects.SetQualityHints(g)
 
         'Tiled background over the whole screen (not built when IMGBackground is unusable)
-        If GlobalData.CommanderRecord.Brush IsNot Nothing Then
-            TextEffects.FillTexturedRect(g, GlobalData.CommanderRecord, screenRect.Bounds)
+        If GlobalData.MapBackground.Brush IsNot Nothing Then
+            TextEffects.FillTexturedRect(g, GlobalData.MapBackground, screenRect.Bounds)
         End If
 
         If CheckTimer.Enabled AndAlso counterWatch.IsRunning Then
@@ -1302,7 +1302,7 @@ Public Class WorldMapForm
             '----------------------------------------------------------------------------------------------
             Dim unitNo As Integer = GlobalData.ActiveSession.TeamComrades(squad)
 
-            ' unitNo, taken from TeamComrades, indexes both commanders and TileRecords, so every TeamComrades
+            ' unitNo, taken from TeamComrades, indexes both commanders and CommanderFaces, so every TeamComrades
             ' entry has to stay below the commander count.
             Dim baseX As Integer = panel.X + 18
             Dim baseY As Integer = panel.Y + 15
@@ -1317,7 +1317,7 @@ Public Class WorldMapForm
             textFont.Dispose()
             textFont = New Font("ＭＳ ゴシック", 8.5!)
             'Icon
-            TextEffects.DrawTexture(g, GlobalData.TileRecords(0, unitNo), New Point(baseX, baseY + 5 + (lineHeight * line)))
+            TextEffects.DrawTexture(g, GlobalData.CommanderFaces(0, unitNo), New Point(baseX, baseY + 5 + (lineHeight * line)))
 
             'Name
             TextEffects.DrawText(g, "Name: " & commanders(unitNo).GetName(), textFont, Color.White, baseX + indent, baseY + (lineHeight * line))
@@ -1424,7 +1424,7 @@ Public Class WorldMapForm
                 If k Mod 5 = 0 Then iconRow += 1
                 iconCol += 1
 
-                TextEffects.DrawTexture(g, GlobalData.TileRecords(0, k), New Point(selector.GetWidgetRect(k + 7).X, selector.GetWidgetRect(k + 7).Y))
+                TextEffects.DrawTexture(g, GlobalData.CommanderFaces(0, k), New Point(selector.GetWidgetRect(k + 7).X, selector.GetWidgetRect(k + 7).Y))
                 TextEffects.FillRect(g, brush.Color, New Rectangle(selector.GetWidgetRect(k + 7).X, selector.GetWidgetRect(k + 7).Y, 64, 64))
             Next
         End If

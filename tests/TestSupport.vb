@@ -59,7 +59,7 @@ Friend Module TestSupport
 
     ''' <summary>Marks the effect sheet as loaded, so BattleState2.Initialize(2) does not read images/Effect.sgi.</summary>
     Friend Sub SkipEffectSheet()
-        If GlobalData.AllyRecords Is Nothing Then GlobalData.AllyRecords = New TextEffects.CachedTexture(0) {}
+        If GlobalData.Effect10Frames Is Nothing Then GlobalData.Effect10Frames = New TextEffects.CachedTexture(0) {}
     End Sub
 
     ''' <summary>No unit used yet by any of the three squads.</summary>

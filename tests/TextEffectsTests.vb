@@ -44,14 +44,14 @@ Public Class TextEffectsTests
     ''' <summary>A cached image is drawn by its key at the point asked; one left unused ages out.</summary>
     <Fact>
     Public Sub CacheIsDrawnByKeyWhereAskedAndUnusedEntriesAgeOut()
-        Dim t0 As Long = GlobalData.StartTicks + 100000
-        GlobalData.StartTicks = t0
+        Dim t0 As Long = GlobalData.FrameTicks + 100000
+        GlobalData.FrameTicks = t0
         TextEffects.CreateCache(New Rectangle(0, 0, 4, 4))
         TextEffects.StoreCachedImage("tex:old")
         Dim ic As Graphics = TextEffects.CreateCache(New Rectangle(0, 0, 10, 8))
         TextEffects.FillRect(ic, Color.Lime, New Rectangle(0, 0, 10, 8))
         TextEffects.StoreCachedImage("tex:used")
-        GlobalData.StartTicks = t0 + 350
+        GlobalData.FrameTicks = t0 + 350
         Dim bmp As New Bitmap(40, 40, Imaging.PixelFormat.Format32bppArgb)
         Using g As Graphics = Graphics.FromImage(bmp)
             TextEffects.DrawCached(g, "tex:used", New Point(20, 20))

@@ -37,7 +37,7 @@ Public Class TitleTests
     <Fact>
     Public Sub StartShowsTheTitleAndPlaysItsMusic()
         Assert.NotNull(Field(Of TextEffects.CachedTexture)(title, "s_os_MenuBase").Brush)
-        Assert.NotNull(GlobalData.StageRecords(GlobalData.StageRecords.Length - 1).Brush)
+        Assert.NotNull(GlobalData.UnitIcons(GlobalData.UnitIcons.Length - 1).Brush)
         Dim watch As Stopwatch = Stopwatch.StartNew()
         Do Until File.ReadAllText(log).Contains("play BGM_00") OrElse watch.Elapsed.TotalSeconds > 5
             Application.DoEvents()
