@@ -3,51 +3,51 @@ Imports System.Security.Cryptography
 
 Friend Module RecordCache
     '仮想INIファイル。すべて読み込んだ状態にする
-    Private cryptionData As New Hashtable
+    Private loadedFiles As New Hashtable
     'AES暗号化用オブジェクト
-    Private cry As RijndaelManaged = Nothing
+    Private aes As RijndaelManaged = Nothing
 
 	'仮想INIファイル読み込み
 	'「False」が返って来たら失敗。「True」で無事
 	Public Function LoadFile(ByVal fileName As String) As Boolean
-		If cryptionData.ContainsKey(fileName) = True Then Return False
+		If loadedFiles.ContainsKey(fileName) = True Then Return False
 		If IO.File.Exists(fileName) = False Then Return False
 
 		Dim targetVirtualIniData As Hashtable
-        Dim key As String = "None"		'セクション名
-        Dim innerKey As String = "None" '実際のキー名
+        Dim sectionName As String = "None"		'セクション名
+        Dim entryKey As String = "None" '実際のキー名
         Dim value As String = ""		'実際の値
 
 		'それぞれのハッシュを宣言
 		targetVirtualIniData = New Hashtable
         Dim sectionHash As New Hashtable
 
-		Dim rc As Boolean = False
+		Dim isNewSection As Boolean = False
 
 
 		'仮想INIファイルに追加
-		cryptionData.Add(fileName, targetVirtualIniData)
+		loadedFiles.Add(fileName, targetVirtualIniData)
 
-        Dim sgfkiki As Boolean
+        Dim isEncrypted As Boolean
         If Path.GetExtension(fileName).CompareTo(".sgf") = 0 _
         OrElse Path.GetExtension(fileName).CompareTo(".sgfx") = 0 Then
-            sgfkiki = True
-            Dim sgftxt As String = Path.GetFileNameWithoutExtension(fileName)
+            isEncrypted = True
+            Dim baseName As String = Path.GetFileNameWithoutExtension(fileName)
             If fileName.CompareTo(GameSettings.FileListPath) = 0 Then
-                Dim trypwstr6aa As String = ComputeFileHash(GameSettings.FileListPath)
-                If trypwstr6aa.CompareTo("8a5aec2fe8e24bc43a4ea781e827bb7be01ccb2f9adaf827a4e19449a382de247ed9fa9c0ca24477ef98643cd91ea457ce08244b1cfafd0d229762c924722e67") <> 0 Then
+                Dim fileListHash As String = ComputeFileHash(GameSettings.FileListPath)
+                If fileListHash.CompareTo("8a5aec2fe8e24bc43a4ea781e827bb7be01ccb2f9adaf827a4e19449a382de247ed9fa9c0ca24477ef98643cd91ea457ce08244b1cfafd0d229762c924722e67") <> 0 Then
                     Environment.Exit(0)
                 End If
-            ElseIf sgftxt.CompareTo(Path.GetFileNameWithoutExtension(GameSettings.SettingFilePath)) = 0 Then
-            ElseIf sgftxt.CompareTo(Path.GetFileNameWithoutExtension(GameSettings.RankingFilePath)) = 0 Then
+            ElseIf baseName.CompareTo(Path.GetFileNameWithoutExtension(GameSettings.SettingFilePath)) = 0 Then
+            ElseIf baseName.CompareTo(Path.GetFileNameWithoutExtension(GameSettings.RankingFilePath)) = 0 Then
             Else
-                If RecordCache.GetValue("SGF", sgftxt, "", GameSettings.FileListPath).CompareTo(ComputeFileHash(fileName)) <> 0 Then
-                    MessageBox.Show("Error:" & sgftxt)
+                If RecordCache.GetValue("SGF", baseName, "", GameSettings.FileListPath).CompareTo(ComputeFileHash(fileName)) <> 0 Then
+                    MessageBox.Show("Error:" & baseName)
                     Environment.Exit(0)
                 End If
             End If
         Else
-            sgfkiki = False
+            isEncrypted = False
         End If
 
 		'ファイルオープン
@@ -58,28 +58,28 @@ Friend Module RecordCache
 			While sr.Peek() >= 0			'ファイルが終わるまで繰り返し
 
                 'ファイル(.ini)から、1行読み込む
-                Dim dm As String = sr.ReadLine()
-                If sgfkiki = True Then
-                    dm = DecryptText(dm)
+                Dim line As String = sr.ReadLine()
+                If isEncrypted = True Then
+                    line = DecryptText(line)
                 End If
 
-                If dm.Length > 0 Then
-                    If dm.IndexOf("["c) = 0 AndAlso dm.IndexOf("]"c) > 1 Then
+                If line.Length > 0 Then
+                    If line.IndexOf("["c) = 0 AndAlso line.IndexOf("]"c) > 1 Then
 
 
-                        key = dm.Substring(1, dm.IndexOf("]"c) - 1)
+                        sectionName = line.Substring(1, line.IndexOf("]"c) - 1)
                         sectionHash = New Hashtable()
-                        If targetVirtualIniData.ContainsKey(key) = False Then
-                            rc = True
-                            targetVirtualIniData.Add(key, sectionHash)
+                        If targetVirtualIniData.ContainsKey(sectionName) = False Then
+                            isNewSection = True
+                            targetVirtualIniData.Add(sectionName, sectionHash)
                         Else
-                            rc = False
+                            isNewSection = False
                         End If
 
-                    ElseIf rc = True AndAlso dm.IndexOf("="c) > 0 Then
-                        innerKey = dm.Substring(0, dm.IndexOf("="c))
-                        value = dm.Substring(dm.IndexOf("="c) + 1, dm.Length - dm.IndexOf("="c) - 1)
-                        sectionHash.Add(innerKey, value)
+                    ElseIf isNewSection = True AndAlso line.IndexOf("="c) > 0 Then
+                        entryKey = line.Substring(0, line.IndexOf("="c))
+                        value = line.Substring(line.IndexOf("="c) + 1, line.Length - line.IndexOf("="c) - 1)
+                        sectionHash.Add(entryKey, value)
                     End If
                 End If
 
@@ -96,65 +96,65 @@ Friend Module RecordCache
 	End Function
 
 	'読み込み
-	Public Function GetValue(ByVal fileName As String, ByVal section As String, ByVal entry As String, ByVal retFileName As String) As String
-		If cryptionData.ContainsKey(retFileName) = False AndAlso LoadFile(retFileName) = False Then Return entry
+	Public Function GetValue(ByVal section As String, ByVal key As String, ByVal defaultValue As String, ByVal filePath As String) As String
+		If loadedFiles.ContainsKey(filePath) = False AndAlso LoadFile(filePath) = False Then Return defaultValue
 
-		Dim targetVirtualIniData As Hashtable = DirectCast(cryptionData(retFileName), Hashtable)
-		If targetVirtualIniData.ContainsKey(fileName) = False Then Return entry
+		Dim targetVirtualIniData As Hashtable = DirectCast(loadedFiles(filePath), Hashtable)
+		If targetVirtualIniData.ContainsKey(section) = False Then Return defaultValue
 
-		targetVirtualIniData = DirectCast(targetVirtualIniData(fileName), Hashtable)
-		If targetVirtualIniData.ContainsKey(section) = False Then Return entry
-		Return targetVirtualIniData(section).ToString
+		targetVirtualIniData = DirectCast(targetVirtualIniData(section), Hashtable)
+		If targetVirtualIniData.ContainsKey(key) = False Then Return defaultValue
+		Return targetVirtualIniData(key).ToString
 	End Function
 
 	'書き込み
-    Public Sub SetValue(ByVal fileName As String, ByVal section As String, ByVal entry As String, ByVal retFileName As String, ByVal sa As Boolean)
+    Public Sub SetValue(ByVal section As String, ByVal key As String, ByVal value As String, ByVal filePath As String, ByVal saveNow As Boolean)
         '保存の必要があるならTrue
-        Dim flg As Boolean = False
+        Dim needsSave As Boolean = False
         '仮想INIファイルがまだ読み込まれていない場合、読み込む
-        If cryptionData.ContainsKey(retFileName) = False AndAlso LoadFile(retFileName) = False Then
+        If loadedFiles.ContainsKey(filePath) = False AndAlso LoadFile(filePath) = False Then
             ' A file whose read failed part-way keeps the sections read before the failure.
-            If cryptionData.ContainsKey(retFileName) = False Then cryptionData.Add(retFileName, New Hashtable())
-            flg = True
+            If loadedFiles.ContainsKey(filePath) = False Then loadedFiles.Add(filePath, New Hashtable())
+            needsSave = True
         End If
 
         '対象ファイル(仮想INI)の取得
-        Dim targetVirtualIniData As Hashtable = DirectCast(cryptionData(retFileName), Hashtable)
+        Dim targetVirtualIniData As Hashtable = DirectCast(loadedFiles(filePath), Hashtable)
 
         '対象ファイルにセクションがなかったら追加
-        If targetVirtualIniData.ContainsKey(fileName) = False Then
-            targetVirtualIniData.Add(fileName, New Hashtable())
-            flg = True
+        If targetVirtualIniData.ContainsKey(section) = False Then
+            targetVirtualIniData.Add(section, New Hashtable())
+            needsSave = True
         End If
 
-        targetVirtualIniData = DirectCast(targetVirtualIniData(fileName), Hashtable)
+        targetVirtualIniData = DirectCast(targetVirtualIniData(section), Hashtable)
 
         'セクションの指定したエントリがなかったら追加
-        If targetVirtualIniData.ContainsKey(section) = False Then
-            targetVirtualIniData.Add(section, entry)
-            flg = True
-        ElseIf flg = True Then
-            targetVirtualIniData(section) = entry
-        ElseIf targetVirtualIniData(section).ToString.CompareTo(entry) <> 0 Then
-            flg = True
-            targetVirtualIniData(section) = entry
+        If targetVirtualIniData.ContainsKey(key) = False Then
+            targetVirtualIniData.Add(key, value)
+            needsSave = True
+        ElseIf needsSave = True Then
+            targetVirtualIniData(key) = value
+        ElseIf targetVirtualIniData(key).ToString.CompareTo(value) <> 0 Then
+            needsSave = True
+            targetVirtualIniData(key) = value
         End If
 
-        '保存が必要な状況かつsaがtrueの場合
-        If flg = True AndAlso sa = True Then
-            SaveEncryptedIni(retFileName)
+        '保存が必要な状況かつ saveNow が True の場合
+        If needsSave = True AndAlso saveNow = True Then
+            SaveEncryptedIni(filePath)
         End If
     End Sub
 
-    'オーバーロード
-    Public Sub SetAndSave(ByVal fileName As String, ByVal section As String, ByVal entry As String, ByVal retFileName As String)
-        SetValue(fileName, section, entry, retFileName, True)
+    'SetValue して保存
+    Public Sub SetAndSave(ByVal section As String, ByVal key As String, ByVal value As String, ByVal filePath As String)
+        SetValue(section, key, value, filePath, True)
     End Sub
 
     '仮想INIファイルを書き込む
-    Public Sub SaveIniFile(ByVal retFileName As String)
-        If cryptionData.ContainsKey(retFileName) = False AndAlso LoadFile(retFileName) = False Then
-            If cryptionData.ContainsKey(retFileName) = False Then cryptionData.Add(retFileName, New Hashtable())
+    Public Sub SaveIniFile(ByVal filePath As String)
+        If loadedFiles.ContainsKey(filePath) = False AndAlso LoadFile(filePath) = False Then
+            If loadedFiles.ContainsKey(filePath) = False Then loadedFiles.Add(filePath, New Hashtable())
         End If
 
         '書き込む情報
@@ -166,8 +166,8 @@ Friend Module RecordCache
                     Return
                 End Try
             End If
-            Dim sw As New StreamWriter(Path.Combine(GameSettings.IniFolder, Path.GetFileNameWithoutExtension(retFileName) & ".ini"), False, GameSettings.TextEncoding)
-            Dim targetVirtualIniData As Hashtable = DirectCast(cryptionData(retFileName), Hashtable)
+            Dim sw As New StreamWriter(Path.Combine(GameSettings.IniFolder, Path.GetFileNameWithoutExtension(filePath) & ".ini"), False, GameSettings.TextEncoding)
+            Dim targetVirtualIniData As Hashtable = DirectCast(loadedFiles(filePath), Hashtable)
 
 
             Dim d As DictionaryEntry
@@ -196,9 +196,9 @@ Friend Module RecordCache
     End Sub
 
     '仮想INIファイルを書き込む
-    Public Sub SaveEncryptedIni(ByVal retFileName As String)
-        If cryptionData.ContainsKey(retFileName) = False AndAlso LoadFile(retFileName) = False Then
-            If cryptionData.ContainsKey(retFileName) = False Then cryptionData.Add(retFileName, New Hashtable())
+    Public Sub SaveEncryptedIni(ByVal filePath As String)
+        If loadedFiles.ContainsKey(filePath) = False AndAlso LoadFile(filePath) = False Then
+            If loadedFiles.ContainsKey(filePath) = False Then loadedFiles.Add(filePath, New Hashtable())
         End If
 
         '書き込む情報
@@ -211,8 +211,8 @@ Friend Module RecordCache
                 End Try
             End If
 
-            Dim sw As New StreamWriter(retFileName, False, GameSettings.TextEncoding)
-            Dim targetVirtualIniData As Hashtable = DirectCast(cryptionData(retFileName), Hashtable)
+            Dim sw As New StreamWriter(filePath, False, GameSettings.TextEncoding)
+            Dim targetVirtualIniData As Hashtable = DirectCast(loadedFiles(filePath), Hashtable)
 
 
             Dim d As DictionaryEntry
@@ -244,20 +244,20 @@ Friend Module RecordCache
         Dim list As New ArrayList
         '書き込む情報
         Dim d As DictionaryEntry
-        For Each d In cryptionData
+        For Each d In loadedFiles
             If Path.GetExtension(d.Key.ToString).CompareTo(".sgf") = 0 AndAlso IO.File.Exists(d.Key.ToString) = False Then
                 SaveEncryptedIni(d.Key.ToString)
                 list.Add("SGF," & Path.GetFileNameWithoutExtension(d.Key.ToString) & "," & ComputeFileHash(d.Key.ToString) & "," & GameSettings.FileListPath)
             End If
         Next
 
-        Dim templist As String
+        Dim record As String
         If list.Count > 0 Then
-            For Each templist In list
-                Dim txt() As String = Split(templist, ",")
-                If txt(1).CompareTo(Path.GetFileNameWithoutExtension(GameSettings.SettingFilePath)) <> 0 _
-                AndAlso txt(1).CompareTo(Path.GetFileNameWithoutExtension(GameSettings.RankingFilePath)) <> 0 Then
-                    SetAndSave(txt(0), txt(1), txt(2), txt(3))
+            For Each record In list
+                Dim fields() As String = Split(record, ",")
+                If fields(1).CompareTo(Path.GetFileNameWithoutExtension(GameSettings.SettingFilePath)) <> 0 _
+                AndAlso fields(1).CompareTo(Path.GetFileNameWithoutExtension(GameSettings.RankingFilePath)) <> 0 Then
+                    SetAndSave(fields(0), fields(1), fields(2), fields(3))
                 End If
             Next
             SaveEncryptedIni(GameSettings.FileListPath)
@@ -271,11 +271,11 @@ Friend Module RecordCache
 	''' </summary>
 	''' <param name="cryptionPath"></param>
 	''' <returns></returns>
-	Public Function ComputeFileHash(ByVal cryptionPath As String) As String
-		If File.Exists(cryptionPath) = True Then
+	Public Function ComputeFileHash(ByVal filePath As String) As String
+		If File.Exists(filePath) = True Then
 			Dim checkSum As String
             Try
-                Dim fs As New FileStream(cryptionPath, FileMode.Open, FileAccess.Read)
+                Dim fs As New FileStream(filePath, FileMode.Open, FileAccess.Read)
                 Dim sha As New System.Security.Cryptography.SHA512Managed()
 
                 Dim bs As Byte() = sha.ComputeHash(fs)
@@ -299,10 +299,10 @@ Friend Module RecordCache
     ''' </summary>
     Public Function EncryptText(ByVal str As String) As String
         '気を利かせて自動生成
-        If cry Is Nothing Then InitCryption()
+        If aes Is Nothing Then InitAes()
 
         Dim strBytes As Byte() = System.Text.Encoding.UTF8.GetBytes(str)
-        Dim encrypt As ICryptoTransform = cry.CreateEncryptor()
+        Dim encrypt As ICryptoTransform = aes.CreateEncryptor()
 
         Dim encBytes As Byte() = encrypt.TransformFinalBlock(strBytes, 0, strBytes.Length)
         encrypt.Dispose()
@@ -318,11 +318,11 @@ Friend Module RecordCache
         Dim writeFolder As String = Path.GetDirectoryName(writeFilePath)
         If writeFolder <> "" AndAlso IO.Directory.Exists(writeFolder) = False Then Directory.CreateDirectory(writeFolder)
         '気を利かせて自動生成
-        If cry Is Nothing Then InitCryption()
+        If aes Is Nothing Then InitAes()
 
         Try
             Dim destFile As New FileStream(writeFilePath, FileMode.Create, FileAccess.Write)
-            Dim encrypt As ICryptoTransform = cry.CreateEncryptor(cry.Key, cry.IV)
+            Dim encrypt As ICryptoTransform = aes.CreateEncryptor(aes.Key, aes.IV)
             Dim cse As New CryptoStream(destFile, encrypt, CryptoStreamMode.Write)
 
             Dim readFile As New FileStream(readFilePath, FileMode.Open, FileAccess.Read)
@@ -358,11 +358,11 @@ Friend Module RecordCache
             Return New Bitmap(1, 1)
         End If
         '気を利かせて自動生成
-        If cry Is Nothing Then InitCryption()
+        If aes Is Nothing Then InitAes()
 
 		Try
 			Dim sourceFile As New FileStream(readFilePath, FileMode.Open, FileAccess.Read)
-			Dim decrypt As ICryptoTransform = cry.CreateDecryptor(cry.Key, cry.IV)
+			Dim decrypt As ICryptoTransform = aes.CreateDecryptor(aes.Key, aes.IV)
 			Dim cse As New CryptoStream(sourceFile, decrypt, CryptoStreamMode.Read)
 
             Dim newBitmap As Bitmap
@@ -392,10 +392,10 @@ Friend Module RecordCache
 	''' </summary>
 	Public Function DecryptText(ByVal str As String) As String
 		'気を利かせて自動生成
-        If cry Is Nothing Then InitCryption()
+        If aes Is Nothing Then InitAes()
 
         Dim strBytes As Byte() = System.Convert.FromBase64String(str)
-        Dim decrypt As ICryptoTransform = cry.CreateDecryptor()
+        Dim decrypt As ICryptoTransform = aes.CreateDecryptor()
         Dim decBytes As Byte()
         Try
             decBytes = decrypt.TransformFinalBlock(strBytes, 0, strBytes.Length)
@@ -409,13 +409,13 @@ Friend Module RecordCache
         Return System.Text.Encoding.UTF8.GetString(decBytes)
     End Function
 
-    '暗号化するためのIVとパスワード hashAlgorisumで強化
-    Private Sub InitCryption()
-        cry = New RijndaelManaged()
-        Dim saly As Byte() = System.Text.Encoding.UTF8.GetBytes("SALT_PLACEHOLDER")
-        Dim pas As New Security.Cryptography.Rfc2898DeriveBytes("PASSWORD_PLACEHOLDER", saly)
-        pas.IterationCount = 1000
-        cry.Key = pas.GetBytes(cry.KeySize \ 8)
-        cry.IV = pas.GetBytes(cry.BlockSize \ 8)
+    '暗号化するためのIVとパスワード Rfc2898DeriveBytesで強化
+    Private Sub InitAes()
+        aes = New RijndaelManaged()
+        Dim salt As Byte() = System.Text.Encoding.UTF8.GetBytes("SALT_PLACEHOLDER")
+        Dim keyDerivation As New Security.Cryptography.Rfc2898DeriveBytes("PASSWORD_PLACEHOLDER", salt)
+        keyDerivation.IterationCount = 1000
+        aes.Key = keyDerivation.GetBytes(aes.KeySize \ 8)
+        aes.IV = keyDerivation.GetBytes(aes.BlockSize \ 8)
 	End Sub
 End Module
