@@ -39,29 +39,28 @@ Partial Public Class ConfigDialog
         AddHandler RankingKeyCodeTextBox.Enter, AddressOf Me.TB_Enter
         AddHandler RankingKeyCodeTextBox.Leave, AddressOf Me.TB_Leave
 
-        ' AddressOf picks the TB_Next_KeyPress overload by delegate signature: KeyPress gets the
-        ' Enter-key version, and Leave gets the EventArgs version that resets the colour.
+        ' Leave on the track bars and check boxes only resets the colour (ClearHighlight).
         AddHandler FpsTrackBar.KeyPress, AddressOf TB_Next_KeyPress
         AddHandler FpsTrackBar.Enter, AddressOf Me.TB_Enter
-        AddHandler FpsTrackBar.Leave, AddressOf TB_Next_KeyPress
+        AddHandler FpsTrackBar.Leave, AddressOf ClearHighlight
         AddHandler BgmVolumeTrackBar.KeyPress, AddressOf TB_Next_KeyPress
         AddHandler BgmVolumeTrackBar.Enter, AddressOf Me.TB_Enter
-        AddHandler BgmVolumeTrackBar.Leave, AddressOf TB_Next_KeyPress
+        AddHandler BgmVolumeTrackBar.Leave, AddressOf ClearHighlight
         AddHandler SeVolumeTrackBar.KeyPress, AddressOf TB_Next_KeyPress
         AddHandler SeVolumeTrackBar.Enter, AddressOf Me.TB_Enter
-        AddHandler SeVolumeTrackBar.Leave, AddressOf TB_Next_KeyPress
+        AddHandler SeVolumeTrackBar.Leave, AddressOf ClearHighlight
         AddHandler NetConnectCheckBox.KeyPress, AddressOf TB_Next_KeyPress
         AddHandler NetConnectCheckBox.Enter, AddressOf Me.TB_Enter
-        AddHandler NetConnectCheckBox.Leave, AddressOf TB_Next_KeyPress
+        AddHandler NetConnectCheckBox.Leave, AddressOf ClearHighlight
         AddHandler ShowFpsCheckBox.KeyPress, AddressOf TB_Next_KeyPress
         AddHandler ShowFpsCheckBox.Enter, AddressOf Me.TB_Enter
-        AddHandler ShowFpsCheckBox.Leave, AddressOf TB_Next_KeyPress
+        AddHandler ShowFpsCheckBox.Leave, AddressOf ClearHighlight
         AddHandler FullWindowCheckBox.KeyPress, AddressOf TB_Next_KeyPress
         AddHandler FullWindowCheckBox.Enter, AddressOf Me.TB_Enter
-        AddHandler FullWindowCheckBox.Leave, AddressOf TB_Next_KeyPress
+        AddHandler FullWindowCheckBox.Leave, AddressOf ClearHighlight
         AddHandler ShowEventCheckBox.KeyPress, AddressOf TB_Next_KeyPress
         AddHandler ShowEventCheckBox.Enter, AddressOf Me.TB_Enter
-        AddHandler ShowEventCheckBox.Leave, AddressOf TB_Next_KeyPress
+        AddHandler ShowEventCheckBox.Leave, AddressOf ClearHighlight
 
         AddHandler XSpeed1TextBox.KeyPress, AddressOf TB_Next_KeyPress
         AddHandler XSpeed1TextBox.Enter, AddressOf Me.TB_Enter
@@ -129,7 +128,7 @@ Partial Public Class ConfigDialog
     ''' <param name="s">送信元オブジェクト</param>
     ''' <param name="e">送信元オブジェクトで発生した元となるイベントデータ</param>
     ''' <remarks></remarks>
-    Private Sub TB_Next_KeyPress(ByVal s As Object, ByVal e As System.EventArgs)
+    Private Sub ClearHighlight(ByVal s As Object, ByVal e As System.EventArgs)
 
         Dim ctrl As Control = DirectCast(s, Control)
 
@@ -142,7 +141,7 @@ Partial Public Class ConfigDialog
     ''' </summary>
     ''' <param name="s">送信元オブジェクト</param>
     ''' <param name="e">送信元オブジェクトで発生した元となるイベントデータ</param>
-    ''' <remarks>TB_Leave と TB_Next_KeyPress が元の色に戻します</remarks>
+    ''' <remarks>TB_Leave と ClearHighlight が元の色に戻します</remarks>
     Private Sub TB_Enter(ByVal s As Object, ByVal e As System.EventArgs)
 
         Dim ctrl As Control = DirectCast(s, Control)
@@ -160,9 +159,9 @@ Partial Public Class ConfigDialog
     ''' <summary>
     ''' コントロールの値を設定に保存し、OK で閉じる
     ''' </summary>
-    ''' <param name="closeDialog">決定の呼び出し形 TB_Enter(True) のための引数（値によらず閉じる）</param>
+    ''' <param name="closeDialog">決定の呼び出し形 CommitAndClose(True) のための引数（値によらず閉じる）</param>
     ''' <remarks></remarks>
-    Private Sub TB_Enter(ByVal closeDialog As Boolean)
+    Private Sub CommitAndClose(ByVal closeDialog As Boolean)
 
         ' テキストボックスの入力値を TB_Leave の規則で整える
         For Each tb As TextBox In New TextBox() {RankingNameTextBox, RankingKeyCodeTextBox, _
@@ -209,29 +208,29 @@ Partial Public Class ConfigDialog
     ''' <remarks></remarks>
     Private Sub TB_Leave(ByVal s As Object, ByVal e As System.EventArgs)
 
-        Dim chkWork As Integer
-        Dim nwParse As Boolean
-        Dim nwMax As Integer
+        Dim number As Integer
+        Dim isLengthRule As Boolean
+        Dim limit As Integer
         Dim ctrl As TextBox = DirectCast(s, TextBox)
-        Dim maxStr As String = CType(ctrl.Tag, String)
+        Dim tagText As String = CType(ctrl.Tag, String)
 
         ' The Tag selects the Leave rule: a numeric Tag such as "999" is an upper bound, and a
         ' non-numeric Tag such as "N123456789" only gives a maximum length, here 10 characters.
-        If Integer.TryParse(maxStr, nwMax) = False Then
-            nwParse = True
-            ' A TextBox wired to TB_Leave without a string Tag fails here, since maxStr is then
+        If Integer.TryParse(tagText, limit) = False Then
+            isLengthRule = True
+            ' A TextBox wired to TB_Leave without a string Tag fails here, since tagText is then
             ' Nothing.
-            nwMax = maxStr.Length
+            limit = tagText.Length
         Else
-            nwParse = False
+            isLengthRule = False
         End If
 
-        If nwParse Then
-            If nwMax > 0 Then
+        If isLengthRule Then
+            If limit > 0 Then
 
-                If ctrl.Text.Length > nwMax Then
+                If ctrl.Text.Length > limit Then
 
-                    ctrl.Text = ctrl.Text.Substring(0, nwMax)
+                    ctrl.Text = ctrl.Text.Substring(0, limit)
 
                 End If
 
@@ -240,28 +239,28 @@ Partial Public Class ConfigDialog
 
             ' Text that is not an integer, or is negative, becomes 0: "abc" and "-5" both leave
             ' "0".
-            If Integer.TryParse(ctrl.Text, chkWork) = False Then
-                chkWork = 0
+            If Integer.TryParse(ctrl.Text, number) = False Then
+                number = 0
 
-            ElseIf chkWork < 0 Then
-                chkWork = 0
+            ElseIf number < 0 Then
+                number = 0
 
             End If
 
             ' A Tag of "0000" parses as 0, so the bound is skipped and the value is zero-padded to
             ' the Tag's width: "7" becomes "0007".
             If ctrl.Tag.ToString.StartsWith("0") Then
-                ctrl.Text = chkWork.ToString.PadLeft(ctrl.Tag.ToString.Length, "0"c)
+                ctrl.Text = number.ToString.PadLeft(ctrl.Tag.ToString.Length, "0"c)
             Else
 
                 ' For the speed boxes, 1234 would be clamped to 999.
-                If chkWork > nwMax Then
+                If number > limit Then
 
-                    chkWork = nwMax
+                    number = limit
 
                 End If
 
-                ctrl.Text = chkWork.ToString
+                ctrl.Text = number.ToString
 
             End If
 
@@ -302,7 +301,7 @@ Partial Public Class ConfigDialog
     ''' <remarks></remarks>
     Private Function B_OK_Click(ByVal s As Object, ByVal e As System.EventArgs) As Integer Handles OkButton.Click
         '保存
-        TB_Enter(True)
+        CommitAndClose(True)
 
     End Function
 
@@ -362,29 +361,29 @@ Partial Public Class ConfigDialog
                         Exit Function
                 End Select
 
-                Dim pcInfoFg As Boolean = False
+                Dim rankingChanged As Boolean = False
                 ' Ten zeros, "/", a 14-digit yyyyMMddHHmmss stamp and "/", and every cleared entry
                 ' gets the same stamp.
-                Dim NeverScore As String = "0".PadLeft(10, "0"c) & "/" & Date.Now.ToString("yyyyMMddHHmmss") & "/"
+                Dim clearedEntry As String = "0".PadLeft(10, "0"c) & "/" & Date.Now.ToString("yyyyMMddHHmmss") & "/"
                 ' Scans sections "0" to "9" and keys "00" to "99", and only rewrites entries that
                 ' already exist.
-                For indx1 As Integer = 0 To 9
-                    For indx2 As Integer = 0 To 99
-                        Dim work As String = RecordCache.GetValue(indx1.ToString, indx2.ToString.PadLeft(2, "0"c), "", GameSettings.RankingFilePath)
-                        If work.Length > 0 Then
+                For sectionNo As Integer = 0 To 9
+                    For entryNo As Integer = 0 To 99
+                        Dim entry As String = RecordCache.GetValue(sectionNo.ToString, entryNo.ToString.PadLeft(2, "0"c), "", GameSettings.RankingFilePath)
+                        If entry.Length > 0 Then
                             ' The ☆ marker is carried into the cleared entry, and entries without
                             ' it get a full-width space instead.
-                            If work.IndexOf("☆") >= 0 Then
-                                RecordCache.SetValue(indx1.ToString, indx2.ToString.PadLeft(2, "0"c), NeverScore & "☆", GameSettings.RankingFilePath, False)
+                            If entry.IndexOf("☆") >= 0 Then
+                                RecordCache.SetValue(sectionNo.ToString, entryNo.ToString.PadLeft(2, "0"c), clearedEntry & "☆", GameSettings.RankingFilePath, False)
                             Else
-                                RecordCache.SetValue(indx1.ToString, indx2.ToString.PadLeft(2, "0"c), NeverScore & "　", GameSettings.RankingFilePath, False)
+                                RecordCache.SetValue(sectionNo.ToString, entryNo.ToString.PadLeft(2, "0"c), clearedEntry & "　", GameSettings.RankingFilePath, False)
                             End If
-                            pcInfoFg = True
+                            rankingChanged = True
                         End If
                     Next
                 Next
                 ' The file is written only when at least one entry was rewritten.
-                If pcInfoFg Then Call RecordCache.SaveEncryptedIni(GameSettings.RankingFilePath)
+                If rankingChanged Then Call RecordCache.SaveEncryptedIni(GameSettings.RankingFilePath)
             Case System.Windows.Forms.DialogResult.No
             Case Else
         End Select
