@@ -117,7 +117,7 @@ Partial Public Class BattleForm
             GlobalData.ActiveSession.WindowLocation = Me.Location
         End If
         _worldMap.LoadStageEntries()
-        _worldMap.RefreshDisplay()
+        _worldMap.BeginFadeIn()
 
         ' The world map is shown and raised above this form before it closes, so the switch does
         ' not expose other windows. The sleeps block the UI thread for 300 ms each.

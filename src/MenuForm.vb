@@ -4,19 +4,19 @@ Public Class MenuForm
     Private Const SEL_END As Integer = &H3
 
     Private nn_CurStgNo As Integer
-    Private nn_SystemFrameRate As Double
+    Private nn_StepIntervalMS As Double
     Private s_LastCountTicks As Integer
-    Private nn_SPSIntervalMS As Double
-    Private nn_FPSCount As Integer
-    Private nn_FPS As Integer
-    Private nn_SystemFrameCount As Integer
-    Private nn_SystemFrame As Integer
-    Private nn_BGMIndex As Integer
-    Private nn_BGM As Integer
+    Private nn_RedrawIntervalMS As Double
+    Private nn_StepCount As Integer
+    Private nn_StepsPerSecond As Integer
+    Private nn_RedrawCount As Integer
+    Private nn_RedrawsPerSecond As Integer
+    Private nn_SpeedIndex As Integer
+    Private nn_StepsPerSlot As Integer
 
-    Private obj_SystemFrameStopwatch As New Stopwatch
-    Private obj_FPSStopwatch As New Stopwatch
-    Private obj_SPSStopwatch As New Stopwatch
+    Private obj_StepStopwatch As New Stopwatch
+    Private obj_CounterStopwatch As New Stopwatch
+    Private obj_RedrawStopwatch As New Stopwatch
     Private b_Drawing As Boolean
     Private b_JustDrawing As Boolean
     Private b_LoadingNextArea As Boolean
@@ -24,32 +24,32 @@ Public Class MenuForm
     Private b_ShowHelpClick As Boolean
     Private b_ConfigClick As Boolean
     Private b_EndNowClick As Boolean
-    Private b_EndSystem As Boolean = False
+    Private b_QuitOnError As Boolean = False
 
     Private s_os_MenuBase As TextEffects.CachedTexture
 
-    Private nn_BattlerCS As Integer = 0
-    Private nn_AllyCS As Integer = 0
-    Private nn_BtlKubiInterval As Integer = 0
-    Private nn_BtlKubiFrame As Integer = 0
-    Private b_BtlKubiIncrease As Boolean = True
-    Private PNM_y() As Integer
+    Private nn_LeftUnitNo As Integer = 0
+    Private nn_RightUnitNo As Integer = 0
+    Private nn_AnimFrame As Integer = 0
+    Private nn_AnimTicks As Integer = 0
+    Private b_AnimForward As Boolean = True
+    Private nn_SpriteYStops() As Integer
 
-    Private gs_RI_ShadowEffect(,,) As TextEffects.CachedTexture
-    Private nn_RI_ShadowEffectChanging As Integer = 0
+    Private gs_TitleSprites(,,) As TextEffects.CachedTexture
+    Private nn_IdleGesture As Integer = 0
 
     Private Const SEL_HELP As Integer = &H1
 
-    Private nn_ButtonClicking As Integer = 0
+    Private nn_GestureCountdown As Integer = 0
     Private nn_IdleStartTicks As Long
-    Private nn_PNM_y_Goal As Integer
-    Private nn_PNM_y As Integer
+    Private nn_SpriteYGoal As Integer
+    Private nn_SpriteY As Integer
     Private obj_Select As BattleState2
     Private b_FadingFromBlack As Boolean
     Private b_FadingToBlack As Boolean
 
-    Private nn_FadeColor As Integer = 0
-    Private nn_SelectAnimation As Integer = 0
+    Private nn_FadeAlpha As Integer = 0
+    Private nn_BlinkAlpha As Integer = 0
     Private obj_WebBrowser As WebBrowser
     Sub New()
         Me.SetStyle(ControlStyles.UserPaint, True)
@@ -66,25 +66,25 @@ Public Class MenuForm
         ' 20 gives 50 ms.
         If Not (0 < GlobalData.ActiveSession.FrameRate AndAlso GlobalData.ActiveSession.FrameRate < 30) OrElse GlobalData.ActiveSession.FrameRate.ToString.Length = 0 Then
             GlobalData.ActiveSession.FrameRate = 30
-            nn_SPSIntervalMS = 1000 / 30
+            nn_RedrawIntervalMS = 1000 / 30
         Else
-            nn_SPSIntervalMS = 1000 / GlobalData.ActiveSession.FrameRate
+            nn_RedrawIntervalMS = 1000 / GlobalData.ActiveSession.FrameRate
         End If
     End Sub
 
-    Private Sub FormMenu_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
+    Private Sub MenuForm_Load(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Load
         Me.Location = GlobalData.ActiveSession.WindowLocation
         Me.Canvas.Visible = False
     End Sub
 
-    Private Sub FormMenu_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Shown
+    Private Sub MenuForm_Shown(ByVal sender As Object, ByVal e As EventArgs) Handles MyBase.Shown
         GlobalData.WindowedLayout.CaptureLayout(Me)
         GlobalData.WindowedLayout.ApplyLayout(Me, Me.BasePanel)
 
         AddHandler Me.Canvas.Paint, AddressOf Canvas_Paint
         AddHandler Me.Canvas.MouseUp, AddressOf Canvas_MouseUp
         AddHandler Me.Canvas.MouseMove, AddressOf Canvas_MouseMove
-        AddHandler Me.KeyUp, AddressOf FormMenu_KeyUp
+        AddHandler Me.KeyUp, AddressOf MenuForm_KeyUp
 
         ' Screen id: the canvas handlers act only on 1, and MouseMove needs it as an Integer.
         Canvas.Tag = 1
@@ -108,27 +108,27 @@ Public Class MenuForm
         InitializeMenu()
     End Sub
 
-    Private Sub FormMenu_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles MyBase.FormClosed
+    Private Sub MenuForm_FormClosed(ByVal sender As Object, ByVal e As FormClosedEventArgs) Handles MyBase.FormClosed
         CloseBrowser()
 
         AudioPlayer.CloseAllEffects()
         AudioPlayer.CloseAllMusic()
 
-        GlobalData.ActiveSession.SaveSettings(b_EndSystem, Me.Location)
+        GlobalData.ActiveSession.SaveSettings(b_QuitOnError, Me.Location)
 
         System.Threading.Thread.Sleep(1000)
     End Sub
 
-    Private Sub FormMenu_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles MyBase.FormClosing
+    Private Sub MenuForm_FormClosing(ByVal sender As Object, ByVal e As FormClosingEventArgs) Handles MyBase.FormClosing
 
     End Sub
 
-    Private Sub FormMenu_MouseMove(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub MenuForm_MouseMove(ByVal sender As Object, ByVal e As System.EventArgs)
         Me.Close()
 
     End Sub
 
-    Private Sub FormMenu_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
+    Private Sub MenuForm_KeyUp(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyEventArgs)
         If Not Me.b_FadingFromBlack Then
             If Not Me.b_FadingToBlack Then
                 Select Case e.KeyCode
@@ -139,7 +139,7 @@ Public Class MenuForm
         End If
     End Sub
 
-    Public Sub StartGame()
+    Public Sub RestartTitle()
         ' InitializeMenu restarts timing itself; the stopwatches are restarted again here after
         ' the timers are on.
         InitializeMenu()
@@ -155,10 +155,10 @@ Public Class MenuForm
         Me.SpsTimer.Enabled = True
         Me.FpsTimer.Enabled = True
 
-        Me.obj_SystemFrameStopwatch.Reset()
-        Me.obj_SystemFrameStopwatch.Start()
-        Me.obj_SPSStopwatch.Reset()
-        Me.obj_SPSStopwatch.Start()
+        Me.obj_StepStopwatch.Reset()
+        Me.obj_StepStopwatch.Start()
+        Me.obj_RedrawStopwatch.Reset()
+        Me.obj_RedrawStopwatch.Start()
 
         Me.nn_IdleStartTicks = 0
     End Sub
@@ -167,7 +167,7 @@ Public Class MenuForm
         If Not Me.Canvas.Visible Then
             Me.Canvas.Visible = True
         End If
-        Me.nn_FadeColor = 255
+        Me.nn_FadeAlpha = 255
         Me.b_FadingFromBlack = True
         Me.b_FadingToBlack = False
         RefreshCanvas()
@@ -177,7 +177,7 @@ Public Class MenuForm
         If Not Me.Canvas.Visible Then
             Me.Canvas.Visible = True
         End If
-        Me.nn_FadeColor = 0
+        Me.nn_FadeAlpha = 0
         Me.b_FadingFromBlack = False
         Me.b_FadingToBlack = True
         RefreshCanvas()
@@ -192,22 +192,22 @@ Public Class MenuForm
     End Sub
 
     Private Sub SpsTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles SpsTimer.Tick
-        ' Ticks do nothing until the frame stopwatch runs. InitFrameTiming sets nn_SystemFrameRate
+        ' Ticks do nothing until the frame stopwatch runs. InitFrameTiming sets nn_StepIntervalMS
         ' before starting it, so the division below never sees the initial zero.
-        If Not Me.obj_SystemFrameStopwatch.IsRunning Then Exit Sub
+        If Not Me.obj_StepStopwatch.IsRunning Then Exit Sub
         ' Once a second all 30 logic slots are cleared and the stopwatch restarts.
-        If Me.obj_SystemFrameStopwatch.ElapsedMilliseconds >= 1000 Then
+        If Me.obj_StepStopwatch.ElapsedMilliseconds >= 1000 Then
             For ii As Integer = 0 To GlobalData.ActiveSession.SteppedSlots.Length - 1
                 GlobalData.ActiveSession.SteppedSlots(ii) = False
             Next
-            Me.obj_SystemFrameStopwatch.Reset()
-            Me.obj_SystemFrameStopwatch.Start()
+            Me.obj_StepStopwatch.Reset()
+            Me.obj_StepStopwatch.Start()
         Else
 
             ' Slot of the current second on a 30-per-second grid, rounded by CInt to nearest with
             ' halves to even. 500 ms / 33.3 gives 15. From about 984 ms the result is 30, and this
             ' tick does nothing until the reset at 1000 ms.
-            Dim wnn_CurFrame As Integer = CInt(Me.obj_SystemFrameStopwatch.ElapsedMilliseconds / Me.nn_SystemFrameRate)
+            Dim wnn_CurFrame As Integer = CInt(Me.obj_StepStopwatch.ElapsedMilliseconds / Me.nn_StepIntervalMS)
 
             If wnn_CurFrame < 30 AndAlso Not GlobalData.ActiveSession.SteppedSlots(wnn_CurFrame) Then
                 Me.b_JustDrawing = True
@@ -240,66 +240,66 @@ Public Class MenuForm
                 ' Runs wnn_AddFrame + 1 steps, the current slot included.
                 For ii As Integer = 0 To wnn_AddFrame
 
-                    Me.nn_SelectAnimation = Me.obj_Select.GetAnimationValue()
+                    Me.nn_BlinkAlpha = Me.obj_Select.GetAnimationValue()
 
                     Me.obj_Select.CompactQueues()
                     Me.obj_Select.AdvanceFrame()
 
 
-                    ' Sprite bob: every 8 steps nn_BtlKubiInterval walks 0,1,2,1,0,1,2 and so on.
-                    ' It must stay in 0..2, the first bound of gs_RI_ShadowEffect.
-                    Me.nn_BtlKubiFrame += 1
-                    If Me.nn_BtlKubiFrame >= 8 Then
-                        Me.nn_BtlKubiFrame = 0
+                    ' Sprite bob: every 8 steps nn_AnimFrame walks 0,1,2,1,0,1,2 and so on.
+                    ' It must stay in 0..2, the first bound of gs_TitleSprites.
+                    Me.nn_AnimTicks += 1
+                    If Me.nn_AnimTicks >= 8 Then
+                        Me.nn_AnimTicks = 0
 
-                        If Me.b_BtlKubiIncrease Then
-                            Me.nn_BtlKubiInterval += 1
-                            If Me.nn_BtlKubiInterval > 2 Then
-                                Me.b_BtlKubiIncrease = False
-                                Me.nn_BtlKubiInterval = 1
+                        If Me.b_AnimForward Then
+                            Me.nn_AnimFrame += 1
+                            If Me.nn_AnimFrame > 2 Then
+                                Me.b_AnimForward = False
+                                Me.nn_AnimFrame = 1
                             End If
                         Else
-                            Me.nn_BtlKubiInterval -= 1
-                            If Me.nn_BtlKubiInterval < 0 Then
-                                Me.b_BtlKubiIncrease = True
-                                Me.nn_BtlKubiInterval = 1
+                            Me.nn_AnimFrame -= 1
+                            If Me.nn_AnimFrame < 0 Then
+                                Me.b_AnimForward = True
+                                Me.nn_AnimFrame = 1
                             End If
                         End If
                     End If
 
-                    ' Sprites slide 4 px per step toward nn_PNM_y_Goal and snap onto it. While a
+                    ' Sprites slide 4 px per step toward nn_SpriteYGoal and snap onto it. While a
                     ' gesture is still counting down, the counter drains first and the slide
                     ' waits.
-                    If Me.nn_PNM_y < Me.nn_PNM_y_Goal Then
-                        If Me.nn_ButtonClicking <= 0 Then
-                            Me.nn_PNM_y += 4
-                            If Me.nn_PNM_y >= Me.nn_PNM_y_Goal Then
-                                Me.nn_PNM_y = Me.nn_PNM_y_Goal
+                    If Me.nn_SpriteY < Me.nn_SpriteYGoal Then
+                        If Me.nn_GestureCountdown <= 0 Then
+                            Me.nn_SpriteY += 4
+                            If Me.nn_SpriteY >= Me.nn_SpriteYGoal Then
+                                Me.nn_SpriteY = Me.nn_SpriteYGoal
                             End If
                             Me.nn_IdleStartTicks = 0
                         Else
 
-                            Me.nn_ButtonClicking -= 1
+                            Me.nn_GestureCountdown -= 1
 
-                            If Me.nn_ButtonClicking <= 0 Then
-                                Me.nn_ButtonClicking = 0
-                                Me.nn_RI_ShadowEffectChanging = 0
+                            If Me.nn_GestureCountdown <= 0 Then
+                                Me.nn_GestureCountdown = 0
+                                Me.nn_IdleGesture = 0
                             End If
                         End If
-                    ElseIf Me.nn_PNM_y > Me.nn_PNM_y_Goal Then
-                        If Me.nn_ButtonClicking <= 0 Then
-                            Me.nn_PNM_y -= 4
-                            If Me.nn_PNM_y <= Me.nn_PNM_y_Goal Then
-                                Me.nn_PNM_y = Me.nn_PNM_y_Goal
+                    ElseIf Me.nn_SpriteY > Me.nn_SpriteYGoal Then
+                        If Me.nn_GestureCountdown <= 0 Then
+                            Me.nn_SpriteY -= 4
+                            If Me.nn_SpriteY <= Me.nn_SpriteYGoal Then
+                                Me.nn_SpriteY = Me.nn_SpriteYGoal
                             End If
                             Me.nn_IdleStartTicks = 0
                         Else
 
-                            Me.nn_ButtonClicking -= 1
+                            Me.nn_GestureCountdown -= 1
 
-                            If Me.nn_ButtonClicking <= 0 Then
-                                Me.nn_ButtonClicking = 0
-                                Me.nn_RI_ShadowEffectChanging = 0
+                            If Me.nn_GestureCountdown <= 0 Then
+                                Me.nn_GestureCountdown = 0
+                                Me.nn_IdleGesture = 0
                             End If
                         End If
                     Else
@@ -312,26 +312,26 @@ Public Class MenuForm
                             ElseIf Me.nn_IdleStartTicks > 0 Then
                                 ' A running gesture counts down its 32 steps before the idle time
                                 ' is checked again.
-                                If Me.nn_ButtonClicking > 0 Then
-                                    Me.nn_ButtonClicking -= 1
+                                If Me.nn_GestureCountdown > 0 Then
+                                    Me.nn_GestureCountdown -= 1
 
-                                    If Me.nn_ButtonClicking <= 0 Then
-                                        Me.nn_ButtonClicking = 0
-                                        Me.nn_RI_ShadowEffectChanging = 0
+                                    If Me.nn_GestureCountdown <= 0 Then
+                                        Me.nn_GestureCountdown = 0
+                                        Me.nn_IdleGesture = 0
                                     End If
                                 Else
                                     ' After 900 the idle cycle restarts. From 600 gesture 3 plays
                                     ' and from 300 gesture 2, each for 32 steps.
                                     If Me.nn_IdleStartTicks + 900 <= GlobalData.FrameTicks Then
                                         Me.nn_IdleStartTicks = 0
-                                        Me.nn_ButtonClicking = 0
-                                        Me.nn_RI_ShadowEffectChanging = 0
+                                        Me.nn_GestureCountdown = 0
+                                        Me.nn_IdleGesture = 0
                                     ElseIf Me.nn_IdleStartTicks + 600 <= GlobalData.FrameTicks Then
-                                        Me.nn_RI_ShadowEffectChanging = 3
-                                        Me.nn_ButtonClicking = 32
+                                        Me.nn_IdleGesture = 3
+                                        Me.nn_GestureCountdown = 32
                                     ElseIf Me.nn_IdleStartTicks + 300 <= GlobalData.FrameTicks Then
-                                        Me.nn_RI_ShadowEffectChanging = 2
-                                        Me.nn_ButtonClicking = 32
+                                        Me.nn_IdleGesture = 2
+                                        Me.nn_GestureCountdown = 32
                                     End If
                                 End If
                             End If
@@ -345,15 +345,15 @@ Public Class MenuForm
                     ' raises it the same way to 255. FadeIn sets b_FadingFromBlack, and FadeOut sets
                     ' b_FadingToBlack.
                     If Me.b_FadingFromBlack Then
-                        Me.nn_FadeColor -= 8
-                        If Me.nn_FadeColor < 0 Then
+                        Me.nn_FadeAlpha -= 8
+                        If Me.nn_FadeAlpha < 0 Then
                             Me.b_FadingFromBlack = False
-                            Me.nn_FadeColor = 0
+                            Me.nn_FadeAlpha = 0
                         End If
                     ElseIf Me.b_FadingToBlack Then
-                        Me.nn_FadeColor += 8
-                        If Me.nn_FadeColor > 255 Then
-                            Me.nn_FadeColor = 255
+                        Me.nn_FadeAlpha += 8
+                        If Me.nn_FadeAlpha > 255 Then
+                            Me.nn_FadeAlpha = 255
                             ' The screen stays black, and this is checked again each step until
                             ' AudioPlayer.GetPlayingCount() returns 0. Only then does the map screen open or
                             ' the form close.
@@ -366,7 +366,7 @@ Public Class MenuForm
                                 Try
                                     CloseBrowser()
 
-                                    ' Kept so StartGame can restore the window position.
+                                    ' Kept so RestartTitle can restore the window position.
                                     If Not GlobalData.ActiveSession.UseFullScreen Then
                                         GlobalData.ActiveSession.WindowLocation = Me.Location
                                     End If
@@ -375,8 +375,8 @@ Public Class MenuForm
                                     ' neither tick handler does anything while the menu is hidden.
                                     Me.SpsTimer.Enabled = False
                                     Me.FpsTimer.Enabled = False
-                                    Me.obj_SystemFrameStopwatch.Stop()
-                                    Me.obj_SPSStopwatch.Stop()
+                                    Me.obj_StepStopwatch.Stop()
+                                    Me.obj_RedrawStopwatch.Stop()
 
                                     wobj_FormMap = New WorldMapForm(Me, Me.nn_CurStgNo)
                                     wobj_FormMap.Show()
@@ -389,10 +389,10 @@ Public Class MenuForm
                                     Me.Enabled = True
                                     MessageBox.Show("ファイルが破損しています", "エラー：ステージファイル取得失敗", MessageBoxButtons.OK, MessageBoxIcon.Error)
                                     Me.FadeIn()
-                                    Me.obj_SystemFrameStopwatch.Reset()
-                                    Me.obj_SystemFrameStopwatch.Start()
-                                    Me.obj_SPSStopwatch.Reset()
-                                    Me.obj_SPSStopwatch.Start()
+                                    Me.obj_StepStopwatch.Reset()
+                                    Me.obj_StepStopwatch.Start()
+                                    Me.obj_RedrawStopwatch.Reset()
+                                    Me.obj_RedrawStopwatch.Start()
                                     Me.SpsTimer.Enabled = True
                                     Me.FpsTimer.Enabled = True
                                 End Try
@@ -409,7 +409,7 @@ Public Class MenuForm
                         End If
                     End If
 
-                    Me.nn_FPSCount += 1
+                    Me.nn_StepCount += 1
                     GlobalData.ActiveSession.SteppedSlots(wnn_CurFrame) = True
                 Next
             End If
@@ -419,20 +419,20 @@ Public Class MenuForm
     End Sub
 
     Private Sub FpsTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles FpsTimer.Tick
-        If Not Me.obj_SystemFrameStopwatch.IsRunning Then Exit Sub
+        If Not Me.obj_StepStopwatch.IsRunning Then Exit Sub
 
-        If Me.obj_SPSStopwatch.ElapsedMilliseconds >= 1000 Then
+        If Me.obj_RedrawStopwatch.ElapsedMilliseconds >= 1000 Then
             For ii As Integer = 0 To GlobalData.ActiveSession.DrawnSlots.Length - 1
                 GlobalData.ActiveSession.DrawnSlots(ii) = False
             Next
-            Me.obj_SPSStopwatch.Reset()
-            Me.obj_SPSStopwatch.Start()
+            Me.obj_RedrawStopwatch.Reset()
+            Me.obj_RedrawStopwatch.Start()
         End If
 
         ' Drawing slot on a grid of FrameRate slots per second. With FrameRate 20 each slot is 50
         ' ms, and 525 ms gives 10 (CInt rounds 10.5 to even). Missed drawing slots are not made
         ' up.
-        Dim wnn_CurFrame As Integer = CInt(Me.obj_SPSStopwatch.ElapsedMilliseconds / Me.nn_SPSIntervalMS)
+        Dim wnn_CurFrame As Integer = CInt(Me.obj_RedrawStopwatch.ElapsedMilliseconds / Me.nn_RedrawIntervalMS)
 
         ' DrawnSlots must hold FrameRate entries. InitFrameTiming sizes it, so any change to FrameRate
         ' needs InitFrameTiming after it.
@@ -445,8 +445,8 @@ Public Class MenuForm
 
             AudioPlayer.UpdateBgm()
 
-            ' Drawn frames feed the "フレームレート" figure; logic steps (nn_FPSCount) feed "システムレート".
-            Me.nn_SystemFrameCount += 1
+            ' Drawn frames feed the "フレームレート" figure; logic steps (nn_StepCount) feed "システムレート".
+            Me.nn_RedrawCount += 1
             GlobalData.ActiveSession.DrawnSlots(wnn_CurFrame) = True
         End If
     End Sub
@@ -454,21 +454,21 @@ Public Class MenuForm
     Private Sub SpsCheckTimer_Tick(ByVal sender As Object, ByVal e As EventArgs) Handles SpsCheckTimer.Tick
         ' A stopped FPS stopwatch, as InitFrameTiming leaves it, is restarted here with both
         ' counters zeroed. Until then the rate text is hidden.
-        If Not Me.obj_FPSStopwatch.IsRunning Then
-            Me.obj_FPSStopwatch.Start()
-            Me.nn_FPSCount = 0
-            Me.nn_SystemFrameCount = 0
+        If Not Me.obj_CounterStopwatch.IsRunning Then
+            Me.obj_CounterStopwatch.Start()
+            Me.nn_StepCount = 0
+            Me.nn_RedrawCount = 0
         End If
 
-        ' Every second the counts are published to nn_FPS and nn_SystemFrame and the window
+        ' Every second the counts are published to nn_StepsPerSecond and nn_RedrawsPerSecond and the window
         ' restarts.
-        If Me.obj_FPSStopwatch.ElapsedMilliseconds >= 1000 Then
-            Me.nn_FPS = Me.nn_FPSCount
-            Me.nn_FPSCount = 0
-            Me.nn_SystemFrame = Me.nn_SystemFrameCount
-            Me.nn_SystemFrameCount = 0
-            Me.obj_FPSStopwatch.Reset()
-            Me.obj_FPSStopwatch.Start()
+        If Me.obj_CounterStopwatch.ElapsedMilliseconds >= 1000 Then
+            Me.nn_StepsPerSecond = Me.nn_StepCount
+            Me.nn_StepCount = 0
+            Me.nn_RedrawsPerSecond = Me.nn_RedrawCount
+            Me.nn_RedrawCount = 0
+            Me.obj_CounterStopwatch.Reset()
+            Me.obj_CounterStopwatch.Start()
         End If
     End Sub
 
@@ -487,7 +487,7 @@ Public Class MenuForm
                     If Me.obj_Select.TestWidgetHit(SEL_START, e.Location) Then
                         Me.b_PlayNowClick = True
                         FadeOut()
-                        ' The form stays disabled through the fade until StartGame or the map
+                        ' The form stays disabled through the fade until RestartTitle or the map
                         ' error path enables it again.
                         Me.Enabled = False
                         Exit Sub
@@ -554,91 +554,91 @@ Public Class MenuForm
         ' SteppedSlots, so SpsTimer_Tick skips that slot's step. When the slot is already taken,
         ' nothing is painted.
         If Not Me.b_Drawing AndAlso Not Me.b_FadingFromBlack AndAlso Not Me.b_FadingToBlack Then
-            Dim wnn_CurFrame As Integer = CInt(Me.obj_SystemFrameStopwatch.ElapsedMilliseconds / Me.nn_SystemFrameRate)
+            Dim wnn_CurFrame As Integer = CInt(Me.obj_StepStopwatch.ElapsedMilliseconds / Me.nn_StepIntervalMS)
 
             If wnn_CurFrame < 30 AndAlso Not GlobalData.ActiveSession.SteppedSlots(wnn_CurFrame) Then
                 GlobalData.ActiveSession.SteppedSlots(wnn_CurFrame) = True
-                Me.nn_SystemFrameCount += 1
+                Me.nn_RedrawCount += 1
             Else
                 Exit Sub
             End If
         End If
 
-        Dim wgr_End As Graphics = e.Graphics
-        TextEffects.SetQualityHints(wgr_End)
+        Dim wgr_Canvas As Graphics = e.Graphics
+        TextEffects.SetQualityHints(wgr_Canvas)
 
         Dim wpnl_Canvas As PictureBox = CType(sender, PictureBox)
         Dim wnn_Tag As Integer = Integer.Parse(wpnl_Canvas.Tag.ToString)
 
         Select Case wnn_Tag
             Case 1
-                TextEffects.DrawTexture(wgr_End, Me.s_os_MenuBase, New Point(0, 0))
+                TextEffects.DrawTexture(wgr_Canvas, Me.s_os_MenuBase, New Point(0, 0))
 
-                If Me.SpsCheckTimer.Enabled AndAlso Me.obj_FPSStopwatch.IsRunning Then
+                If Me.SpsCheckTimer.Enabled AndAlso Me.obj_CounterStopwatch.IsRunning Then
                     Dim wobj_Font As New Font("ＭＳ ゴシック", 8.5, FontStyle.Bold)
-                    TextEffects.DrawOutlinedText(wgr_End, "フレームレート：" & StrConv(Me.nn_SystemFrame.ToString.PadLeft(3, " "c), VbStrConv.Wide, 0) & "　システムレート：" & StrConv(Me.nn_FPS.ToString.PadLeft(3, " "c), VbStrConv.Wide, 0), wobj_Font, Color.White, 0, 0)
+                    TextEffects.DrawOutlinedText(wgr_Canvas, "フレームレート：" & StrConv(Me.nn_RedrawsPerSecond.ToString.PadLeft(3, " "c), VbStrConv.Wide, 0) & "　システムレート：" & StrConv(Me.nn_StepsPerSecond.ToString.PadLeft(3, " "c), VbStrConv.Wide, 0), wobj_Font, Color.White, 0, 0)
                     wobj_Font.Dispose()
                 End If
 
-                Dim wnn_Space As Integer = 20
+                Dim wnn_Radius As Integer = 20
                 ' Panel behind the buttons: widget 0's rect widened by 20 px on each side, 242 px
                 ' tall.
                 Dim wrct_Filter As New Rectangle(Me.obj_Select.GetWidgetRect(0).X - 20, Me.obj_Select.GetWidgetRect(0).Y - 20, Me.obj_Select.GetWidgetRect(0).Width + 20 * 2, 121 * 2)
                 ' Three passes over it: 150-alpha black, then white, then white again inset 5 px
                 ' per side.
                 Dim wrct_a() As Rectangle = {wrct_Filter, wrct_Filter, New Rectangle(wrct_Filter.X + 5, wrct_Filter.Y + 5, wrct_Filter.Width - 5 * 2, wrct_Filter.Height - 5 * 2)}
-                Dim wnn_WidthArray() As Integer = {wnn_Space, wnn_Space, wnn_Space}
-                Dim wnn_MarginArray() As Integer = {0, 5, 1}
+                Dim wnn_RadiusArray() As Integer = {wnn_Radius, wnn_Radius, wnn_Radius}
+                Dim wnn_PenWidthArray() As Integer = {0, 5, 1}
                 Dim wclr_Array() As Color = {Color.FromArgb(150, 0, 0, 0), Color.White, Color.White}
-                TextEffects.DrawRoundRects(wgr_End, wrct_a, wnn_WidthArray, wnn_MarginArray, wclr_Array)
+                TextEffects.DrawRoundRects(wgr_Canvas, wrct_a, wnn_RadiusArray, wnn_PenWidthArray, wclr_Array)
 
 
-                ' A True from DrawWidget moves the sprites' goal to that button's row, PNM_y(index
+                ' A True from DrawWidget moves the sprites' goal to that button's row, nn_SpriteYStops(index
                 ' + 1). All four buttons are hidden while help or the dialog is open.
-                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso Me.obj_Select.DrawWidget(wgr_End, 0, "開　始") Then
+                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso Me.obj_Select.DrawWidget(wgr_Canvas, 0, "開　始") Then
                     If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick Then
-                        If Me.nn_PNM_y_Goal <> Me.PNM_y(1) Then
-                            Me.nn_PNM_y_Goal = Me.PNM_y(1)
+                        If Me.nn_SpriteYGoal <> Me.nn_SpriteYStops(1) Then
+                            Me.nn_SpriteYGoal = Me.nn_SpriteYStops(1)
                         End If
                     End If
                 End If
 
                 If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso GlobalData.ActiveSession.EnableNetConnect Then
-                    If Me.obj_Select.DrawWidget(wgr_End, 1, "説　明") Then
-                        If Me.nn_PNM_y_Goal <> Me.PNM_y(2) Then
-                            Me.nn_PNM_y_Goal = Me.PNM_y(2)
+                    If Me.obj_Select.DrawWidget(wgr_Canvas, 1, "説　明") Then
+                        If Me.nn_SpriteYGoal <> Me.nn_SpriteYStops(2) Then
+                            Me.nn_SpriteYGoal = Me.nn_SpriteYStops(2)
                         End If
                     End If
                 End If
 
-                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso Me.obj_Select.DrawWidget(wgr_End, 2, "設　定") Then
-                    If Me.nn_PNM_y_Goal <> Me.PNM_y(3) Then
-                        Me.nn_PNM_y_Goal = Me.PNM_y(3)
+                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso Me.obj_Select.DrawWidget(wgr_Canvas, 2, "設　定") Then
+                    If Me.nn_SpriteYGoal <> Me.nn_SpriteYStops(3) Then
+                        Me.nn_SpriteYGoal = Me.nn_SpriteYStops(3)
                     End If
                 End If
 
-                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso Me.obj_Select.DrawWidget(wgr_End, 3, "終　了") Then
-                    If Me.nn_PNM_y_Goal <> Me.PNM_y(4) Then
-                        Me.nn_PNM_y_Goal = Me.PNM_y(4)
+                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso Me.obj_Select.DrawWidget(wgr_Canvas, 3, "終　了") Then
+                    If Me.nn_SpriteYGoal <> Me.nn_SpriteYStops(4) Then
+                        Me.nn_SpriteYGoal = Me.nn_SpriteYStops(4)
                     End If
                 End If
 
                 If Me.b_ShowHelpClick Then
-                    Me.obj_Select.DrawWidget(wgr_End, 4, "戻　る")
+                    Me.obj_Select.DrawWidget(wgr_Canvas, 4, "戻　る")
                 End If
 
-                ' Pose is the second index of gs_RI_ShadowEffect. Only rows 1..4 are built, so it
+                ' Pose is the second index of gs_TitleSprites. Only rows 1..4 are built, so it
                 ' never takes 0.
                 If GlobalData.ActiveSession.UsedUnitNumbers.Length > 0 Then
 
 
-                    Dim wnn_MoveArm As Integer
+                    Dim wnn_LiftY As Integer
                     Dim wnn_Pose As Integer
 
-                    ' Gesture 3 steps through poses 4, 1, 2, then 3 as nn_ButtonClicking falls
+                    ' Gesture 3 steps through poses 4, 1, 2, then 3 as nn_GestureCountdown falls
                     ' from 32.
-                    If Me.nn_RI_ShadowEffectChanging = 3 Then
-                        Select Case Me.nn_ButtonClicking
+                    If Me.nn_IdleGesture = 3 Then
+                        Select Case Me.nn_GestureCountdown
                             Case 28 To 32
                                 wnn_Pose = 4
                             Case 23 To 27
@@ -649,83 +649,83 @@ Public Class MenuForm
                                 wnn_Pose = 3
                         End Select
 
-                        wnn_MoveArm = 0
+                        wnn_LiftY = 0
                     Else
                         ' Gesture 2 lifts the sprites by up to 48 px over counts 32..25, then puts
                         ' them back.
-                        If Me.nn_RI_ShadowEffectChanging = 2 Then
-                            Select Case Me.nn_ButtonClicking
+                        If Me.nn_IdleGesture = 2 Then
+                            Select Case Me.nn_GestureCountdown
                                 Case 32
-                                    wnn_MoveArm = -20
+                                    wnn_LiftY = -20
                                 Case 31
-                                    wnn_MoveArm = -30
+                                    wnn_LiftY = -30
                                 Case 30
-                                    wnn_MoveArm = -35
+                                    wnn_LiftY = -35
                                 Case 29
-                                    wnn_MoveArm = -37
+                                    wnn_LiftY = -37
                                 Case 28
-                                    wnn_MoveArm = -48
+                                    wnn_LiftY = -48
                                 Case 27
-                                    wnn_MoveArm = -48
+                                    wnn_LiftY = -48
                                 Case 26
-                                    wnn_MoveArm = -32
+                                    wnn_LiftY = -32
                                 Case 25
-                                    wnn_MoveArm = -16
+                                    wnn_LiftY = -16
                                 Case Else
-                                    wnn_MoveArm = 0
+                                    wnn_LiftY = 0
                             End Select
                         Else
-                            wnn_MoveArm = 0
+                            wnn_LiftY = 0
                         End If
 
                         ' Otherwise pose 1 while rising and pose 3 while falling or at rest.
-                        If Me.nn_PNM_y <= Me.nn_PNM_y_Goal Then
+                        If Me.nn_SpriteY <= Me.nn_SpriteYGoal Then
                             wnn_Pose = 3
-                        ElseIf Me.nn_PNM_y > Me.nn_PNM_y_Goal Then
+                        ElseIf Me.nn_SpriteY > Me.nn_SpriteYGoal Then
                             wnn_Pose = 1
                         End If
                     End If
 
-                    TextEffects.DrawTexture(wgr_End, Me.gs_RI_ShadowEffect(Me.nn_BtlKubiInterval, wnn_Pose, 0), New Point(130, Me.nn_PNM_y + wnn_MoveArm))
+                    TextEffects.DrawTexture(wgr_Canvas, Me.gs_TitleSprites(Me.nn_AnimFrame, wnn_Pose, 0), New Point(130, Me.nn_SpriteY + wnn_LiftY))
                     ' The second sprite sits 290 px from the right edge, at 510 on the 800 px
                     ' canvas.
-                    TextEffects.DrawTexture(wgr_End, Me.gs_RI_ShadowEffect(Me.nn_BtlKubiInterval, wnn_Pose, 1), New Point(Me.Canvas.Width - 290, Me.nn_PNM_y + wnn_MoveArm))
+                    TextEffects.DrawTexture(wgr_Canvas, Me.gs_TitleSprites(Me.nn_AnimFrame, wnn_Pose, 1), New Point(Me.Canvas.Width - 290, Me.nn_SpriteY + wnn_LiftY))
                 End If
 
 
                 Dim wobj_Font2 As New Font("ＭＳ ゴシック", 8.5, FontStyle.Bold)
-                TextEffects.DrawOutlinedText(wgr_End, "Version：" & StrConv(GameSettings.VersionText, VbStrConv.Wide, 0), wobj_Font2, Color.White, 680, 588)
+                TextEffects.DrawOutlinedText(wgr_Canvas, "Version：" & StrConv(GameSettings.VersionText, VbStrConv.Wide, 0), wobj_Font2, Color.White, 680, 588)
 
                 Dim wnn_X As Integer = 20
                 Dim wnn_Y As Integer = 440 - 5
                 Dim wnn_Height As Integer = 15
                 Dim wnn_Lines As Integer = 0
-                TextEffects.DrawOutlinedText(wgr_End, "制作：サンプル工房 (http://studio.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                TextEffects.DrawOutlinedText(wgr_Canvas, "制作：サンプル工房 (http://studio.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
                 wnn_Lines += 1
-                TextEffects.DrawOutlinedText(wgr_End, "　　　協力者Ｂ", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                TextEffects.DrawOutlinedText(wgr_Canvas, "　　　協力者Ｂ", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
                 wnn_Lines += 2
-                TextEffects.DrawOutlinedText(wgr_End, "素材提供", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                TextEffects.DrawOutlinedText(wgr_Canvas, "素材提供", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
                 wnn_Lines += 1
-                TextEffects.DrawOutlinedText(wgr_End, "素材サイトＡ (http://assets-a.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                TextEffects.DrawOutlinedText(wgr_Canvas, "素材サイトＡ (http://assets-a.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
                 wnn_Lines += 1
-                TextEffects.DrawOutlinedText(wgr_End, "素材サイトＢ (http://assets-b.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                TextEffects.DrawOutlinedText(wgr_Canvas, "素材サイトＢ (http://assets-b.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
                 wnn_Lines += 1
-                TextEffects.DrawOutlinedText(wgr_End, "素材サイトＣ (http://assets-c.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                TextEffects.DrawOutlinedText(wgr_Canvas, "素材サイトＣ (http://assets-c.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
                 wnn_Lines += 1
-                TextEffects.DrawOutlinedText(wgr_End, "素材サイトＤ (http://assets-d.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                TextEffects.DrawOutlinedText(wgr_Canvas, "素材サイトＤ (http://assets-d.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
                 wnn_Lines += 1
-                TextEffects.DrawOutlinedText(wgr_End, "素材サイトＥ (http://assets-e.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                TextEffects.DrawOutlinedText(wgr_Canvas, "素材サイトＥ (http://assets-e.example/)", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
                 wnn_Lines += 1
-                TextEffects.DrawOutlinedText(wgr_End, "ニュースレ・ディフェンス！は各素材サイト様の素材を使用し作成しております。同梱されているデータの２次使用を禁止致します。", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
+                TextEffects.DrawOutlinedText(wgr_Canvas, "ニュースレ・ディフェンス！は各素材サイト様の素材を使用し作成しております。同梱されているデータの２次使用を禁止致します。", wobj_Font2, Color.White, wnn_X, wnn_Y + wnn_Height * wnn_Lines)
                 wobj_Font2.Dispose()
 
-                Me.obj_Select.DrawUnitEffects(wgr_End, 1)
+                Me.obj_Select.DrawUnitEffects(wgr_Canvas, 1)
 
                 ' The fade overlay is drawn last so it also covers the sprites and text.
                 If Me.b_FadingFromBlack OrElse Me.b_FadingToBlack Then
-                    Dim wClearColor As Color = Color.FromArgb(Me.nn_FadeColor, 0, 0, 0)
+                    Dim wClearColor As Color = Color.FromArgb(Me.nn_FadeAlpha, 0, 0, 0)
                     Dim rct_All As New Rectangle(0, 0, wpnl_Canvas.Width, wpnl_Canvas.Height)
-                    TextEffects.FillRect(wgr_End, wClearColor, rct_All)
+                    TextEffects.FillRect(wgr_Canvas, wClearColor, rct_All)
                 End If
         End Select
     End Sub
@@ -774,9 +774,9 @@ Public Class MenuForm
     End Sub
 
     Public Sub QuitGame()
-        ' b_EndSystem is passed to SaveSettings on close. Close does not end the caller, so code
+        ' b_QuitOnError is passed to SaveSettings on close. Close does not end the caller, so code
         ' after a QuitGame call still runs.
-        Me.b_EndSystem = True
+        Me.b_QuitOnError = True
         Me.Close()
     End Sub
 
@@ -799,7 +799,7 @@ Public Class MenuForm
         Me.b_ConfigClick = False
         Me.b_EndNowClick = False
 
-        ' Assets load only while s_os_MenuBase has no Brush. Later calls, such as from StartGame,
+        ' Assets load only while s_os_MenuBase has no Brush. Later calls, such as from RestartTitle,
         ' only repick sprites, redo the layout and restart music.
         If Me.s_os_MenuBase.Brush Is Nothing Then
             Dim ImgBase As New Bitmap(1, 1)
@@ -813,25 +813,25 @@ Public Class MenuForm
                 QuitGame()
             End Try
 
-            Dim wnn_Count As Integer
+            Dim wnn_LastUnit As Integer
             ' Ends on the last unit index with a non-empty IMGAI, stopping at the first gap. The
             ' result is -1 when entry 0 is empty.
-            For wnn_Count = 0 To 99
-                If RecordCache.GetValue(wnn_Count.ToString, "IMGAI", "", GameSettings.UnitFilePath).Length = 0 Then
-                    wnn_Count -= 1
+            For wnn_LastUnit = 0 To 99
+                If RecordCache.GetValue(wnn_LastUnit.ToString, "IMGAI", "", GameSettings.UnitFilePath).Length = 0 Then
+                    wnn_LastUnit -= 1
                     Exit For
                 End If
             Next
 
-            If wnn_Count < 0 Then
+            If wnn_LastUnit < 0 Then
                 QuitGame()
             End If
 
             ' Three columns and five rows per unit; row 0 is never built.
-            GlobalData.UnitSprites = New TextEffects.CachedTexture(2, 4, wnn_Count) {}
-            GlobalData.UnitPortraits = New TextEffects.CachedTexture(2, 4, wnn_Count) {}
-            GlobalData.UnitIcons = New TextEffects.CachedTexture(wnn_Count) {}
-            Me.gs_RI_ShadowEffect = New TextEffects.CachedTexture(2, 4, 1) {}
+            GlobalData.UnitSprites = New TextEffects.CachedTexture(2, 4, wnn_LastUnit) {}
+            GlobalData.UnitPortraits = New TextEffects.CachedTexture(2, 4, wnn_LastUnit) {}
+            GlobalData.UnitIcons = New TextEffects.CachedTexture(wnn_LastUnit) {}
+            Me.gs_TitleSprites = New TextEffects.CachedTexture(2, 4, 1) {}
 
             Dim ImgFileName As String = "Dummy.sgi"
             For ii As Integer = 0 To GlobalData.UnitSprites.GetLength(2) - 1
@@ -845,10 +845,10 @@ Public Class MenuForm
                 End If
 
                 ' Cell size defaults to 32x48 and the origin to 0,0. A malformed value quits.
-                Dim wstr_ImgP() As String = Split(RecordCache.GetValue(ii.ToString, "IMGSize", "32,48", GameSettings.UnitFilePath), ",")
+                Dim wstr_ImgSize() As String = Split(RecordCache.GetValue(ii.ToString, "IMGSize", "32,48", GameSettings.UnitFilePath), ",")
                 Dim size_os_ImgBase_1 As Size
-                If wstr_ImgP.Length = 2 Then
-                    If Integer.TryParse(wstr_ImgP(0), size_os_ImgBase_1.Width) AndAlso Integer.TryParse(wstr_ImgP(1), size_os_ImgBase_1.Height) Then
+                If wstr_ImgSize.Length = 2 Then
+                    If Integer.TryParse(wstr_ImgSize(0), size_os_ImgBase_1.Width) AndAlso Integer.TryParse(wstr_ImgSize(1), size_os_ImgBase_1.Height) Then
                     Else
                         QuitGame()
                     End If
@@ -935,8 +935,8 @@ Public Class MenuForm
         If GlobalData.ActiveSession.UsedUnitNumbers.Length > 0 Then
 
             ' Two random units, possibly the same one. Each value must be a loaded unit index.
-            Me.nn_BattlerCS = GlobalData.ActiveSession.UsedUnitNumbers(Me.obj_Select.Random.Next(GlobalData.ActiveSession.UsedUnitNumbers.Length))
-            Me.nn_AllyCS = GlobalData.ActiveSession.UsedUnitNumbers(Me.obj_Select.Random.Next(GlobalData.ActiveSession.UsedUnitNumbers.Length))
+            Me.nn_LeftUnitNo = GlobalData.ActiveSession.UsedUnitNumbers(Me.obj_Select.Random.Next(GlobalData.ActiveSession.UsedUnitNumbers.Length))
+            Me.nn_RightUnitNo = GlobalData.ActiveSession.UsedUnitNumbers(Me.obj_Select.Random.Next(GlobalData.ActiveSession.UsedUnitNumbers.Length))
 
             ' Starts at y 1, matching the rows built above.
             For y As Integer = 1 To GlobalData.UnitSprites.GetLength(1) - 1
@@ -945,14 +945,14 @@ Public Class MenuForm
                     Dim wB As New Bitmap(32, 48, Imaging.PixelFormat.Format32bppArgb)
                     Dim gr_ImgBase_1 As Graphics = Graphics.FromImage(wB)
                     TextEffects.SetQualityHints(gr_ImgBase_1)
-                    TextEffects.DrawTexture(gr_ImgBase_1, GlobalData.UnitSprites(x, y, Me.nn_BattlerCS), New Point(0, 0))
-                    Me.gs_RI_ShadowEffect(x, y, 0).BuildTexture(TextEffects.CropBitmapWithShadow(wB, New Rectangle(0, 0, wB.Width, wB.Height), 5))
+                    TextEffects.DrawTexture(gr_ImgBase_1, GlobalData.UnitSprites(x, y, Me.nn_LeftUnitNo), New Point(0, 0))
+                    Me.gs_TitleSprites(x, y, 0).BuildTexture(TextEffects.CropBitmapWithShadow(wB, New Rectangle(0, 0, wB.Width, wB.Height), 5))
 
                     ' The bitmap is cleared before the second unit is drawn, so the two sprites do
                     ' not overlap.
                     TextEffects.ClearBitmap(wB, Color.FromArgb(0, 0, 0, 0))
-                    TextEffects.DrawTexture(gr_ImgBase_1, GlobalData.UnitSprites(x, y, Me.nn_AllyCS), New Point(0, 0))
-                    Me.gs_RI_ShadowEffect(x, y, 1).BuildTexture(TextEffects.CropBitmapWithShadow(wB, New Rectangle(0, 0, wB.Width, wB.Height), 5))
+                    TextEffects.DrawTexture(gr_ImgBase_1, GlobalData.UnitSprites(x, y, Me.nn_RightUnitNo), New Point(0, 0))
+                    Me.gs_TitleSprites(x, y, 1).BuildTexture(TextEffects.CropBitmapWithShadow(wB, New Rectangle(0, 0, wB.Width, wB.Height), 5))
                     gr_ImgBase_1.Dispose()
                     wB.Dispose()
                 Next
@@ -962,13 +962,13 @@ Public Class MenuForm
 
         End If
 
-        Me.nn_BtlKubiInterval = 0
-        Me.nn_BtlKubiFrame = 0
-        Me.nn_RI_ShadowEffectChanging = 0
-        ' PNM_y(0) is the rest height, and PNM_y(1..4) hold one height per button.
-        ReDim Me.PNM_y(5 - 1)
+        Me.nn_AnimFrame = 0
+        Me.nn_AnimTicks = 0
+        Me.nn_IdleGesture = 0
+        ' nn_SpriteYStops(0) is the rest height, and nn_SpriteYStops(1..4) hold one height per button.
+        ReDim Me.nn_SpriteYStops(5 - 1)
 
-        For ii As Integer = 0 To Me.PNM_y.Length - 1
+        For ii As Integer = 0 To Me.nn_SpriteYStops.Length - 1
             Dim wnn_TempNum As Integer = 10
 
             If ii = 0 Then
@@ -978,15 +978,15 @@ Public Class MenuForm
             End If
 
             ' Depends on obj_Select.Initialize having run. With widget 0 at y 300 and widget 1 at
-            ' 340, PNM_y is 230, 170, 210, 250, 290, so the rest spot is 2.5 gaps down.
-            Me.PNM_y(ii) = Me.obj_Select.GetWidgetRect(0).Y - 170 + (Me.obj_Select.GetWidgetRect(1).Y - Me.obj_Select.GetWidgetRect(0).Y) * wnn_TempNum \ 10
+            ' 340, nn_SpriteYStops is 230, 170, 210, 250, 290, so the rest spot is 2.5 gaps down.
+            Me.nn_SpriteYStops(ii) = Me.obj_Select.GetWidgetRect(0).Y - 170 + (Me.obj_Select.GetWidgetRect(1).Y - Me.obj_Select.GetWidgetRect(0).Y) * wnn_TempNum \ 10
         Next
 
-        Me.nn_PNM_y = Me.PNM_y(0)
-        Me.nn_PNM_y_Goal = Me.PNM_y(0)
+        Me.nn_SpriteY = Me.nn_SpriteYStops(0)
+        Me.nn_SpriteYGoal = Me.nn_SpriteYStops(0)
         Me.nn_IdleStartTicks = 0
 
-        Me.nn_ButtonClicking = -1
+        Me.nn_GestureCountdown = -1
 
         AudioPlayer.CloseAllMusic()
 
@@ -1019,33 +1019,33 @@ Public Class MenuForm
     End Sub
 
 
-    Private Sub InitFrameTiming(ByVal bln_RandomBattleBG As Boolean)
-        Dim wnn_RandomBattleBGRET As Integer
+    Private Sub InitFrameTiming(ByVal bln_NextSpeed As Boolean)
+        Dim wnn_Tries As Integer
 
         ' Tries at most five GameSpeeds positions, wrapping to 0, for a positive entry, and falls
-        ' back to nn_BGM = 1. Both calls in this class pass False.
-        If bln_RandomBattleBG Then
+        ' back to nn_StepsPerSlot = 1. Both calls in this class pass False.
+        If bln_NextSpeed Then
 
-            wnn_RandomBattleBGRET = 5
+            wnn_Tries = 5
 
-            Do While wnn_RandomBattleBGRET > 0
-                Me.nn_BGMIndex += 1
-                If Me.nn_BGMIndex >= GlobalData.ActiveSession.GameSpeeds.Length Then Me.nn_BGMIndex = 0
+            Do While wnn_Tries > 0
+                Me.nn_SpeedIndex += 1
+                If Me.nn_SpeedIndex >= GlobalData.ActiveSession.GameSpeeds.Length Then Me.nn_SpeedIndex = 0
 
-                If GlobalData.ActiveSession.GameSpeeds(Me.nn_BGMIndex) > 0 Then
+                If GlobalData.ActiveSession.GameSpeeds(Me.nn_SpeedIndex) > 0 Then
                     Exit Do
                 End If
-                wnn_RandomBattleBGRET -= 1
+                wnn_Tries -= 1
             Loop
 
-            If wnn_RandomBattleBGRET = 0 Then
-                Me.nn_BGM = 1
+            If wnn_Tries = 0 Then
+                Me.nn_StepsPerSlot = 1
             Else
-                Me.nn_BGM = GlobalData.ActiveSession.GameSpeeds(Me.nn_BGMIndex)
+                Me.nn_StepsPerSlot = GlobalData.ActiveSession.GameSpeeds(Me.nn_SpeedIndex)
             End If
         Else
-            Me.nn_BGMIndex = 0
-            Me.nn_BGM = 1
+            Me.nn_SpeedIndex = 0
+            Me.nn_StepsPerSlot = 1
         End If
 
         ReDim GlobalData.ActiveSession.SteppedSlots(30 - 1)
@@ -1054,20 +1054,20 @@ Public Class MenuForm
         Next
 
         ' 30 logic slots of 33.3 ms each per second, independent of FrameRate.
-        Me.nn_SystemFrameRate = 1000 / 30
+        Me.nn_StepIntervalMS = 1000 / 30
 
         ' Expects FrameRate of at least 1; only the constructor clamps it.
         ReDim GlobalData.ActiveSession.DrawnSlots(GlobalData.ActiveSession.FrameRate - 1)
         For ii As Integer = 0 To GlobalData.ActiveSession.DrawnSlots.Length - 1
             GlobalData.ActiveSession.DrawnSlots(ii) = False
         Next
-        Me.nn_SPSIntervalMS = 1000 / GlobalData.ActiveSession.FrameRate
+        Me.nn_RedrawIntervalMS = 1000 / GlobalData.ActiveSession.FrameRate
 
-        Me.obj_SystemFrameStopwatch.Reset()
-        Me.obj_SystemFrameStopwatch.Start()
-        Me.obj_SPSStopwatch.Reset()
-        Me.obj_SPSStopwatch.Start()
+        Me.obj_StepStopwatch.Reset()
+        Me.obj_StepStopwatch.Start()
+        Me.obj_RedrawStopwatch.Reset()
+        Me.obj_RedrawStopwatch.Start()
         ' Stopped, not reset; SpsCheckTimer_Tick restarts it and zeros the counters.
-        Me.obj_FPSStopwatch.Stop()
+        Me.obj_CounterStopwatch.Stop()
     End Sub
 End Class

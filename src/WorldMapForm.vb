@@ -53,7 +53,7 @@ Public Class WorldMapForm
     Private rankingBrowser As WebBrowser       'ブラウザ
 #End Region
 
-    Private Sub init_World_Map()
+    Private Sub InitializeWorldMap()
         fadingFromBlack = False
         fadingToBlack = False
         fadingToBattle = False
@@ -309,7 +309,7 @@ Public Class WorldMapForm
 
         InitFrameTiming()
         selector.SetMouseOverMap(True)
-        RefreshDisplay()
+        BeginFadeIn()
     End Sub
 
     'Frame timing set-up: slot tables and stopwatches
@@ -404,13 +404,13 @@ Public Class WorldMapForm
                                     battle.Show()
                                 Catch ex As Exception
                                     ' If the battle form could not be built, input is turned
-                                    ' back on, RefreshDisplay() runs again and both stopwatches restart
+                                    ' back on, BeginFadeIn() runs again and both stopwatches restart
                                     ' so the map keeps animating. The fade flags were already
                                     ' cleared above, so no new fade starts.
                                     Me.Enabled = True
                                     MessageBox.Show("ファイルが破損しています", "エラー：ステージファイル取得失敗", _
                                                     MessageBoxButtons.OK, MessageBoxIcon.Error)
-                                    RefreshDisplay()
+                                    BeginFadeIn()
                                     frameWatch.Reset()
                                     frameWatch.Start()
                                     fpsWatch.Reset()
@@ -507,7 +507,7 @@ Public Class WorldMapForm
         titleForm.Visible = False
 
         'Initialization of the world map
-        init_World_Map()
+        InitializeWorldMap()
     End Sub
 
     Private Sub ReturnToTitle()
@@ -525,7 +525,7 @@ Public Class WorldMapForm
         If GlobalData.ActiveSession.UseFullScreen = False Then GlobalData.ActiveSession.WindowLocation = Me.Location
 
         'Returns to the title screen
-        titleForm.StartGame()
+        titleForm.RestartTitle()
         titleForm.FadeIn()
         titleForm.Visible = True
         titleForm.Update()
@@ -750,7 +750,7 @@ Public Class WorldMapForm
 
 #Region "Fade processing"
     'Show the canvas and fade in from black (also the return from a battle)
-    Public Sub RefreshDisplay()
+    Public Sub BeginFadeIn()
         If PB_Canvas.Visible = False Then PB_Canvas.Visible = True
 
         ' SpsTimer_Tick lowers it by 8 per frame, so the map is clear after 32 frames.
@@ -781,7 +781,7 @@ Public Class WorldMapForm
     End Sub
 #End Region
 
-    Public Sub New(ByRef menu As MenuForm, ByVal stageNo As Integer)
+    Public Sub New(ByRef menu As MenuForm, ByVal areaNo As Integer)
         ' Owner painting into a double buffer, with background erasing folded into WM_PAINT,
         ' keeps the frequent redraws from flickering.
         Me.SetStyle(ControlStyles.UserPaint, True)
@@ -792,7 +792,7 @@ Public Class WorldMapForm
         InitializeComponent()
 
         titleForm = menu
-        stageFileNo = stageNo
+        stageFileNo = areaNo
         screenRect = New RectHolder
         mapRect = New RectHolder
         ' The screen is the whole 800x600 client. The 768x576 map sits centred inside it:

@@ -68,7 +68,7 @@ Public Class WorldMapTests
             GlobalData.ActiveSession.LoadSettings(frm)
         End Using
         Using map As New WorldMapForm(Nothing, 0)
-            ' init_World_Map sizes stages from the highest stage number on the map
+            ' InitializeWorldMap sizes stages from the highest stage number on the map
             SetField(map, "stages", New StageRecord(3) {})
             map.LoadStageEntries()
 
