@@ -294,11 +294,9 @@ Partial Public Class BattleForm
         If GlobalData.ActiveSession.FrameRate >= 30 OrElse GlobalData.ActiveSession.FrameRate <= 0 Then
             'フレームレートが30以上の場合、常に30とする
             GlobalData.ActiveSession.FrameRate = 30
-            GlobalData.ActiveSession.FrameRate = 30
             Me._msPerDraw = 33.333333333333336
 
         Else
-            GlobalData.ActiveSession.FrameRate = GlobalData.ActiveSession.FrameRate
             Me._msPerDraw = 1000 / GlobalData.ActiveSession.FrameRate
         End If
 

@@ -17,17 +17,14 @@ Partial Public Class BattleForm
                 If _squadUnits(unitId).IsDeployed() = True AndAlso _controller.IsClassUpOpen() = False Then
 
                     Dim textBrush As Drawing.SolidBrush
-                    Dim textBackBrush As Drawing.SolidBrush
 
                     If _squadUnits(unitId).HasBuff(1) = True Then
                         textBrush = New Drawing.SolidBrush(GameSettings.PinkColor)
-                        ' _blinkAlpha is used as an alpha value, and Color.FromArgb throws unless it
-                        ' is between 0 and 255. The same rule applies to the badge colours below.
-                        textBackBrush = New Drawing.SolidBrush(Drawing.Color.FromArgb(_blinkAlpha, GameSettings.PinkColor))
                     Else
                         textBrush = New Drawing.SolidBrush(GameSettings.HighlightColor)
-                        textBackBrush = New Drawing.SolidBrush(Drawing.Color.FromArgb(_blinkAlpha, GameSettings.HighlightColor))
                     End If
+                    ' _blinkAlpha is used as an alpha value, and Color.FromArgb throws unless it
+                    ' is between 0 and 255. The same rule applies to the badge colours below.
 
                     ''共通
                     Const status_x As Integer = 8
@@ -268,9 +265,7 @@ Partial Public Class BattleForm
                     Call _controller.DrawUnitEffects(g, 3)
                     ax_font.Dispose()
                     textBrush.Dispose()
-                    textBackBrush.Dispose()
                 Else
-                    Dim selectUnitIndexTemp味 As Integer = _controller.GetSelectedIndex()
                     Dim isClassUp As Boolean = _controller.IsClassUpOpen()
                     Dim baseMaxHp, baseAttack, baseInterval As Integer
                     Dim skillBonus() As Integer
@@ -278,10 +273,10 @@ Partial Public Class BattleForm
                     ' HP and ATP are added to its own values, ATI is its base interval minus the
                     ' candidate's, and its skill bonuses go to GetSkillNames.
                     If isClassUp Then
-                        baseMaxHp = _squadUnits(selectUnitIndexTemp味).GetMaxHealth()
-                        baseAttack = _squadUnits(selectUnitIndexTemp味).GetAttackPower()
-                        baseInterval = _squadUnits(selectUnitIndexTemp味).GetBaseInterval()
-                        skillBonus = _squadUnits(selectUnitIndexTemp味).GetTotals()
+                        baseMaxHp = _squadUnits(unitId).GetMaxHealth()
+                        baseAttack = _squadUnits(unitId).GetAttackPower()
+                        baseInterval = _squadUnits(unitId).GetBaseInterval()
+                        skillBonus = _squadUnits(unitId).GetTotals()
                     Else
                         baseMaxHp = 0
                         baseAttack = 0
@@ -298,8 +293,6 @@ Partial Public Class BattleForm
                     If _controller.GetSubIndex() = -1 Then
                         Dim setuAX As Integer = 10
                         Dim setuAY As Integer = 6
-                        Dim i取消水請求可上限 As Integer = 0
-                        Dim height_setu As Integer = Convert.ToInt32(64 / _cursorTile.Width)
                         Dim ax_font As Font = New Drawing.Font("ＭＳ ゴシック", 8, FontStyle.Regular)
                         If _controller.IsClassUpOpen() = False Then
                             Call TextEffects.DrawText(g, "召喚可能ユニット一覧", ax_font, Color.White, 44, 2)
@@ -378,7 +371,6 @@ Partial Public Class BattleForm
                         Dim valueX As Integer = 67
                         Dim lineHeight As Integer = 13
                         Dim rowNo As Integer = 0
-                        Dim height_setu As Integer = Convert.ToInt32(64 / _cursorTile.Width)
                         ' The previous and next buttons appear only when there is more than one
                         ' candidate.
                         If _controller.GetRowsB().Length > 1 Then
@@ -491,7 +483,6 @@ Partial Public Class BattleForm
                     Dim rowNo As Integer = 0
                     Dim fontNormal As Font = New Drawing.Font("ＭＳ ゴシック", 8.5)
                     Dim fontSmall As Font = New Drawing.Font("ＭＳ ゴシック", 7.5)
-                    Dim drive As Double = 64 / _enemySprites(_enemies(enemyId).GetImageKind(), _enemies(enemyId).ActionType, _enemies(enemyId).GetAnimFrame()).Width
                     TextEffects.DrawTexture(g, _enemyPortraits(_enemies(enemyId).GetImageKind(), _enemies(enemyId).ActionType, _enemies(enemyId).GetAnimFrame()), _
                                         New Drawing.Point(6, 40))
                     Call TextEffects.DrawText(g, "Name: " & _enemies(enemyId).GetName(), fontNormal, Color.White, leftX, topY + lineHeight * rowNo)

@@ -36,7 +36,6 @@ Partial Public Class BattleForm
 
         Dim gaugeBrush As SolidBrush
         Dim mainBrush As SolidBrush
-        Dim fadeBrush As SolidBrush
 
         Dim smallFont As Font
 
@@ -76,7 +75,6 @@ Partial Public Class BattleForm
         Dim dragUnitId As Integer
         Dim dragEnemyId As Integer
 
-        Dim idleBrush As SolidBrush
         Dim idleUnitId As Integer
 
         Dim deadRing As Rectangle
@@ -281,10 +279,8 @@ Partial Public Class BattleForm
 
                                 If _squadUnits(unitId).HasBuff(1) Then
                                     mainBrush = New SolidBrush(GameSettings.PinkColor)
-                                    fadeBrush = New SolidBrush(Color.FromArgb(_blinkAlpha, GameSettings.PinkColor))
                                 Else
                                     mainBrush = New SolidBrush(GameSettings.HighlightColor)
-                                    fadeBrush = New SolidBrush(Color.FromArgb(_blinkAlpha, GameSettings.HighlightColor))
                                 End If
 
                                 ' A moving unit's position is interpolated as cell*32 +
@@ -434,7 +430,6 @@ Partial Public Class BattleForm
                                 End If
                                 smallFont.Dispose()
                                 mainBrush.Dispose()
-                                fadeBrush.Dispose()
 
                                 ' The experience gauge is 22 px wide, centred on the sprite,
                                 ' inside a 24x7 black border, with red as the empty part. The
@@ -554,7 +549,7 @@ Partial Public Class BattleForm
         ' "▶▶２倍速", five characters in a 160 px box.
         If _gameSpeed > 1 Then
             textFont = New Font("ＭＳ ゴシック", 22, FontStyle.Bold)
-            speedText = "▶▶" & StrConv("" & _gameSpeed.ToString(), VbStrConv.Wide) & "倍速"
+            speedText = "▶▶" & StrConv(_gameSpeed.ToString(), VbStrConv.Wide) & "倍速"
             TextEffects.FillRect(g, GameSettings.ShadowColor, New Rectangle(_gameWindow.Bounds.Width - speedText.Length * 32, 0, speedText.Length * 32, 32))
             TextEffects.DrawText(g, speedText, textFont, Color.White, _gameWindow.Bounds.Width - speedText.Length * 32 + 16, 2)
         End If
@@ -637,8 +632,6 @@ fin:
 
         Else
             If _controller.GetPhase() = 2 Then
-                idleBrush = New SolidBrush(Color.FromArgb(_blinkAlpha, GameSettings.HighlightColor))
-
                 idleUnitId = _controller.GetSelectedIndex()
                 If _squadUnits(idleUnitId).IsDeployed() Then
                     For Each cell As Point In _squadUnits(idleUnitId).GetMoveCells(_squadUnits(idleUnitId).GetPosition(), _cellGrid)

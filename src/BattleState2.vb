@@ -636,12 +636,10 @@ Friend Structure BattleState2
             Dim offsetX As Integer = Convert.ToInt32((bounds.Width - (fontSize + 0.5) * heightScale * textLength / 2) / 2 - fontSize / 3.8)
             Dim offsetY As Integer = Convert.ToInt32((bounds.Height - (fontSize + 0.5) * heightScale / 2) / 2 - fontSize / 3)
 
-            Dim bs As New SolidBrush(Color.FromArgb(255, Color.Black))
-            location = New Point(Convert.ToInt32(bounds.X + offsetX), Convert.ToInt32(bounds.Y + offsetY))
+            location = New Point(bounds.X + offsetX, bounds.Y + offsetY)
 
             TextEffects.DrawOutlinedText(g, text, textFont, Color.White, location.X, location.Y)
             textFont.Dispose()
-            bs.Dispose()
 
         End If
 
@@ -828,7 +826,6 @@ Friend Structure BattleState2
         If targetTiles Is Nothing Then targetTiles = New Point() {}
 
         hitList = New System.Collections.ArrayList
-        hitList.Clear()
 
         ' Which occupants are hit. With neither skill 0 nor skill 1, only the first occupant
         ' of the first occupied tile. With skill 1, with or without skill 0, every occupant of
@@ -1734,9 +1731,9 @@ Friend Structure BattleState2
         _counter -= 1
 
         ' Returns True on every 10th call. Initialize's reset branch starts the counter at
-        ' CounterReset, which is also 10.
+        ' CounterReset too.
         If _counter <= 0 Then
-            _counter = 10
+            _counter = CounterReset
             Return True
         End If
         Return False
@@ -1982,13 +1979,7 @@ Friend Structure BattleState2
         ' 35 is the widget count of layout 2. Out-of-range indices give an empty rectangle
         ' instead of throwing.
         If index < 0 OrElse index >= 35 Then
-            Dim empty As Rectangle
-            empty.X = 0
-            empty.Y = 0
-            empty.Width = 0
-            empty.Height = 0
-
-            Return empty
+            Return Rectangle.Empty
         End If
 
         Return _widgets(index).GetBounds()
@@ -2661,7 +2652,7 @@ Friend Structure BattleState2
 
                                 target = Characters(_effectSlots(slot).GetPosition().X)
 
-                                mapPoint.X = CInt(target.GetPosX() * 32 + target.GetRatio() * target.GetMana() + 0)
+                                mapPoint.X = CInt(target.GetPosX() * 32 + target.GetRatio() * target.GetMana())
                                 mapPoint.Y = CInt(target.GetPosY() * 32 + target.GetScale() * target.GetMana())
 
                                 TextEffects.DrawCached(g, _effectSlots(slot).GetText(), New Point(mapPoint.X + 22, mapPoint.Y - 57 - 8))
@@ -2849,7 +2840,7 @@ Friend Structure BattleState2
         ' Random.Next excludes its upper bound, so strength 3 gives offsets -3 to 2.
         ' ShakeStrength must be 0 or more, because a negative value makes the lower bound
         ' exceed the upper and Next throws.
-        Return New Point(0 + Random.Next(-ShakeStrength, ShakeStrength), 0 + Random.Next(-ShakeStrength, ShakeStrength))
+        Return New Point(Random.Next(-ShakeStrength, ShakeStrength), Random.Next(-ShakeStrength, ShakeStrength))
     End Function
 
 #End Region

@@ -28,7 +28,7 @@ Structure GameSettings2
     ''' and a bad or missing value falls back to a default.
     ''' </summary>
     Friend Sub LoadSettings(ByRef Frm As Form)
-        GlobalData.WindowedLayout.GetScreenArea(CObj(Frm))
+        GlobalData.WindowedLayout.GetScreenArea(Frm)
         Dim teamList As ArrayList
         Dim unitList As ArrayList
         Dim centerPosition As Point
@@ -52,7 +52,6 @@ Structure GameSettings2
         Dim teamNo As Integer
         Dim unitNo As Integer
         Dim unitParts As String()
-        Dim random As Random
 
         '不足している項目を補完
         If tempstr.Length <> 9 Then
@@ -294,8 +293,7 @@ Structure GameSettings2
         ' Only the length is checked. A missing code gets a new random one such as 42 becoming
         ' "0042". It is written to the file only when SaveSettings runs.
         If RankingKeyCode.Length <> 4 Then
-            random = New Random
-            RankingKeyCode = random.Next(0, 10000).ToString.PadLeft(4, "0"c)
+            RankingKeyCode = New Random().Next(0, 10000).ToString.PadLeft(4, "0"c)
         End If
 
         'ステージ

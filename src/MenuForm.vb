@@ -500,8 +500,7 @@ Public Class MenuForm
                         ' modal dialog is open.
                         Me.b_ConfigClick = True
                         Dim formConfig As New ConfigDialog()
-                        Dim formConfigResult As DialogResult = Nothing
-                        formConfigResult = formConfig.ShowDialog()
+                        Dim formConfigResult As DialogResult = formConfig.ShowDialog()
 
                         If formConfigResult = Windows.Forms.DialogResult.OK Then
                             GlobalData.WindowedLayout.ApplyLayout(Me, Me.BasePanel)

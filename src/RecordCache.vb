@@ -273,7 +273,6 @@ Friend Module RecordCache
 	''' <returns></returns>
 	Public Function ComputeFileHash(ByVal filePath As String) As String
 		If File.Exists(filePath) = True Then
-			Dim checkSum As String
             Try
                 Dim fs As New FileStream(filePath, FileMode.Open, FileAccess.Read)
                 Dim sha As New System.Security.Cryptography.SHA512Managed()
@@ -284,8 +283,7 @@ Friend Module RecordCache
                 For Each b As Byte In bs
                     result.Append(b.ToString("x2"))
                 Next
-                checkSum = result.ToString()
-                Return checkSum
+                Return result.ToString()
             Catch ex As Exception
                 Return ""
             End Try

@@ -122,9 +122,7 @@ Friend Structure Tile2
                 Next
         End Select
         If ids.Count = 0 OrElse values.Count = 0 Then
-            Dim empty(0) As Integer
-            empty(0) = -1
-            Return empty
+            Return New Integer() {-1}
         End If
         result = ids.ToArray(GetType(Integer))
         keys = values.ToArray(GetType(Double))

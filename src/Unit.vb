@@ -221,7 +221,7 @@ Partial Friend Structure Unit
             _trails(0)(j) += source._trails(0)(j)
             ' Totals hold the raw row 0 values until RecomputeTotals divides them by 100 and adds
             ' the bonuses.
-            _totals(j) = CInt(Math.Truncate(source._trails(0)(j)))
+            _totals(j) = source._trails(0)(j)
         Next
         _pose = 0
         _poseFrames = 0
@@ -439,8 +439,7 @@ Partial Friend Structure Unit
     End Function
 
     Public Function GetPosition() As Point
-        Dim p As New Point(_posX, _posY)
-        Return p
+        Return New Point(_posX, _posY)
     End Function
 
     Public Function GetPosX() As Integer
@@ -653,9 +652,9 @@ Partial Friend Structure Unit
         Dim bonuses() As Integer = state.GetSkillLevels()
         For i As Integer = 0 To 19
             If i = 13 Then
-                _totals(i) = CInt(Math.Truncate(_trails(0)(i) \ 100 + bonuses(i) + state.GetMoveRateBonus()))
+                _totals(i) = _trails(0)(i) \ 100 + bonuses(i) + state.GetMoveRateBonus()
             Else
-                _totals(i) = CInt(Math.Truncate(_trails(0)(i) \ 100 + bonuses(i)))
+                _totals(i) = _trails(0)(i) \ 100 + bonuses(i)
             End If
         Next
     End Sub

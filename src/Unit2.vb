@@ -311,7 +311,6 @@ Friend Partial Structure Unit2
     ''' its direction and its gauge fraction, as the defeat branch of BattleState2 does.
     ''' </summary>
     Public Function RebornAsPartner(ByVal state As BattleState2, ByRef tiles As Tile2(,), ByVal units() As Unit2) As Boolean
-        Dim result As Boolean
         If _partnerIndex >= 0 Then
             state.QueueEffect(123, 0, 10, GetAimPoint(), New Point(0, 0), 2)
             Dim pos As Point = GetPosition()
@@ -329,7 +328,7 @@ Friend Partial Structure Unit2
             _gauge = GetMaxGauge() * ratio
             tiles(pos.X, pos.Y).AddOccupant(Me)
         End If
-        Return result
+        Return False
     End Function
     ''' <summary>
     ''' Same formula as TakeDamage without changing any state and without the reflected part, so the
@@ -496,8 +495,7 @@ Friend Partial Structure Unit2
         Return _elementRates
     End Function
     Public Function GetPosition() As Point
-        Dim pos As New Point(_column, _row)
-        Return pos
+        Return New Point(_column, _row)
     End Function
     Public Function GetColumn() As Integer
         Return _column

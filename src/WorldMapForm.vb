@@ -810,7 +810,6 @@ Public Class WorldMapForm
             GlobalData.ActiveSession.FrameRate = 30
             fpsFrameMilliseconds = 1000 / 30
         Else
-            GlobalData.ActiveSession.FrameRate = GlobalData.ActiveSession.FrameRate
             fpsFrameMilliseconds = 1000 / GlobalData.ActiveSession.FrameRate
         End If
     End Sub
@@ -1089,7 +1088,7 @@ Public Class WorldMapForm
                             Dim label As String = tiles(col, row).GetTerrain().ToString
                             ' One-digit numbers are turned full width so they are closer in
                             ' width to two-digit numbers.
-                            If label.ToString.Length = 1 Then
+                            If label.Length = 1 Then
                                 label = StrConv(label, VbStrConv.Wide)
                             End If
                             If GlobalData.ActiveSession.ClearedStages.IndexOf(stageFileNo.ToString & tiles(col, row).GetTerrain().ToString.PadLeft(2, "0"c)) = -1 Then
@@ -1339,14 +1338,14 @@ Public Class WorldMapForm
             line += 1
             'ATP / ATI
             TextEffects.DrawText(g, _
-                  "ATP:" & ("x" & Format(commanders(unitNo).GetAtpRate(), "0.0")).ToString.PadLeft(5, " "c) & _
+                  "ATP:" & ("x" & Format(commanders(unitNo).GetAtpRate(), "0.0")).PadLeft(5, " "c) & _
                   "  " & _
                   "ATI:" & ("x" & commanders(unitNo).GetIntervalRate().ToString("0.0")).PadLeft(5, " "c), _
                   textFont, Color.White, baseX + indent, baseY + (lineHeight * line))
             line += 1
             'EXP / Gold
             TextEffects.DrawText(g, _
-                  "EXP:" & ("x" & Format(commanders(unitNo).GetExpRate(), "0.0")).ToString.PadLeft(5, " "c) & _
+                  "EXP:" & ("x" & Format(commanders(unitNo).GetExpRate(), "0.0")).PadLeft(5, " "c) & _
                   " " & _
                   goldName & ":" & ("x" & commanders(unitNo).GetGoldRate().ToString("0.0")).PadLeft(5, " "c), _
                   textFont, Color.White, baseX + indent, baseY + (lineHeight * line))
@@ -1412,18 +1411,8 @@ Public Class WorldMapForm
 
             'Commander icons
             '-----------------------------------------------------------------------
-            Dim startX As Integer = panel.X + 10
-            Dim startY As Integer = panel.Y + 10
-            Dim colWidth As Integer = 100
-            Dim rowHeight As Integer = 90
-            Dim iconRow As Integer = -1
-            Dim iconCol As Integer = -1
-
             ' Only the first three commanders are offered.
             For k As Integer = 0 To 2
-                If k Mod 5 = 0 Then iconRow += 1
-                iconCol += 1
-
                 TextEffects.DrawTexture(g, GlobalData.CommanderFaces(0, k), New Point(selector.GetWidgetRect(k + 7).X, selector.GetWidgetRect(k + 7).Y))
                 TextEffects.FillRect(g, brush.Color, New Rectangle(selector.GetWidgetRect(k + 7).X, selector.GetWidgetRect(k + 7).Y, 64, 64))
             Next
