@@ -594,7 +594,7 @@ Public Class MenuForm
 
                 ' A True from DrawWidget moves the sprites' goal to that button's row, nn_SpriteYStops(index
                 ' + 1). All four buttons are hidden while help or the dialog is open.
-                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso Me.obj_Select.DrawWidget(wgr_Canvas, 0, "開　始") Then
+                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso Me.obj_Select.DrawWidget(wgr_Canvas, SEL_START, "開　始") Then
                     If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick Then
                         If Me.nn_SpriteYGoal <> Me.nn_SpriteYStops(1) Then
                             Me.nn_SpriteYGoal = Me.nn_SpriteYStops(1)
@@ -603,20 +603,20 @@ Public Class MenuForm
                 End If
 
                 If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso GlobalData.ActiveSession.EnableNetConnect Then
-                    If Me.obj_Select.DrawWidget(wgr_Canvas, 1, "説　明") Then
+                    If Me.obj_Select.DrawWidget(wgr_Canvas, SEL_HELP, "説　明") Then
                         If Me.nn_SpriteYGoal <> Me.nn_SpriteYStops(2) Then
                             Me.nn_SpriteYGoal = Me.nn_SpriteYStops(2)
                         End If
                     End If
                 End If
 
-                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso Me.obj_Select.DrawWidget(wgr_Canvas, 2, "設　定") Then
+                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso Me.obj_Select.DrawWidget(wgr_Canvas, SEL_CONFIG, "設　定") Then
                     If Me.nn_SpriteYGoal <> Me.nn_SpriteYStops(3) Then
                         Me.nn_SpriteYGoal = Me.nn_SpriteYStops(3)
                     End If
                 End If
 
-                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso Me.obj_Select.DrawWidget(wgr_Canvas, 3, "終　了") Then
+                If Not Me.b_ShowHelpClick AndAlso Not Me.b_ConfigClick AndAlso Me.obj_Select.DrawWidget(wgr_Canvas, SEL_END, "終　了") Then
                     If Me.nn_SpriteYGoal <> Me.nn_SpriteYStops(4) Then
                         Me.nn_SpriteYGoal = Me.nn_SpriteYStops(4)
                     End If
