@@ -290,8 +290,8 @@ Partial Public Class BattleForm
                                 ' ring.
                                 If _squadUnits(unitId).IsMoving() Then
 
-                                    drawX = CInt(_squadUnits(unitId).GetPosX() * 32 + _squadUnits(unitId).GetRatio() * _squadUnits(unitId).GetMana() + offsetX)
-                                    drawY = CInt(_squadUnits(unitId).GetPosY() * 32 + _squadUnits(unitId).GetScale() * _squadUnits(unitId).GetMana() + offsetY)
+                                    drawX = CInt(_squadUnits(unitId).GetPosX() * 32 + _squadUnits(unitId).GetMoveDirX() * _squadUnits(unitId).GetMoveDistance() + offsetX)
+                                    drawY = CInt(_squadUnits(unitId).GetPosY() * 32 + _squadUnits(unitId).GetMoveDirY() * _squadUnits(unitId).GetMoveDistance() + offsetY)
                                     TextEffects.FillRoundedRect(g, New Rectangle(_squadUnits(unitId).GetPosX() * 32 + 6, _squadUnits(unitId).GetPosY() * 32 + 16, 20, 13), 0, highlightBrush.Color)
 
                                 Else

@@ -2640,7 +2640,7 @@ Friend Structure BattleState2
                     Case 991
                         ' For 991 the position's X is an index into Characters. The label
                         ' follows the character while it is not finished. Otherwise it is
-                        ' placed from the grid position, GetRatio(), GetScale() and GetMana().
+                        ' placed from the grid position, GetMoveDirX(), GetMoveDirY() and GetMoveDistance().
                         If Characters(_effectSlots(slot).GetPosition().X).IsDeployed() Then
                             If Characters(_effectSlots(slot).GetPosition().X).IsMoving() = False Then
 
@@ -2652,8 +2652,8 @@ Friend Structure BattleState2
 
                                 target = Characters(_effectSlots(slot).GetPosition().X)
 
-                                mapPoint.X = CInt(target.GetPosX() * 32 + target.GetRatio() * target.GetMana())
-                                mapPoint.Y = CInt(target.GetPosY() * 32 + target.GetScale() * target.GetMana())
+                                mapPoint.X = CInt(target.GetPosX() * 32 + target.GetMoveDirX() * target.GetMoveDistance())
+                                mapPoint.Y = CInt(target.GetPosY() * 32 + target.GetMoveDirY() * target.GetMoveDistance())
 
                                 TextEffects.DrawCached(g, _effectSlots(slot).GetText(), New Point(mapPoint.X + 22, mapPoint.Y - 57 - 8))
 

@@ -1,8 +1,8 @@
 Module GameSettings
-    Public Const DataFileExtension As String = ".sgf" 'セーブデータ拡張子
+    Public Const DataFileExtension As String = ".sgf" '暗号化INIデータの拡張子
     Public Const IniFileExtension As String = ".ini"
-    Public Const IndexFileExtension As String = ".sgi" '操作時の画面情報保存ファイル
-    Public Const SaveStateExtension As String = ".sgs" 'セーブデータ既定拡張子
+    Public Const ImageFileExtension As String = ".sgi" '暗号化画像の拡張子
+    Public Const SoundFileExtension As String = ".sgs" '効果音・BGMの拡張子
     Public Const SoundEffectPrefix As String = "SE_"
     Public Const MusicPrefix As String = "BGM_"
     Public Const DefaultFontName As String = "ＭＳ ゴシック"

@@ -269,7 +269,7 @@ Friend Module RecordCache
     ''' <summary>
 	''' SHA512によるハッシュ値の生成
 	''' </summary>
-	''' <param name="cryptionPath"></param>
+	''' <param name="filePath"></param>
 	''' <returns></returns>
 	Public Function ComputeFileHash(ByVal filePath As String) As String
 		If File.Exists(filePath) = True Then

@@ -17,7 +17,7 @@ Partial Friend Structure Unit
     Private _downCost As Integer
     Private _moving As Boolean
     Private _timer As Integer
-    Private _mana As Integer
+    Private _moveDistance As Integer
     Private _health As Integer
     Private _maxHealths() As Integer
     Private _attackPowers() As Integer
@@ -35,14 +35,14 @@ Partial Friend Structure Unit
     Private _path() As Point
     Private _target As Point
     Private _waypoints() As Point
-    Public _trails()() As Integer
-    Public _totals() As Integer
+    Public _skillRows()() As Integer
+    Public _skillTotals() As Integer
     Private _facing As Integer
     Private _posX As Integer
     Private _posY As Integer
     Public _position As Point
-    Private _ratio As Double
-    Private _scale As Double
+    Private _moveDirX As Double
+    Private _moveDirY As Double
     Private _pierce As Integer
     Private _reviveTime As Integer
     Private _extra As Integer
@@ -61,7 +61,7 @@ Partial Friend Structure Unit
 
     ''' <summary>
     ''' The arrays passed in are stored by reference, apart from damageSplit when it is resized.
-    ''' Health starts full at maxHealths(0). _trails is not set here, but CopyFrom reads it from its
+    ''' Health starts full at maxHealths(0). _skillRows is not set here, but CopyFrom reads it from its
     ''' source.
     ''' maxHealths, attackPowers, intervalTexts (intervals in steps, as text) and levelCosts (the
     ''' summon cost, which is also the first level's cost) hold the level 1 value, then optionally
@@ -209,19 +209,19 @@ Partial Friend Structure Unit
         _moving = False
         ' Each trail row holds 20 entries, one per skill id used by GetTotal. Row 0 starts at
         ' zero, so adding the source row makes it an exact copy.
-        _totals = New Integer(19) {}
-        _trails = New Integer(source._trails.Length - 1)() {}
-        For i As Integer = 0 To _trails.Length - 1
-            _trails(i) = New Integer(19) {}
+        _skillTotals = New Integer(19) {}
+        _skillRows = New Integer(source._skillRows.Length - 1)() {}
+        For i As Integer = 0 To _skillRows.Length - 1
+            _skillRows(i) = New Integer(19) {}
         Next
         For j As Integer = 0 To 19
-            For k As Integer = 1 To source._trails.Length - 1
-                _trails(k)(j) = source._trails(k)(j)
+            For k As Integer = 1 To source._skillRows.Length - 1
+                _skillRows(k)(j) = source._skillRows(k)(j)
             Next
-            _trails(0)(j) += source._trails(0)(j)
+            _skillRows(0)(j) += source._skillRows(0)(j)
             ' Totals hold the raw row 0 values until RecomputeTotals divides them by 100 and adds
             ' the bonuses.
-            _totals(j) = source._trails(0)(j)
+            _skillTotals(j) = source._skillRows(0)(j)
         Next
         _pose = 0
         _poseFrames = 0
@@ -431,7 +431,7 @@ Partial Friend Structure Unit
     End Function
 
     Public Function GetTotals() As Integer()
-        Return _totals
+        Return _skillTotals
     End Function
 
     Public Function GetTimer() As Integer
@@ -454,16 +454,16 @@ Partial Friend Structure Unit
         Return _facing
     End Function
 
-    Public Function GetMana() As Integer
-        Return _mana
+    Public Function GetMoveDistance() As Integer
+        Return _moveDistance
     End Function
 
-    Public Function GetRatio() As Double
-        Return _ratio
+    Public Function GetMoveDirX() As Double
+        Return _moveDirX
     End Function
 
-    Public Function GetScale() As Double
-        Return _scale
+    Public Function GetMoveDirY() As Double
+        Return _moveDirY
     End Function
 
     Public Function GetDownCost() As Integer
@@ -499,11 +499,11 @@ Partial Friend Structure Unit
     End Function
 
     Public Function GetTotal(ByVal id As Integer) As Integer
-        Return _totals(id)
+        Return _skillTotals(id)
     End Function
 
     Public Function HasTotal(ByVal id As Integer) As Boolean
-        If _totals(id) > 0 Then
+        If _skillTotals(id) > 0 Then
             Return True
         End If
         Return False
@@ -652,9 +652,9 @@ Partial Friend Structure Unit
         Dim bonuses() As Integer = state.GetSkillLevels()
         For i As Integer = 0 To 19
             If i = 13 Then
-                _totals(i) = _trails(0)(i) \ 100 + bonuses(i) + state.GetMoveRateBonus()
+                _skillTotals(i) = _skillRows(0)(i) \ 100 + bonuses(i) + state.GetMoveRateBonus()
             Else
-                _totals(i) = _trails(0)(i) \ 100 + bonuses(i)
+                _skillTotals(i) = _skillRows(0)(i) \ 100 + bonuses(i)
             End If
         Next
     End Sub
@@ -666,18 +666,18 @@ Partial Friend Structure Unit
     ''' numeric id are skipped, and an empty text gives no skills.
     ''' </summary>
     Private Sub ParseSkills(ByVal skillText As String)
-        _trails = New Integer(1)() {}
-        _trails(0) = New Integer(19) {}
-        _trails(1) = New Integer(19) {}
+        _skillRows = New Integer(1)() {}
+        _skillRows(0) = New Integer(19) {}
+        _skillRows(1) = New Integer(19) {}
         Dim id As Integer
         For Each entry As String In Split(skillText, ",")
             Dim parts() As String = Split(entry, ":")
             If parts.Length < 2 OrElse Integer.TryParse(parts(0), id) = False Then
                 Continue For
             End If
-            _trails(0)(id) += GlobalData.ParseHundredths(parts(1))
+            _skillRows(0)(id) += GlobalData.ParseHundredths(parts(1))
             If parts.Length >= 3 Then
-                _trails(1)(id) += GlobalData.ParseHundredths(parts(2))
+                _skillRows(1)(id) += GlobalData.ParseHundredths(parts(2))
             End If
         Next
     End Sub
@@ -755,7 +755,7 @@ Partial Friend Structure Unit
 
     ''' <summary>
     ''' Starts a move to cell. The unit keeps its cell (GetPosX/GetPosY) and is drawn from there
-    ''' at GetRatio/GetScale (the direction) x GetMana (pixels gone) while IsMoving; it is listed
+    ''' at GetMoveDirX/GetMoveDirY (the direction) x GetMoveDistance (pixels gone) while IsMoving; it is listed
     ''' as a target of that cell (_position) so the map draws it, and it faces along the longer
     ''' axis of the move.
     ''' </summary>
@@ -766,18 +766,18 @@ Partial Friend Structure Unit
         _target = cell
         _position = GetPosition()
         tiles(_posX, _posY).AddTarget(_slotId)
-        _ratio = 0
-        _scale = 0
+        _moveDirX = 0
+        _moveDirY = 0
         If distance > 0 Then
-            _ratio = dx / distance
-            _scale = dy / distance
+            _moveDirX = dx / distance
+            _moveDirY = dy / distance
         End If
         If Math.Abs(dx) >= Math.Abs(dy) Then
             If dx > 0 Then _facing = 2 Else _facing = 4
         Else
             If dy > 0 Then _facing = 3 Else _facing = 1
         End If
-        _mana = 0
+        _moveDistance = 0
         _moving = True
     End Sub
 
@@ -789,13 +789,13 @@ Partial Friend Structure Unit
     ''' </summary>
     Public Function UpdateStatus(ByVal state As BattleState, ByVal tiles As Tile2(,)) As Boolean
         If _moving Then
-            _mana += CInt(Math.Ceiling(_baseRate * _rateScale))
+            _moveDistance += CInt(Math.Ceiling(_baseRate * _rateScale))
             Dim dx As Integer = (_target.X - _posX) * 32
             Dim dy As Integer = (_target.Y - _posY) * 32
-            If _mana >= Math.Sqrt(dx * dx + dy * dy) Then
+            If _moveDistance >= Math.Sqrt(dx * dx + dy * dy) Then
                 _posX = _target.X
                 _posY = _target.Y
-                _mana = 0
+                _moveDistance = 0
                 _moving = False
                 Return True
             End If
@@ -988,7 +988,7 @@ Partial Friend Structure Unit
                 _levelCosts(0) += _levelCosts(1)
             End If
             For j As Integer = 0 To 19
-                _trails(0)(j) += _trails(1)(j)
+                _skillRows(0)(j) += _skillRows(1)(j)
             Next
             levelUp = True
         Loop
@@ -1017,8 +1017,8 @@ Partial Friend Structure Unit
         _intervals = WithFirst(_intervals(0) - target._intervals(0), target._intervals)
         _levelCosts = WithFirst(_levelCosts(0) + target._levelCosts(0), target._levelCosts)
         For j As Integer = 0 To 19
-            _trails(0)(j) += target._trails(0)(j)
-            _trails(1)(j) = target._trails(1)(j)
+            _skillRows(0)(j) += target._skillRows(0)(j)
+            _skillRows(1)(j) = target._skillRows(1)(j)
         Next
         _level = 0
         _experience = 0
@@ -1050,7 +1050,7 @@ Partial Friend Structure Unit
     ''' written with digits (base 36: 10 is "A").
     ''' </summary>
     Public Function GetSkillNames(ByVal names() As String, ByVal digits() As String) As String()
-        Return FormatSkillNames(names, digits, _totals)
+        Return FormatSkillNames(names, digits, _skillTotals)
     End Function
 
     ''' <summary>
@@ -1060,7 +1060,7 @@ Partial Friend Structure Unit
     Public Function GetSkillNames(ByVal names() As String, ByVal digits() As String, ByVal bonus() As Integer) As String()
         Dim levels(19) As Integer
         For i As Integer = 0 To 19
-            levels(i) = _trails(0)(i) \ 100 + bonus(i)
+            levels(i) = _skillRows(0)(i) \ 100 + bonus(i)
         Next
         Return FormatSkillNames(names, digits, levels)
     End Function
