@@ -147,15 +147,15 @@ Partial Public Class BattleForm
                     Dim medals() As Integer = _squadUnits(unitId).GetMedals()
                     Dim i As Integer = 0
                     If medals(2) > 0 Then
-                        TextEffects.DrawTexture(g, _markedTile, New Drawing.Point(status_x + lead_size + 111, status_y + width_space * rowNo - 1))
+                        TextEffects.DrawTexture(g, _medalIcon2, New Drawing.Point(status_x + lead_size + 111, status_y + width_space * rowNo - 1))
                         i += 1
                     End If
                     If medals(1) > 0 Then
-                        TextEffects.DrawTexture(g, _previousTile, New Drawing.Point(status_x + lead_size + 111 - 13 * i, status_y + width_space * rowNo - 1))
+                        TextEffects.DrawTexture(g, _medalIcon1, New Drawing.Point(status_x + lead_size + 111 - 13 * i, status_y + width_space * rowNo - 1))
                         i += 1
                     End If
                     If medals(0) > 0 Then
-                        TextEffects.DrawTexture(g, _goalTile, New Drawing.Point(status_x + lead_size + 111 - 13 * i, status_y + width_space * rowNo - 1))
+                        TextEffects.DrawTexture(g, _medalIcon0, New Drawing.Point(status_x + lead_size + 111 - 13 * i, status_y + width_space * rowNo - 1))
                         i += 1
                     End If
 
@@ -397,15 +397,15 @@ Partial Public Class BattleForm
                         Dim medals() As Integer = _unitPool(poolIndex).GetMedals()
                         Dim i As Integer = 0
                         If medals(2) > 0 Then
-                            TextEffects.DrawTexture(g, _markedTile, New Drawing.Point(leftX + valueX + 95, topY + lineHeight * rowNo - 1))
+                            TextEffects.DrawTexture(g, _medalIcon2, New Drawing.Point(leftX + valueX + 95, topY + lineHeight * rowNo - 1))
                             i += 1
                         End If
                         If medals(1) > 0 Then
-                            TextEffects.DrawTexture(g, _previousTile, New Drawing.Point(leftX + valueX + 95 - 13 * i, topY + lineHeight * rowNo - 1))
+                            TextEffects.DrawTexture(g, _medalIcon1, New Drawing.Point(leftX + valueX + 95 - 13 * i, topY + lineHeight * rowNo - 1))
                             i += 1
                         End If
                         If medals(0) > 0 Then
-                            TextEffects.DrawTexture(g, _goalTile, New Drawing.Point(leftX + valueX + 95 - 13 * i, topY + lineHeight * rowNo - 1))
+                            TextEffects.DrawTexture(g, _medalIcon0, New Drawing.Point(leftX + valueX + 95 - 13 * i, topY + lineHeight * rowNo - 1))
                             i += 1
                         End If
 
@@ -492,8 +492,8 @@ Partial Public Class BattleForm
                     ' width of -1, which String.PadLeft rejects with an exception.
                     Call TextEffects.DrawText(g, "HP:" & _enemies(enemyId).GetHp().ToString.PadLeft(9) & "/" & "".PadLeft(4 - _enemies(enemyId).GetMaxHp().ToString.Length \ 2, " ") & _enemies(enemyId).GetMaxHp().ToString, fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
                     rowNo += 1
-                    TextEffects.DrawTexture(g, _hoverTile, New Drawing.Point(leftX + valueX + 28, topY + lineHeight * rowNo - 1))
-                    TextEffects.DrawTexture(g, _selectedTile, New Drawing.Point(leftX + valueX + 91, topY + lineHeight * rowNo))
+                    TextEffects.DrawTexture(g, _attackIcon, New Drawing.Point(leftX + valueX + 28, topY + lineHeight * rowNo - 1))
+                    TextEffects.DrawTexture(g, _intervalIcon, New Drawing.Point(leftX + valueX + 91, topY + lineHeight * rowNo))
 
                     ' Attack and "(Rn)" are padded to 11 columns before the interval: 350 at range
                     ' 2 gives "   350(R2) " followed by "    40".
@@ -502,7 +502,7 @@ Partial Public Class BattleForm
 
                     Call TextEffects.DrawText(g, "DF:", fontNormal, Color.White, leftX + valueX, topY + lineHeight * rowNo)
                     Dim width_space As Integer = 28
-                    TextEffects.DrawTexture(g, _startTile, New Drawing.Point(leftX + valueX + width_space, topY + lineHeight * rowNo - 1))
+                    TextEffects.DrawTexture(g, _elementIcon0, New Drawing.Point(leftX + valueX + width_space, topY + lineHeight * rowNo - 1))
                     ' Defence values use three ranges. 0 and above are shown as is. -1 to -999 are
                     ' shown as their absolute value in green. -1000 and below are shown as -value
                     ' - 1000 in pink, so -25 shows green 25 and -1030 shows pink 30. GetElementRates
@@ -521,7 +521,7 @@ Partial Public Class BattleForm
                     TextEffects.DrawOutlinedText(g, defenceValue.ToString.PadLeft(3), fontSmall, valueBrush.Color, leftX + valueX + width_space - 4, topY + lineHeight * rowNo)
                     valueBrush.Dispose()
                     width_space += 18
-                    TextEffects.DrawTexture(g, _nextTile, New Drawing.Point(leftX + valueX + width_space, topY + lineHeight * rowNo - 1))
+                    TextEffects.DrawTexture(g, _elementIcon1, New Drawing.Point(leftX + valueX + width_space, topY + lineHeight * rowNo - 1))
                     defenceValue = _enemies(enemyId).GetElementRates()(1)
                     If defenceValue >= 0 Then
                         valueBrush = New Drawing.SolidBrush(GameSettings.HighlightColor)
@@ -536,7 +536,7 @@ Partial Public Class BattleForm
                     valueBrush.Dispose()
 
                     width_space += 18
-                    TextEffects.DrawTexture(g, _targetTile, New Drawing.Point(leftX + valueX + width_space, topY + lineHeight * rowNo - 1))
+                    TextEffects.DrawTexture(g, _elementIcon2, New Drawing.Point(leftX + valueX + width_space, topY + lineHeight * rowNo - 1))
                     defenceValue = _enemies(enemyId).GetElementRates()(2)
                     If defenceValue >= 0 Then
                         valueBrush = New Drawing.SolidBrush(GameSettings.HighlightColor)

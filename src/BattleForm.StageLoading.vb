@@ -373,15 +373,15 @@ Partial Public Class BattleForm
 
         Dim sheet As Bitmap = RecordCache.LoadBitmap(Path.Combine(GameSettings.ImageFolder, "System.sgi"))
 
-        Me._hoverTile.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(0, 0, 16, 16)))
-        Me._selectedTile.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(16, 0, 16, 16)))
-        Me._startTile.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(32, 0, 16, 16)))
-        Me._nextTile.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(48, 0, 16, 16)))
-        Me._targetTile.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(64, 0, 16, 16)))
+        Me._attackIcon.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(0, 0, 16, 16)))
+        Me._intervalIcon.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(16, 0, 16, 16)))
+        Me._elementIcon0.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(32, 0, 16, 16)))
+        Me._elementIcon1.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(48, 0, 16, 16)))
+        Me._elementIcon2.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(64, 0, 16, 16)))
         ' Medals are drawn 13 px apart.
-        Me._goalTile.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(80, 0, 12, 12)))
-        Me._previousTile.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(96, 0, 12, 12)))
-        Me._markedTile.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(112, 0, 12, 12)))
+        Me._medalIcon0.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(80, 0, 12, 12)))
+        Me._medalIcon1.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(96, 0, 12, 12)))
+        Me._medalIcon2.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(112, 0, 12, 12)))
 
         Me._marker.BuildTexture(TextEffects.CropBitmap(sheet, New Rectangle(0, 16, 20, 20)))
         Me._levelMarkers = New TextEffects.CachedTexture(4) {}

@@ -538,9 +538,9 @@ Partial Public Class BattleForm
         Dim deploy As Integer
         Dim i As Integer
         Dim PopDirection As String
-        Dim SpritData() As String
-        Dim WordLint As Integer
-        Dim AloneCell() As Integer
+        Dim Fields() As String
+        Dim Argument As Integer
+        Dim GroupPoints() As Integer
         Dim k As Integer
 
         Do
@@ -612,23 +612,23 @@ Partial Public Class BattleForm
                     End If
 
                     If _waveIndex >= 0 Then
-                        SpritData = _waveStatements(_waveStatementIndex).Split(":"c)
+                        Fields = _waveStatements(_waveStatementIndex).Split(":"c)
 
-                        If Integer.TryParse(SpritData(0), _spawnTemplate) Then
+                        If Integer.TryParse(Fields(0), _spawnTemplate) Then
 
                             ' A spawn line has the form template:count:interval. With two fields
                             ' the interval keeps its previous value, set by an earlier line or by
                             ' "I". An unreadable count, or a line with only one field, spawns one
                             ' unit.
-                            If SpritData.Length = 3 Then
-                                If Not Integer.TryParse(SpritData(1), _spawnsLeft) Then
+                            If Fields.Length = 3 Then
+                                If Not Integer.TryParse(Fields(1), _spawnsLeft) Then
                                     _spawnsLeft = 1
                                 End If
 
-                                If Not Integer.TryParse(SpritData(2), _spawnInterval) Then
+                                If Not Integer.TryParse(Fields(2), _spawnInterval) Then
                                     _spawnInterval = 1
                                 End If
-                            ElseIf SpritData.Length = 1 OrElse Not Integer.TryParse(SpritData(1), _spawnsLeft) Then
+                            ElseIf Fields.Length = 1 OrElse Not Integer.TryParse(Fields(1), _spawnsLeft) Then
                                 _spawnsLeft = 1
                             End If
 
@@ -642,52 +642,52 @@ Partial Public Class BattleForm
 
                             ' A command whose argument is missing or not a number is skipped with
                             ' no wait, so the next line runs in the same call.
-                            If SpritData.Length > 1 AndAlso Integer.TryParse(SpritData(1), WordLint) Then
-                                If SpritData(0).CompareTo("I") = 0 Then
-                                    _spawnInterval = WordLint
+                            If Fields.Length > 1 AndAlso Integer.TryParse(Fields(1), Argument) Then
+                                If Fields(0).CompareTo("I") = 0 Then
+                                    _spawnInterval = Argument
 
-                                ElseIf SpritData(0).CompareTo("G") = 0 AndAlso WordLint < _pointGroups.Count Then
+                                ElseIf Fields(0).CompareTo("G") = 0 AndAlso Argument < _pointGroups.Count Then
                                     ' A group holds indexes into _pointTable, which are turned
                                     ' into coordinates here.
-                                    AloneCell = CType(_pointGroups(WordLint), Integer())
-                                    _currentSpawnPoints = New Point(AloneCell.Length - 1) {}
+                                    GroupPoints = CType(_pointGroups(Argument), Integer())
+                                    _currentSpawnPoints = New Point(GroupPoints.Length - 1) {}
                                     For k = 0 To _currentSpawnPoints.Length - 1
-                                        _currentSpawnPoints(k) = _pointTable(AloneCell(k))
+                                        _currentSpawnPoints(k) = _pointTable(GroupPoints(k))
                                     Next
 
-                                ElseIf SpritData(0).CompareTo("P") = 0 Then
+                                ElseIf Fields(0).CompareTo("P") = 0 Then
                                     ' A one-point array is reused; any other length is replaced by
                                     ' a new one-point array.
                                     If _currentSpawnPoints.Length <> 1 Then
-                                        _currentSpawnPoints = New Point() {_pointTable(WordLint)}
+                                        _currentSpawnPoints = New Point() {_pointTable(Argument)}
                                     Else
-                                        _currentSpawnPoints(0) = _pointTable(WordLint)
+                                        _currentSpawnPoints(0) = _pointTable(Argument)
                                     End If
 
-                                ElseIf SpritData(0).CompareTo("X") = 0 Then
+                                ElseIf Fields(0).CompareTo("X") = 0 Then
                                     ' X and Y change only the first point, so the rest of a group
                                     ' chosen by "G" is kept.
-                                    _currentSpawnPoints(0).X = WordLint
+                                    _currentSpawnPoints(0).X = Argument
 
-                                ElseIf SpritData(0).CompareTo("Y") = 0 Then
-                                    _currentSpawnPoints(0).Y = WordLint
+                                ElseIf Fields(0).CompareTo("Y") = 0 Then
+                                    _currentSpawnPoints(0).Y = Argument
 
-                                ElseIf SpritData(0).CompareTo("B") = 0 Then
+                                ElseIf Fields(0).CompareTo("B") = 0 Then
                                     ' Track numbers beyond the list are passed on as -1.
-                                    If WordLint >= AudioPlayer.BgmTracks.Length Then
-                                        WordLint = -1
+                                    If Argument >= AudioPlayer.BgmTracks.Length Then
+                                        Argument = -1
                                     End If
-                                    AudioPlayer.PlayBgm(WordLint)
+                                    AudioPlayer.PlayBgm(Argument)
 
-                                ElseIf SpritData(0).CompareTo("H") = 0 Then
+                                ElseIf Fields(0).CompareTo("H") = 0 Then
                                     '隠れイベント発生コマンド
-                                    SetBackgroundLevel(WordLint)
+                                    SetBackgroundLevel(Argument)
 
-                                ElseIf SpritData(0).CompareTo("W") = 0 Then
-                                    _waveWait = WordLint * 3
+                                ElseIf Fields(0).CompareTo("W") = 0 Then
+                                    _waveWait = Argument * 3
 
-                                ElseIf SpritData(0).CompareTo("E") = 0 Then
-                                    _eventScript.LoadLine(WordLint)
+                                ElseIf Fields(0).CompareTo("E") = 0 Then
+                                    _eventScript.LoadLine(Argument)
                                 End If
                             End If
                         End If

@@ -269,19 +269,19 @@ Partial Public Class BattleForm
     Private Sub UpdateSquadUnits()
         ' Experience, poison and healing below run only when TickCounter converts to True.
         Dim isTick As Boolean = _controller.TickCounter
-        For neko As Integer = 0 To _squadUnits.Length - 1
-            If _squadUnits(neko).IsDeployed Then
-                If _squadUnits(neko).IsMoving Then
+        For slot As Integer = 0 To _squadUnits.Length - 1
+            If _squadUnits(slot).IsDeployed Then
+                If _squadUnits(slot).IsMoving Then
                     ' When UpdateStatus returns True, the unit's range is cleared from its cell
                     ' before UpdateStatus runs again.
-                    If _squadUnits(neko).UpdateStatus(_commanders(_squadUnits(neko).GetCommanderIndex), _cellGrid) Then
-                        _cellGrid(_squadUnits(neko)._position.X, _squadUnits(neko)._position.Y).RemoveTarget(_squadUnits(neko).GetSlotId)
-                        _squadUnits(neko).UpdateStatus(_commanders(_squadUnits(neko).GetCommanderIndex), _cellGrid)
+                    If _squadUnits(slot).UpdateStatus(_commanders(_squadUnits(slot).GetCommanderIndex), _cellGrid) Then
+                        _cellGrid(_squadUnits(slot)._position.X, _squadUnits(slot)._position.Y).RemoveTarget(_squadUnits(slot).GetSlotId)
+                        _squadUnits(slot).UpdateStatus(_commanders(_squadUnits(slot).GetCommanderIndex), _cellGrid)
                     End If
 
                 Else
-                    If _squadUnits(neko).Advance(_commanders(_squadUnits(neko).GetCommanderIndex)) Then
-                        Dim result As String = _controller.ResolveAttacks(_cellGrid, _squadUnits(neko), _squadUnits, _commanders(_squadUnits(neko).GetCommanderIndex), _enemies)
+                    If _squadUnits(slot).Advance(_commanders(_squadUnits(slot).GetCommanderIndex)) Then
+                        Dim result As String = _controller.ResolveAttacks(_cellGrid, _squadUnits(slot), _squadUnits, _commanders(_squadUnits(slot).GetCommanderIndex), _enemies)
                         If result.Length > 0 Then
                             ' The result is a comma-separated list. COMLVUP and PAUSE are
                             ' commands, a number is passed to LoadLine, and anything else is
@@ -290,7 +290,7 @@ Partial Public Class BattleForm
                                 If command.CompareTo("COMLVUP") = 0 Then
                                     ' Power 5, 6 and 7 refresh the deployed units in slots 0–4,
                                     ' 5–9 and 10–14 respectively. Other powers refresh nothing.
-                                    Select Case _squadUnits(neko).GetSquadSlot
+                                    Select Case _squadUnits(slot).GetSquadSlot
                                         Case 5
                                             For ik As Integer = 0 To 4
                                                 If _squadUnits(ik).IsDeployed Then
@@ -326,60 +326,60 @@ Partial Public Class BattleForm
                         End If
                     End If
                     If isTick Then
-                        If _squadUnits(neko).CanUseSkill(18) Then
-                            If _squadUnits(neko).GetLevel < 99 AndAlso _squadUnits(neko).HasBuff(0) = False Then
+                        If _squadUnits(slot).CanUseSkill(18) Then
+                            If _squadUnits(slot).GetLevel < 99 AndAlso _squadUnits(slot).HasBuff(0) = False Then
                                 ' Experience per tick is (state + 11) \ 10. For example, state 0
                                 ' gives 1, state 9 gives 2 and state 98 gives 10. There is no gain
                                 ' once state reaches 99.
-                                If _squadUnits(neko).AddExperience((_squadUnits(neko).GetLevel + 11) \ 10) Then
-                                    _controller.ShowLevelUpUnit(_squadUnits(neko))
-                                    _squadUnits(neko).UpdateStatus(_commanders(_squadUnits(neko).GetCommanderIndex), _cellGrid)
+                                If _squadUnits(slot).AddExperience((_squadUnits(slot).GetLevel + 11) \ 10) Then
+                                    _controller.ShowLevelUpUnit(_squadUnits(slot))
+                                    _squadUnits(slot).UpdateStatus(_commanders(_squadUnits(slot).GetCommanderIndex), _cellGrid)
 
                                 End If
                             End If
                         End If
                         ' Poison and healing exclude each other within a tick, so a poisoned unit
                         ' with health above 0 does not heal.
-                        If _squadUnits(neko).GetBuffLevel(1) > 0 AndAlso _squadUnits(neko).GetHealth > 0 Then
-                            Dim wasBuffed As Boolean = _squadUnits(neko).HasBuff(0)
-                            Dim damage As Integer = _squadUnits(neko).ApplyPoison
+                        If _squadUnits(slot).GetBuffLevel(1) > 0 AndAlso _squadUnits(slot).GetHealth > 0 Then
+                            Dim wasBuffed As Boolean = _squadUnits(slot).HasBuff(0)
+                            Dim damage As Integer = _squadUnits(slot).ApplyPoison
                             ' DefeatCount grows only on the tick where the poison itself sets buff
                             ' 0, not when buff 0 was already set.
-                            If wasBuffed = False AndAlso _squadUnits(neko).HasBuff(0) Then
-                                _controller.DefeatCount += 1 + (_squadUnits(neko).GetDownCost)
+                            If wasBuffed = False AndAlso _squadUnits(slot).HasBuff(0) Then
+                                _controller.DefeatCount += 1 + (_squadUnits(slot).GetDownCost)
                             End If
-                            _controller.ShowDamage(_squadUnits(neko), damage)
+                            _controller.ShowDamage(_squadUnits(slot), damage)
 
                         Else
-                            If _squadUnits(neko).GetHealth < _squadUnits(neko).GetMaxHealth Then
-                                If _squadUnits(neko).CanUseSkill(18) Then
-                                    If _squadUnits(neko).HasBuff(0) = False Then
+                            If _squadUnits(slot).GetHealth < _squadUnits(slot).GetMaxHealth Then
+                                If _squadUnits(slot).CanUseSkill(18) Then
+                                    If _squadUnits(slot).HasBuff(0) = False Then
                                         ' Heal per tick is bonus total × max health, divided by
                                         ' 750 or 1000 with skill 18 and by 1000 or 2000 without
                                         ' it. The smaller divisor applies when the timer has
                                         ' reached the interval, and the heal is at least 1. For
                                         ' example, bonus 30 and max health 500 give 20, 15 or 7.
                                         ' The product must fit in an Integer.
-                                        If _squadUnits(neko).GetTimer >= _squadUnits(neko).ComputeInterval(_commanders(_squadUnits(neko).GetCommanderIndex)) Then
-                                            Dim tmp As Integer = _commanders(_squadUnits(neko).GetCommanderIndex).GetBonusTotal * _squadUnits(neko).GetMaxHealth \ 750
+                                        If _squadUnits(slot).GetTimer >= _squadUnits(slot).ComputeInterval(_commanders(_squadUnits(slot).GetCommanderIndex)) Then
+                                            Dim tmp As Integer = _commanders(_squadUnits(slot).GetCommanderIndex).GetBonusTotal * _squadUnits(slot).GetMaxHealth \ 750
                                             If tmp = 0 Then tmp = 1
-                                            _squadUnits(neko).Heal(tmp)
+                                            _squadUnits(slot).Heal(tmp)
                                         Else
-                                            Dim tmp As Integer = _commanders(_squadUnits(neko).GetCommanderIndex).GetBonusTotal * _squadUnits(neko).GetMaxHealth \ 1000
+                                            Dim tmp As Integer = _commanders(_squadUnits(slot).GetCommanderIndex).GetBonusTotal * _squadUnits(slot).GetMaxHealth \ 1000
                                             If tmp = 0 Then tmp = 1
-                                            _squadUnits(neko).Heal(tmp)
+                                            _squadUnits(slot).Heal(tmp)
                                         End If
                                     End If
                                 Else
-                                    If _squadUnits(neko).HasBuff(0) = False Then
-                                        If _squadUnits(neko).GetTimer >= _squadUnits(neko).ComputeInterval(_commanders(_squadUnits(neko).GetCommanderIndex)) Then
-                                            Dim tmp As Integer = _commanders(_squadUnits(neko).GetCommanderIndex).GetBonusTotal * _squadUnits(neko).GetMaxHealth \ 1000
+                                    If _squadUnits(slot).HasBuff(0) = False Then
+                                        If _squadUnits(slot).GetTimer >= _squadUnits(slot).ComputeInterval(_commanders(_squadUnits(slot).GetCommanderIndex)) Then
+                                            Dim tmp As Integer = _commanders(_squadUnits(slot).GetCommanderIndex).GetBonusTotal * _squadUnits(slot).GetMaxHealth \ 1000
                                             If tmp = 0 Then tmp = 1
-                                            _squadUnits(neko).Heal(tmp)
+                                            _squadUnits(slot).Heal(tmp)
                                         Else
-                                            Dim tmp As Integer = _commanders(_squadUnits(neko).GetCommanderIndex).GetBonusTotal * _squadUnits(neko).GetMaxHealth \ 2000
+                                            Dim tmp As Integer = _commanders(_squadUnits(slot).GetCommanderIndex).GetBonusTotal * _squadUnits(slot).GetMaxHealth \ 2000
                                             If tmp = 0 Then tmp = 1
-                                            _squadUnits(neko).Heal(tmp)
+                                            _squadUnits(slot).Heal(tmp)
                                         End If
                                     End If
                                 End If
@@ -388,20 +388,20 @@ Partial Public Class BattleForm
                     End If
                     ' This is a second Advance in the same tick. Its result is ignored, so no
                     ' attacks are resolved for it.
-                    If _squadUnits(neko).GetTimer >= _squadUnits(neko).ComputeInterval(_commanders(_squadUnits(neko).GetCommanderIndex)) Then
-                        If _squadUnits(neko).CanUseSkill(2) Then
+                    If _squadUnits(slot).GetTimer >= _squadUnits(slot).ComputeInterval(_commanders(_squadUnits(slot).GetCommanderIndex)) Then
+                        If _squadUnits(slot).CanUseSkill(2) Then
 
-                            _squadUnits(neko).Advance(_commanders(_squadUnits(neko).GetCommanderIndex))
+                            _squadUnits(slot).Advance(_commanders(_squadUnits(slot).GetCommanderIndex))
                         End If
                     End If
                 End If
                 ' Timers advance for every deployed unit, finished or not.
-                _squadUnits(neko).UpdateTimers()
-                If _squadUnits(neko).IsMoving OrElse _squadUnits(neko).HasBuff(4) Then
-                    If _squadUnits(neko).HasTotal(2) OrElse _squadUnits(neko).HasTotal(3) Then
+                _squadUnits(slot).UpdateTimers()
+                If _squadUnits(slot).IsMoving OrElse _squadUnits(slot).HasBuff(4) Then
+                    If _squadUnits(slot).HasTotal(2) OrElse _squadUnits(slot).HasTotal(3) Then
 
-                        _squadUnits(neko).ResetCombo()
-                        _squadUnits(neko).ClearCounters()
+                        _squadUnits(slot).ResetCombo()
+                        _squadUnits(slot).ClearCounters()
                     End If
                 End If
             End If
@@ -460,16 +460,16 @@ Partial Public Class BattleForm
     Private _panelGauge As RectHolder
     Private _panelMessage As RectHolder
     Private _cursorTile As TextEffects.CachedTexture
-    Private _hoverTile As TextEffects.CachedTexture
-    Private _selectedTile As TextEffects.CachedTexture
+    Private _attackIcon As TextEffects.CachedTexture
+    Private _intervalIcon As TextEffects.CachedTexture
     Private _marker As TextEffects.CachedTexture
     Private _levelMarkers() As TextEffects.CachedTexture
-    Private _goalTile As TextEffects.CachedTexture
-    Private _startTile As TextEffects.CachedTexture
-    Private _previousTile As TextEffects.CachedTexture
-    Private _nextTile As TextEffects.CachedTexture
-    Private _markedTile As TextEffects.CachedTexture
-    Private _targetTile As TextEffects.CachedTexture
+    Private _medalIcon0 As TextEffects.CachedTexture
+    Private _elementIcon0 As TextEffects.CachedTexture
+    Private _medalIcon1 As TextEffects.CachedTexture
+    Private _elementIcon1 As TextEffects.CachedTexture
+    Private _medalIcon2 As TextEffects.CachedTexture
+    Private _elementIcon2 As TextEffects.CachedTexture
     Private _cellGrid(,) As Tile2
     Private _backgrounds() As TextEffects.CachedTexture
     Private _roadCells() As Point
