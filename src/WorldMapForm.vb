@@ -108,8 +108,8 @@ Public Class WorldMapForm
             Dim srcHeight As Integer
 
             ' A missing or non-numeric field throws here and returns to the title. With more
-            ' than five fields, or a missing image file, no tiled texture is built and loading
-            ' carries on.
+            ' than five fields no tiled texture is built and loading carries on. (A missing
+            ' image file has already ended the program in LoadBitmap.)
             Try
                 srcX = Integer.Parse(backgroundInfo(1))
                 srcY = Integer.Parse(backgroundInfo(2))
@@ -471,7 +471,7 @@ Public Class WorldMapForm
             ReturnToTitle()
         Else
             Me.Location = GlobalData.ActiveSession.WindowLocation
-            ' The canvas stays hidden until BeginFadeOut shows it. P_Base is made visible on
+            ' The canvas stays hidden until BeginFadeIn shows it. P_Base is made visible on
             ' the first processed frame.
             PB_Canvas.Visible = False
         End If
